@@ -1,0 +1,307 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Namespace App
+Partial Public Class CompanionScript
+    Inherits Script
+
+    ''' <summary>
+    ''' These helpers cast their Object arguments with DirectCast, which throws InvalidCastException
+    ''' when the runtime type does not match.
+    ''' </summary>
+    Friend Shared Sub AttachEntity(ByVal instance As Object, ByVal target As Object, ByVal boneIndex As Integer, ByVal position As Vector3, ByVal rotation As Vector3)
+        DirectCast(instance, Entity).AttachTo(DirectCast(target, Entity), boneIndex, position, rotation)
+    End Sub
+
+    Friend Shared Sub ResetRig(ByVal instance As Object)
+        DirectCast(instance, CargoItem).UpdateFollowState()
+    End Sub
+
+    Friend Shared Sub RunDelayedTask(ByVal instance As Object)
+        DirectCast(instance, Audio.NativeBridge.CallSiteCache).ProcessWaypointsInReverse()
+    End Sub
+
+    Friend Shared Function CountCargo(ByVal instance As Object) As Integer
+        Return DirectCast(instance, List(Of CargoItem)).Count
+    End Function
+
+    Friend Shared Sub KillPed(ByVal instance As Object)
+        DirectCast(instance, Ped).Kill()
+    End Sub
+
+    Friend Shared Sub SetLocked(ByVal control As Audio.NativeBridge.ControlId, ByVal value As Boolean)
+        Audio.NativeBridge.SetOverlayKind(control, value)
+    End Sub
+
+    Friend Shared Function SelectWeapon(ByVal instance As Object, ByVal weapon As WeaponHash) As Boolean
+        Return DirectCast(instance, WeaponCollection).Select(weapon)
+    End Function
+
+    Friend Shared Sub SetRigOffset(ByVal instance As Object, ByVal position As Vector3)
+        DirectCast(instance, PedState).SetPreviousPosition(position)
+    End Sub
+
+    Friend Shared Function IsRigReady(ByVal instance As Object) As Boolean
+        Return DirectCast(instance, PedState).HasFailed()
+    End Function
+
+    Friend Shared Function GetCfcResult(ByVal instance As Object) As Object
+        Return DirectCast(instance, Audio.NativeBridge.ReportDocument.ReportItem).CheckSecondaryReady()
+    End Function
+
+    Friend Shared Sub ResetRigState(ByVal instance As Object)
+        DirectCast(instance, PedState).UpdateMovement()
+    End Sub
+
+    Friend Shared Sub ApplyRigOffset(ByVal instance As Object, ByVal position As Vector3)
+        DirectCast(instance, PedState).SetTargetPosition(position)
+    End Sub
+
+    Friend Shared Sub ClearRigSlot(ByVal instance As Object)
+        DirectCast(instance, PedState).StartTimer()
+    End Sub
+
+    Friend Shared Function IsSlotFree(ByVal instance As Object) As Boolean
+        Return DirectCast(instance, PedState).StopTimer()
+    End Function
+
+    Friend Shared Sub ClearRigLinks(ByVal instance As Object)
+        DirectCast(instance, PedState).BeginWait()
+    End Sub
+
+    Friend Shared Function IsRigInvalid(ByVal instance As Object) As Boolean
+        Return DirectCast(instance, PedState).EndWait()
+    End Function
+
+    Friend Shared Sub ActivateDlq(ByVal instance As Object)
+        DirectCast(instance, Audio.NativeBridge.FormationGroup).RunFrame()
+    End Sub
+
+    Friend Shared Function IsDlqReady(ByVal instance As Object) As Boolean
+        Return DirectCast(instance, Audio.NativeBridge.FormationGroup).TakeRefreshFlag()
+    End Function
+
+    Friend Shared Function MeasureDistance(ByVal position As Vector3) As Double
+        Return Audio.NativeBridge.GetHeading(position)
+    End Function
+
+    ''' <summary>
+    ''' Exact component equality, with no tolerance.
+    ''' </summary>
+    Friend Shared Function AreEqualVec2(ByVal first As Vector2, ByVal second As Vector2) As Boolean
+        Return first = second
+    End Function
+
+    Friend Shared Function ToPlanarVec2(ByVal position As Vector3) As Vector2
+        Return Audio.NativeBridge.ProjectToGroundPosition(position)
+    End Function
+
+    Friend Shared Function SubtractVec2(ByVal first As Vector2, ByVal second As Vector2) As Vector2
+        Return first - second
+    End Function
+
+    Friend Shared Function AddVec2(ByVal first As Vector2, ByVal second As Vector2) As Vector2
+        Return first + second
+    End Function
+
+    Friend Shared Function MinFloat(ByVal first As Single, ByVal second As Single) As Single
+        Return System.Math.Min(first, second)
+    End Function
+
+    Friend Shared Function MaxDouble(ByVal first As Double, ByVal second As Double) As Double
+        Return System.Math.Max(first, second)
+    End Function
+
+    Friend Shared Function ScaleVec2(ByVal vector As Vector2, ByVal factor As Single) As Vector2
+        Return vector * factor
+    End Function
+
+    ''' <summary>
+    ''' Color.FromArgb throws ArgumentException when any component is outside 0 to 255.
+    ''' </summary>
+    Friend Shared Function MakeColor(ByVal alpha As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer) As System.Drawing.Color
+        Return System.Drawing.Color.FromArgb(alpha, red, green, blue)
+    End Function
+
+    Friend Shared Function ColorsDiffer(ByVal first As System.Drawing.Color, ByVal second As System.Drawing.Color) As Boolean
+        Return first <> second
+    End Function
+
+    Friend Shared Function IsEgtReady(ByVal instance As Object) As Boolean
+        Return DirectCast(instance, Scripts.PedInteraction).CanInteract()
+    End Function
+
+    Friend Shared Function GetEntityHandle(ByVal instance As Object) As Integer
+        Return DirectCast(instance, Entity).Handle
+    End Function
+
+    Friend Shared Function IsInvalidTarget(ByVal instance As Object) As Boolean
+        Return Audio.NativeBridge.IsPedEntity(instance)
+    End Function
+
+    Friend Shared Function HasAweTag(ByVal instance As Object) As Boolean
+        Return Audio.NativeBridge.IsVehicleEntity(instance)
+    End Function
+
+    Partial Private Class CameraTarget
+        Private _lastCheck As DateTime
+        Private _checkTime As DateTime
+        Public _lastUpdate As DateTime
+        Public PrimaryEntity As Object
+        Private _heading As Double
+        Public Vehicle As Object
+        Public Prop As Object
+        Public Pedestrian As Object
+        Private _isFrozen As Boolean
+        Private _carModelPrimary As Model
+        Private _carModelSecondary As Model
+        Private _trailerModel As Model
+        Private _bikeModel As Model
+        Private _barrierModel As Model
+        Private _coneModel As Model
+        Private _boatModel As Model
+        Private _rampModel As Model
+        Private _anchorPoints As List(Of AnchorPoint)
+        Private _pickupTarget As Object
+        Private _stage As Byte
+        Private _levelIndex As Short
+        Private _pendingLevel As Short
+        Public Origin As Vector3
+        Private _isAborted As Boolean
+        Private _isArmed As Boolean
+        Public Phase As CarrierMode
+
+        Public Function GetFirstAnchorPosition() As Vector3
+            Return GetOffsetInWorld(_anchorPoints(0).Ped, Vector3.Zero)
+        End Function
+
+        Public Sub UpdatePosition(ByVal position As Vector3)
+            ' Stage 101 is the parked state that ReleaseCarrier leaves behind, and 201 is the
+            ' active state. Only a parked carrier is placed; any other stage is handled by the
+            ' code after this block.
+            If _stage = 101 Then
+                _stage = 201
+                _isAborted = False
+                Origin = position
+                ' While waiting, only the primary entity moves to the target. The vehicle stays
+                ' wherever it was last parked.
+                If Phase = CarrierMode.Aguardando Then
+                    Audio.NativeBridge.SetLocation(PrimaryEntity, position, False)
+                ElseIf Audio.NativeBridge.IsEntityValid(Vehicle) Then
+                    If Phase = CarrierMode.enchendo Then
+                        ' In water the vehicle is sunk 2.6 units below the target. On land it is
+                        ' lifted 20 units first so the ground snap starts above the terrain, then
+                        ' it is lowered 1.6 units into the ground.
+                        If IsEntityInWater(GetPlayerCharacter(Game.Player)) Then
+                            position = AddVector(position, ScaleVector(Vector3.WorldDown, 2.6F))
+                        Else
+                            position = Audio.NativeBridge.SnapToGround(AddVector(position, ScaleVector(Vector3.WorldUp, 20.0F)))
+                            position = AddVector(position, ScaleVector(GetWorldDown(), 1.6F))
+                        End If
+                    End If
+                    Audio.NativeBridge.SetLocation(Vehicle, position, False)
+                    ' Pitch is zeroed so the vehicle sits level whatever rotation it had when it
+                    ' was parked.
+                    Dim rotation As Vector3 = GetEntityRotation(Vehicle)
+                    rotation.X = 0.0F
+                    Dim vehicleModel As Model = GetEntityModel(Vehicle)
+                    If vehicleModel.IsPlane Then
+                        ' Planes get a random roll and a fixed -3 pitch. The two native calls take
+                        ' the vehicle and a false flag.
+                        rotation.Y = RandomNext(_random, -10, 11)
+                        rotation.X = -3.0F
+                        CallNative(CType(5352284360007020277UL, Hash), New InputArgument() {WrapVehicleArg(Vehicle), WrapBoolArg(False)})
+                        GTA.Native.Function.Call(CType(9939806898937026522UL, Hash), New InputArgument() {WrapVehicleArg(Vehicle), WrapBoolArg(False)})
+                    End If
+                    SetEntityRotation(Vehicle, rotation)
+                    ' The primary entity is kept at a fixed offset from the vehicle, 2.9349
+                    ' forward and 7.665 below, so it follows the vehicle's placement.
+                    Audio.NativeBridge.SetLocation(PrimaryEntity, GetOffsetInWorld(Vehicle, New Vector3(0.0F, 2.9349F, -7.665F)), False)
+                    ' The vehicle is unfrozen so the velocity below can act; the final Else branch
+                    ' freezes it again.
+                    SetFreezePosition(Vehicle, False)
+                    Audio.NativeBridge.SetEntityVisibility(Vehicle, True, True)
+                    If Phase = CarrierMode.iniciandoReabastecimento Then
+                        SetVelocity(Vehicle, GetWorldDown() * 0.1F)
+                        DirectCast(Vehicle, GTA.Vehicle).PlaceOnGround()
+                    ElseIf Phase = CarrierMode.carregando OrElse Phase = CarrierMode.indoDescarrgaar Then
+                        ' Velocity is 5 units along the vehicle's facing plus 2 units upward.
+                        SetVelocity(Vehicle, AddVector(ScaleVector(ConvertVector(GetEntityRotation(Vehicle)), 5.0F), GetWorldUp() * 2.0F))
+                    Else
+                        SetFreezePosition(Vehicle, True)
+                    End If
+                End If
+                If IsNativeEntityValid(Prop) Then
+                    DirectCast(Prop, Entity).FreezePosition = False
+                End If
+                For Each anchor As AnchorPoint In _anchorPoints
+                    UpdateGuard(anchor)
+                Next
+                ' Yields one tick after all entities have been moved and before the sound is
+                ' loaded.
+                Script.Wait(0)
+                _pickupTarget = Audio.NativeBridge.LoadPlayer(ConcatStrings(GetNativeHandle(), Localization.StringTable.GetString(28628)), False)
+                _checkTime = GetNow()
+                _lastUpdate = Now
+                Return
+            End If
+            ' When the carrier is not parked, any stage above 7 is capped at 7. The spot is only
+            ' recorded and flagged as aborted, and nothing is moved.
+            If _stage > 7 Then
+                _stage = 7
+            End If
+            _isAborted = True
+            Origin = position
+        End Sub
+
+        Public Sub ReleaseCarrier()
+            ' Time scale and phase are reset on every call, even when the carrier is not active.
+            Game.TimeScale = 1.0F
+            _isAborted = False
+            Phase = CarrierMode.Aguardando
+            ' Only an active carrier is parked. Afterwards the stage is 101, so UpdatePosition can
+            ' place it again.
+            If _stage <> 201 Then
+                Return
+            End If
+            _stage = 101
+            If _pickupTarget IsNot Nothing Then
+                StopSound(_pickupTarget)
+            End If
+            For Each anchor As AnchorPoint In _anchorPoints
+                DetachGuard(anchor)
+            Next
+            ' Parked entities are stored at fixed world points below the origin: 35, 40 and 45
+            ' units down. The different depths keep them apart.
+            Audio.NativeBridge.SetLocation(PrimaryEntity, ScaleVector(GetWorldDown(), 35.0F), False)
+            DirectCast(PrimaryEntity, Entity).FreezePosition = True
+            If IsNativeEntityValid(Vehicle) Then
+                Audio.NativeBridge.SetLocation(Vehicle, ScaleVector(GetWorldDown(), 40.0F), False)
+                SetFreezePosition(Vehicle, True)
+            End If
+            If IsNativeEntityValid(Prop) Then
+                ' The prop is detached before it is frozen and moved, so it does not stay tied to
+                ' anything it was attached to.
+                DetachEntity(Prop)
+                DirectCast(Prop, Entity).FreezePosition = True
+                Audio.NativeBridge.SetLocation(Prop, Vector3.WorldDown * 45.0F, False)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Returns true only while active. In non-strict mode it also returns true after
+        ''' UpdatePosition recorded a spot without placing anything.
+        ''' </summary>
+        Public Function CheckReady(ByVal strict As Boolean) As Boolean
+            If _stage = 201 Then
+                Return True
+            End If
+            If Not strict Then
+                Return _isAborted
+            End If
+            Return False
+        End Function
+    End Class
+End Class
+End Namespace
