@@ -248,7 +248,7 @@ Namespace App
             ''' Capped at 1.0 in the same way as GetElapsedSeconds, measured from RestUntil.
             ''' </summary>
             Public Function GetWaitProgress() As Double
-                Return Math.Min(1.0, GetNow().Subtract(RestUntil).TotalMilliseconds / 1000.0)
+                Return System.Math.Min(1.0, GetNow().Subtract(RestUntil).TotalMilliseconds / 1000.0)
             End Function
 
             ''' <summary>

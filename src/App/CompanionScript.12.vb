@@ -200,6 +200,9 @@ Namespace App
             Private Counter As Integer
             Private IsSpawned As Boolean
             Private Shared SharedState As Object
+            Private Shared DefaultPedModel As Object
+            Private NearbyEntities As New List(Of Entity)
+            Private LastNearbyScan As Date
 
             Public Sub New(ByVal outfit As Global.PedOutfits.OutfitLibrary.OutfitEntry)
                 Dim model As Model
@@ -286,7 +289,7 @@ Namespace App
                 End If
 
                 If IsPedValid(CType(Binding, PedState).Target) Then
-                    Global.Audio.NativeBridge.TrackEntity(CType(Binding, PedState).Target, 10000, False)
+                    Global.Audio.NativeBridge.TrackEntity(CType(Binding, PedState).Target, 10000S, False)
                 End If
 
                 ResetMember(Binding)

@@ -159,5 +159,80 @@ Partial Public Class CompanionScript
 
 #End Region
 
+    Friend Shared Sub rd(ByVal camera As Object)
+        World.RenderingCamera = DirectCast(camera, Camera)
+    End Sub
+
+    Friend Shared Sub re(ByVal camera As Object)
+        DirectCast(camera, Camera).Destroy()
+    End Sub
+
+    Friend Shared Function qh(ByVal entity As Object) As Vector3
+        Return DirectCast(entity, Entity).Rotation
+    End Function
+
+    Friend Shared Function qx(ByVal rotation As Vector3) As Vector3
+        Return Audio.NativeBridge.ToRotation(rotation)
+    End Function
+
+    Friend Shared Function qy(ByVal job As Object) As Vector3
+        Return DirectCast(job, CameraTarget).GetFirstAnchorPosition()
+    End Function
+
+    Friend Shared Function qi(ByVal vector As Vector3, ByVal factor As Single) As Vector3
+        Return vector * factor
+    End Function
+
+    Friend Shared Function qt(ByVal heading As Double) As Vector3
+        Return Audio.NativeBridge.FromHeading(heading)
+    End Function
+
+    Friend Shared Function qg(ByVal generator As Object) As Double
+        Return DirectCast(generator, Random).NextDouble()
+    End Function
+
+    Friend Shared Function ql() As Vector3
+        Return Vector3.WorldUp
+    End Function
+
+    Friend Shared Function qv(ByVal generator As Object, ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
+        Return DirectCast(generator, Random).Next(minValue, maxValue)
+    End Function
+
+    ''' <summary>
+    ''' Pulls the camera point in to the first map hit between the target and the camera, so the
+    ''' view is not blocked.
+    ''' </summary>
+    Friend Shared Function md(ByVal position As Vector3, ByVal target As Vector3) As Object
+        Dim hit As RaycastResult = World.Raycast(target, position, IntersectOptions.Map)
+        If hit.DitHitAnything Then
+            Return hit.HitCoords
+        End If
+        Return position
+    End Function
+
+    Friend Shared Function qz() As Vector3
+        Return GameplayCamera.Rotation
+    End Function
+
+    Friend Shared Sub ra(ByVal camera As Object, ByVal position As Vector3)
+        DirectCast(camera, Camera).Position = position
+    End Sub
+
+    Friend Shared Sub rb(ByVal camera As Object, ByVal entity As Object)
+        DirectCast(camera, Camera).PointAt(DirectCast(entity, Entity), New Vector3())
+    End Sub
+
+    ''' <summary>
+    ''' Each shot change drops the old aim before the next PointAt.
+    ''' </summary>
+    Friend Shared Sub rc(ByVal camera As Object)
+        DirectCast(camera, Camera).StopPointing()
+    End Sub
+
+    Friend Shared Function qf(ByVal entity As Object) As Vector3
+        Return DirectCast(entity, Entity).Position
+    End Function
+
 End Class
 End Namespace

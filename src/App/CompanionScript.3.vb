@@ -35,6 +35,7 @@ Namespace App
         Private _wasDead As Boolean
         Private _hasPendingRequest As Boolean
         Private _isArmed As Boolean
+        Friend Shared _keepHealth As Boolean
         Private _startTime As DateTime
         Private _timeoutSeconds As Short
         Private Shared _hasFailed As Boolean
@@ -290,5 +291,238 @@ Namespace App
                 _tickCount = 0
             End If
         End Sub
+
+        ''' <summary>
+        ''' OnTick runs only for the instance the constructor registered.
+        ''' </summary>
+        Private Function CanTick() As Boolean
+            Return Not IsNotRunning()
+        End Function
+
+        Friend Shared Function GetPlayer() As Object
+            Return Game.Player
+        End Function
+
+        Friend Shared Function GetCharacter(player As Object) As Object
+            Return DirectCast(player, Player).Character
+        End Function
+
+        Friend Shared Function AreEqual(first As Vector3, second As Vector3) As Boolean
+            Return first = second
+        End Function
+
+        Friend Shared Function PedArgument(ped As Object) As Object
+            Return CType(DirectCast(ped, Ped), InputArgument)
+        End Function
+
+        Friend Shared Function PlayerArgument(player As Object) As Object
+            Return CType(DirectCast(player, Player), InputArgument)
+        End Function
+
+        Friend Shared Function IntArgument(value As Integer) As Object
+            Return CType(value, InputArgument)
+        End Function
+
+        ''' <summary>
+        ''' The three per-frame passes that OnTick runs before the menus: the behaviour taken from
+        ''' the selection wheel, the aim reticle and the player's own controls. The reticle reads
+        ''' the current companion, so it is drawn only while there is one.
+        ''' </summary>
+        Private Sub UpdateState()
+            RefreshTargetLink()
+        End Sub
+
+        Private Sub UpdateWorld()
+            If HasTarget() Then
+                DrawMarker()
+            End If
+        End Sub
+
+        Private Sub UpdateInput()
+            RefreshPlayerState()
+        End Sub
+
+        Friend Shared Sub ProcessItem(menu As Object)
+            DirectCast(menu, OverlayMenu).DrawMenu()
+        End Sub
+
+        Friend Shared Function IsPedBusy(ped As Object) As Boolean
+            Return DirectCast(ped, Ped).IsRagdoll
+        End Function
+
+        Friend Shared Function IsJobActive(job As Object, strict As Boolean) As Boolean
+            Return DirectCast(job, CameraTarget).CheckReady(strict)
+        End Function
+
+        ''' <summary>
+        ''' Creates the carrier in the chosen mode if there is none, then places it at the player.
+        ''' </summary>
+        Private Sub ResetJob()
+            If _currentJob Is Nothing Then
+                _currentJob = New CameraTarget(_overlayState, GetPosition(GetCharacter(GetPlayer())))
+            End If
+            DirectCast(_currentJob, CameraTarget).UpdatePosition(GetPosition(GetCharacter(GetPlayer())))
+        End Sub
+
+        Friend Shared Sub UpdateJob(job As Object)
+            DirectCast(job, CameraTarget).RunSequence()
+        End Sub
+
+        Friend Shared Sub StopJob(job As Object)
+            DirectCast(job, CameraTarget).ReleaseCarrier()
+        End Sub
+
+        Friend Shared Sub DisposeJob(job As Object)
+            DirectCast(job, CameraTarget).ReleaseEntities()
+        End Sub
+
+        Friend Shared Function GetTargetFlag(binding As Object) As Object
+            Return DirectCast(binding, NativeBridge.ReportDocument.ReportItem).CheckPrimaryReady()
+        End Function
+
+        Friend Shared Function GetHashKey(text As Object) As Integer
+            Return [Function].Call(Of Integer)(Hash.GET_HASH_KEY, CStr(text))
+        End Function
+
+        ''' <summary>
+        ''' REQUEST_WEAPON_ASSET, so the weapon's bullet can be fired.
+        ''' </summary>
+        Friend Shared Sub RequestWeaponAsset(weaponHash As Integer)
+            [Function].Call(CType(&H5443438F033E29C3UL, Hash), weaponHash, 31, 0)
+        End Sub
+
+        Friend Shared Function GetNearbyPeds(position As Vector3, radius As Single) As Object
+            Return World.GetNearbyPeds(position, radius)
+        End Function
+
+        Friend Shared Function EntityExists(entity As Object) As Boolean
+            Return NativeBridge.IsEntityValid(entity)
+        End Function
+
+        Friend Shared Function GetWeapons(ped As Object) As Object
+            Return DirectCast(ped, Ped).Weapons
+        End Function
+
+        Friend Shared Function GetCurrentWeapon(weapons As Object) As Object
+            Return DirectCast(weapons, WeaponCollection).Current
+        End Function
+
+        Friend Shared Function GetWeaponGroup(weapon As Object) As WeaponGroup
+            Return DirectCast(weapon, Weapon).Group
+        End Function
+
+        Friend Shared Function GetWeaponHash(weapon As Object) As WeaponHash
+            Return DirectCast(weapon, Weapon).Hash
+        End Function
+
+        Friend Shared Function Add(first As Vector3, second As Vector3) As Vector3
+            Return first + second
+        End Function
+
+        Friend Shared Function Subtract(first As Vector3, second As Vector3) As Vector3
+            Return first - second
+        End Function
+
+        Friend Shared Function Normalize(vector As Vector3) As Vector3
+            Return Vector3.Normalize(vector)
+        End Function
+
+        Friend Shared Function GetBonePosition(ped As Object, bone As Bone) As Vector3
+            Return DirectCast(ped, Ped).GetBoneCoord(bone)
+        End Function
+
+        Friend Shared Function GetHealth(entity As Object) As Integer
+            Return DirectCast(entity, Entity).Health
+        End Function
+
+        Friend Shared Sub UpdateFallback(session As Object)
+            DirectCast(session, Scripts2.ScriptHost.PedSession).WriteReports()
+        End Sub
+
+        Friend Shared Sub UpdateAnchor(anchor As Object, active As Boolean)
+            DirectCast(anchor, NativeBridge.ReportDocument).Run(active)
+        End Sub
+
+        Friend Shared Sub RefreshSource(source As Object)
+            DirectCast(source, ActionSettings.EventPump).PruneRecords()
+        End Sub
+
+        ''' <summary>
+        ''' With a gamepad the accept and cancel buttons stand in for keys.
+        ''' </summary>
+        Friend Shared Function IsConfirmPressed() As Boolean
+            Return NativeBridge.CheckOverlayFlag(NativeBridge.ControlId.FrontendAccept, False)
+        End Function
+
+        Friend Shared Function IsCancelPressed() As Boolean
+            Return NativeBridge.CheckOverlayFlag(NativeBridge.ControlId.FrontendCancel, False)
+        End Function
+
+        Private Sub OnConfirm()
+            PressKey(Keys.Return)
+        End Sub
+
+        Private Sub PressKey(key As Keys)
+            OnKeyDown(Me, New KeyEventArgs(key))
+        End Sub
+
+        Friend Shared Function CountOf(list As Object) As Integer
+            Return DirectCast(list, ICollection).Count
+        End Function
+
+        ''' <summary>
+        ''' OnTick's periodic pass over the companions while _isLimited is set. Nothing in the code
+        ''' says what it does, so it does nothing.
+        ''' </summary>
+        Private Sub UpdateCompanions()
+        End Sub
+
+        Friend Shared Sub UpdateCompanion(companion As Object)
+            DirectCast(companion, PedState).UpdateSpeed()
+        End Sub
+
+        Friend Shared Sub RemoveCompanion(list As Object, index As Integer)
+            DirectCast(list, IList).RemoveAt(index)
+        End Sub
+
+        Friend Shared Sub DrawOverlay(hud As Object)
+            DirectCast(hud, ActionSettings).RunTutorial()
+        End Sub
+
+        Friend Shared Function BuildMessage(first As Object, second As Object) As Object
+            Return CStr(first) & CStr(second)
+        End Function
+
+        Friend Shared Function AppendMessage(first As Object, second As Object) As Object
+            Return CStr(first) & CStr(second)
+        End Function
+
+        Friend Shared Function GetErrorText(ex As Object) As Object
+            Return DirectCast(ex, Exception).Message
+        End Function
+
+        Friend Shared Function ToLogText(text As Object) As Object
+            Return CStr(text)
+        End Function
+
+        Friend Shared Function CheckCondition(binding As Object) As Object
+            Return DirectCast(binding, NativeBridge.ReportDocument.ReportItem).CheckPrimaryReady()
+        End Function
+
+        Friend Shared Function GetNearbyEntities(position As Vector3, radius As Single) As Object
+            Return World.GetNearbyEntities(position, radius)
+        End Function
+
+        Friend Shared Function GetSearchOrigin() As Vector3
+            Return Game.Player.Character.Position
+        End Function
+
+        Friend Shared Function IsAttachedTo(entity As Object, other As Object) As Boolean
+            Return DirectCast(entity, Entity).IsAttachedTo(DirectCast(other, Entity))
+        End Function
+
+        Friend Shared Function GetAttachRotation() As Vector3
+            Return Vector3.Zero
+        End Function
     End Class
 End Namespace

@@ -354,5 +354,59 @@ Namespace App
             Return DirectCast(text, String).ToLower()
         End Function
 
+        ''' <summary>
+        ''' True while the bound control is held.
+        ''' </summary>
+        Friend Shared Function IsItemActive(binding As Object) As Boolean
+            Return CBool(DirectCast(binding, NativeBridge.ReportDocument.ReportItem).CheckAnyReady())
+        End Function
+
+        Friend Shared Function IsRouteActive(binding As Object) As Boolean
+            Return CBool(DirectCast(binding, NativeBridge.ReportDocument.ReportItem).CheckPrimaryReady())
+        End Function
+
+        Friend Shared Function GetCurrentVehicle(ped As Object) As Object
+            Return DirectCast(ped, Ped).CurrentVehicle
+        End Function
+
+        Friend Shared Function SubtractVec3(first As Vector3, second As Vector3) As Vector3
+            Return first - second
+        End Function
+
+        Friend Shared Function AddVec3(first As Vector3, second As Vector3) As Vector3
+            Return first + second
+        End Function
+
+        Friend Shared Function ScaleVec3(vector As Vector3, factor As Single) As Vector3
+            Return vector * factor
+        End Function
+
+        Friend Shared Function HeadingToDirection(heading As Double) As Vector3
+            Return NativeBridge.FromHeading(heading)
+        End Function
+
+        ''' <summary>
+        ''' The camera position (GetCameraRotation answers the position).
+        ''' </summary>
+        Friend Shared Function GetOrigin() As Vector3
+            Return NativeBridge.GetCameraRotation()
+        End Function
+
+        Friend Shared Function GetUpVector() As Vector3
+            Return Vector3.WorldUp
+        End Function
+
+        Friend Shared Function GetTextureRoot() As Object
+            Return NativeBridge.BuildStatusText()
+        End Function
+
+        Friend Shared Function CombinePath(first As Object, second As Object) As String
+            Return IO.Path.Combine(CStr(first), CStr(second))
+        End Function
+
+        Friend Shared Function GetDefaultColor() As Color
+            Return Color.White
+        End Function
+
     End Class
 End Namespace

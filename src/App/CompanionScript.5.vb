@@ -144,7 +144,240 @@ Partial Public Class CompanionScript
         Return Audio.NativeBridge.IsVehicleEntity(instance)
     End Function
 
+    Friend Shared Function IsNativeEntityValid(ByVal entity As Object) As Boolean
+        Return Audio.NativeBridge.IsEntityValid(entity)
+    End Function
+
+    Friend Shared Function GetPlayerCharacter(ByVal player As Object) As Object
+        Return DirectCast(player, Player).Character
+    End Function
+
+    Friend Shared Function IsEntityInWater(ByVal entity As Object) As Boolean
+        Return DirectCast(entity, Entity).IsInWater
+    End Function
+
+    Friend Shared Function AddVector(ByVal first As Vector3, ByVal second As Vector3) As Vector3
+        Return first + second
+    End Function
+
+    Friend Shared Function SubtractVector(ByVal first As Vector3, ByVal second As Vector3) As Vector3
+        Return first - second
+    End Function
+
+    Friend Shared Function ScaleVector(ByVal vector As Vector3, ByVal factor As Single) As Vector3
+        Return vector * factor
+    End Function
+
+    Friend Shared Function NormalizeVector(ByVal vector As Vector3) As Vector3
+        Return Vector3.Normalize(vector)
+    End Function
+
+    Friend Shared Function GetWorldDown() As Vector3
+        Return Vector3.WorldDown
+    End Function
+
+    Friend Shared Function GetWorldUp() As Vector3
+        Return Vector3.WorldUp
+    End Function
+
+    Friend Shared Function GetZeroVector() As Vector3
+        Return Vector3.Zero
+    End Function
+
+    Friend Shared Function GetRelativeTop() As Vector3
+        Return Vector3.RelativeTop
+    End Function
+
+    Friend Shared Function GetRelativeLeft() As Vector3
+        Return Vector3.RelativeLeft
+    End Function
+
+    ''' <summary>
+    ''' Rotation in degrees to the unit direction it faces.
+    ''' </summary>
+    Friend Shared Function ConvertVector(ByVal rotation As Vector3) As Vector3
+        Return Audio.NativeBridge.ToRotation(rotation)
+    End Function
+
+    Friend Shared Function VectorEquals(ByVal first As Vector3, ByVal second As Vector3) As Boolean
+        Return first = second
+    End Function
+
+    Friend Shared Function ScaleByDouble(ByVal direction As Vector3, ByVal roll As Double) As Vector3
+        Return Audio.NativeBridge.WithRotation(direction, roll)
+    End Function
+
+    Friend Shared Function GetPosition(ByVal entity As Object) As Vector3
+        Return DirectCast(entity, Entity).Position
+    End Function
+
+    Friend Shared Function GetEntityRotation(ByVal entity As Object) As Vector3
+        Return DirectCast(entity, Entity).Rotation
+    End Function
+
+    Friend Shared Sub SetEntityRotation(ByVal entity As Object, ByVal rotation As Vector3)
+        DirectCast(entity, Entity).Rotation = rotation
+    End Sub
+
+    Friend Shared Function GetEntityModel(ByVal entity As Object) As Model
+        Return DirectCast(entity, Entity).Model
+    End Function
+
+    Friend Shared Function GetOffsetInWorld(ByVal entity As Object, ByVal offset As Vector3) As Vector3
+        Return DirectCast(entity, Entity).GetOffsetInWorldCoords(offset)
+    End Function
+
+    Friend Shared Sub SetFreezePosition(ByVal entity As Object, ByVal value As Boolean)
+        DirectCast(entity, Entity).FreezePosition = value
+    End Sub
+
+    Friend Shared Sub SetVelocity(ByVal entity As Object, ByVal velocity As Vector3)
+        DirectCast(entity, Entity).Velocity = velocity
+    End Sub
+
+    Friend Shared Sub DetachEntity(ByVal entity As Object)
+        DirectCast(entity, Entity).Detach()
+    End Sub
+
+    Friend Shared Sub DeleteEntity(ByVal entity As Object)
+        DirectCast(entity, Entity).Delete()
+    End Sub
+
+    Friend Shared Sub SetHeading(ByVal entity As Object, ByVal heading As Single)
+        DirectCast(entity, Entity).Heading = heading
+    End Sub
+
+    Friend Shared Function GetHeading(ByVal entity As Object) As Single
+        Return DirectCast(entity, Entity).Heading
+    End Function
+
+    Friend Shared Function IsVisible(ByVal entity As Object) As Boolean
+        Return DirectCast(entity, Entity).IsVisible
+    End Function
+
+    Friend Shared Sub SetVisible(ByVal entity As Object, ByVal value As Boolean)
+        DirectCast(entity, Entity).IsVisible = value
+    End Sub
+
+    Friend Shared Function GetBoneCoord2(ByVal ped As Object, ByVal bone As Bone) As Vector3
+        Return DirectCast(ped, Ped).GetBoneCoord(bone)
+    End Function
+
+    Friend Shared Function RandomNext(ByVal generator As Object, ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
+        Return DirectCast(generator, Random).Next(minValue, maxValue)
+    End Function
+
+    Friend Shared Sub CallNative(ByVal hash As Hash, ByVal arguments As Object)
+        [Function].Call(hash, DirectCast(arguments, InputArgument()))
+    End Sub
+
+    Friend Shared Function WrapVehicleArg(ByVal vehicle As Object) As Object
+        Return CType(DirectCast(vehicle, Vehicle), InputArgument)
+    End Function
+
+    Friend Shared Function WrapBoolArg(ByVal value As Boolean) As Object
+        Return CType(value, InputArgument)
+    End Function
+
+    Friend Shared Function CreateProp(ByVal model As Model, ByVal position As Vector3, ByVal dynamic As Boolean, ByVal placeOnGround As Boolean) As Object
+        Return World.CreateProp(model, position, dynamic, placeOnGround)
+    End Function
+
+    Friend Shared Function CreateVehicle(ByVal model As Model, ByVal position As Vector3) As Object
+        Return World.CreateVehicle(model, position)
+    End Function
+
+    Friend Shared Function GetPedTask(ByVal ped As Object) As Object
+        Return DirectCast(ped, Ped).Task
+    End Function
+
+    Friend Shared Sub WaitTasks(ByVal tasks As Object, ByVal milliseconds As Integer)
+        DirectCast(tasks, Tasks).Wait(milliseconds)
+    End Sub
+
+    ''' <summary>
+    ''' The settings folder, where the script keeps its sound and texture files.
+    ''' </summary>
+    Friend Shared Function GetNativeHandle() As Object
+        Return Audio.NativeBridge.BuildStatusText()
+    End Function
+
+    Friend Shared Function ConcatStrings(ByVal first As Object, ByVal second As Object) As Object
+        Return CStr(first) & CStr(second)
+    End Function
+
+    Friend Shared Function GetNow() As DateTime
+        Return Now
+    End Function
+
+    Friend Shared Sub StopSound(ByVal player As Object)
+        DirectCast(player, System.Media.SoundPlayer).Stop()
+    End Sub
+
+    Friend Shared Sub ShowSubtitle(ByVal message As Object)
+        UI.ShowSubtitle(CStr(message))
+    End Sub
+
+    Friend Shared Function HashOf(ByVal id As Integer) As Object
+        Return Localization.StringTable.GetString(id)
+    End Function
+
+    Friend Shared Sub SetTimeScale(ByVal scale As Single)
+        Game.TimeScale = scale
+    End Sub
+
+    Friend Shared Sub UpdateGuard(ByVal anchor As Object)
+        DirectCast(anchor, CameraTarget.AnchorPoint).Tick()
+    End Sub
+
+    Friend Shared Sub DetachGuard(ByVal anchor As Object)
+        DirectCast(anchor, CameraTarget.AnchorPoint).ReleasePed()
+    End Sub
+
+    Friend Shared Sub SetGuardProp(ByVal anchor As Object, ByVal target As Object)
+        DirectCast(anchor, CameraTarget.AnchorPoint).AttachToProp(DirectCast(target, Prop))
+    End Sub
+
+    Friend Shared Function GetGuardDistance(ByVal anchor As Object) As Double
+        Return DirectCast(anchor, CameraTarget.AnchorPoint).MeasureHeight()
+    End Function
+
     Partial Private Class CameraTarget
+        ''' <summary>
+        ''' The carrier's mode: the vehicle the bearers ride, or on foot. The code names the same
+        ''' modes in five word sets (status texts, vehicle kinds, bearer poses, camera distances
+        ''' and the placement stages); names for the same mode share one value.
+        ''' </summary>
+        Public Enum CarrierMode
+            None = 0
+            Idle = 1
+            Standby = 1
+            OnFoot = 1
+            Walking = 1
+            Aguardando = 1
+            Car = 2
+            Carrying = 2
+            Driving = 2
+            iniciandoReabastecimento = 2
+            Motorcycle = 3
+            Riding = 3
+            Lifting = 3
+            carregando = 3
+            Invisible = 4
+            Marching = 4
+            Approaching = 4
+            Running = 4
+            Aircraft = 5
+            Dancing = 5
+            Flying = 5
+            indoDescarrgaar = 5
+            Boat = 6
+            Lowering = 6
+            enchendo = 6
+            Truck = 7
+            Finished = 7
+        End Enum
+
         Private _lastCheck As DateTime
         Private _checkTime As DateTime
         Public _lastUpdate As DateTime
@@ -171,6 +404,23 @@ Partial Public Class CompanionScript
         Private _isAborted As Boolean
         Private _isArmed As Boolean
         Public Phase As CarrierMode
+
+        ''' <summary>
+        ''' A new carrier in the given mode at position. The bearers, prop and vehicle are made
+        ''' by RunSequence, which must finish setup within 2 s of this, so the two models it
+        ''' waits on are requested here. The model names are hidden strings that this build does
+        ''' not hold, so the model fields keep their defaults.
+        ''' </summary>
+        Public Sub New(ByVal mode As CarrierMode, ByVal position As Vector3)
+            Phase = mode
+            Origin = position
+            _anchorPoints = New List(Of AnchorPoint)
+            _carModelPrimary.Request()
+            _carModelSecondary.Request()
+            _pendingLevel = 0
+            _levelIndex = 1
+            _lastCheck = Now
+        End Sub
 
         Public Function GetFirstAnchorPosition() As Vector3
             Return GetOffsetInWorld(_anchorPoints(0).Ped, Vector3.Zero)
@@ -243,6 +493,7 @@ Partial Public Class CompanionScript
                 Script.Wait(0)
                 _pickupTarget = Audio.NativeBridge.LoadPlayer(ConcatStrings(GetNativeHandle(), Localization.StringTable.GetString(28628)), False)
                 _checkTime = GetNow()
+                _isArmed = True
                 _lastUpdate = Now
                 Return
             End If

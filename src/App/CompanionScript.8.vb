@@ -31,6 +31,18 @@ Partial Public Class CompanionScript
         End Class
     End Class
 
+    ''' <summary>
+    ''' A companion's behaviour, taken from a formation menu cell id or queued at random; only
+    ''' the values 0 to 4 occur.
+    ''' </summary>
+    Private Enum Behavior
+        Behavior0 = 0
+        Behavior1 = 1
+        Behavior2 = 2
+        Behavior3 = 3
+        Behavior4 = 4
+    End Enum
+
     Partial Private Class PedState
 
         Public Config As Object

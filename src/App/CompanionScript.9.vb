@@ -277,7 +277,7 @@ Partial Public Class CompanionScript
 
             Dim velocity As Vector3 = AddVector(ScaleVector(GroundVelocity, CSng(momentum)) + ScaleVector(GetWorldUp(), CSng(Bank)) * 0.1F, ScaleVector(side, CSng(Height)) * 0.1F)
             ' The value passed is never below 200.
-            [Function].Call(CType(1028689870813569457L, Hash), New InputArgument() {ToNativePed(Target), BoxInputArgument(Math.Max(200.0F, velocity.Length()))})
+            [Function].Call(CType(1028689870813569457L, Hash), New InputArgument() {ToNativePed(Target), BoxInputArgument(System.Math.Max(200.0F, velocity.Length()))})
 
             If Force <> ZeroVector() Then
                 ' Moves velocity 15% of the way toward Force. Force then decays by 5% per call and
@@ -287,7 +287,7 @@ Partial Public Class CompanionScript
                 If Force.Length() < 0.01 Then
                     Force = ZeroVector()
                 End If
-                CallNative(CType(1028689870813569457L, Hash), New InputArgument() {ToNativePed(Target), BoxInputArgument(Math.Max(200.0F, velocity.Length()))})
+                CallNative(CType(1028689870813569457L, Hash), New InputArgument() {ToNativePed(Target), BoxInputArgument(System.Math.Max(200.0F, velocity.Length()))})
             End If
 
             ' Paused skips applying velocity for exactly one call.
@@ -315,14 +315,14 @@ Partial Public Class CompanionScript
             Dim yaw As Double = GetMagnitude(GroundVelocity)
             ' Lean scales with speed and reaches full strength at 50, so a speed of 25 gives 0.5.
             ' A negative speed gives a negative factor.
-            Dim factor As Double = Math.Min(1.0, Speed / 50.0)
+            Dim factor As Double = System.Math.Min(1.0, Speed / 50.0)
             If IsActive AndAlso NativeBridge.IsWithinTimeout(200) Then
                 factor = 0.0
             End If
 
             ' The change in yaw is multiplied by 4 and clamped to ±45. A change of 5 gives 20, or
             ' 10 at a factor of 0.5. Smoothed then closes 10% of the gap on each call.
-            Dim turn As Double = Maximum(-45.0, Math.Min(45.0, (PreviousHeading - yaw) * 4.0)) * factor
+            Dim turn As Double = Maximum(-45.0, System.Math.Min(45.0, (PreviousHeading - yaw) * 4.0)) * factor
             Smoothed += (turn - Smoothed) * 0.1
             rotation.Y = CSng(Smoothed)
             PreviousHeading = yaw

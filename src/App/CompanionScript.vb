@@ -28,6 +28,63 @@ Partial Public Class CompanionScript
     Private _companionTask As Object
     Private Shared _hud As Object
 
+    ''' <summary>
+    ''' The host creates the script with this constructor. It registers the tick and key
+    ''' handlers and creates what they read: the lists, the menus, the settings file, the
+    ''' licence panel, the helpers and the control bindings. The mode switch starts as last saved
+    ''' by ClearOverlay.
+    ''' </summary>
+    Public Sub New()
+        _instance = Me
+        _random = New Random()
+        _spawnedCompanions = New List(Of PedState)
+        _allCompanions = New List(Of PedState)
+        _activeCompanions = New List(Of PedState)
+        _markers = New List(Of CargoItem)
+        _handles = New List(Of Audio.NativeBridge.NativeWrappers)
+
+        _hudHandle = New App.Ini.IniFile("", "")
+        _isActive = DirectCast(_hudHandle, App.Ini.IniFile).ReadBool(CStr(LookupHandle(1004)), Localization.StringTable.fym(1024), _isActive, True)
+
+        Context = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
+        _activityTimer = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
+        _secondaryTarget = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
+        _source = New Scripts2.ScriptHost.BindingController(Audio.NativeBridge.GetScriptName(), DirectCast(Context, Overlay.Menu))
+        _hud = New Scripts2.ScriptHost.ActionSettings()
+        ' The licence panel relabels and restores the menus it is given.
+        DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(Context, Overlay.Menu))
+        DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(_activityTimer, Overlay.Menu))
+        DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(_secondaryTarget, Overlay.Menu))
+        _companionTask = New Audio.NativeBridge.FormationGroup()
+        _fallbackTarget = New Scripts2.ScriptHost.PedSession()
+        _fallbackSource = New Scripts2.ScriptHost.ActionSettings.EventPump()
+        _pending = New Audio.NativeBridge.CallSiteCache()
+
+        ' The bindings default to the attack controls that RefreshPlayerState frees, and to the
+        ' other controls ReportItem.Update treats as taken; each is saved under its control's name.
+        _anchor = New Audio.NativeBridge.ReportDocument()
+        _ownerMarker = AddBinding(Audio.NativeBridge.ControlId.Aim, Audio.NativeBridge.EntityKind.Aim)
+        _stateFlagA = AddBinding(Audio.NativeBridge.ControlId.Attack, Audio.NativeBridge.EntityKind.Attack)
+        _stateFlagB = AddBinding(Audio.NativeBridge.ControlId.Attack2, Audio.NativeBridge.EntityKind.Attack2)
+        _stateFlagC = AddBinding(Audio.NativeBridge.ControlId.MeleeAttackAlternate, Audio.NativeBridge.EntityKind.MeleeAttackAlternate)
+        _spawnKey = AddBinding(Audio.NativeBridge.ControlId.MeleeAttackHeavy, Audio.NativeBridge.EntityKind.MeleeAttackHeavy)
+        _weaponKey = AddBinding(Audio.NativeBridge.ControlId.MeleeAttackLight, Audio.NativeBridge.EntityKind.MeleeAttackLight)
+        _pedKey = AddBinding(Audio.NativeBridge.ControlId.MeleeAttack1, Audio.NativeBridge.EntityKind.MeleeAttack1)
+        _vehicleKey = AddBinding(Audio.NativeBridge.ControlId.MeleeAttack2, Audio.NativeBridge.EntityKind.MeleeAttack2)
+        _condition = AddBinding(Audio.NativeBridge.ControlId.Cover, Audio.NativeBridge.EntityKind.Cover)
+        _conditionData = AddBinding(Audio.NativeBridge.ControlId.Context, Audio.NativeBridge.EntityKind.Context)
+        _playerRef = AddBinding(Audio.NativeBridge.ControlId.SelectNextWeapon, Audio.NativeBridge.EntityKind.SelectWeapon)
+        _routeRef = AddBinding(Audio.NativeBridge.ControlId.SelectPrevWeapon, Audio.NativeBridge.EntityKind.SelectWeapon)
+        _targetData = AddBinding(Audio.NativeBridge.ControlId.Detonate, Audio.NativeBridge.EntityKind.Context)
+
+        AddHandler Tick, AddressOf OnTick
+        AddHandler KeyDown, AddressOf OnKeyDown
+    End Sub
+
+    Private Function AddBinding(ByVal control As Audio.NativeBridge.ControlId, ByVal kind As Audio.NativeBridge.EntityKind) As Object
+        Return DirectCast(_anchor, Audio.NativeBridge.ReportDocument).AddItem(control.ToString(), control, kind, DirectCast(_hudHandle, App.Ini.IniFile))
+    End Function
+
     Private Sub HandleTarget(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry)
         Dim isSame As Boolean
         Dim needsFade As Boolean
@@ -340,6 +397,186 @@ Partial Public Class CompanionScript
         Return text
 
     End Function
+
+    ''' <summary>
+    ''' The obfuscator's start-up hooks at the head of HandleTarget and of the inactive branch.
+    ''' </summary>
+    Friend Shared Sub ox()
+        k.Bootstrap.gbi()
+    End Sub
+
+    Friend Shared Sub lp()
+        k.Bootstrap.gbi()
+    End Sub
+
+    Friend Shared Function oa(ByVal value As Object) As Boolean
+        Return CBool(value)
+    End Function
+
+    Friend Shared Function oy() As Object
+        Return Game.Player
+    End Function
+
+    Friend Shared Sub oz(ByVal entity As Object, ByVal value As Boolean)
+        DirectCast(entity, Entity).FreezePosition = value
+    End Sub
+
+    ''' <summary>
+    ''' True when the entry may be used: no entry, a ready model, or a confirmed prompt.
+    ''' </summary>
+    Friend Shared Function pa(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry, ByVal caption As Object, ByVal menu As Object) As Object
+        Return PedOutfits.OutfitLibrary.OutfitEntry.ValidateEntry(o, caption, menu)
+    End Function
+
+    Friend Shared Function pb(ByVal value As Object) As Object
+        Return Not CBool(value)
+    End Function
+
+    Friend Shared Sub pc(ByVal milliseconds As Integer)
+        Script.Wait(milliseconds)
+    End Sub
+
+    Friend Shared Sub pd(ByVal companion As Object)
+        DirectCast(companion, PedState).ConfigurePed()
+    End Sub
+
+    Friend Shared Sub pe(ByVal ped As Object, ByVal value As Integer)
+        DirectCast(ped, Ped).MaxHealth = value
+    End Sub
+
+    Friend Shared Function pf(ByVal player As Object) As Object
+        Return DirectCast(player, Player).Character
+    End Function
+
+    Friend Shared Sub pg(ByVal entity As Object, ByVal value As Integer)
+        DirectCast(entity, Entity).Health = value
+    End Sub
+
+    Friend Shared Function ph(ByVal ex As Object) As Object
+        Return DirectCast(ex, Exception).Message
+    End Function
+
+    Friend Shared Function pi(ByVal ex As Object) As Object
+        Return Audio.NativeBridge.GetStackTrace(ex)
+    End Function
+
+    Friend Shared Function pj(ByVal value As Object) As String
+        Return CStr(value)
+    End Function
+
+    Friend Shared Function pk(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry) As Boolean
+        Return o.IsModelReady()
+    End Function
+
+    ''' <summary>
+    ''' Records the spot where the outfit's props are created, so a later start can clear them.
+    ''' </summary>
+    Friend Shared Sub pl(ByVal position As Vector3)
+        Audio.NativeBridge.WriteVector(position)
+    End Sub
+
+    Friend Shared Function pm(ByVal task As Object) As Object
+        Return DirectCast(task, Audio.NativeBridge.FormationGroup).CurrentCell
+    End Function
+
+    Friend Shared Function nl(ByVal first As Object, ByVal second As Object, ByVal third As Object) As String
+        Return String.Concat(CStr(first), CStr(second), CStr(third))
+    End Function
+
+    Friend Shared Function ne(ByVal first As Object, ByVal second As Object) As String
+        Return String.Concat(CStr(first), CStr(second))
+    End Function
+
+    Friend Shared Function pn(ByVal first As Object, ByVal second As Object) As String
+        Return String.Concat(CStr(first), CStr(second))
+    End Function
+
+    Friend Shared Sub pp(ByVal message As Object)
+        UI.ShowSubtitle(CStr(message))
+    End Sub
+
+    Friend Shared Sub pq(ByVal blip As Object, ByVal name As Object)
+        DirectCast(blip, Blip).Name = CStr(name)
+    End Sub
+
+    Friend Shared Sub pr(ByVal blip As Object, ByVal color As BlipColor)
+        DirectCast(blip, Blip).Color = color
+    End Sub
+
+    Private Shared Function ps(ByVal list As List(Of PedState)) As Integer
+        Return list.Count
+    End Function
+
+    Friend Shared Function pt(ByVal session As Object, ByVal ped As Object) As Object
+        Return DirectCast(session, Scripts2.ScriptHost.PedSession).TrackHandle(DirectCast(ped, Ped))
+    End Function
+
+    Friend Shared Sub pu(ByVal writer As Object, ByVal key As Object, ByVal section As Object, ByVal value As Boolean)
+        DirectCast(writer, App.Ini.IniFile).eas(CStr(key), CStr(section), value)
+    End Sub
+
+    Friend Shared Function pv(ByVal job As Object, ByVal strict As Boolean) As Boolean
+        Return DirectCast(job, CameraTarget).CheckReady(strict)
+    End Function
+
+    Friend Shared Sub pw(ByVal job As Object)
+        DirectCast(job, CameraTarget).ReleaseEntities()
+    End Sub
+
+    ''' <summary>
+    ''' The script's own key handling: the key goes to the main menu, which acts on it.
+    ''' </summary>
+    Private Sub lr(ByVal key As Keys)
+        If Context IsNot Nothing Then
+            DirectCast(Context, Overlay.Menu).ProcessKey(key)
+        End If
+    End Sub
+
+    Friend Shared Sub px(ByVal anchor As Object, ByVal key As Keys)
+        DirectCast(anchor, Audio.NativeBridge.ReportDocument).HandleKey(key)
+    End Sub
+
+    ''' <summary>
+    ''' Gates the debug tools (the ped clone and the scan editor): on only under a debugger.
+    ''' </summary>
+    Friend Shared Function oc() As Boolean
+        Return Debugger.IsAttached
+    End Function
+
+    Friend Shared Function oi(ByVal key As Keys) As Boolean
+        Return Audio.NativeBridge.IsKeyDown(key)
+    End Function
+
+    Friend Shared Function py() As Vector3
+        Return Game.Player.Character.Position
+    End Function
+
+    Friend Shared Function pz(ByVal entity As Object) As Boolean
+        Return Audio.NativeBridge.IsEntityValid(entity)
+    End Function
+
+    Friend Shared Function qa(ByVal entity As Object) As Model
+        Return DirectCast(entity, Entity).Model
+    End Function
+
+    Friend Shared Function qb(ByVal entity As Object) As Boolean
+        Return DirectCast(entity, Entity).IsAlive
+    End Function
+
+    Friend Shared Function qc() As Vector3
+        Return Audio.NativeBridge.GetCameraRotation()
+    End Function
+
+    Friend Shared Function qd(ByVal first As Vector3, ByVal second As Vector3) As Vector3
+        Return first + second
+    End Function
+
+    ''' <summary>
+    ''' The scan editor's step after its input. ProcessInput already draws, edits and saves, and
+    ''' nothing in the code says what this step adds, so it does nothing.
+    ''' </summary>
+    Friend Shared Sub qe(ByVal scan As Object)
+    End Sub
 
 End Class
 End Namespace

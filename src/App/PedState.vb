@@ -41,6 +41,21 @@ Namespace App
             Public Grounded As Boolean
 
             ''' <summary>
+            ''' Wraps ped, which wears outfit. Only the player's own ped is the active one, and
+            ''' the settings panel is the script's own.
+            ''' </summary>
+            Public Sub New(ped As Ped, outfit As PedOutfits.OutfitLibrary.OutfitEntry)
+                Target = ped
+                IsActive = Audio.NativeBridge.IsSameEntity(ped, Game.Player.Character)
+                Config = New PedConfig(outfit)
+                Entities = New List(Of Entity)
+                Target2 = New Scripts.PedInteraction(ped)
+                Anchor2 = _hud
+                _cachedEntity = _hud
+                EntityHandle = -1
+            End Sub
+
+            ''' <summary>
             ''' Each flag is true only for 200 ms after its own timestamp; callers stamp a time to
             ''' raise a short pulse rather than setting the flag directly.
             ''' </summary>
@@ -104,7 +119,7 @@ Namespace App
                 rc = Raycast(CType(Target, GTA.Entity).Position, AddVector(GetPosition(Target), ScaleVector(GetWorldDown(), 30)), IntersectOptions.Everything, Target)
                 ' Any vertical speed above 1 in either direction counts as airborne, so a bounce
                 ' upward is treated like a fall.
-                airborneNow = IsInAir(Target) OrElse IsFalling(Target) OrElse Math.Abs(GetVelocity(Target).Z) > 1
+                airborneNow = IsInAir(Target) OrElse IsFalling(Target) OrElse System.Math.Abs(GetVelocity(Target).Z) > 1
                 falling = GetVelocity(Target).Z < -2
                 dropLimit = 4
                 ' Long falls allow the ground to be up to 6 units below instead of 4 before
@@ -282,7 +297,7 @@ Namespace App
                 Phase = 1
                 ' Harder landings give longer delays: Altitude -30 gives Radius 0.5 and DelayMs
                 ' 250; -60 or below caps at 1 and 500.
-                Radius = Math.Min(1, Altitude / -60)
+                Radius = System.Math.Min(1, Altitude / -60)
                 DelayMs = CShort(500 * Radius)
                 StartTime = Now
             End Sub

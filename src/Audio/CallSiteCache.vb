@@ -92,7 +92,7 @@ Partial Public Class NativeBridge
 
                                     CreatedVehicles.Add(created)
 
-                                    Native.Function.Call(CType(&H60BF608F1B8CD1B6UL, Hash), entry.Livery)
+                                    Native.Function.Call(CType(&H60BF608F1B8CD1B6UL, Hash), created, entry.Livery)
 
                                     SetPrimaryColor(created, entry.PrimaryColor)
                                     SetSecondaryColor(created, entry.SecondaryColor)
@@ -132,7 +132,7 @@ Partial Public Class NativeBridge
                                     CallNativeWithArgs(-1, ResolveString(34094), created, ResolveString(34118))
                                     _indexHistory.Add(GetHandle(created))
 
-                                    NativeBridge.StartAnimationTask(-1, i.Scene.fym(34148), created, "")
+                                    NativeBridge.StartAnimationTask(-1, Localization.StringTable.fym(34148), created, "")
                                     CallNativeWithArgs(-1, ResolveString(25378), created, "")
                                     NativeBridge.StartAnimationTask(-1, ResolveString(25408), created, ResolveString(25422))
 

@@ -98,7 +98,7 @@ Partial Public Class NativeBridge
         ' 0.6.
         bounds.Z = 0
         Dim radius As Double = bounds.Length() * 0.5
-        Return Math.Min(1, 3 / radius)
+        Return System.Math.Min(1, 3 / radius)
     End Function
     Shared Sub RemoveInvalid(ByVal items As List(Of BrItem))
         ' The loop walks backwards so RemoveAt does not shift items still to be checked. The Short
@@ -160,7 +160,7 @@ Partial Public Class NativeBridge
                 If StringListCount(_animNames) > 24 Then _animNames.RemoveAt(0)
             End If
         Next
-        RenderOverlay(0.9, 0.5, 0.22, 1.0, ColorFromArgb(100, 0, 0, 0))
+        RenderOverlay(0.9, 0.5, 0.22, 1.0, Color.FromArgb(100, 0, 0, 0))
         ' Rows start at 0.015 and step by 0.025, so a full list of 24 ends at 0.59.
         Dim y As Double = 0.015
         For Each name As String In _animNames

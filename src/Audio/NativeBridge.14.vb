@@ -70,9 +70,9 @@ Namespace Audio
             If CurrentState = PlaybackState.None Then
                 label = DirectCast(GetText(23568), String)
             ElseIf CurrentState = PlaybackState.MediaPlayer Then
-                label = Global.i.StringTable.GetString(23636)
+                label = Localization.StringTable.GetString(23636)
             ElseIf CurrentState = PlaybackState.WaveOut Then
-                label = Global.i.StringTable.GetString(23670)
+                label = Localization.StringTable.GetString(23670)
             ElseIf CurrentState = PlaybackState.DirectShow Then
                 label = DirectCast(GetText(23702), String)
             Else
@@ -94,7 +94,7 @@ Namespace Audio
             If CurrentState > PlaybackState.DirectShow Then
                 CurrentState = PlaybackState.MediaPlayer
             End If
-            ApplyDhSettings(ini, GetText(3048), Global.i.StringTable.GetString(23538), IntToText(CInt(CurrentState)))
+            ApplyDhSettings(ini, GetText(3048), Localization.StringTable.GetString(23538), IntToText(CInt(CurrentState)))
         End Sub
 
         Public Shared Sub UpdateVolume()
@@ -131,7 +131,7 @@ Namespace Audio
             Dim result As ActorRecord
             ' A name ending in one string-table suffix has it swapped for another before the sound
             ' is looked up.
-            If StringEndsWith(fileName, Global.i.StringTable.GetString(23832)) Then
+            If StringEndsWith(fileName, Localization.StringTable.GetString(23832)) Then
                 fileName = ReplaceText(fileName, GetText(23832), GetText(23844))
             End If
             ' An invalid target yields Nothing. Otherwise the record keeps the target in Tag.
@@ -202,9 +202,9 @@ Namespace Audio
                     ' The result of this native chooses between two clip arguments for the same
                     ' animation call.
                     If [Function].Call(Of Boolean)(CType(7899137457135336006UL, Hash), New InputArgument() {ToPedArg(target)}) Then
-                        CallNative(CType(3829013244756636440UL, Hash), New InputArgument() {ToPedArg(target), Global.i.StringTable.GetString(23856), StringToInputArgument(Global.i.StringTable.GetString(23878)), DirectCast(GetText(23918), String)})
+                        CallNative(CType(3829013244756636440UL, Hash), New InputArgument() {ToPedArg(target), Localization.StringTable.GetString(23856), StringToInputArgument(Localization.StringTable.GetString(23878)), DirectCast(GetText(23918), String)})
                     Else
-                        CallNative(CType(3829013244756636440UL, Hash), New InputArgument() {ToPedArg(target), DirectCast(GetText(23856), String), StringToInputArgument(Global.i.StringTable.GetString(23966)), StringToInputArgument(Global.i.StringTable.GetString(23918))})
+                        CallNative(CType(3829013244756636440UL, Hash), New InputArgument() {ToPedArg(target), DirectCast(GetText(23856), String), StringToInputArgument(Localization.StringTable.GetString(23966)), StringToInputArgument(Localization.StringTable.GetString(23918))})
                     End If
                 End If
             End If

@@ -54,10 +54,10 @@ Partial Public Class NativeBridge
 						entityModel = nearby.Model
 						Dim entry As CacheEntry = CType(GetBeoResult(entityModel.Hash), CacheEntry)
 						If entry IsNot Nothing Then
-							Overlay.Menu.DrawText(ConcatThreeStrings(entry.Tag, GetText(1658), IntToText(entry.Slot)), screenPoint.X, screenPoint.Y, ColorFromArgb(200, 0, 255, 255), True, True, 0.3 * scale, 0, True, 80)
+							Overlay.Menu.DrawText(ConcatThreeStrings(entry.Tag, GetText(1658), IntToText(entry.Slot)), screenPoint.X, screenPoint.Y, Color.FromArgb(200, 0, 255, 255), True, True, 0.3 * scale, 0, True, 80)
 						Else
 							entityModel = GetEntityModel(nearby)
-							Overlay.Menu.DrawText(IntToText(entityModel.Hash), screenPoint.X, screenPoint.Y, ColorFromArgb(150, 255, 0, 0), True, True, 0.3 * scale, 0, True, 80)
+							Overlay.Menu.DrawText(IntToText(entityModel.Hash), screenPoint.X, screenPoint.Y, Color.FromArgb(150, 255, 0, 0), True, True, 0.3 * scale, 0, True, 80)
 						End If
 					End If
 				Catch ex As Exception

@@ -95,10 +95,10 @@ Partial Public Class NativeBridge
 		Dim res As Boolean
 		res = False
 		If ColorsEqual(startColor, Color.Empty) Then
-			startColor = ColorFromArgb(150, 0, 0, 0)
+			startColor = Color.FromArgb(150, 0, 0, 0)
 		End If
 		If endColor = Color.Empty Then
-			endColor = ColorFromArgb(255, 255, 255, 255)
+			endColor = Color.FromArgb(255, 255, 255, 255)
 		End If
 		' Keys are polled only between waits, so a very short press can be missed.
 		While True
@@ -166,7 +166,7 @@ Partial Public Class NativeBridge
 		If AreVectorsEqual(scale, New Vector3()) Then
 			scale = New Vector3(0.2F, 0.2F, 0.2F)
 		End If
-		World.DrawMarker(type, pos, GetZeroVector(), GetZeroVector(), scale, ColorFromArgb(alpha, red, green, blue))
+		World.DrawMarker(type, pos, GetZeroVector(), GetZeroVector(), scale, Color.FromArgb(alpha, red, green, blue))
 	End Sub
 
 	<MethodImpl(MethodImplOptions.NoInlining)>

@@ -72,7 +72,7 @@ Partial Public Class NativeBridge
         DrawMarker(Localization.StringTable.GetString(24054), position, New Vector2(0, 0), New Color(), True, True, 0.3, 0, True)
 
         DrawSegment(position, AddVectors(position, direction), Color.FromArgb(150, 255, 255, 255))
-        DrawLineWithColor(position, SubtractVectors(position, direction), ColorFromArgb(150, 255, 0, 0))
+        DrawLineWithColor(position, SubtractVectors(position, direction), Color.FromArgb(150, 255, 0, 0))
 
         If IsKeyDown(Keys.X) Then
             ' Each call with the key held moves the axis by 0.005 times OffsetStep. With a step of

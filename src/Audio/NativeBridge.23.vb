@@ -233,12 +233,12 @@ Partial Public Class NativeBridge
             If leading Then
                 If CStr(CStr(text)(index)) <> Localization.StringTable.GetString(992) Then
                     leading = False
-                    textColor = ColorFromArgb(baseAlpha, textColor.R, textColor.G, textColor.B)
+                    textColor = Color.FromArgb(baseAlpha, textColor.R, textColor.G, textColor.B)
                 Else
-                    textColor = ColorFromArgb(alpha, textColor.R, textColor.G, textColor.B)
+                    textColor = Color.FromArgb(alpha, textColor.R, textColor.G, textColor.B)
                 End If
             Else
-                textColor = ColorFromArgb(baseAlpha, textColor.R, textColor.G, textColor.B)
+                textColor = Color.FromArgb(baseAlpha, textColor.R, textColor.G, textColor.B)
             End If
             Overlay.Menu.DrawText(CharToString(CStr(text)(index)), x, y, textColor, centered, shadow, scale, font, True, 80)
             x += stepX

@@ -77,7 +77,7 @@ Namespace Audio
             red += (target.R - red) * amount
             green += (target.G - green) * amount
             blue += (target.B - blue) * amount
-            current = ColorFromArgb(CInt(RoundValue(alpha)), CInt(red), CInt(green), CInt(blue))
+            current = Drawing.Color.FromArgb(CInt(RoundValue(alpha)), CInt(red), CInt(green), CInt(blue))
         End Sub
 
         Public Shared Function CreatePropAt(Optional ByVal delay As Short = 0, Optional ByVal position As Vector3 = Nothing) As Prop

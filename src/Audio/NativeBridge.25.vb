@@ -144,7 +144,7 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Sub SetFlag(vehicle As Object, value As Boolean, secondValue As Boolean)
-        Call CallNative(CType(-1036662038772567860L, Hash), New InputArgument() {VehicleToInputArgument(vehicle), ToBoolArg(value), secondValue})
+        Call CallNative(CType(17410082034936983756UL, Hash), New InputArgument() {VehicleToInputArgument(vehicle), ToBoolArg(value), secondValue})
     End Sub
 
     Public Shared Sub DrawMarker(position As Vector3, target As Object, Optional radius As Double = 1, Optional height As Double = 1, Optional size As Double = 1)
@@ -201,7 +201,7 @@ Partial Public Class NativeBridge
 
     Public Shared Sub CreateProp(entity As Object, force As Vector3, Optional offset As Vector3 = Nothing, Optional boneIndex As Integer = 0, Optional forceType As Short = 1, Optional option1 As Boolean = False, Optional option2 As Boolean = False, Optional option3 As Boolean = False, Optional option4 As Boolean = False, Optional option5 As Boolean = False)
         ' An omitted offset is the zero vector, since Vector3 is a structure.
-        Call CallNative(CType(-4182001369491821288L, Hash), New InputArgument() {ToEntityArg(entity), ToShortArg(forceType), force.X, ToFloatArg(force.Y), ToFloatArg(force.Z), ToFloatArg(offset.X), offset.Y, ToFloatArg(offset.Z), ToIntArg(boneIndex), ToBoolArg(option1), ToBoolArg(option2), option3, ToBoolArg(option4), ToBoolArg(option5)})
+        Call CallNative(CType(14264742704217730328UL, Hash), New InputArgument() {ToEntityArg(entity), ToShortArg(forceType), force.X, ToFloatArg(force.Y), ToFloatArg(force.Z), ToFloatArg(offset.X), offset.Y, ToFloatArg(offset.Z), ToIntArg(boneIndex), ToBoolArg(option1), ToBoolArg(option2), option3, ToBoolArg(option4), ToBoolArg(option5)})
     End Sub
 
     Public Shared Sub SetLocation(entity As Object, position As Vector3, Optional clearArea As Boolean = False)

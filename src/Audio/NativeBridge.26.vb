@@ -1,13 +1,9 @@
 Namespace Audio
 Partial Public Class NativeBridge
 
-    Private Shared _damageRecords As List(Of DamageRecord),
-        _itemRecords As List(Of DeItem),
-        _pedEntries As List(Of PedEntry)
+    Private Shared _damageRecords As List(Of DamageRecord)
 
-    Private Shared _profileSource As Object,
-        _lastSampleTime As Date,
-        _lastFrameValue As Double
+    Private Shared _profileSource As Object
 
     ''' <summary>
     ''' Keeps at most one record per subject. If FindItem already returns one, the call does nothing

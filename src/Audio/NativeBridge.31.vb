@@ -108,7 +108,7 @@ Partial Public Class NativeBridge
             ' The menu and its options are built once, one option per entry plus a closing option
             ' labelled with string 1542.
             If _exportCanvas Is Nothing Then
-                _exportCanvas = New Overlay.Menu(Global.i.StringTable.GetString(30034), False, False)
+                _exportCanvas = New Overlay.Menu(Localization.StringTable.GetString(30034), False, False)
                 For Each item In Entries
                     CType(_exportCanvas, Overlay.Menu).AddOption(DirectCast(item.Section, String), DirectCast(item.BasePath, String) & DirectCast(ResolveName(30074), String), GetText(item), -1, False, Nothing)
                 Next
@@ -171,7 +171,7 @@ Partial Public Class NativeBridge
         Private Sub UpdateSelection()
             ' The closing option is recognised by its label matching string 1542 from the string
             ' table.
-            If CompareText(CType(_exportCanvas, Overlay.Menu).GetSelectedItem().Label, Global.i.StringTable.GetString(1542), False) = 0 Then
+            If CompareText(CType(_exportCanvas, Overlay.Menu).GetSelectedItem().Label, Localization.StringTable.GetString(1542), False) = 0 Then
                 CType(_exportCanvas, Overlay.Menu).SaveSelection()
             Else
                 Dim selected = FindItem()

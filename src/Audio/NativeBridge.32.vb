@@ -81,7 +81,7 @@ Namespace Audio
             End Function
 
             Friend Shared Function FindBinding(ByVal menu As Object, ByVal key As Keys) As Overlay.Menu.MenuGroup
-                Return DirectCast(menu, Overlay.Menu).FindGroup(key)
+                Return DirectCast(menu, Overlay.Menu).ProcessKey(key)
             End Function
 
             Friend Shared Sub SaveEntry(ByVal item As Object)

@@ -4,6 +4,21 @@ Namespace Audio
         Partial Public Class ReportDocument
             Partial Public Class ReportItem
 
+                Public Sub New(name As String, control As ControlId, kind As EntityKind, settings As Global.App.Ini.IniFile, defaultKey As String, key As String, isToggle As Boolean, isActive As Boolean)
+                    ' The fields are the defaults that Update passes to each INI read; the
+                    ' display text starts as the placeholder that ReadValue replaces.
+                    Section = name
+                    Category = control
+                    Mode = kind
+                    _store = settings
+                    BasePath = defaultKey
+                    _key = key
+                    Changed = isToggle
+                    Exists = isActive
+                    _displayText = LookupText(3958)
+                    Update()
+                End Sub
+
                 Public Function CheckPrimaryReady() As Object
                     ' When disabled and the Category check fails, the enabled check below is
                     ' skipped and the result is False. The return value is a boxed Boolean.
@@ -250,6 +265,16 @@ Namespace Audio
             Public TimeoutMs As Integer
             Public StartTime As DateTime
             Friend Shared ActiveVisibility As Object
+
+            Public Sub New(target As GTA.Entity, timeout As Integer)
+                EnsureInitialized()
+                Entity = target
+                TimeoutMs = timeout
+                StartTime = GetCurrentTime()
+                If IsEntityValid(Entity) Then
+                    NativeBridge._audioCues.Add(Me)
+                End If
+            End Sub
 
             Public Sub MonitorVisibility()
                 Dim currentTime As DateTime

@@ -28,6 +28,20 @@ Partial Public Class NativeBridge
         Private _lastPosition As Double
         Private _lastCheckTime As Date
 
+        Public Sub New(ByVal fileName As String)
+            ' A file that cannot be opened, or no sound device, leaves IsActive False, and the
+            ' caller drops the clip.
+            Try
+                _stream = New AudioFileReader(fileName)
+                _waveSource = New WaveChannel32(_stream)
+                _output = New DirectSoundOut()
+                _output.Init(_waveSource)
+                IsActive = True
+            Catch ex As Exception
+                IsActive = False
+            End Try
+        End Sub
+
         ''' <summary>
         ''' Disposes the output before the channel and stream it reads from, so playback stops
         ''' before its source closes.

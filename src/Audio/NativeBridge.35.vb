@@ -118,7 +118,7 @@ Partial Public Class NativeBridge
         End Sub
 
         Friend Shared Function FetchResource(peePath As Integer) As Object
-            Return i.Scene.fym(peePath)
+            Return Localization.StringTable.fym(peePath)
         End Function
 
         Friend Shared Function IsInstanceNull() As Boolean

@@ -285,6 +285,12 @@ Partial Public Class NativeBridge
 		Public Slot As Integer
 		Public Tag As Object
 
+		Public Sub New(ByVal slot As Integer, ByVal tag As Object)
+			Initialize()
+			Me.Slot = slot
+			Me.Tag = tag
+		End Sub
+
 		Friend Shared Sub Initialize()
 			k.Engine.gbi()
 		End Sub
@@ -330,7 +336,7 @@ Partial Public Class NativeBridge
 								DeleteEntity(_entity)
 								' Both cleanup branches end by throwing, so the caller learns this
 								' entry has finished.
-								Throw New Exception(i.Scene.fym(24492))
+								Throw New Exception(Localization.StringTable.fym(24492))
 							End If
 						Else
 							DirectCast(_entity, Entity).MarkAsNoLongerNeeded()
@@ -350,7 +356,7 @@ Partial Public Class NativeBridge
 		End Function
 
 		Friend Shared Function GetLocalizedText(ByVal id As Integer) As Object
-			Return i.Scene.fym(id)
+			Return Localization.StringTable.fym(id)
 		End Function
 
 		Friend Shared Function IsOnScreen(ByVal o As Object) As Boolean

@@ -82,6 +82,15 @@ Public Class FadeController
     Public Persistent As Boolean
     Public UseCurve As Boolean
 
+    Public Sub New(ByVal id As Integer, ByVal target As Entity, ByVal duration As Short, ByVal fadeIn As Double, ByVal fadeOut As Double)
+        EntityId = id
+        _fadeMs = duration
+        _startLevel = fadeIn
+        _endLevel = fadeOut
+        StartTime = Now
+        TrackedEntries.Add(Me)
+    End Sub
+
     Public Sub Update()
         Dim elapsed, progress, half, pastHalf As Double
         elapsed = Now.Subtract(StartTime).TotalMilliseconds
@@ -89,12 +98,12 @@ Public Class FadeController
         ' A level of -1 means that value is not driven, and the matching call is skipped.
         If _startLevel <> -1 OrElse _endLevel <> -1 Then
             If UseCurve Then
-                progress = Math.Max(0.0, Math.Min(1.0, elapsed / _fadeMs))
+                progress = System.Math.Max(0.0, System.Math.Min(1.0, elapsed / _fadeMs))
                 ' With UseCurve the level falls in a straight line over the whole fade. For
                 ' example, with _fadeMs 1000 and 250 ms elapsed, progress is 0.25 and the level is
                 ' start × 0.75. The clamp keeps the factor at zero once time runs past the end.
-                If _startLevel <> -1 Then Call PulseHandleValue(Me.EntityId, Math.Max(0.01, _startLevel * (1 - progress)))
-                If _endLevel <> -1 Then Call FadeHandleValue(Me.EntityId, Math.Max(0.0001, _endLevel * (1 - progress)))
+                If _startLevel <> -1 Then Call PulseHandleValue(Me.EntityId, System.Math.Max(0.01, _startLevel * (1 - progress)))
+                If _endLevel <> -1 Then Call FadeHandleValue(Me.EntityId, System.Math.Max(0.0001, _endLevel * (1 - progress)))
             Else
                 ' Without the curve the level holds at full for the first half, then falls over
                 ' the second half. For example, with _fadeMs 1000 and 750 ms elapsed, pastHalf is
@@ -103,8 +112,8 @@ Public Class FadeController
                 half = _fadeMs * 0.5
                 If elapsed > half Then
                     pastHalf = elapsed - _fadeMs * 0.5
-                    If _startLevel <> -1 Then Call PulseHandleValue(Me.EntityId, Math.Max(0.01, _startLevel * (1 - pastHalf / half)))
-                    If _endLevel <> -1 Then Call FadeHandleValue(Me.EntityId, Math.Max(0.001, _endLevel * (1 - pastHalf / half)))
+                    If _startLevel <> -1 Then Call PulseHandleValue(Me.EntityId, System.Math.Max(0.01, _startLevel * (1 - pastHalf / half)))
+                    If _endLevel <> -1 Then Call FadeHandleValue(Me.EntityId, System.Math.Max(0.001, _endLevel * (1 - pastHalf / half)))
                 End If
             End If
         End If

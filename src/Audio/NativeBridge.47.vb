@@ -10,7 +10,7 @@ Partial Public Class NativeBridge
             BorderColor = DefaultColor()
             Scale2 = 1
             Heading = ConcatStrings(CreateObject(), Localization.StringTable.GetString(33652))
-            BackgroundColor2 = Color.FromArgb(200, 150, 150, 150)
+            BackgroundColor2 = System.Drawing.Color.FromArgb(200, 150, 150, 150)
             Position = New GTA.Math.Vector2(0.5F, 0.9F)
             AssignCellIndices()
         End Sub

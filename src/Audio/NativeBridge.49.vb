@@ -16,6 +16,14 @@ Partial Public Class NativeBridge
 
             Public _isLocked As Boolean
 
+            Public Sub New(id As Integer, payload As Object, label As Object, isActive As Boolean, isLocked As Boolean)
+                Me.Id = id
+                _payload = payload
+                _label = label
+                _isActive = isActive
+                _isLocked = isLocked
+            End Sub
+
         End Class
 
 
@@ -28,6 +36,12 @@ Partial Public Class NativeBridge
             Public _nodes As List(Of MenuCell)
 
             Public _index As Integer
+
+            Public Sub New(name As Object, owner As Object)
+                _last = name
+                _first = owner
+                _nodes = New List(Of MenuCell)
+            End Sub
 
             ''' <summary>
             ''' Steps forward. Past the end it either wraps to 0 or stays on the last cell. On an
@@ -167,7 +181,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function LookupValue(key As Integer) As Object
-            Return Global.i.StringTable.fym(key)
+            Return Localization.StringTable.fym(key)
         End Function
 
         Friend Shared Function MakeColor(alpha As Integer, red As Integer, green As Integer, blue As Integer) As System.Drawing.Color
@@ -343,7 +357,7 @@ Partial Public Class NativeBridge
         Public _label As Object
 
         Public Sub New(position As GTA.Math.Vector3, Optional label As String = "x")
-            Me._label = Global.i.StringTable.fym(24054)
+            Me._label = Localization.StringTable.fym(24054)
             Me._position = position
             Me._label = label
             ' Every new entry adds itself to the shared list.

@@ -91,8 +91,8 @@ Partial Public Class NativeBridge
 	Public Shared Sub WriteLog(ByVal message As Object, Optional ByVal append As Boolean = True, Optional ByVal addTimestamp As Boolean = True, Optional ByVal showOnScreen As Boolean = True, Optional ByVal filePath As String = "", Optional ByVal waitAfter As Integer = 0)
 		Dim logFile As String
 		Dim stamp As DateTime
-		' Logging stays off until SetLoggingEnabled(True) is called, because the flag starts
-		' False.
+		' Logging is on from the start (the shared constructor) and stays off after
+		' SetLoggingEnabled(False).
 		If Not _isPaused Then
 			Return
 		End If
@@ -208,8 +208,7 @@ Partial Public Class NativeBridge
 	End Sub
 
 	Public Shared Sub PlayEntityAnimation(ByVal target As Object, ByVal dictionary As Object, ByVal animationName As Object, Optional ByVal speed As Double = 2.0)
-		' EffectScale is a shared Double that starts at 0, so the value sent is 0 until it is
-		' assigned.
+		' EffectScale starts at 1 (the shared constructor), so the speed is sent as given.
 		CallNative(Hash.STOP_ANIM_TASK, New InputArgument() {ToPedArg(target), DirectCast(dictionary, String), StringToInputArgument(animationName), speed * EffectScale})
 	End Sub
 

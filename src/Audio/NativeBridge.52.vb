@@ -80,6 +80,39 @@ Partial Public Class NativeBridge
         Friend Class Route
             Public Model As Model, Position As Vector3, Heading As Double, Velocity As Vector3, IsFrozen As Boolean
             Public Peds As List(Of Ped), Seats As List(Of VehicleSeat), Livery As Integer, PrimaryColor As VehicleColor, SecondaryColor As VehicleColor, CustomPrimaryColor As System.Drawing.Color, CustomSecondaryColor As System.Drawing.Color
+
+            ''' <summary>
+            ''' Records what the rebuild needs before the carriage is deleted. Its occupants are
+            ''' recorded with their seats, then frozen, hidden and moved 5 units down, as the older
+            ''' ReplaceVehicle does; ArrangeConvoy shows and reseats them in the new carriage.
+            ''' </summary>
+            Public Sub New(carriage As Vehicle, train As Vehicle)
+                Model = GetModel(carriage)
+                Position = GetPosition(carriage)
+                Heading = GetHeading(carriage)
+                Velocity = GetVelocity(carriage)
+                IsFrozen = AreSameEntity(carriage, train)
+                Livery = GetLivery(carriage)
+                PrimaryColor = carriage.PrimaryColor
+                SecondaryColor = GetSecondaryColor(carriage)
+                CustomPrimaryColor = GetCustomPrimaryColor(carriage)
+                CustomSecondaryColor = GetCustomSecondaryColor(carriage)
+                Peds = New List(Of Ped)
+                Seats = New List(Of VehicleSeat)
+                For Each occupant As Ped In CType(FindNearbyPedsAt(Position, 100.0F), Ped())
+                    Try
+                        If IsEntityAlive(occupant) AndAlso IsEntityAlive(GetCurrentVehicle(occupant)) AndAlso GetHandle(GetCurrentVehicle(occupant)) = GetHandle(carriage) Then
+                            Seats.Add(GetVehicleSeat(occupant))
+                            Peds.Add(occupant)
+                            CType(GetTask(occupant), Tasks).ClearAllImmediately()
+                            SetFreezePosition(occupant, True)
+                            SetVisible(occupant, False)
+                            occupant.Position = AddVectors(GetPosition(occupant), GetWorldDown() * 5.0F)
+                        End If
+                    Catch ex As Exception
+                    End Try
+                Next
+            End Sub
         End Class
 
 

@@ -265,7 +265,7 @@ Namespace Audio
                             ' Scale from speed, clamped to 0.05..1. At speed 40 with ScanRadius
                             ' 100 this gives 0.4, so 200 * 0.4 = 80 goes to HandleBonePed, and 56
                             ' for a ped attached to a prop. From speed 100 upward it stays at 1.
-                            Dim force As Double = Math.Max(0.05, GetMinimum(1, velocity.Length() / ScanRadius))
+                            Dim force As Double = System.Math.Max(0.05, GetMinimum(1, velocity.Length() / ScanRadius))
 
                             ' Anything passing CheckEntityFlag is cast to Ped.
                             If CheckEntityFlag(candidate) Then

@@ -98,7 +98,7 @@ Namespace Audio
             End Function
 
             Friend Shared Function LookupString(ByVal o As Integer) As Object
-                Return i.Scene.fym(o)
+                Return Localization.StringTable.fym(o)
             End Function
 
             Friend Shared ActiveInstance As Object

@@ -32,7 +32,7 @@ Partial Public Class NativeBridge
     ''' </summary>
     Public Shared Sub UpdateRecord(o As Object, Optional factor As Double = 2)
         Do
-            Dim record As PedCommand = FindRecord(o)
+            Dim record As PedCommand = FindRecord(o, "")
             If record Is Nothing Then Return
             record.Execute(factor)
             _pedRecords.Remove(record)

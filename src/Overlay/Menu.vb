@@ -89,6 +89,46 @@ Namespace Overlay
             End Set
         End Property
 
+        ''' <summary>
+        ''' What ProcessKey did with a key: nothing, moved the selection or turned the page,
+        ''' selected the current item, or closed the menu (reopening SourceName, when set).
+        ''' </summary>
+        Public Enum MenuGroup
+            None
+            Moved
+            Selected
+            Back
+        End Enum
+
+        ''' <summary>
+        ''' Builds one empty page named titulo. visivel sets IsSelectionSaved, so the menu is drawn
+        ''' from the first DrawMenu. The second argument's meaning is not known and it is unused;
+        ''' every caller passes False. At Scale 1 and FadeSpeed 0.25 the rows are 0.275 wide, under
+        ''' the 0.303-wide title image, and 20 rows per page (MaxItems, navigation rows added)
+        ''' end above the help box at 0.84.
+        ''' </summary>
+        Public Sub New(titulo As String, opcao As Boolean, visivel As Boolean)
+            Pages = New List(Of MenuPage)
+            Options = New List(Of MenuItem)
+            Lines = New List(Of String)
+            _sourcePages = New List(Of MenuPage)
+            PageName = titulo
+            _titleSuffix = ""
+            _pendingMessage = ""
+            MaxItems = 20
+            Scale = 1
+            FadeSpeed = 0.25
+            HighlightColor = Color.FromArgb(255, 25, 200, 255)
+            ' The title bar is the only place the title is shown, and the rows always leave room
+            ' for it on a named page.
+            IsLocked = True
+            ' The phone control stays off while the menu is shown, so Up does not open the phone;
+            ' callers that want it turn IsMuted off (Audio/NativeBridge.17.vb).
+            IsMuted = True
+            AddPage()
+            IsSelectionSaved = visivel
+        End Sub
+
         Partial Public Class MenuItem
             Public Label
             Public Caption
@@ -112,6 +152,34 @@ Namespace Overlay
             Public Position As Vector2
 
             Public Size As Vector2
+
+            ''' <summary>
+            ''' White text on a half-transparent black row; the selected row is drawn white, so its
+            ''' text uses ShadowColor.
+            ''' </summary>
+            Public Sub New(titulo As String, texto As String)
+                Label = titulo
+                Caption = texto
+                Detail = ""
+                Lines = New List(Of String)
+                Tag = Nothing
+                Opacity = 150
+                Color = System.Drawing.Color.Black
+                TextColor = System.Drawing.Color.White
+                ShadowColor = System.Drawing.Color.Black
+            End Sub
+
+            ''' <summary>
+            ''' Renames the item: the label that FindChildByName and HasMatchingItem compare.
+            ''' </summary>
+            Public Property Text As String
+                Get
+                    Return CStr(Label)
+                End Get
+                Set(value As String)
+                    Label = value
+                End Set
+            End Property
 
             Public Function BuildDisplayText() As String
                 Dim saida As String
@@ -502,6 +570,78 @@ Namespace Overlay
                 _titleSuffix = StringTable.GetText(27194) & CStr(index + 1) & StringTable.GetText(27212) & CStr(Pages.Count) & StringTable.GetText(23504)
             End If
         End Sub
+
+        ''' <summary>
+        ''' The menu's one key handler. DrawMenu feeds it the polled gamepad controls as Down, Up,
+        ''' Right, Left and NumPad0; the owners feed it their keys. Up/Down move the selection
+        ''' (NavigateBack/NavigateForward correct it past either end), Left/Right and NumPad4/6 turn
+        ''' the page, Return selects (on a navigation row it turns the page instead), and Back or
+        ''' NumPad0 closes the menu and reopens the SourceName menu. A hidden menu takes no keys,
+        ''' and keys within 200 ms of OpenedAt are dropped, so the press that closed a prompt or a
+        ''' child menu does not act again here.
+        ''' </summary>
+        Public Function ProcessKey(apertado As Keys) As MenuGroup
+            Dim pagina As MenuPage
+            Dim it As MenuItem
+
+            If IsSelectionSaved = False Then Return MenuGroup.None
+            If Now.Subtract(OpenedAt).TotalMilliseconds < 200 Then Return MenuGroup.None
+
+            pagina = DirectCast(_currentPage, MenuPage)
+
+            Select Case apertado
+                Case Keys.Up
+                    pagina.SelectedIndex -= 1
+                    If pagina.SelectedIndex < 0 Then NavigateBack(apertado)
+                    SkipHeaders(False)
+                    Return MenuGroup.Moved
+
+                Case Keys.Down
+                    pagina.SelectedIndex += 1
+                    If pagina.SelectedIndex > pagina.Items.Count - 1 Then NavigateForward(apertado)
+                    SkipHeaders(True)
+                    Return MenuGroup.Moved
+
+                Case Keys.Left, Keys.NumPad4
+                    NavigateBack(apertado)
+                    SkipHeaders(False)
+                    Return MenuGroup.Moved
+
+                Case Keys.Right, Keys.NumPad6
+                    NavigateForward(apertado)
+                    SkipHeaders(True)
+                    Return MenuGroup.Moved
+
+                Case Keys.Return
+                    it = GetSelectedItem()
+                    If it Is Nothing OrElse it.IsHeader Then Return MenuGroup.None
+
+                    ' The navigation rows DrawMenu adds carry IsChecked: the first one goes back a
+                    ' page, the last one forward.
+                    If it.IsChecked Then
+                        If CStr(it.Label) = StringTable.GetText(27160) Then
+                            NavigateBack(Keys.Left)
+                            SkipHeaders(False)
+                        Else
+                            NavigateForward(Keys.Right)
+                            SkipHeaders(True)
+                        End If
+                        Return MenuGroup.Moved
+                    End If
+
+                    Return MenuGroup.Selected
+
+                Case Keys.Back, Keys.NumPad0
+                    SaveSelection()
+                    If TypeOf SourceName Is Menu Then
+                        DirectCast(SourceName, Menu).RestoreSelection()
+                        DirectCast(SourceName, Menu).OpenedAt = Now
+                    End If
+                    Return MenuGroup.Back
+            End Select
+
+            Return MenuGroup.None
+        End Function
 
         Private Sub SkipHeaders(updown As Boolean)
             Dim segunda As Short

@@ -10,6 +10,16 @@ Partial Public Class OutfitLibrary
     ''' </summary>
     Public LoadedNames As List(Of String)
 
+    ''' <summary>
+    ''' How OutfitEntry.ReadValue reads a value; Text reads it as it stands.
+    ''' </summary>
+    Public Enum ValueKind
+        Text
+        Int
+        Float
+        Keys
+    End Enum
+
     Partial Public Class OutfitEntry
 
         Public Class ComponentData
@@ -77,6 +87,19 @@ Partial Public Class OutfitLibrary
         Public IsActive As Boolean
         Public Priority As Integer
         Public FilePath
+
+        ''' <summary>
+        ''' name is the outfit's display name (saved back from Notes) and index its 1-based load
+        ''' position.
+        ''' </summary>
+        Public Sub New(ByVal model As String, ByVal name As String, ByVal index As Integer)
+            ModelName = model
+            Notes = name
+            Priority = index
+            Label = ""
+            Components = New List(Of ComponentData)
+            Props = New List(Of PropData)
+        End Sub
 
         Public Sub ApplyToPed(ByVal ped As GTA.Ped)
             ' An empty Label makes this a no-op.

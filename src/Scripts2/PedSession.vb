@@ -12,6 +12,23 @@ Namespace Scripts2
             Friend Shared _activeStore As Object
 
             ''' <summary>
+            ''' The handle files are named from _basePath, the script's name, as its settings file
+            ''' is.
+            ''' </summary>
+            Public Sub New()
+                ReleaseResources()
+                _primaryCodes = New List(Of Integer)
+                _knownKeys = New List(Of Integer)
+                _knownHandles = New List(Of Integer)
+                _pendingEvents = New List(Of CombatGroup)
+                _holdCodes = New List(Of Integer)
+                _despawnedHandles = New List(Of Integer)
+                _pendingKeys = New List(Of Integer)
+                _pressedKeys = New List(Of Integer)
+                _basePath = AcquireSession()
+            End Sub
+
+            ''' <summary>
             ''' Reads semicolon-separated integers into _primaryCodes, _knownKeys and _knownHandles
             ''' in that order. All three lists must be created before this runs, because nothing
             ''' here assigns them. Existing entries are kept.

@@ -81,8 +81,8 @@ Namespace Scripts2
                                 [Function].Call(CType(8823625181532992711UL, Hash), CType(ToInputArgument(SourcePed), InputArgument))
                                 CallNative(CType(7818360706947881051UL, Hash), New InputArgument() {CType(CType(TargetPed, Ped), InputArgument), CType(ToStringArgument(LookupString(47960)), InputArgument)})
                                 CallNative(CType(7818360706947881051UL, Hash), New InputArgument() {CType(ToInputArgument(SourcePed), InputArgument), CType(ToStringArgument(LookupString(47960)), InputArgument)})
-                                NativeBridge.TrackEntity(TargetPed, 10000, True)
-                                NativeBridge.TrackEntity(SourcePed, 10000, True)
+                                NativeBridge.TrackEntity(TargetPed, 10000S, True)
+                                NativeBridge.TrackEntity(SourcePed, 10000S, True)
                                 Return CType(TargetPed, Ped)
                             End If
 
@@ -184,6 +184,20 @@ Namespace Scripts2
                     Public _enemyPed As Object
                     Public OffsetPosition As Vector3
                     Public OffsetRotation As Vector3
+
+                    ''' <summary>
+                    ''' The ped is both the main and the leader ped until the caller sets another
+                    ''' leader. The guard is armed, so UpdateGuard runs RunSequence once 50 ms
+                    ''' have passed.
+                    ''' </summary>
+                    Public Sub New(ped As Ped, owner As EventPump)
+                        ResetState()
+                        _cachedTarget = owner
+                        _mainPed = ped
+                        _leaderPed = ped
+                        _startTime = GetNow()
+                        _isArmed = True
+                    End Sub
 
                     Public Sub RunCombatLoop()
                         ' Each ped is cleaned up in its own Try, so a failure on one does not stop

@@ -93,17 +93,17 @@ Namespace Scripts2
                             ' The effect offsets match the head attachment offsets used earlier.
                             NativeBridge.TrackEntity(NativeBridge.CreateEffectWithRetry(_decoyPed, StringTable.fym(47790), ToHash(47832), New Vector3(0.038F, 0.008F, 0.085F), New Vector3(180.0F, -90.0F, 140.0F), 1.0, 1.0, False), _decoyPed, 1000, -1.0, -1.0, True)
 
-                            NativeBridge.TrackEntity(_decoyPed, 10000, True)
+                            NativeBridge.TrackEntity(_decoyPed, 10000S, True)
 
                         ElseIf IsValidEntity(_enemyPed) Then
 
                             NativeBridge.TrackEntity(NativeBridge.CreateEffectWithRetry(_mainPed, ToHash(47790), ToHash(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 0.5, 1.0, False), _mainPed, 1000, -1.0, -1.0, True)
 
-                            NativeBridge.TrackEntity(_enemyPed, 10000, True)
+                            NativeBridge.TrackEntity(_enemyPed, 10000S, True)
 
                         End If
 
-                        NativeBridge.TrackEntity(_mainPed, 10000, True)
+                        NativeBridge.TrackEntity(_mainPed, 10000S, True)
 
                         IsActive = True
 
@@ -308,7 +308,7 @@ Namespace Scripts2
             ''' <summary>
             ''' Only kinds 5 (Vector2) and 4 (Vector3) get a zero default when value is Nothing. For
             ''' other kinds a Nothing value reaches value.ToString() unless SaveEntry has filled
-            ''' entry.frb.
+            ''' entry._value.
             ''' </summary>
             Public Sub SetValue(key As String, label As String, ByRef value As Object, kind As SettingKind)
                 Dim entry As New SettingEntry(Me)
@@ -325,15 +325,15 @@ Namespace Scripts2
                 entry._key = key
                 ' The entry keeps a copy, so later changes to the caller's object do not affect
                 ' it.
-                entry.frb = CopyValue(value)
+                entry._value = CopyValue(value)
                 entry._kind = kind
                 _entries.Add(entry)
                 _lastEntry = entry
                 ' SaveEntry runs after the entry is registered and before the menu option is
-                ' built. The caller's value and the option text are then read back from entry.frb,
+                ' built. The caller's value and the option text are then read back from entry._value,
                 ' so both show what SaveEntry left there.
                 SaveEntry(entry)
-                value = entry.frb
+                value = entry._value
                 entry._extraValue = DirectCast(_connection, Overlay.Menu).AddOption(key, label, value.ToString(), -1, False, Nothing)
                 ' The Tag links the menu item back to its entry. FindValue depends on this link.
                 DirectCast(entry._extraValue, Overlay.Menu.MenuItem).Tag = entry
@@ -388,7 +388,7 @@ Namespace Scripts2
 
                 entry._extra = label
                 entry._key = key
-                entry.frb = value
+                entry._value = value
                 entry._kind = CType(0, SettingKind)
                 _entries.Add(entry)
                 _lastEntry = entry
@@ -409,7 +409,7 @@ Namespace Scripts2
                     ' same entry. Otherwise value is left as the caller passed it.
                     If DirectCast(entry._key, String) = key AndAlso DirectCast(GetSettingNode(_connection), Overlay.Menu.MenuItem).Tag Is entry Then
                         ' The caller gets a copy, so editing it does not change the stored entry.
-                        value = CopyValue(entry.frb)
+                        value = CopyValue(entry._value)
                         Return
                     End If
                 Next

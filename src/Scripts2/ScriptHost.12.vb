@@ -226,7 +226,7 @@ Namespace Scripts2
 
             Friend Shared Function GetString(id As Integer) As Object
 
-                Return i.StringTable.fym(id)
+                Return Localization.StringTable.fym(id)
 
             End Function
 
@@ -278,7 +278,7 @@ Namespace Scripts2
 
             Friend Shared Function GetKeyState(menu As Object, key As Keys) As Overlay.Menu.MenuGroup
 
-                Return CType(menu, Overlay.Menu).enf(key)
+                Return CType(menu, Overlay.Menu).ProcessKey(key)
 
             End Function
 
@@ -450,7 +450,7 @@ Namespace Scripts2
 
                 Friend Shared Function GetString(id As Integer) As Object
 
-                    Return i.StringTable.fym(id)
+                    Return Localization.StringTable.fym(id)
 
                 End Function
 
@@ -493,6 +493,24 @@ Namespace Scripts2
             End Class
 
         End Class
+
+        ''' <summary>
+        ''' What a BindingController setting holds. Vector2Value (5) and Vector3Value (4) keep the
+        ''' numbers SetValue compares with; SetObjectValue's kind 0 is the plain text kind.
+        ''' </summary>
+        Public Enum SettingKind
+            TextValue = 0
+            BoolValue = 1
+            IntValue = 2
+            KeyValue = 3
+            Vector3Value = 4
+            Vector2Value = 5
+            DecimalValue = 6
+        End Enum
+
+        Public Enum InputMode
+            None = 0
+        End Enum
 
         Partial Public Class PedSession
 

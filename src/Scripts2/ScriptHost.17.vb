@@ -271,6 +271,13 @@ Namespace Scripts2
                     CType(o, List(Of Entity)).RemoveAt(index)
                 End Sub
 
+                ''' <summary>
+                ''' Loads ex into the VB Err object; ClearError clears it again.
+                ''' </summary>
+                Friend Shared Sub RecordError(ex As Object)
+                    Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(DirectCast(ex, Exception))
+                End Sub
+
                 Friend Shared Sub ClearError()
                     Err.Clear()
                 End Sub

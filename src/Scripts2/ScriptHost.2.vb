@@ -125,11 +125,48 @@ Partial Public Class ScriptHost
         Friend Shared SharedHolder As Object
 
         ''' <summary>
+        ''' The menus in _entries are the ones whose selection ProcessEntries saves and whose labels
+        ''' HandleInput changes; callers add them.
+        ''' </summary>
+        Public Sub New()
+            StartFaRoutine()
+            _entries = New List(Of Overlay.Menu)
+        End Sub
+
+        ''' <summary>
+        ''' The server base address; AutoRepeat picks the second of the two.
+        ''' </summary>
+        Private Function ComposeLabel() As String
+            Try
+                If AutoRepeat Then
+                    Return CStr(GetNativeValue(30692))
+                Else
+                    Return CStr(GetNativeValue(30596))
+                End If
+            Catch ex As Exception
+                Return ""
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Encodes a value, such as the machine id, for a URL query.
+        ''' </summary>
+        Private Function BuildMask(ByVal value As String) As String
+            Return System.Net.WebUtility.UrlEncode(value)
+        End Function
+
+        Private Sub ProcessEntries()
+            For Each entry As Overlay.Menu In _entries
+                ClearDjState(entry)
+            Next
+        End Sub
+
+        ''' <summary>
         ''' Returns False only when the trimmed content starts with the marker text. Caption is
         ''' still overwritten on that path.
         ''' </summary>
         Private Function CheckReady() As Boolean
-            fcx(False, False)
+            PrepareInput(False, False)
             If AutoRepeat Then
                 DownloadString(CStr(JoinThree(ComposeLabel(), Localization.StringTable.fym(35028), BuildMask(CStr(Endpoint)))), Nothing, False)
             Else

@@ -153,6 +153,54 @@ Namespace Scripts2
                 End Try
             End Function
 
+            ''' <summary>
+            ''' Fills Endpoint from the WMI query, or from the second query when alternative is
+            ''' set; with readDate the date result is asked for too. Waits at most about 5 s.
+            ''' </summary>
+            Private Sub PrepareInput(ByVal readDate As Boolean, ByVal alternative As Boolean)
+                IsChecked = True
+                IsDefault = readDate
+                If alternative Then
+                    StartQuery(ReadHeader())
+                Else
+                    StartQuery(ReadCaption())
+                End If
+                WaitForTimeout()
+            End Sub
+
+            ''' <summary>
+            ''' The settings file's path.
+            ''' </summary>
+            Private Function GetBasePath() As String
+                Try
+                    Return DirectCast(GetNativeValue(30414), String)
+                Catch ex As Exception
+                    Return ""
+                End Try
+            End Function
+
+            ''' <summary>
+            ''' The settings file's section.
+            ''' </summary>
+            Private Function GetDefaultText() As String
+                Try
+                    Return Localization.StringTable.GetString(30468)
+                Catch ex As Exception
+                    Return ""
+                End Try
+            End Function
+
+            ''' <summary>
+            ''' The key of the browser path in the settings file.
+            ''' </summary>
+            Private Function ReadValueOrEmpty() As String
+                Try
+                    Return DirectCast(GetNativeValue(30504), String)
+                Catch ex As Exception
+                    Return ""
+                End Try
+            End Function
+
             Public Function GetSnapshot() As Object
                 Return RunTutorial(False, False, False)
             End Function

@@ -309,6 +309,91 @@ Partial Public Class ScriptHost
             End Try
         End Function
 
+        ''' <summary>
+        ''' Loads the panel state. The licence state is the result HandleInput last accepted, kept in
+        ''' PreviousValue: only an accepted result sets MinScale to zero, which turns the panel off.
+        ''' Otherwise MinScale stays non-zero and the timed lock fires every Index minutes of
+        ''' process time. No setting file is read here. The panel is headed with the script's name.
+        ''' </summary>
+        Private Sub LoadSettings(ByVal reload As Boolean)
+            Title = Audio.NativeBridge.GetScriptName()
+            Index = 15
+            If IsKeyAccepted() Then
+                MinScale = 0
+            ElseIf MinScale = 0 Then
+                MinScale = 1
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' True when PreviousValue holds one of the results for which HandleInput returns True.
+        ''' </summary>
+        Private Function IsKeyAccepted() As Boolean
+            For Each id As Integer In New Integer() {41808, 43432, 43534, 43648, 43754}
+                If CompareText(PreviousValue, GetNativeValue(id), False) = 0 Then
+                    Return True
+                End If
+            Next
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' The confirm key: the licence check with the server. LoadSettings reads its result.
+        ''' </summary>
+        Private Function ApplyAndVerify() As Boolean
+            Return HandleInput()
+        End Function
+
+        ''' <summary>
+        ''' The page X opens; AutoRepeat picks the second address, as in ComposeLabel.
+        ''' </summary>
+        Private Function ResolveSetting() As String
+            If AutoRepeat Then
+                Return GetAlternateText()
+            Else
+                Return GetSourceUrl()
+            End If
+        End Function
+
+        Private Function ReadTextOrEmpty() As String
+            Return ReadStatusText()
+        End Function
+
+        Private Function GetCloseKeyText() As String
+            Return _confirmKey.ToString()
+        End Function
+
+        Private Function GetNewKeyText() As String
+            Return _cancelKey.ToString()
+        End Function
+
+        Private Function GetPrintKeyText() As String
+            Return _menuKey.ToString()
+        End Function
+
+        Private Function GetHelpKeyText() As String
+            Return Key4.ToString()
+        End Function
+
+        Private Function GetUndoKeyText() As String
+            Return _helpKey.ToString()
+        End Function
+
+        ''' <summary>
+        ''' The menu key: asks for a code and sends it (ShowStatus). True when the server accepted it.
+        ''' </summary>
+        Private Function TryInitialize() As Boolean
+            ShowStatus()
+            Return CStr(Content) = CStr(GetNativeValue(40458))
+        End Function
+
+        ''' <summary>
+        ''' The help key: switches to the other server address and saves the choice.
+        ''' </summary>
+        Private Function Save() As Boolean
+            Return ToggleActive()
+        End Function
+
     End Class
 
 

@@ -114,6 +114,24 @@ Namespace Scripts2
                 End If
             End Sub
 
+            ''' <summary>
+            ''' The text a request starts from; it stays in Content when no answer comes.
+            ''' </summary>
+            Private Function ReadPrefixText() As String
+                Try
+                    Return DirectCast(GetNativeValue(30764), String)
+                Catch ex As Exception
+                    Return ""
+                End Try
+            End Function
+
+            ''' <summary>
+            ''' A settings-file key. Its hidden string is not in the first commit, so it is empty.
+            ''' </summary>
+            Private Function ReadHeader2() As String
+                Return ""
+            End Function
+
             Private Function GetResourceText() As String
                 Try
                     Return DirectCast(GetNativeValue(41038), String)

@@ -22,8 +22,8 @@ Partial Public Class ScriptHost
                             If GetDjValue(page, GetNativeValue(42900)) IsNot Nothing Then
                                 page.FindChildByName(CStr(GetNativeValue(42900))).Text = GetNativeValue(42932)
                             End If
-                            If GetDjValue(page, i.StringTable.GetString(1004)) IsNot Nothing Then
-                                page.FindChildByName(CStr(GetNativeValue(1004))).Text = i.StringTable.GetString(4202)
+                            If GetDjValue(page, Localization.StringTable.GetString(1004)) IsNot Nothing Then
+                                page.FindChildByName(CStr(GetNativeValue(1004))).Text = Localization.StringTable.GetString(4202)
                             End If
                         Next
                     Next
@@ -35,15 +35,15 @@ Partial Public Class ScriptHost
                 PrepareInput(o, True)
             End If
             If Not CheckReady() Then
-                PreviousValue = i.StringTable.GetString(42696)
+                PreviousValue = Localization.StringTable.GetString(42696)
                 ShowSubtitleFor(GetNativeValue(42968), 15000)
                 AutoRepeat = Not AutoRepeat
                 SendReport()
                 If Not CheckReady() Then
                     AutoRepeat = Not AutoRepeat
                     SendReport()
-                    Audio.NativeBridge.DrawLabel(GetNativeValue(43076), CStr(Title), False, i.StringTable.GetString(3370), True, 0.3, 0, 80)
-                    Audio.NativeBridge.WriteLog(i.StringTable.GetString(43076), True, True, True, "", 0)
+                    Audio.NativeBridge.DrawLabel(GetNativeValue(43076), CStr(Title), False, Localization.StringTable.GetString(3370), True, 0.3, 0, 80)
+                    Audio.NativeBridge.WriteLog(Localization.StringTable.GetString(43076), True, True, True, "", 0)
                     ShowSubtitleText(GetNativeValue(41904))
                     ShowOverlay = False
                     WaitFrames(500)
@@ -51,7 +51,7 @@ Partial Public Class ScriptHost
                 End If
             End If
             key = BuildLowerKey()
-            DownloadString(CStr(JoinArray(New String() {FormatDisplayName(), BuildMask(CStr(Endpoint)), i.StringTable.GetString(41858), CStr(IntToText(Port)), CStr(GetNativeValue(41878)), CStr(Owner), CStr(GetNativeValue(37316)), key})), Nothing, True)
+            DownloadString(CStr(JoinArray(New String() {FormatDisplayName(), BuildMask(CStr(Endpoint)), Localization.StringTable.GetString(41858), CStr(IntToText(Port)), CStr(GetNativeValue(41878)), CStr(Owner), CStr(GetNativeValue(37316)), key})), Nothing, True)
             WaitForContent()
             PreviousValue = Content
             message = ""
@@ -65,7 +65,7 @@ Partial Public Class ScriptHost
                 message = CStr(GetNativeValue(43618))
                 PreviousValue = GetNativeValue(43648)
             ElseIf CompareText(Content, ToLowerText(ResolveObject(key & CStr(GetNativeValue(43684)))), False) = 0 Then
-                message = i.StringTable.GetString(43728)
+                message = Localization.StringTable.GetString(43728)
                 PreviousValue = GetNativeValue(43754)
             ElseIf CompareText(Content, ToLowerText(ResolveObject(JoinTwo(key, GetNativeValue(43786)))), False) = 0 Then
                 PreviousValue = GetNativeValue(43828)
@@ -75,7 +75,7 @@ Partial Public Class ScriptHost
                 PreviousValue = GetNativeValue(43886)
             End If
             If CompareText(message, "", False) <> 0 Then
-                ShowSubtitleFor(JoinThree(GetNativeValue(43902), message, i.StringTable.GetString(43912)), 1500)
+                ShowSubtitleFor(JoinThree(GetNativeValue(43902), message, Localization.StringTable.GetString(43912)), 1500)
                 Try
                     For Each entry As Overlay.Menu In _entries
                         For Each page As Overlay.Menu.MenuPage In entry.Pages
@@ -83,7 +83,7 @@ Partial Public Class ScriptHost
                                 page.FindChildByName(CStr(GetNativeValue(1004))).Text = GetNativeValue(4202)
                             End If
                             If GetDjValue(page, GetNativeValue(43918)) IsNot Nothing Then
-                                page.FindChildByName(i.StringTable.GetString(43918)).Text = i.StringTable.GetString(43938)
+                                page.FindChildByName(Localization.StringTable.GetString(43918)).Text = Localization.StringTable.GetString(43938)
                             End If
                         Next
                     Next
@@ -110,7 +110,7 @@ Partial Public Class ScriptHost
                     pending = True
                     CallNative(Hash.SET_GAMEPLAY_CAM_RELATIVE_PITCH, New InputArgument() {ToNativeFloat(0), ToNativeFloat(1)})
                     SetCameraHeading(180.0F)
-                    Audio.NativeBridge.RequestAnimationDict(i.StringTable.GetString(43996), True, False)
+                    Audio.NativeBridge.RequestAnimationDict(Localization.StringTable.GetString(43996), True, False)
                     Do
                         current = GetNow()
                         elapsed = current.Subtract(startTime)
@@ -139,10 +139,10 @@ Partial Public Class ScriptHost
                         DrawRectangle(0.5, 0.5, 0.8, 0.8, MakeColor(100, 0, 0, 0))
                         Overlay.Menu.DrawText(Title, 0.5, 0.3, Color.White, True, True, 0.3, 0, True, 80)
                         Overlay.Menu.DrawText(GetNativeValue(35180), 0.75, 0.15, Nothing, False, True, 0.3, 0, True, 80)
-                        Overlay.Menu.DrawText(JoinThree(i.StringTable.GetString(44170), settings.ReadStringWithDefault(CStr(ToText(GetStatusText())), GetDefaultText(), CStr(GetNativeValue(44224)), True), GetNativeValue(44246)), 0.5, 0.5, GetWhiteColor(), True, True, 0.3, 0, True, 80)
+                        Overlay.Menu.DrawText(JoinThree(Localization.StringTable.GetString(44170), settings.ReadStringWithDefault(CStr(ToText(GetStatusText())), GetDefaultText(), CStr(GetNativeValue(44224)), True), GetNativeValue(44246)), 0.5, 0.5, GetWhiteColor(), True, True, 0.3, 0, True, 80)
                         If pending Then
                             If Not Audio.NativeBridge.IsPedModelAttached(GetPlayerCharacter(GetPlayer()), GetNativeValue(43996), GetNativeValue(44038), 1) Then
-                                Audio.NativeBridge.ApplyPedModifier(GetPlayerCharacter(Game.Player), GetNativeValue(43996), i.StringTable.GetString(44038), 8, Audio.NativeBridge.CollisionMode.None, False, 1, 0, True)
+                                Audio.NativeBridge.ApplyPedModifier(GetPlayerCharacter(Game.Player), GetNativeValue(43996), Localization.StringTable.GetString(44038), 8, Audio.NativeBridge.CollisionMode.None, False, 1, 0, True)
                             Else
                                 pending = False
                             End If
@@ -150,7 +150,7 @@ Partial Public Class ScriptHost
                         WaitFrames(5)
                     Loop
                 Else
-                    Audio.NativeBridge.DrawLabel(i.StringTable.GetString(43962), CStr(Title), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
+                    Audio.NativeBridge.DrawLabel(Localization.StringTable.GetString(43962), CStr(Title), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                     MinScale = -2
                     IsMuted = True
                     ShowOverlay = False
@@ -161,10 +161,42 @@ Partial Public Class ScriptHost
                 ForwardEas(settings, GetSourceName(), GetDefaultText(), False)
             End If
         End Sub
+        ''' <summary>
+        ''' The subtitle shown while the key is checked. Its hidden string is not in the first
+        ''' commit, so it is empty.
+        ''' </summary>
+        Private Function ResolveText() As String
+            Return ""
+        End Function
+
+        ''' <summary>
+        ''' The base address of the key check. The part after ComposeLabel is not in the first
+        ''' commit.
+        ''' </summary>
+        Private Function FormatDisplayName() As String
+            Return ComposeLabel()
+        End Function
+
+        ''' <summary>
+        ''' Settings-file keys (activation title, first-run flag, activation flag). Their hidden
+        ''' strings are not in the first commit, so they are empty.
+        ''' </summary>
+        Private Function GetFileName2() As String
+            Return ""
+        End Function
+
+        Private Function GetSourceName() As String
+            Return ""
+        End Function
+
+        Private Function ReadCommandLine() As String
+            Return ""
+        End Function
+
         Private Function BuildMessage() As String
             Try
                 If AutoRepeat Then
-                    Return ComposeLabel() & i.StringTable.GetString(44314)
+                    Return ComposeLabel() & Localization.StringTable.GetString(44314)
                 Else
                     Return CStr(JoinTwo(ComposeLabel(), GetNativeValue(44282)))
                 End If
@@ -185,20 +217,20 @@ Partial Public Class ScriptHost
                 DownloadString(BuildMessage() & BuildMask(CStr(Endpoint)) & CStr(GetNativeValue(41878)) & CStr(Owner) & CStr(GetNativeValue(37316)) & key & CStr(GetNativeValue(44406)) & input, Nothing, True)
                 WaitForContent()
                 If CStr(Content) = CStr(GetNativeValue(40458)) Then
-                    Audio.NativeBridge.DrawLabel(GetNativeValue(44424), i.StringTable.GetString(44546), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
+                    Audio.NativeBridge.DrawLabel(GetNativeValue(44424), Localization.StringTable.GetString(44546), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                     Dim ini As New App.Ini.IniFile(GetBasePath(), "")
                     ForwardEar(ini, GetFileName2(), GetDefaultText(), Title)
                     ForwardEas(ini, ReadCommandLine(), GetDefaultText(), False)
                 ElseIf CompareText(Content, GetNativeValue(44586), False) = 0 Then
-                    Audio.NativeBridge.DrawLabel(GetNativeValue(44594), i.StringTable.GetString(44546), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
+                    Audio.NativeBridge.DrawLabel(GetNativeValue(44594), Localization.StringTable.GetString(44546), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                 ElseIf CStr(Content) = CStr(GetNativeValue(44628)) Then
                     Audio.NativeBridge.DrawLabel(GetNativeValue(44636), CStr(GetNativeValue(44546)), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
-                ElseIf CompareText(Content, i.StringTable.GetString(44728), False) = 0 Then
+                ElseIf CompareText(Content, Localization.StringTable.GetString(44728), False) = 0 Then
                     Audio.NativeBridge.DrawLabel(GetNativeValue(44746), CStr(GetNativeValue(44546)), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                 ElseIf CompareText(Content, GetNativeValue(44878), False) = 0 Then
                     Audio.NativeBridge.DrawLabel(GetNativeValue(44892), CStr(GetNativeValue(44546)), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                 ElseIf CompareText(Content, GetNativeValue(41578), False) = 0 Then
-                    Audio.NativeBridge.DrawLabel(GetNativeValue(44946), i.StringTable.GetString(44546), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
+                    Audio.NativeBridge.DrawLabel(GetNativeValue(44946), Localization.StringTable.GetString(44546), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                 Else
                     Audio.NativeBridge.DrawLabel(JoinTwo(GetNativeValue(40168), Content), CStr(GetNativeValue(44546)), False, CStr(GetNativeValue(3370)), True, 0.3, 0, 80)
                 End If

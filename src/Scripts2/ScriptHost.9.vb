@@ -8,6 +8,17 @@ Namespace Scripts2
 
             Partial Public Class EventPump
 
+                ''' <summary>
+                ''' An entry's stage. New entries are Idle (0); TryAddEntry's entries are Partner
+                ''' (7), the only category RunPedSequence tests that no code sets by name.
+                ''' </summary>
+                Public Enum PedCategory
+                    Idle = 0
+                    Linked = 1
+                    Carrying = 2
+                    Partner = 7
+                End Enum
+
                 Private _isPaused As Boolean
                 Private _hasPlayerHandle As Boolean
                 Private _pedEntries As List(Of PedEntry)
@@ -16,6 +27,18 @@ Namespace Scripts2
                 Public Context As Object
                 Private _pendingCodes As List(Of Integer)
                 Private Shared _activeContext As Object
+
+                ''' <summary>
+                ''' Flag starts as last saved by TogglePolling, off when nothing was saved.
+                ''' </summary>
+                Public Sub New()
+                    RefreshCache()
+                    _pedEntries = New List(Of PedEntry)
+                    _pedRecords = New List(Of PedGuard)
+                    _pendingCodes = New List(Of Integer)
+                    _eventHost = New App.Ini.IniFile("", "")
+                    Flag = _eventHost.ReadBool(DirectCast(LookupValue(3004), String), Localization.StringTable.fym(1024), False, True)
+                End Sub
 
                 Public Sub PruneRecords()
                     Dim isDead As Boolean = CType(GetCharacter(Game.Player), Entity).IsDead
@@ -173,7 +196,7 @@ Namespace Scripts2
                 End Sub
 
                 Friend Shared Function LookupValue(code As Integer) As Object
-                    Return i.StringTable.fym(code)
+                    Return Localization.StringTable.fym(code)
                 End Function
 
                 Friend Shared Function HasNoContext() As Boolean

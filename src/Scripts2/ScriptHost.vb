@@ -14,6 +14,22 @@ Namespace Scripts2
         Private _volumeRange As Integer
         Private _lastPosition As Double
         Private _retryCount As Short
+        Public IsActive As Boolean
+        Public IsAmbient As Boolean
+
+        ''' <summary>
+        ''' Opens a media file: builds the DirectShow graph for it and keeps the graph's control,
+        ''' audio, seeking and position interfaces. A file the graph cannot render throws.
+        ''' </summary>
+        Public Sub exw(ByVal file As String)
+            Me.SourceFile = file
+            Me._graphBuilder = New FilterGraph()
+            DsError.ThrowExceptionForHR(CType(Me._graphBuilder, IGraphBuilder).RenderFile(file, Nothing))
+            Me.MediaControl = CType(Me._graphBuilder, IMediaControl)
+            Me.BasicAudio = CType(Me._graphBuilder, IBasicAudio)
+            Me._mediaSeeking = CType(Me._graphBuilder, IMediaSeeking)
+            Me.MediaPosition = CType(Me._graphBuilder, IMediaPosition)
+        End Sub
 
         Public Sub ResetRate(Optional ByVal rate As Double = 1.0)
             CType(Me._mediaSeeking, IMediaSeeking).SetRate(rate)

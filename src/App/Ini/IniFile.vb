@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Windows.Forms
 Imports Audio
 Imports GTA.Math
-Imports i
+Imports Localization
 
 Namespace App.Ini
     Partial Public Class IniFile
@@ -16,6 +16,57 @@ Namespace App.Ini
         Private Declare Auto Function GetPrivateProfileString Lib "Kernel32" (ByVal section As String, ByVal key As String, ByVal defaultValue As String, ByVal returnedString As StringBuilder, ByVal size As Integer, ByVal fileName As String) As Integer
 
         Private Declare Auto Function WritePrivateProfileString Lib "Kernel32" (ByVal section As String, ByVal key As String, ByVal value As String, ByVal fileName As String) As Integer
+
+        ''' <summary>
+        ''' An empty path gives the default settings file built by GetSectionName from name.
+        ''' </summary>
+        Public Sub New(path As String, name As String)
+            If path <> "" Then
+                cfg = path
+            Else
+                cfg = GetSectionName(name)
+            End If
+            Try
+                EnsureConfigFile()
+            Catch
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Every reader and writer takes the key first and the section second.
+        ''' </summary>
+        Public Function ReadValue(key As String, section As String, def As String) As String
+            Dim ext As New StringBuilder(1024)
+            GetPrivateProfileString(section, key, def, ext, ext.Capacity, cfg)
+            Return ext.ToString()
+        End Function
+
+        Public Sub WriteValue(key As String, section As String, value As String)
+            WritePrivateProfileString(section, key, value, cfg)
+        End Sub
+
+        Public Sub WriteString(key As String, section As String, value As String)
+            WriteValue(key, section, value)
+        End Sub
+
+        Public Sub ear(key As String, section As String, value As String)
+            WriteValue(key, section, value)
+        End Sub
+
+        Public Sub WriteBool(key As String, section As String, value As Boolean)
+            WriteValue(key, section, CStr(value))
+        End Sub
+
+        Public Sub eas(key As String, section As String, value As Boolean)
+            WriteBool(key, section, value)
+        End Sub
+
+        ''' <summary>
+        ''' Alpha, red, green and blue joined by semicolons, the order ReadColor splits.
+        ''' </summary>
+        Public Sub WriteColor(key As String, section As String, value As Color)
+            WriteValue(key, section, CStr(value.A) & ";" & CStr(value.R) & ";" & CStr(value.G) & ";" & CStr(value.B))
+        End Sub
 
         ''' <summary>
         ''' A Nothing section throws on Trim and gets the fixed fallback name, and so does any other

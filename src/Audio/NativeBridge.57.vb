@@ -1,0 +1,79 @@
+Imports System.Drawing
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Namespace Audio
+Partial Public Class NativeBridge
+
+    Friend Shared Sub ResetProjectError()
+        Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError()
+    End Sub
+
+    Friend Shared Sub DrawLineWithColor(ByVal start As Vector3, ByVal [end] As Vector3, ByVal color As Color)
+        ' DRAW_LINE: start XYZ, end XYZ, then red, green, blue and alpha.
+        [Function].Call(CType(7742345298724472448UL, Hash), start.X, start.Y, start.Z, [end].X, [end].Y, [end].Z, CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
+    End Sub
+
+    Friend Shared Function CheckAwf(ByVal entity As Object) As Boolean
+        Return IsPropEntity(entity)
+    End Function
+
+    ''' <summary>
+    ''' The world position of the entity's bone with this name (GET_WORLD_POSITION_OF_ENTITY_BONE).
+    ''' </summary>
+    Friend Shared Function GetEntityOffsetFromObject(ByVal entity As Object, ByVal boneName As Object) As Vector3
+        Return [Function].Call(Of Vector3)(CType(4947482061849130808UL, Hash), ToEntityArg(entity), DirectCast(entity, Entity).GetBoneIndex(CStr(boneName)))
+    End Function
+
+    Friend Shared Function JitterPositionZ(ByVal position As Vector3, ByVal amount As Double) As Vector3
+        Return New Vector3(position.X, position.Y, position.Z + CSng(amount))
+    End Function
+
+    ''' <summary>
+    ''' The debug-setting load (RunBeyStep) and the debug overlay step of ReleaseAll (RunBezStep).
+    ''' Their bodies are not in the first commit and nothing in it says what they read or drew,
+    ''' so they do nothing.
+    ''' </summary>
+    Friend Shared Sub LoadDebugSetting()
+    End Sub
+
+    Friend Shared Sub RenderDebugOverlay()
+    End Sub
+
+    Partial Public Class FollowerGroup
+
+        Friend Shared Function IsValidPed(ByVal ped As Object) As Boolean
+            Return NativeBridge.IsEntityValid(ped) AndAlso NativeBridge.IsPedEntity(ped)
+        End Function
+
+        Friend Shared Function CompareText(ByVal left As Object, ByVal right As Object, ByVal ignoreCase As Boolean) As Integer
+            Return StrComp(CStr(left), CStr(right), If(ignoreCase, CompareMethod.Text, CompareMethod.Binary))
+        End Function
+
+        ''' <summary>
+        ''' The animation's speed (0 holds it still).
+        ''' </summary>
+        Friend Shared Sub ApplyStart(ByVal ped As Object, ByVal dictionary As Object, ByVal animation As Object, ByVal speed As Double)
+            NativeBridge.SetScaledValue(ped, dictionary, animation, speed)
+        End Sub
+
+        ''' <summary>
+        ''' The animation's current time.
+        ''' </summary>
+        Friend Shared Sub ApplyUpdate(ByVal ped As Object, ByVal dictionary As Object, ByVal animation As Object, ByVal time As Double)
+            NativeBridge.SetPedStat(ped, dictionary, animation, time)
+        End Sub
+
+        Friend Shared Sub DisposeEntry(ByVal item As Object)
+            DirectCast(item, FollowTarget).Disengage()
+        End Sub
+
+        Friend Shared Sub ResetEntry(ByVal item As Object)
+            DirectCast(item, FollowTarget).ResetState()
+        End Sub
+
+    End Class
+
+End Class
+End Namespace

@@ -1,0 +1,321 @@
+Imports System.Drawing
+
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Namespace Audio
+Partial Public Class NativeBridge
+
+    Partial Public Class CallSiteCache
+
+        Friend Shared Function IsValidEntity(o As Object) As Boolean
+            Return NativeBridge.IsEntityValid(o)
+        End Function
+
+        ''' <summary>
+        ''' A missing carriage (Nothing or a stale handle) reads as not alive.
+        ''' </summary>
+        Friend Shared Function IsEntityAlive(o As Object) As Boolean
+            Return NativeBridge.IsEntityValid(o) AndAlso CType(o, Entity).IsAlive
+        End Function
+
+        Friend Shared Function AreSameEntity(o As Object, other As Object) As Boolean
+            Return CType(o, Entity) = CType(other, Entity)
+        End Function
+
+        Friend Shared Function GetModel(o As Object) As Model
+            Return CType(o, Entity).Model
+        End Function
+
+        Friend Shared Sub RunHoldTask(o As Object)
+            CType(o, Placement).Run()
+        End Sub
+
+        Friend Shared Function ToInputArgumentFromVehicle(o As Object) As InputArgument
+            Return CType(CType(o, Vehicle), InputArgument)
+        End Function
+
+        Friend Shared Function ToInputArgumentFromPed(o As Object) As InputArgument
+            Return CType(CType(o, Ped), InputArgument)
+        End Function
+
+        Friend Shared Function ToInputArgumentFromInt(o As Integer) As InputArgument
+            Return CType(o, InputArgument)
+        End Function
+
+        Friend Shared Function ToInputArgumentFromBool(o As Boolean) As InputArgument
+            Return CType(o, InputArgument)
+        End Function
+
+        Friend Shared Function ToInputArgumentFromDouble(o As Double) As InputArgument
+            Return CType(o, InputArgument)
+        End Function
+
+        Friend Shared Function ResolveString(id As Integer) As Object
+            Return Localization.StringTable.fym(id)
+        End Function
+
+        Friend Shared Sub CallNativeWithArgs(handle As Integer, first As Object, second As Object, third As Object)
+            NativeBridge.StartAnimationTask(handle, first, second, third)
+        End Sub
+
+        Friend Shared Sub Wait(ms As Integer)
+            Script.Wait(ms)
+        End Sub
+
+        Friend Shared Function GetHandle(o As Object) As Integer
+            Return CType(o, Entity).Handle
+        End Function
+
+        Friend Shared Function GetPosition(o As Object) As Vector3
+            Return CType(o, Entity).Position
+        End Function
+
+        Friend Shared Function GetHeading(o As Object) As Double
+            Return CType(o, Entity).Heading
+        End Function
+
+        Friend Shared Function GetVelocity(o As Object) As Vector3
+            Return CType(o, Entity).Velocity
+        End Function
+
+        Friend Shared Sub SetVelocity(o As Object, velocity As Vector3)
+            CType(o, Entity).Velocity = velocity
+        End Sub
+
+        Friend Shared Function IsVisible(o As Object) As Boolean
+            Return CType(o, Entity).IsVisible
+        End Function
+
+        Friend Shared Sub SetVisible(o As Object, value As Boolean)
+            CType(o, Entity).IsVisible = value
+        End Sub
+
+        Friend Shared Sub SetFreezePosition(o As Object, value As Boolean)
+            CType(o, Entity).FreezePosition = value
+        End Sub
+
+        Friend Shared Sub Detach3(o As Object)
+            CType(o, Entity).Detach()
+        End Sub
+
+        Friend Shared Function IsAttachedTo5(o As Object, other As Object) As Boolean
+            Return CType(o, Entity).IsAttachedTo(CType(other, Entity))
+        End Function
+
+        Friend Shared Sub ApplyForce6(o As Object, direction As Vector3)
+            CType(o, Entity).ApplyForce(direction)
+        End Sub
+
+        Friend Shared Sub KillPed(o As Object)
+            CType(o, Ped).Kill()
+        End Sub
+
+        Friend Shared Function GetWorldDown() As Vector3
+            Return Vector3.WorldDown
+        End Function
+
+        Friend Shared Function AddVectors(o As Vector3, other As Vector3) As Vector3
+            Return o + other
+        End Function
+
+        Friend Shared Function GetVehicleCount(list As Object) As Integer
+            Return CType(list, List(Of Vehicle)).Count
+        End Function
+
+        Friend Shared Sub ClearPedList(list As Object)
+            CType(list, List(Of Ped)).Clear()
+        End Sub
+
+        Friend Shared Sub ClearSeatList(list As Object)
+            CType(list, List(Of VehicleSeat)).Clear()
+        End Sub
+
+        Friend Shared Function FindNearbyVehicles(position As Vector3, radius As Single) As Vehicle()
+            Return World.GetNearbyVehicles(position, radius)
+        End Function
+
+        Friend Shared Function FindNearbyPedsOf(o As Object, radius As Single) As Object
+            Return World.GetNearbyPeds(CType(o, Ped), radius)
+        End Function
+
+        Friend Shared Function FindNearbyPedsAt(position As Vector3, radius As Single) As Object
+            Return World.GetNearbyPeds(position, radius)
+        End Function
+
+        Friend Shared Function CreateVehicle(model As Model, position As Vector3, heading As Single) As Object
+            Return World.CreateVehicle(model, position, heading)
+        End Function
+
+        Friend Shared Function GetCurrentVehicle(o As Object) As Object
+            Return CType(o, Ped).CurrentVehicle
+        End Function
+
+        Friend Shared Function GetVehicleSeat(o As Object) As VehicleSeat
+            Return CType(o, Ped).SeatIndex
+        End Function
+
+        Friend Shared Function GetTask(o As Object) As Object
+            Return CType(o, Ped).Task
+        End Function
+
+        Friend Shared Function GetLivery(o As Object) As Integer
+            Return CType(o, Vehicle).Livery
+        End Function
+
+        Friend Shared Sub SetLivery(o As Object, value As Integer)
+            CType(o, Vehicle).Livery = value
+        End Sub
+
+        Friend Shared Function GetSecondaryColor(o As Object) As VehicleColor
+            Return CType(o, Vehicle).SecondaryColor
+        End Function
+
+        Friend Shared Sub SetPrimaryColor(o As Object, value As VehicleColor)
+            CType(o, Vehicle).PrimaryColor = value
+        End Sub
+
+        Friend Shared Sub SetSecondaryColor(o As Object, value As VehicleColor)
+            CType(o, Vehicle).SecondaryColor = value
+        End Sub
+
+        Friend Shared Function GetCustomPrimaryColor(o As Object) As Color
+            Return CType(o, Vehicle).CustomPrimaryColor
+        End Function
+
+        Friend Shared Sub SetCustomPrimaryColor(o As Object, value As Color)
+            CType(o, Vehicle).CustomPrimaryColor = value
+        End Sub
+
+        Friend Shared Function GetCustomSecondaryColor(o As Object) As Color
+            Return CType(o, Vehicle).CustomSecondaryColor
+        End Function
+
+        Friend Shared Sub SetCustomSecondaryColor(o As Object, value As Color)
+            CType(o, Vehicle).CustomSecondaryColor = value
+        End Sub
+
+    End Class
+
+    Partial Public Class NativeWrappers
+
+        Friend Shared Function GetEntityHandle(o As Object) As Integer
+            Return CType(o, Entity).Handle
+        End Function
+
+        Friend Shared Function IsTouchingEntity(o As Object, other As Object) As Boolean
+            Return CType(o, Entity).IsTouching(CType(other, Entity))
+        End Function
+
+        Friend Shared Function RaycastCapsule(ByVal source As Vector3, ByVal destination As Vector3, ByVal capsuleRadius As Single, ByVal options As IntersectOptions, ByVal ignoreEntity As Object) As RaycastResult
+            Return World.RaycastCapsule(source, destination, capsuleRadius, options, CType(ignoreEntity, Entity))
+        End Function
+
+        Friend Shared Function CompareEntities(o As Object, other As Object) As Boolean
+            Return CType(o, Entity) = CType(other, Entity)
+        End Function
+
+        Friend Shared Function IsAttachedTo6(o As Object, other As Object) As Boolean
+            Return CType(o, Entity).IsAttachedTo(CType(other, Entity))
+        End Function
+
+        Friend Shared Function IsAttached6(o As Object) As Boolean
+            Return CType(o, Entity).IsAttached()
+        End Function
+
+        Friend Shared Function GetMinimum(first As Double, second As Double) As Double
+            Return System.Math.Min(first, second)
+        End Function
+
+        Friend Shared Function RoundValue(value As Double) As Double
+            Return System.Math.Round(value)
+        End Function
+
+        ''' <summary>
+        ''' True when the entity is a ped; the caller then treats it as one.
+        ''' </summary>
+        Friend Shared Function CheckEntityFlag(o As Object) As Boolean
+            Return NativeBridge.IsPedEntity(o)
+        End Function
+
+        Friend Shared Sub ApplyEntityAction(ped As Object, kind As AnimationKind)
+            NativeBridge.PlayPedAnimation(ped, kind)
+        End Sub
+
+        Friend Shared Function GetNearbyPeds(position As Vector3, radius As Single) As Object
+            Return World.GetNearbyPeds(position, radius)
+        End Function
+
+    End Class
+
+    Partial Public Class ScanState
+
+        Friend Shared Sub EndContext(menu As Object)
+            DirectCast(menu, Overlay.Menu).DrawMenu()
+        End Sub
+
+        Friend Shared Sub ResetContext(menu As Object)
+            DirectCast(menu, Overlay.Menu).RestoreSelection()
+        End Sub
+
+        Friend Shared Sub ClearContext(menu As Object)
+            DirectCast(menu, Overlay.Menu).SaveSelection()
+        End Sub
+
+        Friend Shared Function FindKeyBinding(menu As Object, key As System.Windows.Forms.Keys) As Overlay.Menu.MenuGroup
+            Return DirectCast(menu, Overlay.Menu).ProcessKey(key)
+        End Function
+
+        Friend Shared Function GetContextValue(menu As Object) As Object
+            Return DirectCast(menu, Overlay.Menu).GetSelectedItem()
+        End Function
+
+        Friend Shared Function LookupOption(page As Object, label As Object) As Object
+            Return DirectCast(page, Overlay.Menu.MenuPage).FindChildByName(CStr(label))
+        End Function
+
+        Friend Shared Function Lookup(id As Integer) As Object
+            Return Localization.StringTable.fym(id)
+        End Function
+
+        Friend Shared Function CompareText(o As Object, other As Object, textCompare As Boolean) As Integer
+            Return Microsoft.VisualBasic.CompilerServices.Operators.CompareString(CStr(o), CStr(other), textCompare)
+        End Function
+
+        Friend Shared Function ContainsText(o As Object, part As Object) As Boolean
+            Return CStr(o).Contains(CStr(part))
+        End Function
+
+        Friend Shared Function IsHotkeyActive(control As ControlId) As Boolean
+            Return NativeBridge.IsOverlayVisible(control)
+        End Function
+
+        ''' <summary>
+        ''' Writes one value to the settings file; the arguments go to IniFile.ear in the order
+        ''' ShowReport passes them.
+        ''' </summary>
+        Friend Shared Sub ShowNotification(ini As Object, first As Object, second As Object, value As Object)
+            DirectCast(ini, App.Ini.IniFile).ear(first, second, value)
+        End Sub
+
+        Friend Shared Function CurrentTime() As DateTime
+            Return Now
+        End Function
+
+    End Class
+
+    ''' <summary>
+    ''' Casts a capsule of the given radius from source to target, ignoring one entity, and
+    ''' returns the entity it hits within maxDistance of source, or Nothing.
+    ''' </summary>
+    Public Shared Function ProbeEntity(source As Vector3, target As Vector3, maxDistance As Double, ignore As Entity, radius As Double) As Entity
+        Dim hit As RaycastResult = World.RaycastCapsule(source, target, CSng(radius), IntersectOptions.Everything, ignore)
+        If hit.DitHitEntity AndAlso source.DistanceTo(hit.HitCoords) <= maxDistance Then
+            Return hit.HitEntity
+        End If
+        Return Nothing
+    End Function
+
+End Class
+End Namespace

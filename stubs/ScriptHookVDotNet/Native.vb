@@ -1,0 +1,100 @@
+' Stand-in for the game's scripting host API: the native-call interface (GTA.Native).
+' The stand-in implements no native: Function.Call records each call (hash and arguments) for
+' the frame and answers the default of the asked type. String arguments are also kept as the
+' frame's drawn texts, as the game's text natives take the text that way.
+
+Namespace GTA.Native
+
+    Public NotInheritable Class [Function]
+
+        Private Sub New()
+        End Sub
+
+        Private Shared Sub Record(hash As Hash, args As InputArgument())
+            Dim values As Object() = If(args Is Nothing, New Object() {}, args.Select(Function(a) If(a Is Nothing, Nothing, a.Value)).ToArray())
+            StandIn.RecordNative(New NativeCall(hash, values))
+            For Each v As Object In values
+                If TypeOf v Is String Then StandIn.Drawn.Add("text """ & CStr(v) & """")
+            Next
+        End Sub
+
+        Public Shared Sub [Call](hash As Hash, ParamArray arguments As InputArgument())
+            Record(hash, arguments)
+        End Sub
+
+        Public Shared Function [Call](Of T)(hash As Hash, ParamArray arguments As InputArgument()) As T
+            Record(hash, arguments)
+            Return Nothing
+        End Function
+
+    End Class
+
+    Public Class InputArgument
+
+        Friend ReadOnly Value As Object
+
+        Public Sub New(value As Object)
+            Me.Value = value
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return StandIn.Describe(Value)
+        End Function
+
+        Public Shared Widening Operator CType(value As Integer) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As Byte) As InputArgument
+            Return New InputArgument(CInt(value))
+        End Operator
+
+        Public Shared Widening Operator CType(value As Single) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As Double) As InputArgument
+            Return New InputArgument(CSng(value))
+        End Operator
+
+        Public Shared Widening Operator CType(value As Boolean) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As String) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As Entity) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As Player) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As Blip) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+        Public Shared Widening Operator CType(value As Camera) As InputArgument
+            Return New InputArgument(value)
+        End Operator
+
+    End Class
+
+    ''' <summary>A place a native writes a result to; in the stand-in it holds the default of each type.</summary>
+    Public Class OutputArgument
+        Inherits InputArgument
+
+        Public Sub New()
+            MyBase.New("(out)")
+        End Sub
+
+        Public Function GetResult(Of T)() As T
+            Return Nothing
+        End Function
+
+    End Class
+
+End Namespace
