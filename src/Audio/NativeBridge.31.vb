@@ -81,7 +81,7 @@ Partial Public Class NativeBridge
 #Region "Fields"
 
         Private _defaultKey As Object
-        Public Entries As List(Of ReportItem)
+        Public Entries As New List(Of ReportItem)
         Private _targetCanvas As Object
         Private _hasChanges As Boolean
         Private _exportCanvas As Object, _pendingState As Object

@@ -16,7 +16,7 @@ Namespace Host
 
         Declare Sub StubSetKeyState Lib "winstubs" (ByVal vk As Integer, ByVal down As Integer)
 
-        Private ReadOnly Scripts As New List(Of Script)()
+        Public ReadOnly Scripts As New List(Of Script)()
         Private ReadOnly HeldKeys As New List(Of Keys)()
         Private ReadOnly Repeats As New Dictionary(Of String, Integer)()
         Private _lastDrawn As New List(Of String)()
@@ -29,12 +29,6 @@ Namespace Host
         Public Function Main(args As String()) As Integer
             Dim appPath As String = If(args.Length > 0, args(0), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "scripts", "App.dll"))
             appPath = Path.GetFullPath(appPath)
-            StandIn.Output = Sub(line) Console.WriteLine(line)
-            For Each line As String In StandIn.Pending
-                Console.WriteLine(line)
-            Next
-            StandIn.Pending.Clear()
-
             If Not File.Exists(appPath) Then
                 Console.WriteLine("[host] no script assembly at " & appPath)
                 Return 1
@@ -46,10 +40,7 @@ Namespace Host
                     Return If(File.Exists(candidate), Assembly.LoadFrom(candidate), Nothing)
                 End Function
 
-            Console.WriteLine("[host] loading " & appPath)
-            Dim asm As Assembly = Assembly.LoadFrom(appPath)
-            CreateScripts(asm)
-            Console.WriteLine("[host] player ped " & Game.Player.Character.ToString() & "; type help for the commands")
+            Start(appPath)
 
             Do
                 Dim line As String = Console.ReadLine()
@@ -64,6 +55,19 @@ Namespace Host
             Console.WriteLine("[host] quit")
             Return 0
         End Function
+
+        ''' <summary>Loads the script assembly and creates its scripts, as the game does at its start.</summary>
+        Public Sub Start(appPath As String)
+            StandIn.Output = Sub(line) Console.WriteLine(line)
+            For Each line As String In StandIn.Pending
+                Console.WriteLine(line)
+            Next
+            StandIn.Pending.Clear()
+            Console.WriteLine("[host] loading " & appPath)
+            Dim asm As Assembly = Assembly.LoadFrom(appPath)
+            CreateScripts(asm)
+            Console.WriteLine("[host] player ped " & Game.Player.Character.ToString() & "; type help for the commands")
+        End Sub
 
         Private Sub CreateScripts(asm As Assembly)
             Dim types As Type()
@@ -112,7 +116,7 @@ Namespace Host
             Repeats.Clear()
         End Sub
 
-        Private Function RunCommand(line As String) As Boolean
+        Public Function RunCommand(line As String) As Boolean
             Dim parts As String() = line.Split(New Char() {" "c, ControlChars.Tab}, 2, StringSplitOptions.RemoveEmptyEntries)
             Dim cmd As String = parts(0).ToLowerInvariant()
             Dim arg As String = If(parts.Length > 1, parts(1).Trim(), "")

@@ -10,6 +10,7 @@ Imports GTA.Math
 Imports GTA.Native
 
 <Assembly: InternalsVisibleTo("Host")>
+<Assembly: InternalsVisibleTo("Tests")>
 
 Namespace GTA
 

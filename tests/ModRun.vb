@@ -1,0 +1,59 @@
+Imports System.IO
+Imports System.Reflection
+Imports GTA
+
+''' <summary>
+''' The mod started in this process through the host stand-in, as README's start command starts it:
+''' the host loads App.dll and creates its scripts; Run gives it the host's commands and answers what
+''' the host printed meanwhile.
+''' </summary>
+Public Class ModRun
+
+    Private ReadOnly _output As New StringWriter()
+
+    Public Sub New()
+        Console.SetOut(_output)
+        Host.Program.Scripts.Clear()
+        Host.Program.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.dll"))
+    End Sub
+
+    Public ReadOnly Property Output As String
+        Get
+            Return _output.ToString()
+        End Get
+    End Property
+
+    Public Function Run(ParamArray commands As String()) As String
+        Dim start As Integer = _output.GetStringBuilder().Length
+        For Each command As String In commands
+            Host.Program.RunCommand(command)
+        Next
+        Return _output.ToString().Substring(start)
+    End Function
+
+    Public ReadOnly Property Companion As App.CompanionScript
+        Get
+            Return Host.Program.Scripts.OfType(Of App.CompanionScript)().Single()
+        End Get
+    End Property
+
+    ''' <summary>A field of an object of the mod (or a Shared field, with the type given), read by reflection.</summary>
+    Public Shared Function Field(target As Object, name As String, Optional type As Type = Nothing) As Object
+        Return FindField(If(type, target.GetType()), name).GetValue(target)
+    End Function
+
+    Public Shared Sub SetField(target As Object, name As String, value As Object, Optional type As Type = Nothing)
+        FindField(If(type, target.GetType()), name).SetValue(target, value)
+    End Sub
+
+    Private Shared Function FindField(type As Type, name As String) As FieldInfo
+        Dim t As Type = type
+        While t IsNot Nothing
+            Dim f As FieldInfo = t.GetField(name, BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
+            If f IsNot Nothing Then Return f
+            t = t.BaseType
+        End While
+        Throw New MissingFieldException(type.FullName, name)
+    End Function
+
+End Class
