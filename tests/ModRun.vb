@@ -37,6 +37,19 @@ Public Class ModRun
         End Get
     End Property
 
+    ''' <summary>
+    ''' Begins a try behind the licence check: the running ActionSettings gets the result that an
+    ''' accepted key leaves (the server's answer is a hidden string), and the main menu's page the label
+    ''' that the menu checks look for. This is the test's own call, by reflection; nothing the program offers.
+    ''' </summary>
+    Public Sub BeginBehindLicence()
+        Dim hud As Object = Field(Nothing, "_hud", GetType(App.CompanionScript))
+        SetField(hud, "PreviousValue", Localization.StringTable.fym(43432))
+        hud.GetType().GetMethod("LoadSettings", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(hud, New Object() {False})
+        Dim page As Overlay.Menu.MenuPage = Field(Field(Companion, "Context"), "_currentPage")
+        page.Items.Add(New Overlay.Menu.MenuItem(Localization.StringTable.GetText(4202), ""))
+    End Sub
+
     ''' <summary>A field of an object of the mod (or a Shared field, with the type given), read by reflection.</summary>
     Public Shared Function Field(target As Object, name As String, Optional type As Type = Nothing) As Object
         Return FindField(If(type, target.GetType()), name).GetValue(target)
