@@ -46,8 +46,15 @@ Public Class ModRun
         Dim hud As Object = Field(Nothing, "_hud", GetType(App.CompanionScript))
         SetField(hud, "PreviousValue", Localization.StringTable.fym(43432))
         hud.GetType().GetMethod("LoadSettings", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(hud, New Object() {False})
+        ' An accepted key renames the items labelled 1004 to 4202 (and 43918 to 43938) in the menus the panel holds.
+        For Each menu As Overlay.Menu In DirectCast(Field(hud, "_entries"), IEnumerable(Of Overlay.Menu))
+            For Each item As Overlay.Menu.MenuItem In menu.Pages.SelectMany(Function(p) p.Items).Concat(menu.Options)
+                If CStr(item.Label) = Localization.StringTable.GetText(1004) Then item.Text = Localization.StringTable.GetText(4202)
+                If CStr(item.Label) = Localization.StringTable.GetText(43918) Then item.Text = Localization.StringTable.GetText(43938)
+            Next
+        Next
         Dim page As Overlay.Menu.MenuPage = Field(Field(Companion, "Context"), "_currentPage")
-        page.Items.Add(New Overlay.Menu.MenuItem(Localization.StringTable.GetText(4202), ""))
+        If page.FindChildByName(Localization.StringTable.GetText(4202)) Is Nothing Then page.Items.Add(New Overlay.Menu.MenuItem(Localization.StringTable.GetText(4202), ""))
     End Sub
 
     ''' <summary>A field of an object of the mod (or a Shared field, with the type given), read by reflection.</summary>

@@ -166,7 +166,8 @@ Namespace App
                     PressKey(Keys.Return)
                 End If
             End If
-            NativeBridge.ReleaseTrackedPeds()
+            ' NativeBridge's per-frame engine; ReleaseTrackedPeds is one of its steps.
+            NativeBridge.ReleaseAll()
             NativeBridge.ReleaseAudioClips()
 
             If _tickCount Mod 100 = 0 AndAlso _isLimited AndAlso CountOf(_spawnedCompanions) > 0 Then
@@ -477,8 +478,12 @@ Namespace App
         Private Sub UpdateCompanions()
         End Sub
 
+        ''' <summary>
+        ''' The per-frame update of one PedState, then its grab-and-throw controller's tick.
+        ''' </summary>
         Friend Shared Sub UpdateCompanion(companion As Object)
             DirectCast(companion, PedState).UpdateSpeed()
+            DirectCast(DirectCast(companion, PedState).Target2, Scripts.PedInteraction).RunMainLoop()
         End Sub
 
         Friend Shared Sub RemoveCompanion(list As Object, index As Integer)

@@ -177,6 +177,21 @@ Namespace App
             End If
         End Sub
 
+        ''' <summary>
+        ''' The selection wheel's cells: one row per Behavior, whose one cell has the behaviour as its
+        ''' Id, as HandleTarget and BindTargetLink read it. The wheel answers _playerRef, whose hold
+        ''' and release RefreshPlayerState leaves to it; Initialize reads back the saved choice.
+        ''' </summary>
+        Private Sub BuildWheel()
+            Dim wheel As NativeBridge.FormationGroup = DirectCast(_companionTask, NativeBridge.FormationGroup)
+            For Each kind As Behavior In [Enum].GetValues(GetType(Behavior))
+                wheel.AddPage(kind.ToString())
+                DirectCast(wheel.CurrentPage, NativeBridge.FormationGroup.MarkerGroup)._nodes.Add(New NativeBridge.FormationGroup.MenuCell(kind, "", kind.ToString(), False, False))
+            Next
+            wheel.ParentMenu = _playerRef
+            wheel.Initialize()
+        End Sub
+
         Private Sub DrawMarker()
             ' Nothing is drawn while the menu entry is selected or while IsWithinTimeout(200)
             ' holds.

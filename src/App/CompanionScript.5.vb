@@ -408,8 +408,8 @@ Partial Public Class CompanionScript
         ''' <summary>
         ''' A new carrier in the given mode at position. The bearers, prop and vehicle are made
         ''' by RunSequence, which must finish setup within 2 s of this, so the two models it
-        ''' waits on are requested here. The model names are hidden strings that this build does
-        ''' not hold, so the model fields keep their defaults.
+        ''' waits on are requested here. Nothing in this build names the models (no string id, no
+        ''' hash), so the model fields keep their defaults and setup waits at stage 0.
         ''' </summary>
         Public Sub New(ByVal mode As CarrierMode, ByVal position As Vector3)
             Phase = mode

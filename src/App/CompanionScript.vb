@@ -36,6 +36,8 @@ Partial Public Class CompanionScript
     ''' </summary>
     Public Sub New()
         _instance = Me
+        ' The script's errors are written to the log (WriteLog), which is off until turned on.
+        Audio.NativeBridge.SetLoggingEnabled(True)
         _random = New Random()
         _spawnedCompanions = New List(Of PedState)
         _allCompanions = New List(Of PedState)
@@ -55,6 +57,8 @@ Partial Public Class CompanionScript
         DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(Context, Overlay.Menu))
         DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(_activityTimer, Overlay.Menu))
         DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(_secondaryTarget, Overlay.Menu))
+        ' The outfits are loaded once, and the main menu offers them with the mode switch.
+        LoadOutfits()
         _companionTask = New Audio.NativeBridge.FormationGroup()
         _fallbackTarget = New Scripts2.ScriptHost.PedSession()
         _fallbackSource = New Scripts2.ScriptHost.ActionSettings.EventPump()
@@ -76,6 +80,10 @@ Partial Public Class CompanionScript
         _playerRef = AddBinding(Audio.NativeBridge.ControlId.SelectNextWeapon, Audio.NativeBridge.EntityKind.SelectWeapon)
         _routeRef = AddBinding(Audio.NativeBridge.ControlId.SelectPrevWeapon, Audio.NativeBridge.EntityKind.SelectWeapon)
         _targetData = AddBinding(Audio.NativeBridge.ControlId.Detonate, Audio.NativeBridge.EntityKind.Context)
+        BuildWheel()
+        ' On respawn both sweeps run: UpdateTargets releases the leaders and backups, CullDeadTargets the followers.
+        _hasPendingRequest = True
+        _isArmed = True
 
         AddHandler Tick, AddressOf OnTick
         AddHandler KeyDown, AddressOf OnKeyDown
@@ -475,8 +483,11 @@ Partial Public Class CompanionScript
         Audio.NativeBridge.WriteVector(position)
     End Sub
 
+    ''' <summary>
+    ''' The wheel's current cell; its CurrentCell field stays Nothing until the first pick.
+    ''' </summary>
     Friend Shared Function pm(ByVal task As Object) As Object
-        Return DirectCast(task, Audio.NativeBridge.FormationGroup).CurrentCell
+        Return DirectCast(task, Audio.NativeBridge.FormationGroup).GetCurrentCell()
     End Function
 
     Friend Shared Function nl(ByVal first As Object, ByVal second As Object, ByVal third As Object) As String
@@ -527,8 +538,30 @@ Partial Public Class CompanionScript
     ''' The script's own key handling: the key goes to the main menu, which acts on it.
     ''' </summary>
     Private Sub lr(ByVal key As Keys)
+        ' While the settings menu is shown, the key edits its selected setting first; a Back that
+        ' closes it reopens the main menu, which then drops that key (OpenedAt).
+        If _source IsNot Nothing AndAlso DirectCast(ReadHandleName(_source), Overlay.Menu).IsSelectionSaved Then
+            DirectCast(_source, Scripts2.ScriptHost.BindingController).HandleKeyInput(key)
+        End If
+        ' The main menu and the outfit's menu act on their selected item; a key that neither shown
+        ' menu takes is an outfit's hotkey.
+        Dim result As Overlay.Menu.MenuGroup = Overlay.Menu.MenuGroup.None
         If Context IsNot Nothing Then
-            DirectCast(Context, Overlay.Menu).ProcessKey(key)
+            result = DirectCast(Context, Overlay.Menu).ProcessKey(key)
+            If result = Overlay.Menu.MenuGroup.Selected Then
+                SelectMainItem()
+            End If
+        End If
+        If result = Overlay.Menu.MenuGroup.None AndAlso _activityTimer IsNot Nothing Then
+            result = DirectCast(_activityTimer, Overlay.Menu).ProcessKey(key)
+            If result = Overlay.Menu.MenuGroup.Selected Then
+                SelectOutfitItem()
+            End If
+        End If
+        If result = Overlay.Menu.MenuGroup.None AndAlso _outfits IsNot Nothing Then
+            If _outfits.FindEntryByKey(key) IsNot Nothing Then
+                HandleTarget(_outfits.FindEntryByKey(key))
+            End If
         End If
     End Sub
 
@@ -537,10 +570,11 @@ Partial Public Class CompanionScript
     End Sub
 
     ''' <summary>
-    ''' Gates the debug tools (the ped clone and the scan editor): on only under a debugger.
+    ''' Gates the debug tools (the ped clone and the scan editor): NativeBridge's debug switch, the
+    ''' one the debug points (AddEntry) check too.
     ''' </summary>
     Friend Shared Function oc() As Boolean
-        Return Debugger.IsAttached
+        Return Audio.NativeBridge.DebugEnabled
     End Function
 
     Friend Shared Function oi(ByVal key As Keys) As Boolean

@@ -126,7 +126,7 @@ Namespace Audio
         Shared Function GetRandomSpawnPoint(Optional ByVal distance As Double = 15.0, Optional ByVal drop As Double = 15.0, Optional ByVal snapToGround As Boolean = True) As Vector3
             ' Example: with distance 15 and drop 15, the point is the camera position minus 15
             ' times the normalized vector, then 15 units lower.
-            Dim point As Vector3 = SubtractVectors(GetCameraPosition(), ScaleVector(NormalizeAvn(GetCameraRotation2()), CSng(distance))) + ScaleVector(Vector3.WorldDown, CSng(drop))
+            Dim point As Vector3 = SubtractVectors(GetCameraRotation(), ScaleVector(NormalizeAvn(GetCameraRotation2()), CSng(distance))) + ScaleVector(Vector3.WorldDown, CSng(drop))
             If snapToGround Then
                 ' The ground probe starts 500 units above the point, and the result is raised 2
                 ' units. For a point at z 85, the probe is at z 585.

@@ -222,7 +222,8 @@ Namespace Audio
             For index As Integer = ActiveSounds.Count - 1 To 0 Step -1
                 Try
                     ' Ready or faded tracks are activated and kept. Paused tracks are left
-                    ' untouched. Every other branch removes the track from ActiveSounds.
+                    ' untouched. Every other branch removes the track from ActiveSounds, once: the
+                    ' stop (Activate) leaves the lists to the branch.
                     If IsAudioTrackReady(ActiveSounds(index)) OrElse ActiveSounds(index).IsFaded Then
                         ActivateAudioTrack(ActiveSounds(index))
                     ElseIf ActiveSounds(index).IsPaused Then
@@ -231,7 +232,7 @@ Namespace Audio
                             RunDataTableStep(ActiveSounds(index).Entity)
                             ActiveSounds(index).DetachAll()
                         ElseIf ActiveSounds(index).IsLoaded Then
-                            ActiveSounds(index).Activate(True)
+                            ActiveSounds(index).Activate(False)
                         Else
                             ' In the detached state, a track that is neither playing nor loaded
                             ' moves to PendingSounds instead of being activated.
@@ -242,20 +243,20 @@ Namespace Audio
                         If CurrentState = PlaybackState.Stopped Then
                             ' The MediaPlayer is closed only in the stopped state. In other states
                             ' the player stays open while the track is removed.
-                            DirectCast(ActiveSounds(index).Player, System.Windows.Media.MediaPlayer).Close()
+                            CloseMediaPlayer(ActiveSounds(index).Player)
                         End If
-                        ActiveSounds(index).Activate(True)
+                        ActiveSounds(index).Activate(False)
                         RunStepItem(ActiveSounds(index).Queue)
                         RunAudioTrackUpdate(ActiveSounds(index))
                         RemoveAudioTrackAt(ActiveSounds, index)
                     ElseIf ActiveSounds(index).IsLoaded Then
-                        ActiveSounds(index).Activate(True)
+                        ActiveSounds(index).Activate(False)
                         If CurrentState = PlaybackState.Stopped Then
-                            DirectCast(ActiveSounds(index).Player, System.Windows.Media.MediaPlayer).Close()
+                            CloseMediaPlayer(ActiveSounds(index).Player)
                         End If
                         RemoveAudioTrackAt(ActiveSounds, index)
                     Else
-                        ActiveSounds(index).Activate(True)
+                        ActiveSounds(index).Activate(False)
                         PendingSounds.Add(ActiveSounds(index))
                         RemoveAudioTrackAt(ActiveSounds, index)
                     End If

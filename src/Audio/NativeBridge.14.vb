@@ -117,7 +117,7 @@ Namespace Audio
                         Try
                             ' Each file is loaded non-positionally at the camera with volume
                             ' 0.001.
-                            AddSound(fileName, GetCameraPosition(), False, 0.001, 150.0, False, False, 0.0)
+                            AddSound(fileName, GetCameraRotation(), False, 0.001, 150.0, False, False, 0.0)
                             WaitFrames(0)
                         Catch ex As Exception
                         End Try
@@ -158,19 +158,22 @@ Namespace Audio
                     If CompareStrings(item._source, fileName, False) = 0 Then
                         record = item
                         record.Duration = playDuration
-                        record.PlayClip(DirectCast(fileName, String), position, positional, volume, range)
+                        record.PlayClip(DirectCast(fileName, String), position, False, volume, range)
                         Exit For
                     End If
                 Next
             End If
             If record Is Nothing Then
-                record = New ActorRecord(DirectCast(fileName, String), position, positional, volume, range, createNew)
+                record = New ActorRecord(DirectCast(fileName, String), position, False, volume, range, createNew)
                 record.Duration = playDuration
             Else
                 ' A reused record leaves the pending list, so it cannot be handed out twice.
                 PendingSounds.Remove(record)
             End If
             record.IsEnabled = enabled
+            ' A positional sound is panned by the camera (ActorRecord.ComputeAngleFactor); the
+            ' third argument above is the record's loop flag, which a sound from here never sets.
+            record.IsEnabled2 = positional
             record.Position = position
             ' With a track level of zero or less, the record is returned without setting its
             ' volume or refreshing it.

@@ -29,8 +29,8 @@ Partial Public Class NativeBridge
 			End If
 		End If
 		Try
-			Dim cameraPosition As Vector3 = GetCameraPosition()
-			Dim aimPoint As Vector3 = AddVectors(GetCameraPosition(), GameplayCamera.Direction * 50.0F)
+			Dim cameraPosition As Vector3 = GetCameraRotation()
+			Dim aimPoint As Vector3 = AddVectors(GetCameraRotation(), GameplayCamera.Direction * 50.0F)
 			Dim screenPoint As Vector2 = ProjectToVector2(aimPoint)
 			Dim scale As Double = 1.0
 			Dim entityModel As Model
@@ -69,13 +69,13 @@ Partial Public Class NativeBridge
 			If hit.DitHitEntity Then
 				target = hit.HitEntity
 			ElseIf IsBgAllowed(ControlId.Aim) Then
-				Dim closeEntities As Entity() = World.GetNearbyEntities(GetCameraPosition(), 10.0F)
+				Dim closeEntities As Entity() = World.GetNearbyEntities(GetCameraRotation(), 10.0F)
 				For Each candidate As Entity In closeEntities
 					Try
 						If CheckAwb(candidate) AndAlso Not ObjectsEqual(candidate, GetPlayerCharacter(GetPlayer())) Then
 							' The probe is the point on the camera ray at the same distance as the
 							' candidate. The first candidate within 0.25 of it wins.
-							Dim probe As Vector3 = AddVectors(GetCameraPosition(), GetCameraDirection() * GetCameraPosition().DistanceTo(GetEntityPosition(candidate)))
+							Dim probe As Vector3 = AddVectors(GetCameraRotation(), GetCameraDirection() * GetCameraRotation().DistanceTo(GetEntityPosition(candidate)))
 							If probe.DistanceTo(GetEntityPosition(candidate)) < 0.25 Then
 								target = candidate
 								Exit For

@@ -243,8 +243,9 @@ Partial Public Class NativeBridge
 
 	<MethodImpl(MethodImplOptions.NoInlining)>
 	Public Shared Function GetCameraPosition(Optional clone As Boolean = False) As Vector3
-		' Within the timeout the cached value is returned without looking at any camera. Pass
-		' clone = True to force a refresh.
+		' This answers the camera's direction (GetCameraRotation answers its position). Within the
+		' timeout the cached value is returned without looking at any camera. Pass clone = True to
+		' force a refresh.
 		If IsWithinTimeout(200) AndAlso Not clone Then
 			Return _cachedPosition
 		End If
@@ -269,7 +270,7 @@ Partial Public Class NativeBridge
 		ElseIf World.RenderingCamera IsNot Nothing AndAlso IsCameraActive(GetRenderingCamera()) Then
 			res = GetCameraPosition(GetRenderingCamera())
 		Else
-			res = GetCameraPosition()
+			res = GameplayCamera.Position
 		End If
 		Return res
 	End Function

@@ -12,7 +12,7 @@ Partial Public Class NativeBridge
             End If
 
             If AreVectorsEqual(CameraOrigin, New GTA.Math.Vector3()) Then
-                CameraOrigin = GetCameraPosition()
+                CameraOrigin = GetCameraRotation()
             End If
 
             ActiveCamera = CreateCamera(CameraOrigin, GTA.GameplayCamera.Rotation, GetGameplayFieldOfView())
@@ -183,7 +183,7 @@ Partial Public Class NativeBridge
             End If
 
             If AreVectorsEqual(CameraOrigin, New GTA.Math.Vector3()) Then
-                CameraOrigin = GetCameraPosition()
+                CameraOrigin = GetCameraRotation()
             End If
 
             ActiveCamera = GTA.World.CreateCamera(CameraOrigin, GetCameraRotation2(), GetGameplayFieldOfView())

@@ -27,12 +27,12 @@ Partial Public Class NativeBridge
         If GetRenderingCamera() IsNot Nothing AndAlso IsSet(GetRenderingCamera()) AndAlso IsCameraActive(World.RenderingCamera) Then
             ' Falloff over 20 units, factor = clamp(1 - distance / 20, 0, 1). At 5 units the
             ' factor is 0.75, so a speed of 2.0 shakes at 1.5.
-            factor = MaxFloat(0.0F, MinFloat(1.0F, 1.0F - pos.DistanceTo(GetCameraPosition()) / 20.0F))
+            factor = MaxFloat(0.0F, MinFloat(1.0F, 1.0F - pos.DistanceTo(GetCameraRotation()) / 20.0F))
             ' At 20 units or more the factor is 0, so the call returns without starting any shake.
             If factor <= 0 Then Return
             ShakeCamera(World.RenderingCamera, CType(shake, CameraShake), CSng(speed * factor))
         Else
-            factor = MaxFloat(0.0F, MinFloat(1.0F, 1.0F - pos.DistanceTo(GetCameraPosition()) / 20.0F))
+            factor = MaxFloat(0.0F, MinFloat(1.0F, 1.0F - pos.DistanceTo(GetCameraRotation()) / 20.0F))
             If factor <= 0 Then Return
             GameplayCamera.Shake(CType(shake, CameraShake), CSng(speed * factor))
         End If

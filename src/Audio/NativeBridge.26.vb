@@ -175,6 +175,7 @@ Partial Public Class NativeBridge
                 entry.BlockRagdoll()
             Else
                 entry = New DeItem(CType(pedObject, GTA.Ped))
+                _itemRecords.Add(entry)
             End If
 
             entry.StartTime = GetNow()

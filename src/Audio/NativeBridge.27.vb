@@ -774,7 +774,7 @@ Partial Public Class NativeBridge
 
     <MethodImpl(MethodImplOptions.NoInlining)>
     Friend Shared Function ScaleVector(ByVal vector As GTA.Math.Vector3, ByVal amount As Double) As GTA.Math.Vector3
-        Return WithRotation(vector, amount)
+        Return vector * CSng(amount)
     End Function
 
 

@@ -284,9 +284,9 @@ Partial Public Class NativeBridge
                 ' An existing player is only stopped. The new file name and gain are applied only
                 ' when the player is first created.
                 If Player IsNot Nothing Then
-                    DirectCast(Player, System.Windows.Media.MediaPlayer).Stop()
+                    StopPlayer(Player)
                 Else
-                    Player = New System.Windows.Media.MediaPlayer()
+                    Player = NewPlayer()
                     OpenMedia(Player, New Uri(DirectCast(_source, String), UriKind.Relative))
                     SetPlayerVolume(Player, _gain)
                 End If

@@ -131,7 +131,7 @@ Partial Public Class NativeBridge
                     End If
                 ElseIf NativeBridge.CurrentState = NativeBridge.PlaybackState.Native Then
                     If Player IsNot Nothing Then
-                        CType(Player, System.Windows.Media.MediaPlayer).Pause()
+                        PausePlayer(Player)
                     End If
                 End If
             Catch eh As Exception
@@ -183,7 +183,7 @@ Partial Public Class NativeBridge
                     End If
                 ElseIf NativeBridge.CurrentState = NativeBridge.PlaybackState.Native Then
                     If Player IsNot Nothing Then
-                        CType(Player, System.Windows.Media.MediaPlayer).Stop()
+                        StopPlayer(Player)
                     End If
                 End If
                 ' Added to the pending list before it is removed from the active one. If the add
@@ -218,17 +218,17 @@ Partial Public Class NativeBridge
                     End If
                 ElseIf NativeBridge.CurrentState = NativeBridge.PlaybackState.Native Then
                     If Player IsNot Nothing Then
-                        _lastPosition = CType(Player, System.Windows.Media.MediaPlayer).Position
+                        _lastPosition = GetPlayerPosition(Player)
                         ' Ended also when the duration's text equals the table entry, and not only
                         ' by the position test.
-                        Dim ended As Boolean = IsDurationLess(CType(Player, System.Windows.Media.MediaPlayer).Position, CType(Player, System.Windows.Media.MediaPlayer).NaturalDuration) OrElse CompareStrings(GetNaturalDuration(Player).ToString(), Localization.StringTable.fym(30012), False) = 0
+                        Dim ended As Boolean = IsPlayerBeforeEnd(Player)
                         If Not ended Then
                             ApplyState()
                             ended = IsPaused
                         End If
                         ' A duration without a TimeSpan (Automatic or Forever, as before the media
                         ' has opened) is reported as finished.
-                        Return ended OrElse Not GetNaturalDuration(Player).HasTimeSpan
+                        Return ended OrElse Not PlayerHasLength(Player)
                     End If
                 End If
             Catch eh As Exception

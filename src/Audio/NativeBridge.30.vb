@@ -148,7 +148,7 @@ Partial Public Class NativeBridge
 
                     ElseIf CurrentState = PlaybackState.MediaPlayer Then
 
-                        CType(Player, MediaPlayer).Volume = attenuation * _gain
+                        SetPlayerVolume(Player, attenuation * _gain)
 
                     End If
 
@@ -209,7 +209,7 @@ Partial Public Class NativeBridge
 
                     If Player IsNot Nothing Then
 
-                        Return CSng(CType(Player, MediaPlayer).Volume)
+                        Return CSng(GetPlayerVolume(Player))
 
                     End If
 
@@ -296,12 +296,44 @@ Partial Public Class NativeBridge
         End Sub
 
 
+        ' The WPF MediaPlayer (and its Duration) is named only inside these helpers, kept out of
+        ' line, so the other back-ends run where PresentationCore cannot load (Mono).
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub OpenMedia(o As Object, [as] As Object)
 
             CType(o, MediaPlayer).Open(CType([as], Uri))
 
         End Sub
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Friend Shared Function NewPlayer() As Object
+
+            Return New MediaPlayer()
+
+        End Function
+
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Friend Shared Sub PausePlayer(o As Object)
+
+            CType(o, MediaPlayer).Pause()
+
+        End Sub
+
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Friend Shared Function GetPlayerPosition(o As Object) As TimeSpan
+
+            Return CType(o, MediaPlayer).Position
+
+        End Function
+
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Friend Shared Function GetPlayerVolume(o As Object) As Double
+
+            Return CType(o, MediaPlayer).Volume
+
+        End Function
+
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub SetPlayerVolume(o As Object, [as] As Double)
 
             CType(o, MediaPlayer).Volume = [as]
@@ -360,6 +392,7 @@ Partial Public Class NativeBridge
 
         End Sub
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Function PlayerHasAudio(o As Object) As Boolean
 
             Return CType(o, MediaPlayer).HasAudio
@@ -378,12 +411,14 @@ Partial Public Class NativeBridge
 
         End Function
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub SetPlayerPosition(o As Object, [as] As TimeSpan)
 
             CType(o, MediaPlayer).Position = [as]
 
         End Sub
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub PlayPlayer(o As Object)
 
             CType(o, MediaPlayer).Play()
@@ -427,15 +462,31 @@ Partial Public Class NativeBridge
 
         End Function
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Function IsDurationLess(o As System.Windows.Duration, [as] As System.Windows.Duration) As Boolean
 
             Return o < [as]
 
         End Function
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Function GetNaturalDuration(o As Object) As System.Windows.Duration
 
             Return CType(o, MediaPlayer).NaturalDuration
+
+        End Function
+
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Friend Shared Function IsPlayerBeforeEnd(o As Object) As Boolean
+
+            Return IsDurationLess(GetPlayerPosition(o), GetNaturalDuration(o)) OrElse CompareStrings(GetNaturalDuration(o).ToString(), Localization.StringTable.fym(30012), False) = 0
+
+        End Function
+
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Friend Shared Function PlayerHasLength(o As Object) As Boolean
+
+            Return GetNaturalDuration(o).HasTimeSpan
 
         End Function
 
@@ -461,12 +512,14 @@ Partial Public Class NativeBridge
 
         End Sub
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub StopPlayer(o As Object)
 
             CType(o, MediaPlayer).Stop()
 
         End Sub
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub ClosePlayer(o As Object)
 
             CType(o, MediaPlayer).Close()
@@ -536,6 +589,7 @@ Partial Public Class NativeBridge
 
         End Sub
 
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Sub SetPlayerBalance(o As Object, [as] As Double)
 
             CType(o, MediaPlayer).Balance = [as]

@@ -4,6 +4,13 @@ Partial Public Class NativeBridge
     Partial Public Class OverlayState
 
         ''' <summary>
+        ''' The lines start empty; the caller adds them and sets the position and colours.
+        ''' </summary>
+        Public Sub New()
+            Labels = New List(Of String)()
+        End Sub
+
+        ''' <summary>
         ''' _lineWidth is only ever raised, never reset, so the box keeps the widest line seen in
         ''' any frame and never shrinks.
         ''' </summary>

@@ -253,7 +253,7 @@ Namespace Audio
                     ' The remaining enum values are appended after the fixed list. Every value
                     ' gets checked, at the lowest priority, and Contains keeps them from being
                     ' added twice.
-                    Dim values As Array = DirectCast(GetEnumValues(ToType(GetTypeHandle(33554476))), Array)
+                    Dim values As Array = DirectCast(GetEnumValues(GetType(ControlId)), Array)
                     For Each name As String In values
                         If Not controls.Contains(CType(StringToInt(name), ControlId)) Then
                             controls.Add(CType(StringToInt(name), ControlId))

@@ -63,6 +63,8 @@ Partial Public Class NativeBridge
             _target = target
             _lastUpdate = Now()
             _isLocked = True
+            ' Every new push registers itself; FadeEmitters runs it each tick.
+            NativeBridge._brItems.Add(Me)
         End Sub
 
         ''' <summary>

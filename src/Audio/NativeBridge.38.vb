@@ -117,7 +117,7 @@ Partial Public Class NativeBridge
                 NativeBridge._modelIndex = groupHash.GetResult(Of Integer)()
             End If
 
-            Pedestrian = GTA.Native.Function.Call(Of Ped)(Hash.CREATE_PED_INSIDE_VEHICLE, New InputArgument() {ToVehicleArg(Vehicle), ToStringArg(PedAttribute.Mission.ToString()), ToIntArg(NativeBridge._vehicleModel.Hash), VehicleSeat.Driver.ToString(), ToBoolArg(False), ToBoolArg(True)})
+            Pedestrian = GTA.Native.Function.Call(Of Ped)(Hash.CREATE_PED_INSIDE_VEHICLE, New InputArgument() {ToVehicleArg(Vehicle), ToIntArg(PedAttribute.Mission), ToIntArg(NativeBridge._vehicleModel.Hash), ToIntArg(VehicleSeat.Driver), ToBoolArg(False), ToBoolArg(True)})
             GTA.Script.Wait(10)
             ' If the driver failed, the vehicle stays spawned but the instance is never recorded
             ' or activated.

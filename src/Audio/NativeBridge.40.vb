@@ -206,7 +206,8 @@ Partial Public Class NativeBridge
 			position = y.Position
 			' With Reverse True (the default) the nearer entity sorts first. For example, x at 5
 			' and y at 3 returns 1, so x goes after y. False gives farthest first. Equal distances
-			' never return 0.
+			' return 0.
+			If distance = position.DistanceTo(ReferencePoint) Then Return 0
 			If distance > position.DistanceTo(ReferencePoint) Then
 				Return sign
 			End If

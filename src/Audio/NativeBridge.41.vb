@@ -83,6 +83,8 @@ Partial Public Class NativeBridge
                     InvokeNative(CType(6071771004139350467UL, Hash), New InputArgument() {ToIntArgument(_boneId), 31, ToBoolArgument(False)})
                 End If
             End If
+            ' Every new attack registers itself; FadeEmitters runs it each tick.
+            NativeBridge._lights.Add(Me)
         End Sub
 
         ''' <summary>

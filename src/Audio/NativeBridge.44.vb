@@ -248,6 +248,31 @@ Partial Public Class NativeBridge
         Private IsActive As Boolean
         Private Shared _instanceCache As Object
 
+        ''' <summary>
+        ''' TargetEntity is the script's settings file, where the delayed save and ShowReport write
+        ''' the values (section 32480); they start as last saved there, else as the reset leaves them
+        ''' (start 0, end 1) with a step of 1. Target is the editor's menu, hidden until X+Y: one row
+        ''' for each label ProcessInput compares, the six values, the step, the report, the reset and
+        ''' the closing row.
+        ''' </summary>
+        Public Sub New()
+            Dim ini As New App.Ini.IniFile("", "")
+            Dim menu As New Overlay.Menu(GetScriptName(), False, False)
+            Dim section As String = Localization.StringTable.fym(32480)
+            TargetEntity = ini
+            MinX = ini.ReadDouble(Localization.StringTable.fym(32464), section, 0, True)
+            Heading = ini.ReadDouble(Localization.StringTable.fym(32500), section, 0, True)
+            Altitude = ini.ReadDouble(Localization.StringTable.fym(32516), section, 0, True)
+            EndX = ini.ReadDouble(Localization.StringTable.fym(32532), section, 1, True)
+            EndY = ini.ReadDouble(Localization.StringTable.fym(32548), section, 1, True)
+            Damage = ini.ReadDouble(Localization.StringTable.fym(32564), section, 1, True)
+            Distance = ini.ReadDouble(Localization.StringTable.fym(32580), section, 1, True)
+            For Each row As Object() In New Object()() {New Object() {32464, MinX}, New Object() {32500, Heading}, New Object() {32516, Altitude}, New Object() {32532, EndX}, New Object() {32548, EndY}, New Object() {32564, Damage}, New Object() {32686, Distance}, New Object() {32714, ""}, New Object() {32774, ""}, New Object() {1542, ""}}
+                menu.AddOption(Localization.StringTable.fym(CInt(row(0))), Localization.StringTable.fym(CInt(row(0))), CStr(row(1)), -1, False, Nothing)
+            Next
+            Target = menu
+        End Sub
+
         Public Function ReadRecordFlag() As Boolean
             ' Throws InvalidCastException if Target is not an Overlay.Menu. Throws
             ' NullReferenceException if Target is Nothing.

@@ -91,8 +91,8 @@ Partial Public Class NativeBridge
 	Public Shared Sub WriteLog(ByVal message As Object, Optional ByVal append As Boolean = True, Optional ByVal addTimestamp As Boolean = True, Optional ByVal showOnScreen As Boolean = True, Optional ByVal filePath As String = "", Optional ByVal waitAfter As Integer = 0)
 		Dim logFile As String
 		Dim stamp As DateTime
-		' Logging is on from the start (the shared constructor) and stays off after
-		' SetLoggingEnabled(False).
+		' Logging stays off until SetLoggingEnabled(True) is called, because the flag starts
+		' False.
 		If Not _isPaused Then
 			Return
 		End If

@@ -26,8 +26,9 @@ Partial Public Class NativeBridge
 			If text.Length > _size Then
 				text = text.Substring(0, _size - 1)
 			End If
+			' One byte per character, each at its own offset, as ReadString reads them.
 			For index As Integer = 0 To text.Length - 1
-				accessor.Write(0, text(index))
+				accessor.Write(index, CByte(AscW(text(index)) And 255))
 			Next
 		End Sub
 
@@ -38,9 +39,9 @@ Partial Public Class NativeBridge
 			Try
 				Using file As MemoryMappedFile = MemoryMappedFile.OpenExisting(_name)
 					Using accessor As MemoryMappedViewAccessor = file.CreateViewAccessor(0, _size)
-						Dim last As Integer = _size
+						Dim last As Integer = _size - 1
 						For index As Integer = 0 To last
-							result &= accessor.ReadChar(index)
+							result &= ChrW(accessor.ReadByte(index))
 						Next
 					End Using
 				End Using

@@ -287,7 +287,6 @@ Partial Public Class NativeBridge
         VolumeScale = 1.0
         IsScanning = True
         _actorBusy = True
-        _isPaused = True
         _checkPassed = True
         _checkEnabled = True
         _isMenuOpen = True

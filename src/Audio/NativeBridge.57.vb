@@ -43,6 +43,17 @@ Partial Public Class NativeBridge
 
     Partial Public Class FollowerGroup
 
+        ''' <summary>
+        ''' A new group keeps its phase markers in _members, starts with its distance unseeded
+        ''' (-100, see ApproachDistance) and queues itself in PendingEntries, which UnregisterAll
+        ''' takes it out of.
+        ''' </summary>
+        Public Sub New()
+            _members = New List(Of FollowTarget)()
+            _smoothedDistance = -100
+            PendingEntries.Add(Me)
+        End Sub
+
         Friend Shared Function IsValidPed(ByVal ped As Object) As Boolean
             Return NativeBridge.IsEntityValid(ped) AndAlso NativeBridge.IsPedEntity(ped)
         End Function

@@ -183,6 +183,7 @@ Partial Public Class NativeBridge
         Next
         If record Is Nothing Then
             record = New PedRecord()
+            record.Target = target
             record.Index = index
             ' Only the player's own character starts out ready; any other ped starts not ready.
             record.IsReady = AreSameEntity(target, CType(GetPlayer(), Player).Character)

@@ -733,6 +733,8 @@ Namespace Overlay
             ' Moves down past header rows so the restored selection lands on a selectable item.
             SkipHeaders(True)
             IsSelectionSaved = True
+            ' An opened menu remembers its page and item (TrackSelection, and the restore in DrawMenu).
+            IsOpen = True
 
         End Sub
 
@@ -1183,8 +1185,8 @@ Namespace Overlay
 
                     Try
                         EnsureIniFile()
-                        paginaSalva = DirectCast(_iniFile, IniFile).ReadInt(StringTable.GetText(27554), StringTable.GetText(27590) & CStr(PageName), 0, True)
-                        itemSalvo = DirectCast(_iniFile, IniFile).ReadInt(StringTable.GetText(27606), StringTable.GetText(27590) & CStr(PageName), 0, True)
+                        paginaSalva = DirectCast(_iniFile, IniFile).ReadInt(StringTable.GetText(27444), StringTable.GetText(27478) & CStr(PageName), 0, True)
+                        itemSalvo = DirectCast(_iniFile, IniFile).ReadInt(StringTable.GetText(27492), StringTable.GetText(27478) & CStr(PageName), 0, True)
                         _currentPage = Pages(paginaSalva)
                         ' Both indexes are clamped to the page, with _savedIndex one below the
                         ' selected item. Example: saved item 5 on a 10-item page selects 5 and

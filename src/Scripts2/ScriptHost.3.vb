@@ -155,16 +155,23 @@ Namespace Scripts2
 
             ''' <summary>
             ''' Fills Endpoint from the WMI query, or from the second query when alternative is
-            ''' set; with readDate the date result is asked for too. Waits at most about 5 s.
+            ''' set; with readDate the date result is asked for too. Waits at most about 5 s. A
+            ''' query that gives nothing leaves Endpoint empty, which HandleInput answers with the
+            ''' second query; a query that cannot start (Mono has no WMI) ends at once, as completed.
             ''' </summary>
             Private Sub PrepareInput(ByVal readDate As Boolean, ByVal alternative As Boolean)
+                Endpoint = ""
                 IsChecked = True
                 IsDefault = readDate
-                If alternative Then
-                    StartQuery(ReadHeader())
-                Else
-                    StartQuery(ReadCaption())
-                End If
+                Try
+                    If alternative Then
+                        StartQuery(ReadHeader())
+                    Else
+                        StartQuery(ReadCaption())
+                    End If
+                Catch ex As Exception
+                    OnQueryCompleted(Nothing, Nothing)
+                End Try
                 WaitForTimeout()
             End Sub
 

@@ -62,11 +62,25 @@ Namespace DirectShowLib
                 Case ".mp3"
                     reader = New Mp3FileReader(file, Function(format) New Mp3LengthOnly(format))
                 Case Else
-                    reader = New AudioFileReader(file)
+                    ' Like DirectShow's source filter, a RIFF/WAVE file is known by its first bytes
+                    ' whatever its name.
+                    If IsWaveFile(file) Then
+                        reader = New WaveFileReader(file)
+                    Else
+                        reader = New AudioFileReader(file)
+                    End If
             End Select
             Using reader
                 Return reader.TotalTime.TotalSeconds
             End Using
+        End Function
+
+        Private Shared Function IsWaveFile(file As String) As Boolean
+            Dim header(11) As Byte
+            Using stream As New FileStream(file, FileMode.Open, FileAccess.Read)
+                If stream.Read(header, 0, 12) < 12 Then Return False
+            End Using
+            Return Text.Encoding.ASCII.GetString(header, 0, 4) = "RIFF" AndAlso Text.Encoding.ASCII.GetString(header, 8, 4) = "WAVE"
         End Function
 
         ''' <summary>The frame decoder that NAudio's MP3 reader asks for: it names the decoded format

@@ -23,7 +23,7 @@ Namespace Host
         Private _keyStateMissing As Boolean
 
         Private Const HelpText As String =
-            "commands: frames N | press KEY[+KEY...] | hold KEY[+KEY...] | release KEY[+KEY...] | input TEXT | dump | help | quit" & vbLf &
+            "commands: frames N | press KEY[+KEY...] | hold KEY[+KEY...] | release KEY[+KEY...] | control down|up N | input TEXT | dump | help | quit" & vbLf &
             "  keys are System.Windows.Forms.Keys names (NumPad0, F5, E, ...); Ctrl, Shift and Alt are modifiers, e.g. press Ctrl+NumPad0"
 
         Public Function Main(args As String()) As Integer
@@ -153,6 +153,19 @@ Namespace Host
                     If keys Is Nothing Then Return True
                     RaiseKey(KeyData(keys), False)
                     SetState(keys, False)
+                Case "control"
+                    ' A game control (gamepad button or bound key) held or let go, by its number.
+                    Dim words As String() = arg.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim id As Integer
+                    If words.Length <> 2 OrElse (words(0) <> "down" AndAlso words(0) <> "up") OrElse Not Integer.TryParse(words(1), id) Then
+                        Console.WriteLine("[host] control takes down or up and a control number, e.g. control down 22")
+                        Return True
+                    End If
+                    If words(0) = "down" Then
+                        StandIn.HeldControls.Add(id)
+                    ElseIf StandIn.HeldControls.Remove(id) Then
+                        StandIn.ReleasedControls(id) = StandIn.FrameCount + 1
+                    End If
                 Case "input"
                     StandIn.UserInput.Enqueue(arg)
                     Console.WriteLine("[host] the next on-screen keyboard will be answered """ & arg & """")

@@ -10,7 +10,7 @@ Namespace GTA
     Public MustInherit Class Entity
 
         Private ReadOnly _handle As Integer
-        Private ReadOnly _model As Model
+        Friend _model As Model
         Private _position As Vector3
         Private _rotation As Vector3
         Private _velocity As Vector3

@@ -1,6 +1,10 @@
 ' Stand-in for the game's scripting host API: the native-call interface (GTA.Native).
 ' The stand-in implements no native: Function.Call records each call (hash and arguments) for
-' the frame and answers the default of the asked type. String arguments are also kept as the
+' the frame and answers the default of the asked type; only the questions whether an entity or a
+' blip exists and of which kind an entity is are answered from the stand-in world, and
+' CREATE_PED_INSIDE_VEHICLE puts its ped in it (StandIn.EntityQuery), and the
+' model and clothing natives act on it (StandIn.ModelQuery, ModelNative, Models.vb); the control natives
+' read the controls the host holds (StandIn.ControlQuery). String arguments are also kept as the
 ' frame's drawn texts, as the game's text natives take the text that way.
 
 Namespace GTA.Native
@@ -20,10 +24,15 @@ Namespace GTA.Native
 
         Public Shared Sub [Call](hash As Hash, ParamArray arguments As InputArgument())
             Record(hash, arguments)
+            StandIn.ModelNative(hash, arguments)
         End Sub
 
         Public Shared Function [Call](Of T)(hash As Hash, ParamArray arguments As InputArgument()) As T
             Record(hash, arguments)
+            Dim answer As Object = StandIn.EntityQuery(hash, arguments)
+            If answer Is Nothing Then answer = StandIn.ControlQuery(hash, arguments)
+            If answer Is Nothing Then answer = StandIn.ModelQuery(hash, arguments)
+            If TypeOf answer Is T Then Return DirectCast(answer, T)
             Return Nothing
         End Function
 

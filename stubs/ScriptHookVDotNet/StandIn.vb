@@ -80,6 +80,10 @@ Namespace GTA
         ''' <summary>Answers for Game.GetUserInput, given by the host; an empty queue answers the default text.</summary>
         Friend Shared ReadOnly UserInput As New Queue(Of String)()
 
+        ''' <summary>The game controls the host holds (by number, as the control natives take them), and the frame in which each let-go one reads as just released.</summary>
+        Friend Shared ReadOnly HeldControls As New HashSet(Of Integer)()
+        Friend Shared ReadOnly ReleasedControls As New Dictionary(Of Integer, Integer)()
+
         ''' <summary>Where the lines the player would see go as they happen (the host sets it); Nothing keeps them in Pending.</summary>
         Friend Shared Output As Action(Of String)
         Friend Shared ReadOnly Pending As New List(Of String)()
@@ -149,6 +153,54 @@ Namespace GTA
                 End If
             End If
         End Sub
+
+        ''' <summary>
+        ''' The answer to a native that asks whether an entity exists or is a ped, vehicle or object,
+        ''' or whether a blip exists, read from the world, and the ped that CREATE_PED_INSIDE_VEHICLE puts in the world;
+        ''' Nothing for every other native (it answers the type's default).
+        ''' </summary>
+        Friend Shared Function EntityQuery(hash As Hash, args As InputArgument()) As Object
+            Dim kind As String
+            Select Case CULng(hash)
+                Case CULng(Hash.CREATE_PED_INSIDE_VEHICLE)
+                    Dim car As Vehicle = TryCast(args(0).Value, Vehicle)
+                    If car Is Nothing OrElse Not car.Exists() OrElse Not TypeOf args(2).Value Is Integer OrElse Not TypeOf args(3).Value Is Integer Then Return Nothing
+                    Dim ped As New Ped(New Model(CInt(args(2).Value)), car.Position)
+                    ped.InVehicle = car
+                    ped.Seat = CType(CInt(args(3).Value), VehicleSeat)
+                    Return ped
+                Case CULng(Hash.DOES_BLIP_EXIST)
+                    Return args.Length > 0 AndAlso args(0) IsNot Nothing AndAlso Blips.Contains(TryCast(args(0).Value, Blip))
+                Case &H7239B21A38F536BAUL : kind = "" ' DOES_ENTITY_EXIST
+                Case &H524AC5ECEA15343EUL : kind = "Ped" ' IS_ENTITY_A_PED
+                Case &H6AC7003FA6E5575EUL : kind = "Vehicle" ' IS_ENTITY_A_VEHICLE
+                Case &H8D68C8FD0FACA94EUL : kind = "Prop" ' IS_ENTITY_AN_OBJECT
+                Case Else : Return Nothing
+            End Select
+            If args Is Nothing OrElse args.Length = 0 OrElse args(0) Is Nothing Then Return False
+            Dim e As Entity = TryCast(args(0).Value, Entity)
+            If e Is Nothing AndAlso TypeOf args(0).Value Is Integer Then e = Entities.FirstOrDefault(Function(x) x.Handle = CInt(args(0).Value))
+            Return e IsNot Nothing AndAlso e.Exists() AndAlso (kind = "" OrElse e.Kind = kind)
+        End Function
+
+        ''' <summary>
+        ''' The answer to a native that asks about a game control (its second argument): pressed, and
+        ''' just pressed, while the host holds it; just released in the frame after it is let go; its
+        ''' button text is its number. Nothing for every other native.
+        ''' </summary>
+        Friend Shared Function ControlQuery(hash As Hash, args As InputArgument()) As Object
+            If args Is Nothing OrElse args.Length < 2 OrElse args(1) Is Nothing OrElse Not TypeOf args(1).Value Is Integer Then Return Nothing
+            Dim control As Integer = CInt(args(1).Value)
+            Select Case CULng(hash)
+                Case &H545BC1EA8083799AUL, &HBD10E28F3D5D1609UL, &H5E44D250B5A54487UL, &H64919B2949DB0DEAUL ' IS_(DISABLED_)CONTROL_(JUST_)PRESSED
+                    Return HeldControls.Contains(control)
+                Case &H99891A260BC621C0UL, &H695E33E74EC8CA97UL ' IS_(DISABLED_)CONTROL_JUST_RELEASED
+                    Return ReleasedControls.ContainsKey(control) AndAlso ReleasedControls(control) = FrameCount
+                Case &H499D7B09FC9B407UL ' GET_CONTROL_INSTRUCTIONAL_BUTTON
+                    Return CStr(control)
+            End Select
+            Return Nothing
+        End Function
 
         Friend Shared Sub Remove(entity As Entity)
             Entities.Remove(entity)

@@ -287,8 +287,10 @@ Namespace GTA
                     Next
                 End If
                 If options = IntersectOptions.Map OrElse options = IntersectOptions.Everything Then
-                    If (source.Z >= 0.0F) <> (target.Z >= 0.0F) AndAlso d.Z <> 0.0F Then
-                        Dim t As Single = -source.Z / d.Z
+                    ' A capsule touches the ground when its end comes within its radius of it.
+                    Dim reach As Single = If(d.Z < 0.0F, -radius, radius)
+                    If (source.Z >= 0.0F) <> (target.Z + reach >= 0.0F) AndAlso d.Z <> 0.0F Then
+                        Dim t As Single = System.Math.Min(1.0F, -source.Z / d.Z)
                         If t < bestT Then
                             bestT = t
                             bestEntity = Nothing

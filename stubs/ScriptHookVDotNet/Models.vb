@@ -1,0 +1,51 @@
+' Stand-in for the game's scripting host API: the game's ped models and clothing, kept plain.
+' A model name hashes as the game hashes names (GET_HASH_KEY), every model with a hash is in the
+' game files and every clothing combination is valid; SET_PLAYER_MODEL gives the player's ped the
+' model (with fresh clothes) and SET_PED_COMPONENT_VARIATION dresses a ped, kept as the ped's state
+' ("component N" = drawable/texture), which the dump shows.
+
+Imports GTA.Native
+
+Namespace GTA
+
+    Partial Friend NotInheritable Class StandIn
+
+        Private Shared Function Arg(args As InputArgument(), index As Integer) As Object
+            If args Is Nothing OrElse args.Length <= index OrElse args(index) Is Nothing Then Return Nothing
+            Return args(index).Value
+        End Function
+
+        ''' <summary>The answer to a native that asks about a model or a ped's clothing; Nothing for every other native.</summary>
+        Friend Shared Function ModelQuery(hash As Hash, args As InputArgument()) As Object
+            Select Case hash
+                Case Hash.GET_HASH_KEY
+                    Return NameHash(CStr(Arg(args, 0)))
+                Case Hash.IS_MODEL_IN_CDIMAGE
+                    Return TypeOf Arg(args, 0) Is Integer AndAlso CInt(Arg(args, 0)) <> 0
+                Case Hash.IS_PED_COMPONENT_VARIATION_VALID
+                    Return TypeOf Arg(args, 0) Is Ped
+            End Select
+            Return Nothing
+        End Function
+
+        ''' <summary>What a native that changes a ped's model or clothing does to the world.</summary>
+        Friend Shared Sub ModelNative(hash As Hash, args As InputArgument())
+            Dim ped As Ped
+            Select Case hash
+                Case Hash.SET_PLAYER_MODEL
+                    If TypeOf Arg(args, 1) Is Integer Then
+                        ped = ThePlayer.Character
+                        ped._model = New Model(CInt(Arg(args, 1)))
+                        For Each key As String In ped.Settings.Keys.Where(Function(k) k.StartsWith("component ")).ToList()
+                            ped.Settings.Remove(key)
+                        Next
+                    End If
+                Case Hash.SET_PED_COMPONENT_VARIATION
+                    ped = TryCast(Arg(args, 0), Ped)
+                    If ped IsNot Nothing Then ped.Settings("component " & CStr(Arg(args, 1))) = CStr(Arg(args, 2)) & "/" & CStr(Arg(args, 3))
+            End Select
+        End Sub
+
+    End Class
+
+End Namespace

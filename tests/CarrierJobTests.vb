@@ -1,0 +1,108 @@
+Imports System.Reflection
+Imports System.Threading
+Imports GTA
+Imports Xunit
+
+''' <summary>
+''' The carrier job (CameraTarget): bearers and the carried prop, slow motion, the cinematic camera.
+''' It starts and ends with Ctrl and the control bound to _targetData. The names of the job's models
+''' are not in the first commit, so the test names the two that the setup waits on.
+''' </summary>
+Public Class CarrierJobTests
+
+    ''' <summary>Ctrl and the binding's control: the keyboard one, or the gamepad one while its document reads that input.</summary>
+    Private Shared Sub PressBinding(run As ModRun)
+        Dim binding As Object = ModRun.Field(run.Companion, "_targetData")
+        Dim control As Integer = CInt(ModRun.Field(binding, If(CBool(ModRun.Field(ModRun.Field(binding, "Context"), "Enabled")), "Mode", "Category")))
+        run.Run("hold Ctrl", "control down " & control, "frames 1", "control up " & control, "release Ctrl")
+    End Sub
+
+    Private Shared Function StartJob(run As ModRun, withModels As Boolean) As Object
+        run.BeginBehindLicence()
+        ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
+        PressBinding(run)
+        Dim job As Object = ModRun.Field(run.Companion, "_currentJob")
+        If withModels Then
+            ModRun.SetField(job, "_carModelSecondary", New Model("bearer"))
+            ModRun.SetField(job, "_carModelPrimary", New Model("carried"))
+        End If
+        Return job
+    End Function
+
+    Private Shared Function Stage(job As Object) As Integer
+        Return CInt(ModRun.Field(job, "_stage"))
+    End Function
+
+    ''' <summary>Runs frames one by one until the condition holds (real time passes: the job times itself by the clock).</summary>
+    Private Shared Sub RunUntil(run As ModRun, condition As Func(Of Boolean), seconds As Integer)
+        Dim deadline As DateTime = Now.AddSeconds(seconds)
+        Do Until condition()
+            Assert.True(Now < deadline, "timed out")
+            run.Run("frames 1")
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
+    <Fact>
+    Public Sub TheJobRunsThroughItsStagesAndItsEndRemovesItsEntities()
+        Dim run As New ModRun()
+        Dim job As Object = StartJob(run, True)
+        Dim stages As New List(Of Integer)
+        For i As Integer = 1 To 40
+            run.Run("frames 1")
+            If stages.Count = 0 OrElse stages.Last() <> Stage(job) Then stages.Add(Stage(job))
+        Next
+        Assert.Equal({1, 2, 3, 4, 5, 6, 7, 8, 101, 201}, stages.ToArray())
+        Dim anchors As IList = DirectCast(ModRun.Field(job, "_anchorPoints"), IList)
+        Dim made As New List(Of Entity) From {DirectCast(ModRun.Field(job, "PrimaryEntity"), Entity), DirectCast(ModRun.Field(job, "Prop"), Entity)}
+        made.AddRange(anchors.Cast(Of Object)().Select(Function(a) DirectCast(ModRun.Field(a, "Ped"), Entity)))
+        Assert.Equal(9, made.Count)
+        Assert.All(made, Sub(e) Assert.Contains(e, GTA.StandIn.Entities))
+        Assert.Equal(0.05F, GTA.StandIn.TimeScale)
+
+        ' After 3.9 s the scripted camera is created and rendered; after 8 s time runs at 1 again
+        ' and the camera cuts to the player.
+        RunUntil(run, Function() GTA.StandIn.Rendering IsNot Nothing, 15)
+        Dim camera As Camera = GTA.StandIn.Rendering
+        RunUntil(run, Function() GTA.StandIn.TimeScale = 1.0F AndAlso GTA.StandIn.Rendering Is Nothing, 15)
+        Assert.Equal(201, Stage(job))
+        Assert.Contains(camera, GTA.StandIn.Cameras)
+
+        PressBinding(run)
+        run.Run("frames 1")
+        ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
+        Assert.Null(ModRun.Field(run.Companion, "_currentJob"))
+        Assert.All(made, Sub(e) Assert.DoesNotContain(e, GTA.StandIn.Entities))
+        Assert.DoesNotContain(camera, GTA.StandIn.Cameras)
+        Assert.Equal(1.0F, GTA.StandIn.TimeScale)
+    End Sub
+
+    ''' <summary>
+    ''' Setup waits frame by frame for what it needs and restarts when it takes more than 2 s: a
+    ''' job whose bearer model never loads stays at stage 0, quietly until then; a bearer gone
+    ''' before the job is placed holds it at stage 8.
+    ''' </summary>
+    <Fact>
+    Public Sub SetupWaitsForItsEntitiesAndRestartsAfterTwoSeconds()
+        Dim run As New ModRun()
+        Dim job As Object = StartJob(run, False)
+        Dim printed As String = run.Run("frames 20")
+        Assert.Equal(0, Stage(job))
+        Assert.DoesNotContain("[subtitle] 28652", printed)
+        Thread.Sleep(2100)
+        Assert.Contains("[subtitle] 28652", run.Run("frames 5"))
+        Dim first As Object = job
+
+        run = New ModRun()
+        job = StartJob(run, True)
+        RunUntil(run, Function() Stage(job) = 8, 2)
+        DirectCast(ModRun.Field(DirectCast(ModRun.Field(job, "_anchorPoints"), IList)(3), "Ped"), Entity).Delete()
+        run.Run("frames 5")
+        Assert.Equal(8, Stage(job))
+        For Each o As Object In {first, job}
+            o.GetType().GetMethod("ReleaseEntities").Invoke(o, Nothing)
+        Next
+        ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
+    End Sub
+
+End Class

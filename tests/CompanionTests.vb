@@ -1,0 +1,173 @@
+Imports System.IO
+Imports System.Reflection
+Imports GTA
+Imports GTA.Math
+Imports Xunit
+
+''' <summary>
+''' The companions' per-frame life (issue 10): spawned as the main menu's items spawn them
+''' (RegisterTarget), worn as its outfit items wear them (HandleTarget), then driven by frames.
+''' </summary>
+Public Class CompanionTests
+    Implements IDisposable
+    Private Shared LastRun As ModRun
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim d As String = ""
+        For Each st As Object In DirectCast(ModRun.Field(Nothing, "_spawnedCompanions", Script), IList)
+            Dim p As Ped = PedOf(st)
+            d &= p.Describe() & " rag=" & p.IsRagdoll & " task=" & TaskOf(p) & " a2=" & Convert.ToString(ModRun.Field(st, "IsActive2")) & vbLf
+        Next
+        d &= "markers=" & DirectCast(ModRun.Field(Nothing, "_markers", Script), IList).Count & vbLf
+        d &= String.Join(vbLf, StandIn.Natives.Select(Function(n) n.Hash.ToString() & " " & String.Join(",", n.Arguments.Select(Function(a) Convert.ToString(a)))))
+        If LastRun IsNot Nothing Then File.WriteAllText("/tmp/w10/out_" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".txt", d & vbLf & LastRun.Output)
+    End Sub
+
+    Private Shared ReadOnly Script As Type = GetType(App.CompanionScript)
+
+    ''' <summary>The mod started, the try begun behind the licence check and the mode on.</summary>
+    Private Shared Function Start() As ModRun
+        Dim run As New ModRun()
+        run.BeginBehindLicence()
+        ModRun.SetField(Nothing, "_isActive", True, Script)
+        LastRun = run
+        Dim pl As Ped = Game.Player.Character
+        File.AppendAllText("/tmp/w10/diag.txt", New StackTrace().GetFrame(1).GetMethod().Name & " pos=" & pl.Position.ToString() & " h=" & pl.Health & " dead=" & pl.IsDead & " veh=" & Convert.ToString(pl.CurrentVehicle) & " held=" & String.Join(",", StandIn.HeldControls) & " ts=" & StandIn.TimeScale & " ents=" & StandIn.Entities.Count & " fade=" & StandIn.FadedOut & " rag=" & pl.IsRagdoll & " att=" & Convert.ToString(pl.AttachedTo) & vbLf)
+        Return run
+    End Function
+
+    ''' <summary>An outfit of the player's model whose INI holds the given tuning keys (section 29840), as the library loads it.</summary>
+    Private Shared Function Outfit(ParamArray tuning As String()) As PedOutfits.OutfitLibrary.OutfitEntry
+        Dim file As String = Path.Combine(Path.GetTempPath(), "w10_" & Guid.NewGuid().ToString("N") & ".ini")
+        Dim o As New PedOutfits.OutfitLibrary.OutfitEntry(Localization.StringTable.fym(27868), "Test", 1)
+        o.FilePath = file
+        o.IniFile = New App.Ini.IniFile(file, "")
+        For i As Integer = 0 To tuning.Length - 1 Step 2
+            DirectCast(o.IniFile, App.Ini.IniFile).WriteValue(tuning(i), "29840", tuning(i + 1))
+        Next
+        Return o
+    End Function
+
+    Private Shared Sub CallScript(run As ModRun, name As String, ParamArray args As Object())
+        Script.GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(run.Companion, args)
+    End Sub
+
+    ''' <summary>Spawns a companion of the outfit in a role and answers its PedState.</summary>
+    Private Shared Function Spawn(run As ModRun, o As Object, Optional leader As Boolean = False) As Object
+        CallScript(run, "RegisterTarget", o, leader, False)
+        Dim spawned As IList = ModRun.Field(Nothing, "_spawnedCompanions", Script)
+        Return spawned(spawned.Count - 1)
+    End Function
+
+    Private Shared Function PedOf(state As Object) As Ped
+        Return DirectCast(ModRun.Field(state, "Target"), Ped)
+    End Function
+
+    Private Shared Function TaskOf(ped As Ped) As String
+        Return CStr(ModRun.Field(ped.Task, "Current"))
+    End Function
+
+    <Fact>
+    Public Sub ASpawnedCompanionFollowsThePlayerFrameByFrame()
+        Dim run As ModRun = Start()
+        Dim player As Ped = Game.Player.Character
+        Dim ped As Ped = PedOf(Spawn(run, Outfit()))
+        Assert.Contains(StandIn.Blips, Function(b) b.Entity Is ped AndAlso b.Color = BlipColor.Blue)
+        ' The stand-in has no physics to bring it down from its spawn height: it stands 12 m away.
+        ped.Position = player.Position + New Vector3(12, 0, 0)
+        run.Run("frames 3")
+        Assert.StartsWith("RunTo", TaskOf(ped))
+        ' The followers' handles are shared through the session's file (named from the script, beside the game).
+        Assert.Contains(ped.Handle & "24322", File.ReadAllText("App47374"))
+        ' The run task is renewed at most once a second, toward 2 m short of where the player now is.
+        player.Position += New Vector3(0, 8, 0)
+        Threading.Thread.Sleep(1100)
+        run.Run("frames 3")
+        Assert.Equal("RunTo " & (player.Position - Vector3.Normalize(player.Position - ped.Position) * 2).ToString(), TaskOf(ped))
+        Assert.Empty(run.Output.Split(ControlChars.Lf).Where(Function(l) l.StartsWith("[exception]")))
+    End Sub
+
+    <Fact>
+    Public Sub ACompanionTurnsOnAHostilePedNearby()
+        Dim run As ModRun = Start()
+        Dim player As Ped = Game.Player.Character
+        Dim ped As Ped = PedOf(Spawn(run, Outfit()))
+        ped.Position = player.Position + New Vector3(12, 0, 0)
+        Dim hostile As Ped = World.CreatePed(New Model("hostile"), player.Position + New Vector3(13, 0, 0))
+        hostile.Task.FightAgainst(player, -1)
+        Threading.Thread.Sleep(1100)
+        run.Run("frames 3")
+        Assert.Equal("FightAgainst #" & hostile.Handle & " for 20000 ms", TaskOf(ped))
+        hostile.Delete()
+    End Sub
+
+    <Fact>
+    Public Sub ACompanionsTuningComesFromItsOutfitsIni()
+        Dim run As ModRun = Start()
+        ' A companion heals by 10 x Intensity x 0.8 while below 90% of RetryDelayMs.
+        Dim ped As Ped = PedOf(Spawn(run, Outfit("29856", "1000", "29972", "5")))
+        ped.Position = Game.Player.Character.Position + New Vector3(3, 0, 0)
+        ped.Health = 100
+        ' The heal runs on every 100th tick.
+        ModRun.SetField(Nothing, "_tickCount", CShort(0), Script)
+        run.Run("frames 1")
+        Assert.Equal(140, ped.Health)
+    End Sub
+
+    <Fact>
+    Public Sub TheWheelsChoiceBecomesTheBehaviourAndIsSaved()
+        Dim run As ModRun = Start()
+        CallScript(run, "HandleTarget", Outfit())
+        Dim own As Object = ModRun.Field(run.Companion, "_currentCcompanion")
+        Dim before As Integer = CInt(ModRun.Field(own, "Stage2"))
+        ' A tap of the wheel's binding (its gamepad control, SelectWeapon 37, as the stand-in has no keyboard
+        ' input method) picks the next cell.
+        run.Run("frames 2", "control down 37", "frames 1", "control up 37", "frames 2")
+        Dim chosen As Integer = (before + 1) Mod 5
+        Assert.Equal(chosen, CInt(ModRun.Field(own, "Stage2")))
+        Assert.Equal(chosen, New App.Ini.IniFile("", "").ReadInt("33734", "336983362833742", -1, False))
+        Assert.Contains("[subtitle] 33778Behavior" & chosen, run.Output)
+        CallScript(run, "HandleTarget", New Object() {Nothing})
+    End Sub
+
+    <Fact>
+    Public Sub AGrabDrivesTheCompanionToItsTargetAndStartsTheCarry()
+        Dim run As ModRun = Start()
+        Dim state As Object = Spawn(run, Outfit())
+        Dim ped As Ped = PedOf(state)
+        ped.Position = Game.Player.Character.Position + New Vector3(3, 0, 0)
+        ' The grab controller first readies its hidden helper prop (ready 10 ms after it is placed).
+        run.Run("frames 3")
+        Threading.Thread.Sleep(20)
+        run.Run("frames 1")
+        Dim victim As Ped = World.CreatePed(New Model("victim"), ped.Position + New Vector3(0, 10, 0))
+        ' The code names no key for the grab: its entry is called as a binding would call it.
+        DirectCast(ModRun.Field(state, "Target2"), Scripts.PedInteraction).BeginInteraction(victim, False, True)
+        run.Run("frames 2")
+        ' Per frame, its grab controller drives it toward the target.
+        Assert.True(ped.Velocity.Y > 0)
+        Assert.False(victim.CanRagdoll)
+        ' Reached, both stop and the carry begins (its animation is asked of the game, which the stand-in lacks).
+        victim.Position = ped.Position + New Vector3(0, 0.5F, 0)
+        run.Run("frames 1")
+        Assert.Equal(Vector3.Zero, ped.Velocity)
+        Assert.Equal(1, CInt(ModRun.Field(ModRun.Field(state, "Target2"), "Stage")))
+    End Sub
+
+    <Fact>
+    Public Sub DyingAndRespawningClearsTheCompanions()
+        Dim run As ModRun = Start()
+        Dim follower As Ped = PedOf(Spawn(run, Outfit()))
+        Dim leader As Ped = PedOf(Spawn(run, Outfit(), True))
+        CallScript(run, "HandleTarget", Outfit())
+        Dim player As Ped = Game.Player.Character
+        player.Health = 0
+        run.Run("frames 2")
+        player.Health = 200
+        run.Run("frames 2")
+        Assert.Empty(DirectCast(ModRun.Field(Nothing, "_markers", Script), IList))
+        Assert.Null(ModRun.Field(run.Companion, "_currentCcompanion"))
+        Assert.DoesNotContain(StandIn.Blips, Function(b) b.Entity Is follower OrElse b.Entity Is leader)
+        Assert.True(follower.IsDead AndAlso leader.IsDead)
+    End Sub
+
+End Class

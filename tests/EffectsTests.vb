@@ -1,0 +1,472 @@
+Imports System.Threading
+Imports GTA
+Imports GTA.Math
+Imports Xunit
+Imports NB = Audio.NativeBridge
+
+''' <summary>NativeBridge's effects and tools, each called through its entry and advanced by the per-frame engine (ReleaseAll, run from OnTick).</summary>
+Public Class EffectsTests
+
+    ''' <summary>The mod started behind the licence check, its mode on, so OnTick runs the engine.</summary>
+    Private Shared Function Start() As ModRun
+        Dim run As New ModRun()
+        run.BeginBehindLicence()
+        ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
+        Return run
+    End Function
+
+    ''' <summary>Runs frames spread over some wall-clock time (the trackers time themselves by the clock).</summary>
+    Private Shared Sub Frames(run As ModRun, count As Integer, Optional waitMs As Integer = 0)
+        For i As Integer = 1 To count
+            If waitMs > 0 Then Thread.Sleep(waitMs)
+            run.Run("frames 1")
+        Next
+    End Sub
+
+    Private Shared Function NewPed(x As Single) As Ped
+        Return World.CreatePed(New Model("a_m_y_test"), New Vector3(x, 0, 1))
+    End Function
+
+    Private Shared Function Tracked(name As String) As IList
+        Return DirectCast(ModRun.Field(Nothing, name, GetType(NB)), IList)
+    End Function
+
+    ''' <summary>Whether a tracker list holds an item that refers to the entity (or value).</summary>
+    Private Shared Function Holds(name As String, subject As Object) As Boolean
+        Return Tracked(name).Cast(Of Object)().Any(Function(item) item.GetType().GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Any(Function(f) Object.Equals(f.GetValue(item), subject)))
+    End Function
+
+    Private Shared Function Called(hash As ULong, ParamArray args As Object()) As Boolean
+        Return StandIn.Natives.Any(Function(n) CULng(n.Hash) = hash AndAlso args.Select(Function(a, i) Object.Equals(n.Arguments(i), a)).All(Function(ok) ok))
+    End Function
+
+    <Fact>
+    Public Sub ANoCollisionPairIsRestoredAfterItsTime()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5), b As Ped = NewPed(6)
+        NB.TrackPair(a, b, 400)
+        Assert.True(Called(&HA53ED5520C07654AUL, a, b, False))
+        Frames(run, 1)
+        Assert.True(Holds("_particleEffects", a))
+        Frames(run, 1, 450)
+        Assert.True(Called(&HA53ED5520C07654AUL, a, b, True))
+        Assert.False(Holds("_particleEffects", a))
+    End Sub
+
+    <Fact>
+    Public Sub AKeptVisibleEntityIsShownEachFrameUntilItsTime()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5)
+        NB.TrackRecord(a, 400)
+        a.IsVisible = False
+        Frames(run, 1)
+        Assert.True(a.IsVisible)
+        Frames(run, 1, 450)
+        a.IsVisible = False
+        Frames(run, 1)
+        Assert.False(a.IsVisible)
+    End Sub
+
+    <Fact>
+    Public Sub ATimedPushDecaysAndADeletedEntityIsDropped()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5), b As Ped = NewPed(8)
+        NB.CreatePlacedEntity(a, New Vector3(0, 10, 0), 1000)
+        NB.CreatePlacedEntity(b, New Vector3(0, 10, 0), 1000)
+        Assert.Equal(New Vector3(0, 10, 0), a.Velocity)
+        b.Delete()
+        Frames(run, 1)
+        Assert.True(Called(&H513FFE934863066EUL, a, 200.0F))
+        Assert.False(Holds("_blipRecords", b))
+        Dim item As Object = Tracked("_blipRecords").Cast(Of Object)().Single(Function(x) ModRun.Field(x, "Entity") Is a)
+        Frames(run, 1, 600)
+        Assert.InRange(DirectCast(ModRun.Field(item, "CurrentVelocity"), Vector3).Y, 1.0F, 8.0F)
+        Frames(run, 1, 500)
+        Assert.False(Holds("_blipRecords", a))
+    End Sub
+
+    <Fact>
+    Public Sub AnAutoCleanedEntityIsLetGoOrDeletedOffScreen()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5), behind As Ped = World.CreatePed(New Model("a_m_y_test"), GameplayCamera.Position - GameplayCamera.Direction * 5)
+        a.Persistent = True
+        NB.TrackEntity(a, 100S, False)
+        NB.TrackEntity(behind, 100S, True)
+        Frames(run, 1, 1100)
+        Assert.False(a.Persistent)
+        Assert.False(behind.Exists())
+        Assert.False(Holds("_taskRecords", a))
+    End Sub
+
+    <Fact>
+    Public Sub RagdollAndEventBlocksAreLiftedAfterTheirTime()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5), b As Ped = NewPed(6)
+        NB.TrackRagdoll(a)
+        NB.RegisterPed(b)
+        Assert.False(a.CanRagdoll)
+        Assert.True(b.BlockPermanentEvents)
+        Frames(run, 1)
+        Assert.False(a.CanRagdoll)
+        Frames(run, 1, 1050)
+        Assert.True(a.CanRagdoll)
+        Assert.False(b.BlockPermanentEvents)
+    End Sub
+
+    <Fact>
+    Public Sub AFadeLowersTheEffectLevelThenReleasesIt()
+        Dim run As ModRun = Start()
+        NB.TrackEntity(4242, NewPed(5), 1000S, 1.0, -1, False)
+        Frames(run, 1, 700)
+        Dim level = StandIn.Natives.Single(Function(n) CULng(n.Hash) = &HB44250AAA456492DUL AndAlso Object.Equals(n.Arguments(0), 4242))
+        Assert.InRange(CSng(level.Arguments(1)), 0.05F, 0.95F)
+        Assert.True(Holds("TrackedEntries", 4242))
+        Frames(run, 1, 400)
+        Assert.False(Holds("TrackedEntries", 4242))
+    End Sub
+
+    <Fact>
+    Public Sub ADamageRecordPlaysItsAnimAndGivesUpWhenItNeverStarts()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5)
+        NB.AddDamageRecord(a, "dict", "anim", 8, 1, 100, 10)
+        Frames(run, 1)
+        Assert.True(Called(&HD38A8C7378D43025UL, a, "dict", "anim"))
+        Assert.True(Holds("_damageRecords", a))
+        Frames(run, 1, 1050)
+        Assert.False(Holds("_damageRecords", a))
+    End Sub
+
+    <Fact>
+    Public Sub ATowPullsOneEntityToTheOtherAndAttachesThem()
+        Dim run As ModRun = Start()
+        Dim car As Vehicle = World.CreateVehicle(New Model("adder"), New Vector3(30, 0, 1))
+        Dim hook As Ped = NewPed(5)
+        Activator.CreateInstance(GetType(NB.CheckRecord), New Object() {car, hook, 3.0})
+        Frames(run, 1)
+        Assert.True(car.Velocity.X < -49)
+        car.Position = New Vector3(6, 0, 1)
+        Frames(run, 1)
+        Assert.True(Called(14080318970639913209UL, car, hook))
+        Assert.False(Holds("_checkRecordList", car))
+    End Sub
+
+    <Fact>
+    Public Sub AHostileVehicleCrewChasesItsTargetAndIsLetGoWhenTheDriverIsGone()
+        Dim run As ModRun = Start()
+        Dim target As Ped = NewPed(5)
+        NB.RegisterTrackedPed(target, target, NB.SpawnMode.Car)
+        Dim group As Object = Tracked("_pickupRecords").Cast(Of Object)().Single(Function(g) ModRun.Field(g, "Gunner") Is target)
+        Dim car As Vehicle = DirectCast(ModRun.Field(group, "Vehicle"), Vehicle)
+        Dim driver As Ped = car.GetPedOnSeat(VehicleSeat.Driver)
+        Assert.NotNull(driver)
+        Assert.NotNull(car.GetPedOnSeat(CType(7, VehicleSeat)))
+        Assert.Contains(StandIn.Blips, Function(b) b.Entity Is car)
+        Dim chased As Boolean = False
+        For i As Integer = 1 To 101
+            run.Run("frames 1")
+            chased = chased OrElse Called(10688258585250325882UL, driver, car, target)
+        Next
+        Assert.True(chased)
+        driver.Delete()
+        Frames(run, 1)
+        Assert.True(Called(17394841866481616004UL, 0, target))
+        Assert.False(Holds("_pickupRecords", target))
+        Assert.False(car.Persistent)
+        Assert.DoesNotContain(StandIn.Blips, Function(b) b.Entity Is car)
+    End Sub
+
+    <Fact>
+    Public Sub ACrewWatcherShootsAtItsPointASecondLater()
+        Dim run As ModRun = Start()
+        Dim gunner As Ped = NewPed(5)
+        Dim watcher As New NB.PedWatcher(gunner, New Vector3(1, 2, 3))
+        Frames(run, 1)
+        Assert.True(Holds("_doorRecords", gunner))
+        Frames(run, 1, 1050)
+        Assert.True(Called(&HB33E291AFA6BD03AUL, gunner, 1.0F, 2.0F, 3.0F))
+        Assert.False(Holds("_doorRecords", gunner))
+    End Sub
+
+    <Fact>
+    Public Sub AChargePlaysItsAnimAndStopsWhenTheAnimNeverTakes()
+        Dim run As ModRun = Start()
+        Dim owner As Ped = NewPed(5)
+        Dim charge As New NB.CkItem(owner)
+        charge.SetLabel("dict")
+        charge.Target = "anim"
+        charge.Update(Nothing, owner.Position, owner)
+        Frames(run, 1)
+        Assert.True(Called(&HD38A8C7378D43025UL, owner, "dict", "anim"))
+        Assert.True(charge.Enabled)
+        Frames(run, 1, 550)
+        Assert.True(Called(CULng(Native.Hash.STOP_ANIM_TASK), owner, "dict", "anim"))
+        Assert.False(charge.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub APushStartsWithItsEffectAndEndsAfterItsTime()
+        Dim run As ModRun = Start()
+        Dim target As Ped = NewPed(5)
+        Dim push As New NB.BrItem(target) With {._velocity = New Vector3(0, 1, 0)}
+        Frames(run, 1)
+        Assert.Equal(70.0F, target.Velocity.Y)
+        Frames(run, 1, 350)
+        Assert.False(Tracked("_brItems").Contains(push))
+    End Sub
+
+    <Fact>
+    Public Sub ARagdolledPedIsKeptDownAndItsRagdollSwitchedOffOnceUp()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5)
+        a.Ragdoll = True
+        NB.TrackPed(a, 100)
+        Frames(run, 1)
+        Assert.True(Called(CULng(Native.Hash.SET_PED_TO_RAGDOLL), a))
+        a.Ragdoll = False
+        Frames(run, 1)
+        Assert.False(a.CanRagdoll)
+        NB.UntrackPed(a)
+        Assert.True(a.CanRagdoll)
+        Assert.False(Holds("_cameraRecords", a))
+    End Sub
+
+    <Fact>
+    Public Sub ALaunchedBombFliesAlongItsOffsetAndExplodesOnce()
+        Dim run As ModRun = Start()
+        Dim owner As Ped = NewPed(5)
+        Dim bomb As Prop = World.CreateProp(New Model("bomb"), New Vector3(0, 0, 5), True, False)
+        Dim boom As New NB.PropExplosion(bomb, owner)
+        boom.AttachAt(New Vector3(0, 1, 0))
+        boom.RunStateMachine()
+        Assert.Equal(New Vector3(0, 50, 0), bomb.Velocity)
+        boom.Detonate()
+        Assert.True(Called(1669324415570677779UL, owner, 0.0F, 0.0F, 5.0F))
+        Assert.False(bomb.Exists())
+        Assert.ThrowsAny(Of Exception)(Sub() boom.Detonate())
+    End Sub
+
+    <Fact>
+    Public Sub AnAnimationControllerStartsItsAnimAndStopsItWhenUnregistered()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5)
+        Dim group As New NB.FollowerGroup With {.EndRef = "dict", .Destination = "anim", .MinDistance = 0.2, .MaxDistance = 0.8, .StepSize = 0.1}
+        Dim hit As NB.FollowTarget = group.AddMember("hit", 0.5)
+        Assert.Same(hit, group.FindMember("hit"))
+        Assert.Same(group, NB.TakeLastQueued())
+        Assert.False(group.IsAtFormation(a))
+        Assert.True(Called(&HD38A8C7378D43025UL, a, "dict", "anim"))
+        group.UnregisterAll(True)
+        Assert.True(Called(CULng(Native.Hash.STOP_ANIM_TASK), a, "dict", "anim"))
+        Assert.DoesNotContain(group, DirectCast(ModRun.Field(Nothing, "PendingEntries", GetType(NB)), IEnumerable).Cast(Of Object)())
+    End Sub
+
+    <Fact>
+    Public Sub ATrainRebuildKeepsEachNewCarriageMovingUntilItsTime()
+        Dim run As ModRun = Start()
+        Dim cache As NB.CallSiteCache = DirectCast(ModRun.Field(Nothing, "_pending", GetType(App.CompanionScript)), NB.CallSiteCache)
+        Dim car As Vehicle = World.CreateVehicle(New Model("freight"), New Vector3(40, 0, 1))
+        Assert.Null(cache.FindVehicleForPed(car, NewPed(5)))
+        Dim placement As Type = GetType(NB.CallSiteCache).GetNestedType("Placement", Reflection.BindingFlags.NonPublic)
+        Dim hold As Object = Activator.CreateInstance(placement, New Object() {car, New Vector3(0, 20, 0)})
+        Dim waypoints As IList = DirectCast(ModRun.Field(Nothing, "_waypoints", GetType(NB.CallSiteCache)), IList)
+        car.Velocity = New Vector3(0, 5, 0)
+        Frames(run, 1)
+        Assert.Equal(20.0F, car.Velocity.Y)
+        Assert.Contains(hold, waypoints.Cast(Of Object)())
+        Frames(run, 1, 1050)
+        Assert.DoesNotContain(hold, waypoints.Cast(Of Object)())
+    End Sub
+
+    <Fact>
+    Public Sub TheGoreOptionIsSavedAndSplitsADyingPedUntilShutdown()
+        Dim run As ModRun = Start()
+        Dim pump As Scripts2.ScriptHost.ActionSettings.EventPump = DirectCast(ModRun.Field(run.Companion, "_fallbackSource"), Scripts2.ScriptHost.ActionSettings.EventPump)
+        Dim victim As Ped = NewPed(5)
+        victim.Health = 100
+        If pump.Flag Then pump.TogglePolling()
+        Assert.False(pump.TryRegisterPed(victim))
+        pump.TogglePolling()
+        Assert.Equal("True", New App.Ini.IniFile("", "").ReadValue(Localization.StringTable.fym(3004), Localization.StringTable.fym(1024), ""))
+        Assert.True(pump.TryRegisterPed(victim))
+        Dim half As Ped = DirectCast(pump.Context, Ped)
+        Assert.True(half.Exists() AndAlso half IsNot victim)
+        Assert.True(victim.IsDead AndAlso half.IsDead)
+        Dim other As Ped = NewPed(9)
+        Dim head As Prop = World.CreateProp(New Model("head"), New Vector3(9, 0, 2), True, False)
+        Dim guard As Scripts2.ScriptHost.ActionSettings.EventPump.PedGuard = pump.GetOrCreateRecord(other)
+        guard._decoyPed = head
+        guard.OffsetPosition = New Vector3(0, 0, 5)
+        Frames(run, 1, 60)
+        Assert.False(head.IsVisible)
+        Assert.Equal(New Vector3(0, 0, 5), head.Velocity)
+        pump.Shutdown()
+        Assert.False(victim.Exists() OrElse half.Exists() OrElse other.Exists() OrElse head.Exists())
+        pump.TogglePolling()
+    End Sub
+
+    <Fact>
+    Public Sub TheOrbitCameraFollowsItsTargetAndGivesTheViewBack()
+        Dim run As ModRun = Start()
+        Dim target As Ped = NewPed(5)
+        NB.ReleasePendingObject()
+        NB.ZoomStep = 1
+        NB.UpdateCamera(target)
+        Dim cam As Camera = StandIn.Cameras.Last()
+        NB.UpdateCamera(target)
+        Dim attach = StandIn.Natives.Last(Function(n) CULng(n.Hash) = CULng(Native.Hash.ATTACH_CAM_TO_ENTITY))
+        Assert.Same(cam, attach.Arguments(0))
+        Assert.Same(target, attach.Arguments(1))
+        ' The orbit offset is the heading times zoom (2 x ZoomStep 1) times 1.75 at level pitch.
+        Assert.Equal(3.5, System.Math.Sqrt(CSng(attach.Arguments(2)) ^ 2 + CSng(attach.Arguments(3)) ^ 2), 2)
+        Assert.Same(cam, StandIn.Rendering)
+        NB.ReleasePendingObject()
+        Assert.Null(StandIn.Rendering)
+        Assert.DoesNotContain(cam, StandIn.Cameras)
+        ' At the camera's own position the shake is at full strength.
+        NB.ShakeCameraByDistance(CInt(CameraShake.LargeExplosion), 2.0, GameplayCamera.Position)
+        Assert.Equal(CameraShake.LargeExplosion.ToString() & " 2", StandIn.GameplayShake)
+    End Sub
+
+    <Fact>
+    Public Sub TheScreenFilterAndTimeScaleTakeTheirValues()
+        Dim run As ModRun = Start()
+        NB.SetMultiplier(0.5)
+        Assert.Equal(0.5F, StandIn.TimeScale)
+        NB.PulsePed("filter", 0.7)
+        Assert.True(Called(3211975551654944577UL, "filter"))
+        Assert.True(Called(9432789202013202099UL, 0.7F))
+        NB.SetMultiplier(1)
+    End Sub
+
+    <Fact>
+    Public Sub AHudTextureIsDrawnOnlyWhenItsFileExists()
+        Dim run As ModRun = Start()
+        Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), "w14-hud.png")
+        IO.File.WriteAllBytes(file, New Byte() {0})
+        Assert.True(NB.DrawHudTexture(file, New Vector2(0.5, 0.5), New Vector2(0.1, 0.1), 0, Drawing.Color.White))
+        Assert.Contains(StandIn.Drawn, Function(d) d.StartsWith("texture """ & file & """ at 640,360"))
+        Assert.False(NB.DrawHudTexture(file & ".missing", New Vector2(0.5, 0.5), New Vector2(0.1, 0.1), 0, Drawing.Color.White))
+    End Sub
+
+    <Fact>
+    Public Sub AnEntityIsBlownAwayAndADecalLaidAtAPoint()
+        Dim run As ModRun = Start()
+        Dim crate As Prop = World.CreateProp(New Model("crate"), New Vector3(3, 3, 0), True, False)
+        NB.ExplodeEntity(crate, New Vector3(0, 0, 4), 2)
+        Assert.Equal(New Vector3(0, 0, 8), crate.Velocity)
+        NB.SpawnProjectile(New Vector3(1, 2, 3), CType(5000, NB.BqListItem))
+        Assert.True(Called(&HB302244A1839BDADUL, 5000, 1.0F, 2.0F, 3.0F))
+    End Sub
+
+    <Fact>
+    Public Sub APedsOutfitAndWeaponsAreSavedAndRestored()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5)
+        a.Weapons.Give(Native.WeaponHash.Pistol, 50, True, True)
+        NB.RegisterEntityWeapons(a)
+        NB.CollectNearbyRecords(a)
+        a.Weapons.Owned.Clear()
+        NB.ApplyWeaponLoadout(a)
+        Assert.Equal(50, a.Weapons(Native.WeaponHash.Pistol).Ammo)
+        NB.ClearEntityState(a)
+        Assert.True(Called(16728047655949133597UL, a, 20))
+    End Sub
+
+    <Fact>
+    Public Sub TheSharedMemoryChannelReadsBackWhatWasWritten()
+        Dim channel As New NB.SharedMemoryChannel()
+        channel.WriteString("play 3")
+        Assert.StartsWith("play 3" & ChrW(0), channel.ReadString())
+        channel.DisposeFile()
+    End Sub
+
+    <Fact>
+    Public Sub TheModelLabellerSavesALabelForTheAimedModelAndDeletesTheLast()
+        Dim run As ModRun = Start()
+        Dim file As String = Localization.StringTable.fym(24010)
+        If IO.File.Exists(file) Then IO.File.Delete(file)
+        Dim barrel As Prop = World.CreateProp(New Model("barrel"), GameplayCamera.Position + GameplayCamera.Direction * 6, True, False)
+        run.Run("hold NumPad0", "input barrel")
+        NB.RunCycle(False)
+        run.Run("release NumPad0")
+        Assert.StartsWith(barrel.Model.Hash & Localization.StringTable.fym(24322) & "barrel", IO.File.ReadAllLines(file).Single())
+        Assert.Equal("barrel", NB.FindEntry(barrel.Model.Hash).Tag)
+        run.Run("hold Delete")
+        NB.RunCycle(False)
+        run.Run("release Delete")
+        Assert.Empty(IO.File.ReadAllLines(file))
+        Assert.Null(NB.FindEntry(barrel.Model.Hash))
+        barrel.Delete()
+        IO.File.Delete(file)
+    End Sub
+
+    Private Shared Function DrawnText(text As String) As Boolean
+        Return StandIn.Drawn.Any(Function(d) d.Contains("""" & text & """"))
+    End Function
+
+    <Fact>
+    Public Sub DebugPointsAreLabelledEachFrameUntilCleared()
+        Dim run As ModRun = Start()
+        NB.DebugEnabled = True
+        NB._blockIdShort = 2
+        NB.AddEntry(New Vector3(1, 1, 1), "w14point")
+        Frames(run, 1)
+        Assert.True(DrawnText("w14point"))
+        NB.ClearEntries()
+        Frames(run, 1)
+        Assert.False(DrawnText("w14point"))
+    End Sub
+
+    <Fact>
+    Public Sub TheOffsetTunerMovesWithItsKeys()
+        Dim run As ModRun = Start()
+        Dim before As Double = CDbl(ModRun.Field(Nothing, "OffsetX", GetType(NB)))
+        run.Run("hold X")
+        NB.AdjustOffsetFromInput(NewPed(5))
+        run.Run("release X")
+        Assert.Equal(before + 0.005, CDbl(ModRun.Field(Nothing, "OffsetX", GetType(NB))), 6)
+    End Sub
+
+    <Fact>
+    Public Sub TheTextBoxOverlayDrawsItsLines()
+        Dim run As ModRun = Start()
+        Dim box As New NB.OverlayState()
+        box.Labels.Add("w14line")
+        box.Paint()
+        Assert.True(DrawnText("w14line"))
+    End Sub
+
+    <Fact>
+    Public Sub EntitiesSortNearestFirstAndEqualDistancesCompareEqual()
+        Dim a As Ped = NewPed(3), b As Ped = NewPed(-3), c As Ped = NewPed(9)
+        Dim list As New List(Of Entity) From {c, a, b}
+        NB.SortEntitiesByDistance(list, Vector3.Zero)
+        Assert.Same(c, list(2))
+        Assert.Equal(0, New NB.DistanceComparer().Compare(a, b))
+    End Sub
+
+    <Fact>
+    Public Sub ThePlayerCameraHangsOnAHiddenPropAtTheHead()
+        Dim run As ModRun = Start()
+        NB.ReleasePendingObject()
+        Dim player As Ped = Game.Player.Character
+        For i As Integer = 1 To 3
+            NB.SetupPlayerCamera(player)
+        Next
+        Dim prop As Prop = DirectCast(ModRun.Field(Nothing, "PropEntity", GetType(NB)), Prop)
+        Assert.True(prop.Exists() AndAlso Not prop.IsVisible)
+        Assert.Same(StandIn.Rendering, ModRun.Field(Nothing, "ActiveCamera", GetType(NB)))
+        NB.ReleasePendingObject()
+    End Sub
+
+    <Fact>
+    Public Sub TheControlOverlayListsAHeldControl()
+        Dim run As ModRun = Start()
+        run.Run("control down 22")
+        NB.RefreshLabels()
+        run.Run("control up 22")
+        Assert.Contains(StandIn.Drawn, Function(d) d.Contains(CType(22, NB.ControlId).ToString() & Localization.StringTable.fym(23496)))
+    End Sub
+
+End Class
