@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Threading
 Imports GTA
 Imports Xunit
@@ -10,11 +9,33 @@ Imports Xunit
 ''' </summary>
 Public Class CarrierJobTests
 
-    ''' <summary>Ctrl and the binding's control: the keyboard one, or the gamepad one while its document reads that input.</summary>
+    ''' <summary>Runs frames until the script has ticked n times (its Interval may skip frames).</summary>
+    Private Shared Sub Ticks(run As ModRun, n As Integer)
+        For i As Integer = 1 To n
+            Dim last As Integer? = run.Companion.LastTick
+            Do
+                run.Run("frames 1")
+            Loop While run.Companion.LastTick.Equals(last)
+        Next
+    End Sub
+
+    ''' <summary>Ticks until the condition holds; real time passes, as the job times itself by the clock.</summary>
+    Private Shared Sub TickUntil(run As ModRun, condition As Func(Of Boolean), seconds As Integer)
+        Dim deadline As DateTime = Now.AddSeconds(seconds)
+        Do Until condition()
+            Assert.True(Now < deadline, "timed out")
+            Ticks(run, 1)
+            Thread.Sleep(20)
+        Loop
+    End Sub
+
+    ''' <summary>Ctrl and the binding's control for one tick: the keyboard control, or the gamepad one while its document reads that input.</summary>
     Private Shared Sub PressBinding(run As ModRun)
         Dim binding As Object = ModRun.Field(run.Companion, "_targetData")
         Dim control As Integer = CInt(ModRun.Field(binding, If(CBool(ModRun.Field(ModRun.Field(binding, "Context"), "Enabled")), "Mode", "Category")))
-        run.Run("hold Ctrl", "control down " & control, "frames 1", "control up " & control, "release Ctrl")
+        run.Run("hold Ctrl", "control down " & control)
+        Ticks(run, 1)
+        run.Run("control up " & control, "release Ctrl")
     End Sub
 
     Private Shared Function StartJob(run As ModRun, withModels As Boolean) As Object
@@ -33,23 +54,13 @@ Public Class CarrierJobTests
         Return CInt(ModRun.Field(job, "_stage"))
     End Function
 
-    ''' <summary>Runs frames one by one until the condition holds (real time passes: the job times itself by the clock).</summary>
-    Private Shared Sub RunUntil(run As ModRun, condition As Func(Of Boolean), seconds As Integer)
-        Dim deadline As DateTime = Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(Now < deadline, "timed out")
-            run.Run("frames 1")
-            Thread.Sleep(50)
-        Loop
-    End Sub
-
     <Fact>
     Public Sub TheJobRunsThroughItsStagesAndItsEndRemovesItsEntities()
         Dim run As New ModRun()
         Dim job As Object = StartJob(run, True)
         Dim stages As New List(Of Integer)
-        For i As Integer = 1 To 40
-            run.Run("frames 1")
+        For i As Integer = 1 To 12
+            Ticks(run, 1)
             If stages.Count = 0 OrElse stages.Last() <> Stage(job) Then stages.Add(Stage(job))
         Next
         Assert.Equal({1, 2, 3, 4, 5, 6, 7, 8, 101, 201}, stages.ToArray())
@@ -62,14 +73,14 @@ Public Class CarrierJobTests
 
         ' After 3.9 s the scripted camera is created and rendered; after 8 s time runs at 1 again
         ' and the camera cuts to the player.
-        RunUntil(run, Function() GTA.StandIn.Rendering IsNot Nothing, 15)
+        TickUntil(run, Function() GTA.StandIn.Rendering IsNot Nothing, 15)
         Dim camera As Camera = GTA.StandIn.Rendering
-        RunUntil(run, Function() GTA.StandIn.TimeScale = 1.0F AndAlso GTA.StandIn.Rendering Is Nothing, 15)
+        TickUntil(run, Function() GTA.StandIn.TimeScale = 1.0F AndAlso GTA.StandIn.Rendering Is Nothing, 15)
         Assert.Equal(201, Stage(job))
         Assert.Contains(camera, GTA.StandIn.Cameras)
 
         PressBinding(run)
-        run.Run("frames 1")
+        Ticks(run, 1)
         ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
         Assert.Null(ModRun.Field(run.Companion, "_currentJob"))
         Assert.All(made, Sub(e) Assert.DoesNotContain(e, GTA.StandIn.Entities))
@@ -78,26 +89,26 @@ Public Class CarrierJobTests
     End Sub
 
     ''' <summary>
-    ''' Setup waits frame by frame for what it needs and restarts when it takes more than 2 s: a
-    ''' job whose bearer model never loads stays at stage 0, quietly until then; a bearer gone
-    ''' before the job is placed holds it at stage 8.
+    ''' Setup waits tick by tick for what it needs and restarts when it takes more than 2 s: a job
+    ''' whose bearer model never loads stays at stage 0, quietly until then; a bearer gone before
+    ''' the job is placed holds it at stage 8.
     ''' </summary>
     <Fact>
     Public Sub SetupWaitsForItsEntitiesAndRestartsAfterTwoSeconds()
         Dim run As New ModRun()
-        Dim job As Object = StartJob(run, False)
-        Dim printed As String = run.Run("frames 20")
-        Assert.Equal(0, Stage(job))
-        Assert.DoesNotContain("[subtitle] 28652", printed)
+        Dim first As Object = StartJob(run, False)
+        Dim printed As String = run.Output
+        Ticks(run, 10)
+        Assert.Equal(0, Stage(first))
         Thread.Sleep(2100)
-        Assert.Contains("[subtitle] 28652", run.Run("frames 5"))
-        Dim first As Object = job
+        Ticks(run, 1)
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(run.Output.Substring(printed.Length), "\[subtitle\] 28652").Count)
 
         run = New ModRun()
-        job = StartJob(run, True)
-        RunUntil(run, Function() Stage(job) = 8, 2)
+        Dim job As Object = StartJob(run, True)
+        TickUntil(run, Function() Stage(job) = 8, 2)
         DirectCast(ModRun.Field(DirectCast(ModRun.Field(job, "_anchorPoints"), IList)(3), "Ped"), Entity).Delete()
-        run.Run("frames 5")
+        Ticks(run, 5)
         Assert.Equal(8, Stage(job))
         For Each o As Object In {first, job}
             o.GetType().GetMethod("ReleaseEntities").Invoke(o, Nothing)

@@ -9,29 +9,19 @@ Imports Xunit
 ''' (RegisterTarget), worn as its outfit items wear them (HandleTarget), then driven by frames.
 ''' </summary>
 Public Class CompanionTests
-    Implements IDisposable
-    Private Shared LastRun As ModRun
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Dim d As String = ""
-        For Each st As Object In DirectCast(ModRun.Field(Nothing, "_spawnedCompanions", Script), IList)
-            Dim p As Ped = PedOf(st)
-            d &= p.Describe() & " rag=" & p.IsRagdoll & " task=" & TaskOf(p) & " a2=" & Convert.ToString(ModRun.Field(st, "IsActive2")) & vbLf
-        Next
-        d &= "markers=" & DirectCast(ModRun.Field(Nothing, "_markers", Script), IList).Count & vbLf
-        d &= String.Join(vbLf, StandIn.Natives.Select(Function(n) n.Hash.ToString() & " " & String.Join(",", n.Arguments.Select(Function(a) Convert.ToString(a)))))
-        If LastRun IsNot Nothing Then File.WriteAllText("/tmp/w10/out_" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".txt", d & vbLf & LastRun.Output)
-    End Sub
 
     Private Shared ReadOnly Script As Type = GetType(App.CompanionScript)
 
     ''' <summary>The mod started, the try begun behind the licence check and the mode on.</summary>
     Private Shared Function Start() As ModRun
+        ' Other tests leave peds, crews and effects around the player: the companions start in a clear world.
+        For Each e As Entity In StandIn.Entities.ToArray()
+            If e IsNot Game.Player.Character Then e.Delete()
+        Next
+        Game.Player.Character.Position = New Vector3(0, 0, 1)
         Dim run As New ModRun()
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, Script)
-        LastRun = run
-        Dim pl As Ped = Game.Player.Character
-        File.AppendAllText("/tmp/w10/diag.txt", New StackTrace().GetFrame(1).GetMethod().Name & " pos=" & pl.Position.ToString() & " h=" & pl.Health & " dead=" & pl.IsDead & " veh=" & Convert.ToString(pl.CurrentVehicle) & " held=" & String.Join(",", StandIn.HeldControls) & " ts=" & StandIn.TimeScale & " ents=" & StandIn.Entities.Count & " fade=" & StandIn.FadedOut & " rag=" & pl.IsRagdoll & " att=" & Convert.ToString(pl.AttachedTo) & vbLf)
         Return run
     End Function
 
