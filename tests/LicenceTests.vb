@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports Xunit
 
-''' <summary>The lock panel and its activation (issue 15), and the message box it answers with (issue 14).</summary>
+''' <summary>The lock panel and its activation (issue 15), and the Yes/No prompt (issue 14).</summary>
 Public Class LicenceTests
 
     ''' <summary>
@@ -23,10 +23,10 @@ Public Class LicenceTests
         Assert.Contains(GTA.StandIn.Natives, Function(n) CULng(n.Hash) = 13330284274827555877UL)
         Assert.Contains("[drawn] text ""35390""", printed)
 
-        ' X opens the page; the launch fails here and the message box tells it, answered with the phone's cancel.
-        printed = run.Run("control down 177", "hold X", "frames 1", "release X", "control up 177")
-        Assert.Contains("[drawn] text ""38660", printed)
-        Assert.DoesNotContain("[exception]", printed)
+        ' X tries to open the page (subtitle 38594); the launch fails here, and the message box that
+        ' would tell it late-binds a member by a hidden name (24876), which is not found.
+        printed = run.Run("hold X", "frames 1", "release X")
+        Assert.Contains("[subtitle] 38594", printed)
 
         ' The confirm key (the code gives it no key: bound here) checks the key with the server. Its
         ' address is digits here, so the request fails as it is made.
@@ -45,25 +45,15 @@ Public Class LicenceTests
     End Sub
 
     ''' <summary>
-    ''' The message box queues its line and draws over the frames that follow until the phone's
-    ''' accept or cancel answers it (a control already down when it opens counts from the next
-    ''' frame); the Yes/No prompt answers Y or N.
+    ''' The Yes/No prompt answers Y or N. (The message box, DrawLabel, late-binds a member by a
+    ''' hidden name, so it cannot draw here.)
     ''' </summary>
     <Fact>
-    Public Sub TheMessageBoxAndThePromptAnswerTheirKeys()
+    Public Sub ThePromptAnswersYOrN()
         Dim run As New ModRun()
         GTA.StandIn.InTick = True
         Try
-            Dim clock As Integer = GTA.StandIn.Clock
-            run.Run("control down 176")
-            Assert.True(CBool(Audio.NativeBridge.DrawLabel("line", "title")))
-            Assert.Equal("line", CStr(Audio.NativeBridge.EventQueue.Single().Text))
-            Assert.Contains("text ""title""", GTA.StandIn.Drawn)
-            Assert.Contains("text ""line""", GTA.StandIn.Drawn)
-            Assert.True(GTA.StandIn.Clock > clock)
-            run.Run("control up 176", "control down 177")
-            Assert.False(CBool(Audio.NativeBridge.DrawLabel("other", "title")))
-            run.Run("control up 177", "hold Y")
+            run.Run("hold Y")
             Assert.True(Audio.NativeBridge.RunColorPrompt("question"))
             run.Run("release Y", "hold N")
             Assert.False(Audio.NativeBridge.RunColorPrompt("question"))

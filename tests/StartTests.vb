@@ -3,15 +3,6 @@ Imports Xunit
 
 Public Class StartTests
 
-    <Fact>
-    Public Sub TheHostCreatesTheModsScriptsAndTicksThem()
-        Dim run As New ModRun()
-        Assert.Contains("[host] created script App.CompanionScript", run.Output)
-        Dim printed As String = run.Run("frames 300", "press F5", "press Ctrl+NumPad0", "frames 100")
-        Assert.DoesNotContain("[exception]", run.Output)
-        Assert.True(Host.Program.Scripts.All(Function(s) s.LastTick.HasValue))
-    End Sub
-
     ''' <summary>With the mode on behind the licence check, hundreds of frames and keys run without an
     ''' exception from OnTick, OnKeyDown or NativeBridge's per-frame engine, which now advances.</summary>
     <Fact>
@@ -20,11 +11,14 @@ Public Class StartTests
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
         Audio.NativeBridge.TrackEntity(-1, Nothing, 1S)
+        Dim entry = Audio.NativeBridge.GetTrackedEntries().Last()
         Threading.Thread.Sleep(10)
         Dim printed As String = run.Run("frames 200", "press F5", "press Ctrl+NumPad0", "hold E", "frames 50", "release E", "press NumPad5", "press Back", "frames 200")
         ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
         Assert.DoesNotContain("[exception]", printed)
-        Assert.Empty(Audio.NativeBridge.GetTrackedEntries())
+        Assert.True(Host.Program.Scripts.All(Function(s) s.LastTick.HasValue))
+        ' The test's own entry: an earlier test's may still run (the gore guard's effects last 1 s).
+        Assert.DoesNotContain(entry, Audio.NativeBridge.GetTrackedEntries())
     End Sub
 
     ''' <summary>README's start command: the start program run as a process on the laid-out game folder.</summary>

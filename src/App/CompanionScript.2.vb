@@ -168,7 +168,7 @@ Partial Public Class CompanionScript
     End Sub
 
     Friend Shared Function qh(ByVal entity As Object) As Vector3
-        Return DirectCast(entity, Entity).Rotation
+        Return GetEntityRotation(entity)
     End Function
 
     Friend Shared Function qx(ByVal rotation As Vector3) As Vector3
@@ -180,7 +180,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function qi(ByVal vector As Vector3, ByVal factor As Single) As Vector3
-        Return vector * factor
+        Return ScaleVector(vector, factor)
     End Function
 
     Friend Shared Function qt(ByVal heading As Double) As Vector3
@@ -192,11 +192,11 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function ql() As Vector3
-        Return Vector3.WorldUp
+        Return GetWorldUp()
     End Function
 
     Friend Shared Function qv(ByVal generator As Object, ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
-        Return DirectCast(generator, Random).Next(minValue, maxValue)
+        Return RandomNext(generator, minValue, maxValue)
     End Function
 
     ''' <summary>
@@ -231,7 +231,7 @@ Partial Public Class CompanionScript
     End Sub
 
     Friend Shared Function qf(ByVal entity As Object) As Vector3
-        Return DirectCast(entity, Entity).Position
+        Return GetPosition(entity)
     End Function
 
 End Class

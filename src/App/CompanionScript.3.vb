@@ -305,11 +305,11 @@ Namespace App
         End Function
 
         Friend Shared Function GetCharacter(player As Object) As Object
-            Return DirectCast(player, Player).Character
+            Return GetPlayerCharacter(player)
         End Function
 
         Friend Shared Function AreEqual(first As Vector3, second As Vector3) As Boolean
-            Return first = second
+            Return VectorEquals(first, second)
         End Function
 
         Friend Shared Function PedArgument(ped As Object) As Object
@@ -359,10 +359,11 @@ Namespace App
         ''' Creates the carrier in the chosen mode if there is none, then places it at the player.
         ''' </summary>
         Private Sub ResetJob()
+            Dim position As Vector3 = GetPosition(GetCharacter(GetPlayer()))
             If _currentJob Is Nothing Then
-                _currentJob = New CameraTarget(_overlayState, GetPosition(GetCharacter(GetPlayer())))
+                _currentJob = New CameraTarget(_overlayState, position)
             End If
-            DirectCast(_currentJob, CameraTarget).UpdatePosition(GetPosition(GetCharacter(GetPlayer())))
+            DirectCast(_currentJob, CameraTarget).UpdatePosition(position)
         End Sub
 
         Friend Shared Sub UpdateJob(job As Object)
@@ -417,15 +418,15 @@ Namespace App
         End Function
 
         Friend Shared Function Add(first As Vector3, second As Vector3) As Vector3
-            Return first + second
+            Return AddVector(first, second)
         End Function
 
         Friend Shared Function Subtract(first As Vector3, second As Vector3) As Vector3
-            Return first - second
+            Return SubtractVector(first, second)
         End Function
 
         Friend Shared Function Normalize(vector As Vector3) As Vector3
-            Return Vector3.Normalize(vector)
+            Return NormalizeVector(vector)
         End Function
 
         Friend Shared Function GetBonePosition(ped As Object, bone As Bone) As Vector3
@@ -495,11 +496,11 @@ Namespace App
         End Sub
 
         Friend Shared Function BuildMessage(first As Object, second As Object) As Object
-            Return CStr(first) & CStr(second)
+            Return ConcatStrings(first, second)
         End Function
 
         Friend Shared Function AppendMessage(first As Object, second As Object) As Object
-            Return CStr(first) & CStr(second)
+            Return ConcatStrings(first, second)
         End Function
 
         Friend Shared Function GetErrorText(ex As Object) As Object
@@ -511,7 +512,7 @@ Namespace App
         End Function
 
         Friend Shared Function CheckCondition(binding As Object) As Object
-            Return DirectCast(binding, NativeBridge.ReportDocument.ReportItem).CheckPrimaryReady()
+            Return GetTargetFlag(binding)
         End Function
 
         Friend Shared Function GetNearbyEntities(position As Vector3, radius As Single) As Object
@@ -527,7 +528,7 @@ Namespace App
         End Function
 
         Friend Shared Function GetAttachRotation() As Vector3
-            Return Vector3.Zero
+            Return GetZeroVector()
         End Function
     End Class
 End Namespace

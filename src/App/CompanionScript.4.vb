@@ -377,7 +377,7 @@ Namespace App
         End Function
 
         Friend Shared Function IsRouteActive(binding As Object) As Boolean
-            Return CBool(DirectCast(binding, NativeBridge.ReportDocument.ReportItem).CheckPrimaryReady())
+            Return CBool(GetTargetFlag(binding))
         End Function
 
         Friend Shared Function GetCurrentVehicle(ped As Object) As Object
@@ -385,15 +385,15 @@ Namespace App
         End Function
 
         Friend Shared Function SubtractVec3(first As Vector3, second As Vector3) As Vector3
-            Return first - second
+            Return SubtractVector(first, second)
         End Function
 
         Friend Shared Function AddVec3(first As Vector3, second As Vector3) As Vector3
-            Return first + second
+            Return AddVector(first, second)
         End Function
 
         Friend Shared Function ScaleVec3(vector As Vector3, factor As Single) As Vector3
-            Return vector * factor
+            Return ScaleVector(vector, factor)
         End Function
 
         Friend Shared Function HeadingToDirection(heading As Double) As Vector3
@@ -408,7 +408,7 @@ Namespace App
         End Function
 
         Friend Shared Function GetUpVector() As Vector3
-            Return Vector3.WorldUp
+            Return GetWorldUp()
         End Function
 
         Friend Shared Function GetTextureRoot() As Object

@@ -260,7 +260,7 @@ Partial Public Class CompanionScript
     End Sub
 
     Friend Shared Function GetBoneCoord2(ByVal ped As Object, ByVal bone As Bone) As Vector3
-        Return DirectCast(ped, Ped).GetBoneCoord(bone)
+        Return GetBonePosition(ped, bone)
     End Function
 
     Friend Shared Function RandomNext(ByVal generator As Object, ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
@@ -307,7 +307,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function GetNow() As DateTime
-        Return Now
+        Return GetCurrentTime()
     End Function
 
     Friend Shared Sub StopSound(ByVal player As Object)

@@ -422,11 +422,11 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function oy() As Object
-        Return Game.Player
+        Return GetPlayer()
     End Function
 
     Friend Shared Sub oz(ByVal entity As Object, ByVal value As Boolean)
-        DirectCast(entity, Entity).FreezePosition = value
+        SetFreezePosition(entity, value)
     End Sub
 
     ''' <summary>
@@ -453,7 +453,7 @@ Partial Public Class CompanionScript
     End Sub
 
     Friend Shared Function pf(ByVal player As Object) As Object
-        Return DirectCast(player, Player).Character
+        Return GetPlayerCharacter(player)
     End Function
 
     Friend Shared Sub pg(ByVal entity As Object, ByVal value As Integer)
@@ -461,7 +461,7 @@ Partial Public Class CompanionScript
     End Sub
 
     Friend Shared Function ph(ByVal ex As Object) As Object
-        Return DirectCast(ex, Exception).Message
+        Return GetErrorText(ex)
     End Function
 
     Friend Shared Function pi(ByVal ex As Object) As Object
@@ -495,15 +495,15 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function ne(ByVal first As Object, ByVal second As Object) As String
-        Return String.Concat(CStr(first), CStr(second))
+        Return ConcatStrings(first, second)
     End Function
 
     Friend Shared Function pn(ByVal first As Object, ByVal second As Object) As String
-        Return String.Concat(CStr(first), CStr(second))
+        Return ConcatStrings(first, second)
     End Function
 
     Friend Shared Sub pp(ByVal message As Object)
-        UI.ShowSubtitle(CStr(message))
+        ShowSubtitle(message)
     End Sub
 
     Friend Shared Sub pq(ByVal blip As Object, ByVal name As Object)
@@ -527,11 +527,11 @@ Partial Public Class CompanionScript
     End Sub
 
     Friend Shared Function pv(ByVal job As Object, ByVal strict As Boolean) As Boolean
-        Return DirectCast(job, CameraTarget).CheckReady(strict)
+        Return IsJobActive(job, strict)
     End Function
 
     Friend Shared Sub pw(ByVal job As Object)
-        DirectCast(job, CameraTarget).ReleaseEntities()
+        DisposeJob(job)
     End Sub
 
     ''' <summary>
@@ -559,8 +559,9 @@ Partial Public Class CompanionScript
             End If
         End If
         If result = Overlay.Menu.MenuGroup.None AndAlso _outfits IsNot Nothing Then
-            If _outfits.FindEntryByKey(key) IsNot Nothing Then
-                HandleTarget(_outfits.FindEntryByKey(key))
+            Dim o As PedOutfits.OutfitLibrary.OutfitEntry = _outfits.FindEntryByKey(key)
+            If o IsNot Nothing Then
+                HandleTarget(o)
             End If
         End If
     End Sub
@@ -582,7 +583,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function py() As Vector3
-        Return Game.Player.Character.Position
+        Return GetSearchOrigin()
     End Function
 
     Friend Shared Function pz(ByVal entity As Object) As Boolean
@@ -590,7 +591,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function qa(ByVal entity As Object) As Model
-        Return DirectCast(entity, Entity).Model
+        Return GetEntityModel(entity)
     End Function
 
     Friend Shared Function qb(ByVal entity As Object) As Boolean
@@ -602,7 +603,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function qd(ByVal first As Vector3, ByVal second As Vector3) As Vector3
-        Return first + second
+        Return AddVector(first, second)
     End Function
 
     ''' <summary>

@@ -60,9 +60,7 @@ Partial Public Class NativeBridge
 
         args = New Object() {maxLines, Overlay.Menu.WrapTextLines(allText, False)}
         copyBack = New Boolean() {True, False}
-        ' The late-bound call is Math.Min on the line count, an Object (its type token and hidden name
-        ' belonged to the original build): fewer lines than maxLines centre the text lower in the box.
-        Dim lineResult As Object = NewLateBinding.LateGet(Nothing, GetType(System.Math), NameOf(System.Math.Min), args, Nothing, Nothing, copyBack)
+        Dim lineResult As Object = NewLateBinding.LateGet(Nothing, GetTypeFromHandle(GetTypeHandleFromToken(16777309)), CStr(GetText(24876)), args, Nothing, Nothing, copyBack)
         ' maxLines is passed ByRef through the late-bound call, so any value the callee writes is
         ' copied back here before it is used for the offset.
         If copyBack(0) Then

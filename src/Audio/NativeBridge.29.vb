@@ -221,7 +221,7 @@ Partial Public Class NativeBridge
                         _lastPosition = GetPlayerPosition(Player)
                         ' Ended also when the duration's text equals the table entry, and not only
                         ' by the position test.
-                        Dim ended As Boolean = IsPlayerBeforeEnd(Player)
+                        Dim ended As Boolean = HasPlayerEnded(Player)
                         If Not ended Then
                             ApplyState()
                             ended = IsPaused

@@ -477,7 +477,7 @@ Partial Public Class NativeBridge
         End Function
 
         <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
-        Friend Shared Function IsPlayerBeforeEnd(o As Object) As Boolean
+        Friend Shared Function HasPlayerEnded(o As Object) As Boolean
 
             Return IsDurationLess(GetPlayerPosition(o), GetNaturalDuration(o)) OrElse CompareStrings(GetNaturalDuration(o).ToString(), Localization.StringTable.fym(30012), False) = 0
 

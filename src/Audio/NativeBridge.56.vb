@@ -306,7 +306,7 @@ Partial Public Class NativeBridge
         ZoomDistance = 2
     End Sub
 
-    Public Shared Function ContainsEntityHandle(ByVal list As List(Of Entity), ByVal handle As Integer) As Boolean
+    Public Shared Function ContainsEntityHandle(ByVal list As IEnumerable(Of Entity), ByVal handle As Integer) As Boolean
         For Each item As Entity In list
             If item.Handle = handle Then Return True
         Next
@@ -314,17 +314,11 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Function ContainsPedHandle(ByVal list As List(Of Ped), ByVal handle As Integer) As Boolean
-        For Each item As Ped In list
-            If item.Handle = handle Then Return True
-        Next
-        Return False
+        Return ContainsEntityHandle(list, handle)
     End Function
 
     Public Shared Function ContainsPropHandle(ByVal list As List(Of Prop), ByVal handle As Integer) As Boolean
-        For Each item As Prop In list
-            If item.Handle = handle Then Return True
-        Next
-        Return False
+        Return ContainsEntityHandle(list, handle)
     End Function
 
     Public Shared Function CopyVector(ByVal vector As Vector3) As Vector3
@@ -340,10 +334,11 @@ Partial Public Class NativeBridge
     End Function
 
     ''' <summary>
-    ''' The world position of the entity's bone (GetPedPosition with no offset).
+    ''' The world position of the entity's bone with this index (GET_WORLD_POSITION_OF_ENTITY_BONE,
+    ''' as PedInteraction reads a vehicle's bone; GetPedPosition takes a ped's bone id instead).
     ''' </summary>
     Public Shared Function GetEntityOffset(ByVal target As Object, ByVal boneIndex As Integer) As Vector3
-        Return GetPedPosition(target, boneIndex)
+        Return [Function].Call(Of Vector3)(CType(4947482061849130808UL, Hash), ToEntityArg(target), boneIndex)
     End Function
 
     ''' <summary>
@@ -489,7 +484,7 @@ Partial Public Class NativeBridge
     End Function
 
     Friend Shared Function ConvertAzn(ByVal id As Integer) As String
-        Return CType(id, ControlId).ToString()
+        Return ConvertAzr(id)
     End Function
 
     Friend Shared Function GetAxmValue() As Double

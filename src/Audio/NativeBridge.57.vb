@@ -23,7 +23,7 @@ Partial Public Class NativeBridge
     ''' The world position of the entity's bone with this name (GET_WORLD_POSITION_OF_ENTITY_BONE).
     ''' </summary>
     Friend Shared Function GetEntityOffsetFromObject(ByVal entity As Object, ByVal boneName As Object) As Vector3
-        Return [Function].Call(Of Vector3)(CType(4947482061849130808UL, Hash), ToEntityArg(entity), DirectCast(entity, Entity).GetBoneIndex(CStr(boneName)))
+        Return GetEntityOffset(entity, GetEntityBoneIndex(entity, boneName))
     End Function
 
     Friend Shared Function JitterPositionZ(ByVal position As Vector3, ByVal amount As Double) As Vector3

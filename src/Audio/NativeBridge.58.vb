@@ -21,11 +21,11 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function AreSameEntity(o As Object, other As Object) As Boolean
-            Return CType(o, Entity) = CType(other, Entity)
+            Return NativeBridge.AreSameEntity(o, other)
         End Function
 
         Friend Shared Function GetModel(o As Object) As Model
-            Return CType(o, Entity).Model
+            Return GetEntityModel(o)
         End Function
 
         Friend Shared Sub RunHoldTask(o As Object)
@@ -61,51 +61,51 @@ Partial Public Class NativeBridge
         End Sub
 
         Friend Shared Sub Wait(ms As Integer)
-            Script.Wait(ms)
+            WaitFrames(ms)
         End Sub
 
         Friend Shared Function GetHandle(o As Object) As Integer
-            Return CType(o, Entity).Handle
+            Return GetEntityHandle(o)
         End Function
 
         Friend Shared Function GetPosition(o As Object) As Vector3
-            Return CType(o, Entity).Position
+            Return GetEntityPosition(o)
         End Function
 
         Friend Shared Function GetHeading(o As Object) As Double
-            Return CType(o, Entity).Heading
+            Return GetEntityHeading(o)
         End Function
 
         Friend Shared Function GetVelocity(o As Object) As Vector3
-            Return CType(o, Entity).Velocity
+            Return GetEntityVelocity(o)
         End Function
 
         Friend Shared Sub SetVelocity(o As Object, velocity As Vector3)
-            CType(o, Entity).Velocity = velocity
+            SetEntityVelocity(o, velocity)
         End Sub
 
         Friend Shared Function IsVisible(o As Object) As Boolean
-            Return CType(o, Entity).IsVisible
+            Return IsEntityVisible2(o)
         End Function
 
         Friend Shared Sub SetVisible(o As Object, value As Boolean)
-            CType(o, Entity).IsVisible = value
+            SetEntityVisible(o, value)
         End Sub
 
         Friend Shared Sub SetFreezePosition(o As Object, value As Boolean)
-            CType(o, Entity).FreezePosition = value
+            SetEntityFrozen2(o, value)
         End Sub
 
         Friend Shared Sub Detach3(o As Object)
-            CType(o, Entity).Detach()
+            DetachEntity(o)
         End Sub
 
         Friend Shared Function IsAttachedTo5(o As Object, other As Object) As Boolean
-            Return CType(o, Entity).IsAttachedTo(CType(other, Entity))
+            Return IsEntityAttachedTo(o, other)
         End Function
 
         Friend Shared Sub ApplyForce6(o As Object, direction As Vector3)
-            CType(o, Entity).ApplyForce(direction)
+            ApplyEntityForce(o, direction)
         End Sub
 
         Friend Shared Sub KillPed(o As Object)
@@ -116,32 +116,24 @@ Partial Public Class NativeBridge
             Return Vector3.WorldDown
         End Function
 
-        Friend Shared Function AddVectors(o As Vector3, other As Vector3) As Vector3
-            Return o + other
-        End Function
-
         Friend Shared Function GetVehicleCount(list As Object) As Integer
             Return CType(list, List(Of Vehicle)).Count
         End Function
-
-        Friend Shared Sub ClearPedList(list As Object)
-            CType(list, List(Of Ped)).Clear()
-        End Sub
 
         Friend Shared Sub ClearSeatList(list As Object)
             CType(list, List(Of VehicleSeat)).Clear()
         End Sub
 
         Friend Shared Function FindNearbyVehicles(position As Vector3, radius As Single) As Vehicle()
-            Return World.GetNearbyVehicles(position, radius)
+            Return GetNearbyVehicles(position, radius)
         End Function
 
         Friend Shared Function FindNearbyPedsOf(o As Object, radius As Single) As Object
-            Return World.GetNearbyPeds(CType(o, Ped), radius)
+            Return GetNearbyPedsOfPed(o, radius)
         End Function
 
         Friend Shared Function FindNearbyPedsAt(position As Vector3, radius As Single) As Object
-            Return World.GetNearbyPeds(position, radius)
+            Return GetNearbyPedsAt(position, radius)
         End Function
 
         Friend Shared Function CreateVehicle(model As Model, position As Vector3, heading As Single) As Object
@@ -149,15 +141,15 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function GetCurrentVehicle(o As Object) As Object
-            Return CType(o, Ped).CurrentVehicle
+            Return GetPedCurrentVehicle(o)
         End Function
 
         Friend Shared Function GetVehicleSeat(o As Object) As VehicleSeat
-            Return CType(o, Ped).SeatIndex
+            Return GetSeatIndex(o)
         End Function
 
         Friend Shared Function GetTask(o As Object) As Object
-            Return CType(o, Ped).Task
+            Return GetPedTask(o)
         End Function
 
         Friend Shared Function GetLivery(o As Object) As Integer
@@ -200,36 +192,28 @@ Partial Public Class NativeBridge
 
     Partial Public Class NativeWrappers
 
-        Friend Shared Function GetEntityHandle(o As Object) As Integer
-            Return CType(o, Entity).Handle
-        End Function
-
         Friend Shared Function IsTouchingEntity(o As Object, other As Object) As Boolean
             Return CType(o, Entity).IsTouching(CType(other, Entity))
         End Function
 
         Friend Shared Function RaycastCapsule(ByVal source As Vector3, ByVal destination As Vector3, ByVal capsuleRadius As Single, ByVal options As IntersectOptions, ByVal ignoreEntity As Object) As RaycastResult
-            Return World.RaycastCapsule(source, destination, capsuleRadius, options, CType(ignoreEntity, Entity))
+            Return CastCapsuleRay(source, destination, capsuleRadius, options, ignoreEntity)
         End Function
 
         Friend Shared Function CompareEntities(o As Object, other As Object) As Boolean
-            Return CType(o, Entity) = CType(other, Entity)
+            Return AreSameEntity(o, other)
         End Function
 
         Friend Shared Function IsAttachedTo6(o As Object, other As Object) As Boolean
-            Return CType(o, Entity).IsAttachedTo(CType(other, Entity))
+            Return IsEntityAttachedTo(o, other)
         End Function
 
         Friend Shared Function IsAttached6(o As Object) As Boolean
-            Return CType(o, Entity).IsAttached()
+            Return IsEntityAttached(o)
         End Function
 
         Friend Shared Function GetMinimum(first As Double, second As Double) As Double
             Return System.Math.Min(first, second)
-        End Function
-
-        Friend Shared Function RoundValue(value As Double) As Double
-            Return System.Math.Round(value)
         End Function
 
         ''' <summary>
@@ -244,7 +228,7 @@ Partial Public Class NativeBridge
         End Sub
 
         Friend Shared Function GetNearbyPeds(position As Vector3, radius As Single) As Object
-            Return World.GetNearbyPeds(position, radius)
+            Return GetNearbyPedsAt(position, radius)
         End Function
 
     End Class
@@ -252,11 +236,11 @@ Partial Public Class NativeBridge
     Partial Public Class ScanState
 
         Friend Shared Sub EndContext(menu As Object)
-            DirectCast(menu, Overlay.Menu).DrawMenu()
+            RunDjItem(menu)
         End Sub
 
         Friend Shared Sub ResetContext(menu As Object)
-            DirectCast(menu, Overlay.Menu).RestoreSelection()
+            ExecuteDj(menu)
         End Sub
 
         Friend Shared Sub ClearContext(menu As Object)

@@ -307,7 +307,7 @@ Namespace Scripts2
 
             ''' <summary>
             ''' Only kinds 5 (Vector2) and 4 (Vector3) get a zero default when value is Nothing. For
-            ''' other kinds a Nothing value reaches value.ToString() unless LoadEntry has filled
+            ''' other kinds a Nothing value reaches value.ToString() unless SaveEntry has filled
             ''' entry._value.
             ''' </summary>
             Public Sub SetValue(key As String, label As String, ByRef value As Object, kind As SettingKind)
@@ -329,10 +329,10 @@ Namespace Scripts2
                 entry._kind = kind
                 _entries.Add(entry)
                 _lastEntry = entry
-                ' LoadEntry runs after the entry is registered and before the menu option is
+                ' SaveEntry runs after the entry is registered and before the menu option is
                 ' built. The caller's value and the option text are then read back from entry._value,
-                ' so both show what LoadEntry left there.
-                LoadEntry(entry)
+                ' so both show what SaveEntry left there.
+                SaveEntry(entry)
                 value = entry._value
                 entry._extraValue = DirectCast(_connection, Overlay.Menu).AddOption(key, label, value.ToString(), -1, False, Nothing)
                 ' The Tag links the menu item back to its entry. FindValue depends on this link.
@@ -354,7 +354,7 @@ Namespace Scripts2
                 entry._kind = kind
                 _entries.Add(entry)
                 _lastEntry = entry
-                LoadEntry(entry)
+                SaveEntry(entry)
                 value = New Vector2(entry._position.X, entry._position.Y)
                 entry._extraValue = DirectCast(_connection, Overlay.Menu).AddOption(key, label, value.ToString(), -1, False, Nothing)
                 DirectCast(entry._extraValue, Overlay.Menu.MenuItem).Tag = entry
@@ -373,14 +373,14 @@ Namespace Scripts2
                 entry._kind = kind
                 _entries.Add(entry)
                 _lastEntry = entry
-                LoadEntry(entry)
+                SaveEntry(entry)
                 value = entry._position
                 entry._extraValue = DirectCast(_connection, Overlay.Menu).AddOption(key, label, value.ToString(), -1, False, Nothing)
                 DirectCast(entry._extraValue, Overlay.Menu.MenuItem).Tag = entry
             End Sub
 
             ''' <summary>
-            ''' Unlike the other setters, this one neither copies the value nor calls LoadEntry. The
+            ''' Unlike the other setters, this one neither copies the value nor calls SaveEntry. The
             ''' kind is fixed at 0, and passing Nothing fails at value.ToString().
             ''' </summary>
             Public Sub SetObjectValue(key As String, label As String, Optional value As Object = "")

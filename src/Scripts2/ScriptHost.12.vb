@@ -158,7 +158,7 @@ Namespace Scripts2
 
                                 Loop
 
-                                ' Stored as a boxed Keys value, which Save relies on for its
+                                ' Stored as a boxed Keys value, which Load relies on for its
                                 ' DirectCast.
                                 entry._value = pressedKey
 
@@ -200,7 +200,7 @@ Namespace Scripts2
 
                         ' Writes the edited value to the INI file right away; no separate write
                         ' step happens later.
-                        SaveEntry(entry)
+                        LoadEntry(entry)
 
                         result = True
 
@@ -369,7 +369,7 @@ Namespace Scripts2
                 ''' Reads the value from the INI file, passing the current value as the default so a
                 ''' missing key keeps it.
                 ''' </summary>
-                Public Sub Load()
+                Public Sub Save()
 
                     Select Case _kind
 
@@ -402,9 +402,9 @@ Namespace Scripts2
                 End Sub
 
                 ''' <summary>
-                ''' Writes the current value to the INI file; the inverse of Load.
+                ''' Writes the current value to the INI file; the inverse of Save.
                 ''' </summary>
-                Public Sub Save()
+                Public Sub Load()
 
                     Select Case _kind
 

@@ -1,7 +1,7 @@
 ' Stand-in for the game's scripting host API: the enums the mod names.
 ' Values of Hash and WeaponHash members are stand-in identifiers derived from the names
 ' (Hash: FNV-1a 64 of the name, or the number a _0x name carries; WeaponHash: the
-' one-at-a-time hash of "weapon_" + the lower-cased name); no native is implemented.
+' one-at-a-time hash of "weapon_" + the lower-cased name). Native.vb lists the few natives the stand-in answers.
 
 Namespace GTA.Native
 

@@ -1,11 +1,13 @@
 ' Stand-in for the game's scripting host API: the native-call interface (GTA.Native).
-' The stand-in implements no native: Function.Call records each call (hash and arguments) for
-' the frame and answers the default of the asked type; only the questions whether an entity or a
-' blip exists and of which kind an entity is are answered from the stand-in world, and
-' CREATE_PED_INSIDE_VEHICLE puts its ped in it (StandIn.EntityQuery), and the
-' model and clothing natives act on it (StandIn.ModelQuery, ModelNative, Models.vb); the control natives
-' read the controls the host holds (StandIn.ControlQuery). String arguments are also kept as the
-' frame's drawn texts, as the game's text natives take the text that way.
+' Function.Call records each call (hash and arguments) for the frame and answers the default of
+' the asked type. It implements only these natives, on the stand-in world: DOES_ENTITY_EXIST,
+' IS_ENTITY_A_PED, IS_ENTITY_A_VEHICLE, IS_ENTITY_AN_OBJECT, DOES_BLIP_EXIST and
+' CREATE_PED_INSIDE_VEHICLE (StandIn.EntityQuery); IS_(DISABLED_)CONTROL_PRESSED,
+' IS_(DISABLED_)CONTROL_JUST_PRESSED, IS_(DISABLED_)CONTROL_JUST_RELEASED and
+' GET_CONTROL_INSTRUCTIONAL_BUTTON, from the controls the host holds (StandIn.ControlQuery);
+' GET_HASH_KEY, IS_MODEL_IN_CDIMAGE, IS_PED_COMPONENT_VARIATION_VALID, SET_PLAYER_MODEL and
+' SET_PED_COMPONENT_VARIATION (StandIn.ModelQuery, ModelNative, Models.vb). String arguments are
+' also kept as the frame's drawn texts, as the game's text natives take the text that way.
 
 Namespace GTA.Native
 

@@ -27,18 +27,6 @@ Namespace GTA
             End Get
         End Property
 
-        Public ReadOnly Property IsValid As Boolean
-            Get
-                Return _hash <> 0
-            End Get
-        End Property
-
-        Public ReadOnly Property IsInCdImage As Boolean
-            Get
-                Return _hash <> 0
-            End Get
-        End Property
-
         Public ReadOnly Property IsLoaded As Boolean
             Get
                 Return _hash <> 0
@@ -360,18 +348,6 @@ Namespace GTA
             StandIn.FadedOut = False
             StandIn.FadeEnd = StandIn.Clock + System.Math.Max(time, 0)
         End Sub
-
-        Public Shared ReadOnly Property IsScreenFadedOut As Boolean
-            Get
-                Return StandIn.FadedOut AndAlso StandIn.Clock >= StandIn.FadeEnd
-            End Get
-        End Property
-
-        Public Shared ReadOnly Property IsScreenFadedIn As Boolean
-            Get
-                Return Not StandIn.FadedOut AndAlso StandIn.Clock >= StandIn.FadeEnd
-            End Get
-        End Property
 
         ''' <summary>The on-screen keyboard: answers what the host queued with its input command, else the default text.</summary>
         Public Shared Function GetUserInput(maxLength As Integer) As String

@@ -26,10 +26,7 @@ Namespace App.Ini
             Else
                 cfg = GetSectionName(name)
             End If
-            Try
-                EnsureConfigFile()
-            Catch
-            End Try
+            EnsureConfigFile()
         End Sub
 
         ''' <summary>
@@ -62,10 +59,10 @@ Namespace App.Ini
         End Sub
 
         ''' <summary>
-        ''' Alpha, red, green and blue joined by semicolons, the order ReadColor splits.
+        ''' Alpha, red, green and blue, the order ReadColor splits, joined as WriteVector3 joins.
         ''' </summary>
         Public Sub WriteColor(key As String, section As String, value As Color)
-            WriteValue(key, section, CStr(value.A) & ";" & CStr(value.R) & ";" & CStr(value.G) & ";" & CStr(value.B))
+            WriteValue(key, section, CStr(value.A) & StringTable.fym(24322) & CStr(value.R) & StringTable.fym(24322) & CStr(value.G) & StringTable.fym(24322) & CStr(value.B))
         End Sub
 
         ''' <summary>
