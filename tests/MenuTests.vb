@@ -99,10 +99,10 @@ Public Class MenuTests
         Pick(run, Menu(run, "Context"), "Tester")
         Dim roles As New Dictionary(Of Integer, BlipColor) From {{3428, BlipColor.Blue}, {3454, BlipColor.Red}, {3482, BlipColor.Yellow}}
         For Each role In roles
-            Dim blips As Integer = StandIn.Blips.Count
+            ' The blip the pick adds (earlier tests' companions tick in the same frames).
+            Dim blips As New List(Of Blip)(StandIn.Blips)
             Pick(run, Menu(run, "_activityTimer"), S.GetString(role.Key) & "Tester")
-            Dim blip As Blip = StandIn.Blips.Last()
-            Assert.Equal(blips + 1, StandIn.Blips.Count)
+            Dim blip As Blip = StandIn.Blips.Except(blips).Single()
             Assert.Equal(role.Value, blip.Color)
             Assert.Equal(New Model(Model).Hash, blip.Entity.Model.Hash)
         Next

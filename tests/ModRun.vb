@@ -12,11 +12,6 @@ Public Class ModRun
     Private ReadOnly _output As New StringWriter()
 
     Public Sub New()
-        ' The frame pacer's override (file 34436, key 34488) is read as "none" (-1) the first time, as the
-        ' code writes it: a missing INI number reads back the missing-key text, which here is digits (26032)
-        ' and parses, so in a fresh folder the script's Interval became 26 s about 1 s into the run.
-        Dim pacer As New App.Ini.IniFile(Localization.StringTable.fym(34436), "")
-        pacer.WriteValue(Localization.StringTable.fym(34488), Localization.StringTable.fym(1024), "-1")
         Console.SetOut(_output)
         Host.Program.Scripts.Clear()
         Host.Program.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.dll"))

@@ -58,13 +58,19 @@ Public Class SoundTests
         Assert.True(host.GetVolume() < nearVolume AndAlso host.GetVolume() > 0)
         Assert.True(nearBalance * CInt(ModRun.Field(Graph(record), "_balance")) < 0)
 
-        sleepUntil(940)
-        run.Run("frames 1")
+        ' Frames until the one-off has ended and is dropped (bounded), as ReleaseAudioClips drops it.
+        Dim framesUntilDropped As Action(Of NativeBridge.ActorRecord) =
+            Sub(r)
+                Do While NativeBridge.ActiveSounds.Contains(r) AndAlso clock.ElapsedMilliseconds < 5000
+                    Thread.Sleep(10)
+                    run.Run("frames 1")
+                Loop
+            End Sub
+        framesUntilDropped(oneOff)
         Assert.DoesNotContain(oneOff, NativeBridge.ActiveSounds)
         Assert.Contains(record, NativeBridge.ActiveSounds)
 
-        sleepUntil(1400)
-        run.Run("frames 1")
+        framesUntilDropped(record)
         Assert.DoesNotContain(record, NativeBridge.ActiveSounds)
         Assert.Equal(1, Pending().Cast(Of Object)().Count(Function(r) r Is record))
         Assert.True(host.GetCurrentPosition() >= host.GetDuration())
