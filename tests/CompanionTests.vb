@@ -19,6 +19,7 @@ Public Class CompanionTests
             If e IsNot Game.Player.Character Then e.Delete()
         Next
         Game.Player.Character.Position = New Vector3(0, 0, 1)
+        Game.Player.Character.Velocity = Vector3.Zero
         Dim run As New ModRun()
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, Script)
@@ -120,27 +121,53 @@ Public Class CompanionTests
     End Sub
 
     <Fact>
-    Public Sub AGrabDrivesTheCompanionToItsTargetAndStartsTheCarry()
+    Public Sub AGrabCarriesTheTargetAndAThrowLaunchesIt()
         Dim run As ModRun = Start()
         Dim state As Object = Spawn(run, Outfit())
         Dim ped As Ped = PedOf(state)
+        Dim grab As Scripts.PedInteraction = DirectCast(ModRun.Field(state, "Target2"), Scripts.PedInteraction)
         ped.Position = Game.Player.Character.Position + New Vector3(3, 0, 0)
         ' The grab controller first readies its hidden helper prop (ready 10 ms after it is placed).
         run.Run("frames 3")
         Threading.Thread.Sleep(20)
         run.Run("frames 1")
         Dim victim As Ped = World.CreatePed(New Model("victim"), ped.Position + New Vector3(0, 10, 0))
-        ' The code names no key for the grab: its entry is called as a binding would call it.
-        DirectCast(ModRun.Field(state, "Target2"), Scripts.PedInteraction).BeginInteraction(victim, False, True)
+        ' The code names no key for the grab or the throw: their entries are called as a binding would call them.
+        grab.BeginInteraction(victim, False, True)
         run.Run("frames 2")
         ' Per frame, its grab controller drives it toward the target.
         Assert.True(ped.Velocity.Y > 0)
         Assert.False(victim.CanRagdoll)
-        ' Reached, both stop and the carry begins (its animation is asked of the game, which the stand-in lacks).
+        ' Reached, both stop, the carry clip plays and lifts the target toward the hands, then it is carried.
         victim.Position = ped.Position + New Vector3(0, 0.5F, 0)
         run.Run("frames 1")
         Assert.Equal(Vector3.Zero, ped.Velocity)
-        Assert.Equal(1, CInt(ModRun.Field(ModRun.Field(state, "Target2"), "Stage")))
+        run.Run("frames 12")
+        Assert.Equal(3, CInt(ModRun.Field(grab, "Stage")))
+        Assert.True(victim.Velocity.Z > 0)
+        run.Run("frames 20")
+        Assert.Equal(4, CInt(ModRun.Field(grab, "Stage")))
+        ' The throw's swing starts 100 ms (real time) after the last clip the ped was given; past its release phase the target flies at the aim.
+        grab.MoveTowardTarget(ped.Position + New Vector3(0, 20, 0), 1.0)
+        Threading.Thread.Sleep(150)
+        run.Run("frames 15")
+        Assert.True(victim.Velocity.Y > 50 AndAlso System.Math.Abs(victim.Velocity.X) < 1)
+    End Sub
+
+    <Fact>
+    Public Sub TheWornPedRunsOnItsBindingsOnceItsLoopedClipPlays()
+        Dim run As ModRun = Start()
+        CallScript(run, "HandleTarget", Outfit())
+        Dim player As Ped = Game.Player.Character
+        ' The forward binding (Attack2's gamepad control 257) held with the build-up binding (37): the first
+        ' frames build up, then the looped clip is started, and from the frame it plays the ped is driven at 20 m/s more each frame.
+        run.Run("control down 257", "control down 37", "frames 2")
+        Assert.Equal(Vector3.Zero, player.Velocity)
+        run.Run("frames 2")
+        Dim speed As Single = player.Velocity.Length()
+        run.Run("frames 1", "control up 257", "control up 37")
+        Assert.True(speed > 0 AndAlso System.Math.Abs(player.Velocity.Length() - speed - 20) < 1)
+        CallScript(run, "HandleTarget", New Object() {Nothing})
     End Sub
 
     <Fact>

@@ -727,15 +727,18 @@ Namespace GTA
 
         Public Sub ClearAll()
             Assign("")
+            StandIn.StopClips(_ped)
         End Sub
 
         Public Sub ClearAllImmediately()
             Assign("")
+            StandIn.StopClips(_ped)
             _ped.Ragdoll = False
         End Sub
 
         Public Sub ClearAnimation(animDict As String, animName As String)
             If Current = "PlayAnimation " & animDict & "/" & animName Then Assign("")
+            StandIn.StopClips(_ped, animDict, animName)
         End Sub
 
         Public Sub RunTo(position As Vector3)

@@ -6,7 +6,9 @@
 ' IS_(DISABLED_)CONTROL_JUST_PRESSED, IS_(DISABLED_)CONTROL_JUST_RELEASED and
 ' GET_CONTROL_INSTRUCTIONAL_BUTTON, from the controls the host holds (StandIn.ControlQuery);
 ' GET_HASH_KEY, IS_MODEL_IN_CDIMAGE, IS_PED_COMPONENT_VARIATION_VALID, SET_PLAYER_MODEL and
-' SET_PED_COMPONENT_VARIATION (StandIn.ModelQuery, ModelNative, Models.vb). String arguments are
+' SET_PED_COMPONENT_VARIATION (StandIn.ModelQuery, ModelNative, Models.vb); TASK_PLAY_ANIM,
+' IS_ENTITY_PLAYING_ANIM, GET_/SET_ENTITY_ANIM_CURRENT_TIME, SET_ENTITY_ANIM_SPEED and STOP_ANIM_TASK
+' (StandIn.ClipQuery, ClipNative, Animations.vb). String arguments are
 ' also kept as the frame's drawn texts, as the game's text natives take the text that way.
 
 Namespace GTA.Native
@@ -27,6 +29,7 @@ Namespace GTA.Native
         Public Shared Sub [Call](hash As Hash, ParamArray arguments As InputArgument())
             Record(hash, arguments)
             StandIn.ModelNative(hash, arguments)
+            StandIn.ClipNative(hash, arguments)
         End Sub
 
         Public Shared Function [Call](Of T)(hash As Hash, ParamArray arguments As InputArgument()) As T
@@ -34,6 +37,7 @@ Namespace GTA.Native
             Dim answer As Object = StandIn.EntityQuery(hash, arguments)
             If answer Is Nothing Then answer = StandIn.ControlQuery(hash, arguments)
             If answer Is Nothing Then answer = StandIn.ModelQuery(hash, arguments)
+            If answer Is Nothing Then answer = StandIn.ClipQuery(hash, arguments)
             If TypeOf answer Is T Then Return DirectCast(answer, T)
             Return Nothing
         End Function
