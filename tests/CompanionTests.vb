@@ -171,6 +171,20 @@ Public Class CompanionTests
     End Sub
 
     <Fact>
+    Public Sub TheWornPedLocksOnToAPedInSight()
+        Dim run As ModRun = Start()
+        CallScript(run, "HandleTarget", Outfit())
+        Dim own As Object = ModRun.Field(run.Companion, "_currentCcompanion")
+        Dim foe As Ped = World.CreatePed(New Model("foe"), Game.Player.Character.Position + GameplayCamera.Direction * 10)
+        run.Run("frames 3")
+        ' The lock-on takes the ped the camera looks at, and its marker's pulse rises while it holds.
+        Assert.Same(foe, ModRun.Field(own, "Blip"))
+        Assert.True(CDbl(ModRun.Field(run.Companion, "_pulsePhase")) > 0.1)
+        CallScript(run, "HandleTarget", New Object() {Nothing})
+        foe.Delete()
+    End Sub
+
+    <Fact>
     Public Sub DyingAndRespawningClearsTheCompanions()
         Dim run As ModRun = Start()
         Dim follower As Ped = PedOf(Spawn(run, Outfit()))
