@@ -23,6 +23,15 @@ Public Class EffectsTests
         Next
     End Sub
 
+    ''' <summary>Runs single frames until the condition holds after one (at most max frames); whether it came to hold.</summary>
+    Private Shared Function FramesUntil(run As ModRun, max As Integer, condition As Func(Of Boolean)) As Boolean
+        For i As Integer = 1 To max
+            run.Run("frames 1")
+            If condition() Then Return True
+        Next
+        Return False
+    End Function
+
     Private Shared Function NewPed(x As Single) As Ped
         Return World.CreatePed(New Model("a_m_y_test"), New Vector3(x, 0, 1))
     End Function
@@ -126,15 +135,28 @@ Public Class EffectsTests
     End Sub
 
     <Fact>
-    Public Sub ADamageRecordPlaysItsAnimAndGivesUpWhenItNeverStarts()
+    Public Sub ADamageRecordDamagesItsPedOnceTheAnimRanItsTimeAndGivesUpOnARagdolledPed()
         Dim run As ModRun = Start()
-        Dim a As Ped = NewPed(5)
-        NB.AddDamageRecord(a, "dict", "anim", 8, 1, 100, 10)
+        Dim a As Ped = NewPed(5), down As Ped = NewPed(7)
+        down.Ragdoll = True
+        NB.AddDamageRecord(a, "dict", "anim", 0, 0.5, 100, 10)
+        NB.AddDamageRecord(down, "dict", "anim", 0, 0.5, 100, 10)
         Frames(run, 1)
         Assert.True(Called(&HD38A8C7378D43025UL, a, "dict", "anim"))
-        Assert.True(Holds("_damageRecords", a))
-        Frames(run, 1, 1050)
-        Assert.False(Holds("_damageRecords", a))
+        Assert.False(Called(&HD38A8C7378D43025UL, down))
+        ' The anim has started; 100 ms later the ped is readied (1000, 1000), then damaged by 10.
+        Frames(run, 1)
+        Frames(run, 1, 110)
+        Assert.True(Called(12581363652839441482UL, a, 1000, 1000))
+        Frames(run, 1)
+        Assert.True(Called(7597950592220076244UL, a, 10, 1))
+        ' Past clip time 0.5 (its radius) the record stops the anim and is dropped.
+        Assert.True(FramesUntil(run, 40, Function() Not Holds("_damageRecords", a)))
+        Assert.True(Called(CULng(Native.Hash.STOP_ANIM_TASK), a, "dict", "anim"))
+        Assert.True(Holds("_damageRecords", down))
+        Frames(run, 1, 1000)
+        Assert.False(Holds("_damageRecords", down))
+        down.Ragdoll = False
     End Sub
 
     <Fact>
@@ -189,19 +211,37 @@ Public Class EffectsTests
     End Sub
 
     <Fact>
-    Public Sub AChargePlaysItsAnimAndStopsWhenTheAnimNeverTakes()
+    Public Sub AChargeHitsThePedItRunsAtInItsImpactPhaseAndStopsWhenItsOwnerFalls()
         Dim run As ModRun = Start()
-        Dim owner As Ped = NewPed(5)
+        Dim owner As Ped = NewPed(20), victim As Ped = NewPed(22)
         Dim charge As New NB.CkItem(owner)
         charge.SetLabel("dict")
         charge.Target = "anim"
-        charge.Update(Nothing, owner.Position, owner)
+        charge.Update(victim, New Vector3(3, 0, 0), owner)
+        Assert.Equal(New Vector3(2, 0, 0), owner.Velocity)
         Frames(run, 1)
         Assert.True(Called(&HD38A8C7378D43025UL, owner, "dict", "anim"))
-        Assert.True(charge.Enabled)
-        Frames(run, 1, 550)
+        ' Past its first 100 ms the clip runs and the owner is pulled at the victim (offset x 5).
+        Frames(run, 1, 110)
+        Assert.Equal(New Vector3(10, 0, 0), owner.Velocity)
+        ' Impact at clip time 0.25 (MinHeight): a shot down below the owner, which drops at 5 m/s; the
+        ' victim damaged by 150 to 175 and pushed along the normalised Anchor x 10.
+        Assert.True(FramesUntil(run, 30, Function() owner.Velocity.Z = -5.0F))
+        Assert.True(Called(CULng(Native.Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS), 20.0F, 0.0F, -4.0F, 20.0F, 0.0F, -9.0F, 1))
+        Dim damage = StandIn.Natives.Single(Function(n) CULng(n.Hash) = 7597950592220076244UL)
+        Assert.Same(victim, damage.Arguments(0))
+        Assert.InRange(CInt(damage.Arguments(1)), 150, 175)
+        Assert.Equal(New Vector3(10, 0, 0), victim.Velocity)
+        ' Past clip time 0.6 (Weight) the charge stops its clip.
+        Assert.True(FramesUntil(run, 40, Function() Not charge.Enabled))
         Assert.True(Called(CULng(Native.Hash.STOP_ANIM_TASK), owner, "dict", "anim"))
+        ' A charge whose owner is knocked down stops at once.
+        charge.Update(victim, New Vector3(3, 0, 0), owner)
+        owner.Ragdoll = True
+        Frames(run, 1)
         Assert.False(charge.Enabled)
+        Assert.True(Called(CULng(Native.Hash.STOP_ANIM_TASK), owner, "dict", "anim"))
+        owner.Ragdoll = False
     End Sub
 
     <Fact>
@@ -247,18 +287,44 @@ Public Class EffectsTests
     End Sub
 
     <Fact>
-    Public Sub AnAnimationControllerStartsItsAnimAndStopsItWhenUnregistered()
+    Public Sub AnAnimationControllerStartsItsAnimHoldsItFiresItsMarkerAndStopsIt()
         Dim run As ModRun = Start()
         Dim a As Ped = NewPed(5)
-        Dim group As New NB.FollowerGroup With {.EndRef = "dict", .Destination = "anim", .MinDistance = 0.2, .MaxDistance = 0.8, .StepSize = 0.1}
+        Dim group As New NB.FollowerGroup With {.FollowPed = a, .EndRef = "dict", .Destination = "anim", .MinDistance = 0.2, .MaxDistance = 0.8, .StepSize = 0.1}
         Dim hit As NB.FollowTarget = group.AddMember("hit", 0.5)
         Assert.Same(hit, group.FindMember("hit"))
         Assert.Same(group, NB.TakeLastQueued())
         Assert.False(group.IsAtFormation(a))
         Assert.True(Called(&HD38A8C7378D43025UL, a, "dict", "anim"))
+        ' Once the clip runs (from time 0.2, MinDistance) the group holds it there: speed 0.01, time eased.
+        Frames(run, 1)
+        Assert.True(group.IsAtFormation(a))
+        Assert.True(Called(&H28D1A16553C51776UL, a, "dict", "anim", 0.01F))
+        Assert.InRange(group.Evaluate(a), 0.2, 0.22)
+        Assert.False(hit.CheckEngaged(False))
+        ' Its marker at 0.5 fires once the clip's time passes it.
+        group.Refresh(a, 0.6)
+        Assert.True(hit.CheckEngaged(False))
         group.UnregisterAll(True)
         Assert.True(Called(CULng(Native.Hash.STOP_ANIM_TASK), a, "dict", "anim"))
         Assert.DoesNotContain(group, DirectCast(ModRun.Field(Nothing, "PendingEntries", GetType(NB)), IEnumerable).Cast(Of Object)())
+    End Sub
+
+    <Fact>
+    Public Sub AQueuedAnimIsAskedForUntilItRunsAndDroppedForARagdolledPed()
+        Dim run As ModRun = Start()
+        Dim a As Ped = NewPed(5), down As Ped = NewPed(7)
+        NB.AddSetting(a, "dict", "anim", 1, 0.3)
+        NB.AddSetting(down, "dict", "anim")
+        down.Ragdoll = True
+        Frames(run, 1)
+        Assert.True(Called(&HD38A8C7378D43025UL, a, "dict", "anim"))
+        Assert.True(Holds("_settings", a))
+        Assert.False(Holds("_settings", down))
+        Frames(run, 1)
+        Assert.False(Holds("_settings", a))
+        Assert.InRange(NB.GetPedStatValue(a, "dict", "anim"), 0.3, 0.35)
+        down.Ragdoll = False
     End Sub
 
     <Fact>

@@ -1,8 +1,8 @@
 ' Stand-in for the game's scripting host API: the native-call interface (GTA.Native).
 ' Function.Call records each call (hash and arguments) for the frame and answers the default of
 ' the asked type. It implements only these natives, on the stand-in world: DOES_ENTITY_EXIST,
-' IS_ENTITY_A_PED, IS_ENTITY_A_VEHICLE, IS_ENTITY_AN_OBJECT, DOES_BLIP_EXIST and
-' CREATE_PED_INSIDE_VEHICLE (StandIn.EntityQuery); IS_(DISABLED_)CONTROL_PRESSED,
+' IS_ENTITY_A_PED, IS_ENTITY_A_VEHICLE, IS_ENTITY_AN_OBJECT, DOES_BLIP_EXIST,
+' GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS and CREATE_PED_INSIDE_VEHICLE (StandIn.EntityQuery); IS_(DISABLED_)CONTROL_PRESSED,
 ' IS_(DISABLED_)CONTROL_JUST_PRESSED, IS_(DISABLED_)CONTROL_JUST_RELEASED and
 ' GET_CONTROL_INSTRUCTIONAL_BUTTON, from the controls the host holds (StandIn.ControlQuery);
 ' GET_HASH_KEY, IS_MODEL_IN_CDIMAGE, IS_PED_COMPONENT_VARIATION_VALID, SET_PLAYER_MODEL and

@@ -156,7 +156,8 @@ Namespace GTA
 
         ''' <summary>
         ''' The answer to a native that asks whether an entity exists or is a ped, vehicle or object,
-        ''' or whether a blip exists, read from the world, and the ped that CREATE_PED_INSIDE_VEHICLE puts in the world;
+        ''' or whether a blip exists, read from the world, a point given in an entity's own coordinates in the world's
+        ''' (GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS), and the ped that CREATE_PED_INSIDE_VEHICLE puts in the world;
         ''' Nothing for every other native (it answers the type's default).
         ''' </summary>
         Friend Shared Function EntityQuery(hash As Hash, args As InputArgument()) As Object
@@ -171,6 +172,10 @@ Namespace GTA
                     Return ped
                 Case CULng(Hash.DOES_BLIP_EXIST)
                     Return args.Length > 0 AndAlso args(0) IsNot Nothing AndAlso Blips.Contains(TryCast(args(0).Value, Blip))
+                Case CULng(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS)
+                    Dim owner As Entity = TryCast(args(0).Value, Entity)
+                    If owner Is Nothing Then Return Nothing
+                    Return owner.GetOffsetInWorldCoords(New Vector3(CSng(args(1).Value), CSng(args(2).Value), CSng(args(3).Value)))
                 Case &H7239B21A38F536BAUL : kind = "" ' DOES_ENTITY_EXIST
                 Case &H524AC5ECEA15343EUL : kind = "Ped" ' IS_ENTITY_A_PED
                 Case &H6AC7003FA6E5575EUL : kind = "Vehicle" ' IS_ENTITY_A_VEHICLE
