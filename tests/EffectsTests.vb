@@ -328,20 +328,32 @@ Public Class EffectsTests
     End Sub
 
     <Fact>
-    Public Sub ATrainRebuildKeepsEachNewCarriageMovingUntilItsTime()
+    Public Sub ATrainIsRebuiltAsNewCarriagesKeptMovingUntilTheirTime()
         Dim run As ModRun = Start()
         Dim cache As NB.CallSiteCache = DirectCast(ModRun.Field(Nothing, "_pending", GetType(App.CompanionScript)), NB.CallSiteCache)
-        Dim car As Vehicle = World.CreateVehicle(New Model("freight"), New Vector3(40, 0, 1))
+        Dim car As Vehicle = World.CreateVehicle(New Model("car"), New Vector3(40, 0, 1))
         Assert.Null(cache.FindVehicleForPed(car, NewPed(5)))
-        Dim placement As Type = GetType(NB.CallSiteCache).GetNestedType("Placement", Reflection.BindingFlags.NonPublic)
-        Dim hold As Object = Activator.CreateInstance(placement, New Object() {car, New Vector3(0, 20, 0)})
-        Dim waypoints As IList = DirectCast(ModRun.Field(Nothing, "_waypoints", GetType(NB.CallSiteCache)), IList)
-        car.Velocity = New Vector3(0, 5, 0)
+        ' A train the game runs, moving along Y: an engine and two carriages.
+        Dim cars As Vehicle() = {World.CreateVehicle(New Model("engine"), New Vector3(60, 0, 1)), World.CreateVehicle(New Model("wagon"), New Vector3(60, -20, 1)), World.CreateVehicle(New Model("wagon"), New Vector3(60, -40, 1))}
+        For Each c As Vehicle In cars
+            c.Velocity = New Vector3(0, 5, 0)
+        Next
+        StandIn.MakeTrain(cars)
+        ' Rebuilt as a chain: the game's train deleted, each carriage made again where it was, linked to the next.
+        Dim engine As Vehicle = cache.FindVehicleForPed(cars(0), NewPed(60), False, True)
+        Assert.DoesNotContain(cars, Function(c) c.Exists())
+        Dim made As Vehicle() = StandIn.Entities.OfType(Of Vehicle)().Where(Function(v) v.Position.X = 60).ToArray()
+        Assert.Equal({"engine", "wagon", "wagon"}, made.Select(Function(v) StandIn.ModelNames(v.Model.Hash)))
+        Assert.Same(made(0), engine)
+        Assert.True(Called(&HC3675780C92F90F9UL, made(0), made(1)) AndAlso Called(&HC3675780C92F90F9UL, made(1), made(2)))
+        ' Each is kept at the train's speed for a second, then let go.
+        engine.Velocity = Vector3.Zero
         Frames(run, 1)
-        Assert.Equal(20.0F, car.Velocity.Y)
-        Assert.Contains(hold, waypoints.Cast(Of Object)())
+        Assert.Equal(5.0F, engine.Velocity.Y)
         Frames(run, 1, 1050)
-        Assert.DoesNotContain(hold, waypoints.Cast(Of Object)())
+        engine.Velocity = Vector3.Zero
+        Frames(run, 1)
+        Assert.Equal(Vector3.Zero, engine.Velocity)
     End Sub
 
     <Fact>

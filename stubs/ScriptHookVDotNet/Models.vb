@@ -2,7 +2,10 @@
 ' A model name hashes as the game hashes names (GET_HASH_KEY), every model with a hash is in the
 ' game files and every clothing combination is valid; SET_PLAYER_MODEL gives the player's ped the
 ' model (with fresh clothes) and SET_PED_COMPONENT_VARIATION dresses a ped, kept as the ped's state
-' ("component N" = drawable/texture), which the dump shows.
+' ("component N" = drawable/texture), which the dump shows. Trains are the game's: the stand-in keeps
+' the ones made in it (MakeTrain: an engine and its carriages), and a model is a train's once a train of
+' it was made (IS_THIS_MODEL_A_TRAIN, Model.IsTrain); GET_TRAIN_CARRIAGE gives carriage N (1 the first
+' after the engine) and DELETE_ALL_TRAINS deletes them all.
 
 Imports GTA.Native
 
@@ -24,11 +27,27 @@ Namespace GTA
                     Return TypeOf Arg(args, 0) Is Integer AndAlso CInt(Arg(args, 0)) <> 0
                 Case Hash.IS_PED_COMPONENT_VARIATION_VALID
                     Return TypeOf Arg(args, 0) Is Ped
+                Case Hash.IS_THIS_MODEL_A_TRAIN
+                    Return TypeOf Arg(args, 0) Is Integer AndAlso TrainModels.Contains(CInt(Arg(args, 0)))
+                Case Hash.GET_TRAIN_CARRIAGE
+                    Dim train As Vehicle() = Trains.FirstOrDefault(Function(t) t(0) Is Arg(args, 0))
+                    If train IsNot Nothing AndAlso CInt(Arg(args, 1)) < train.Length Then Return train(CInt(Arg(args, 1)))
             End Select
             Return Nothing
         End Function
 
-        ''' <summary>What a native that changes a ped's model or clothing does to the world.</summary>
+        Friend Shared ReadOnly Trains As New List(Of Vehicle())()
+        Friend Shared ReadOnly TrainModels As New HashSet(Of Integer)()
+
+        ''' <summary>Makes the vehicles one train, the engine first, as the game runs trains.</summary>
+        Friend Shared Sub MakeTrain(ParamArray cars As Vehicle())
+            Trains.Add(cars)
+            For Each car As Vehicle In cars
+                TrainModels.Add(car.Model.Hash)
+            Next
+        End Sub
+
+        ''' <summary>What a native that changes a ped's model or clothing, or the trains, does to the world.</summary>
         Friend Shared Sub ModelNative(hash As Hash, args As InputArgument())
             Dim ped As Ped
             Select Case hash
@@ -43,6 +62,11 @@ Namespace GTA
                 Case Hash.SET_PED_COMPONENT_VARIATION
                     ped = TryCast(Arg(args, 0), Ped)
                     If ped IsNot Nothing Then ped.Settings("component " & CStr(Arg(args, 1))) = CStr(Arg(args, 2)) & "/" & CStr(Arg(args, 3))
+                Case Hash.DELETE_ALL_TRAINS
+                    For Each car As Vehicle In Trains.SelectMany(Function(t) t)
+                        car.Delete()
+                    Next
+                    Trains.Clear()
             End Select
         End Sub
 

@@ -6,7 +6,8 @@
 ' IS_(DISABLED_)CONTROL_JUST_PRESSED, IS_(DISABLED_)CONTROL_JUST_RELEASED and
 ' GET_CONTROL_INSTRUCTIONAL_BUTTON, from the controls the host holds (StandIn.ControlQuery);
 ' GET_HASH_KEY, IS_MODEL_IN_CDIMAGE, IS_PED_COMPONENT_VARIATION_VALID, SET_PLAYER_MODEL and
-' SET_PED_COMPONENT_VARIATION (StandIn.ModelQuery, ModelNative, Models.vb); TASK_PLAY_ANIM,
+' SET_PED_COMPONENT_VARIATION, IS_THIS_MODEL_A_TRAIN, GET_TRAIN_CARRIAGE and DELETE_ALL_TRAINS
+' (StandIn.ModelQuery, ModelNative, Models.vb); TASK_PLAY_ANIM,
 ' IS_ENTITY_PLAYING_ANIM, GET_/SET_ENTITY_ANIM_CURRENT_TIME, SET_ENTITY_ANIM_SPEED and STOP_ANIM_TASK
 ' (StandIn.ClipQuery, ClipNative, Animations.vb). String arguments are
 ' also kept as the frame's drawn texts, as the game's text natives take the text that way.

@@ -45,7 +45,7 @@ Namespace GTA
             Return StandIn.ModelKinds.TryGetValue(_hash, k) AndAlso k = kind
         End Function
 
-        ''' <summary>A ped model is one the stand-in made a ped of; it keeps no vehicle classes, so the vehicle kinds are all false.</summary>
+        ''' <summary>A ped model is one the stand-in made a ped of; it keeps no vehicle classes, so the vehicle kinds are all false but a train's (Models.vb).</summary>
         Public ReadOnly Property IsPed As Boolean
             Get
                 Return KindIs("ped")
@@ -78,7 +78,7 @@ Namespace GTA
 
         Public ReadOnly Property IsTrain As Boolean
             Get
-                Return False
+                Return StandIn.TrainModels.Contains(_hash)
             End Get
         End Property
 
