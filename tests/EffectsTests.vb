@@ -547,4 +547,20 @@ Public Class EffectsTests
         Assert.Contains(StandIn.Drawn, Function(d) d.Contains(CType(22, NB.ControlId).ToString() & Localization.StringTable.fym(23496)))
     End Sub
 
+    <Fact>
+    Public Sub TheFlagWatchersListAFlagThatChangedSinceTheirFirstLook()
+        Dim run As ModRun = Start()
+        Dim player As Ped = Game.Player.Character
+        NB.InitializeState()
+        NB.RefreshMenuEntries()
+        NB.SetEntityBlipFlash(player)
+        NB.InitializeState()
+        NB.RefreshMenuEntries()
+        ' Each lists the flag (60) with its value now and before, in its menu.
+        Dim shown = Function(name As String) DirectCast(ModRun.Field(Nothing, name, GetType(NB)), Overlay.Menu).Pages.SelectMany(Function(p) p.Items).Select(Function(i) CStr(i.Caption)).ToList()
+        Assert.Contains("6025022True25032False23504", shown("Renderer"))
+        Assert.Contains("6025084True25102False", shown("_menu"))
+        Native.Function.Call(Native.Hash.SET_PED_CONFIG_FLAG, player, 60, 0)
+    End Sub
+
 End Class

@@ -2,7 +2,8 @@
 ' A model name hashes as the game hashes names (GET_HASH_KEY), every model with a hash is in the
 ' game files and every clothing combination is valid; SET_PLAYER_MODEL gives the player's ped the
 ' model (with fresh clothes) and SET_PED_COMPONENT_VARIATION dresses a ped, kept as the ped's state
-' ("component N" = drawable/texture), which the dump shows. Trains are the game's: the stand-in keeps
+' ("component N" = drawable/texture), which the dump shows; SET_PED_CONFIG_FLAG keeps a ped's flag the
+' same way ("config flag N"), and GET_PED_CONFIG_FLAG reads it (unset flags are off). Trains are the game's: the stand-in keeps
 ' the ones made in it (MakeTrain: an engine and its carriages), and a model is a train's once a train of
 ' it was made (IS_THIS_MODEL_A_TRAIN, Model.IsTrain); GET_TRAIN_CARRIAGE gives carriage N (1 the first
 ' after the engine) and DELETE_ALL_TRAINS deletes them all.
@@ -27,6 +28,9 @@ Namespace GTA
                     Return TypeOf Arg(args, 0) Is Integer AndAlso CInt(Arg(args, 0)) <> 0
                 Case Hash.IS_PED_COMPONENT_VARIATION_VALID
                     Return TypeOf Arg(args, 0) Is Ped
+                Case Hash.GET_PED_CONFIG_FLAG, CType(&H7EE53118C892B513UL, Hash)
+                    Dim ped As Ped = TryCast(Arg(args, 0), Ped)
+                    Return ped IsNot Nothing AndAlso ped.Settings.ContainsKey("config flag " & CStr(Arg(args, 1))) AndAlso CBool(ped.Settings("config flag " & CStr(Arg(args, 1))))
                 Case Hash.IS_THIS_MODEL_A_TRAIN
                     Return TypeOf Arg(args, 0) Is Integer AndAlso TrainModels.Contains(CInt(Arg(args, 0)))
                 Case Hash.GET_TRAIN_CARRIAGE
@@ -62,6 +66,9 @@ Namespace GTA
                 Case Hash.SET_PED_COMPONENT_VARIATION
                     ped = TryCast(Arg(args, 0), Ped)
                     If ped IsNot Nothing Then ped.Settings("component " & CStr(Arg(args, 1))) = CStr(Arg(args, 2)) & "/" & CStr(Arg(args, 3))
+                Case Hash.SET_PED_CONFIG_FLAG
+                    ped = TryCast(Arg(args, 0), Ped)
+                    If ped IsNot Nothing Then ped.Settings("config flag " & CStr(Arg(args, 1))) = CBool(Arg(args, 2))
                 Case Hash.DELETE_ALL_TRAINS
                     For Each car As Vehicle In Trains.SelectMany(Function(t) t)
                         car.Delete()
