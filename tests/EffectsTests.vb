@@ -551,6 +551,7 @@ Public Class EffectsTests
     Public Sub TheFlagWatchersListAFlagThatChangedSinceTheirFirstLook()
         Dim run As ModRun = Start()
         Dim player As Ped = Game.Player.Character
+        Native.Function.Call(Native.Hash.SET_PED_CONFIG_FLAG, player, 60, 0)
         NB.InitializeState()
         NB.RefreshMenuEntries()
         NB.SetEntityBlipFlash(player)
@@ -560,7 +561,6 @@ Public Class EffectsTests
         Dim shown = Function(name As String) DirectCast(ModRun.Field(Nothing, name, GetType(NB)), Overlay.Menu).Pages.SelectMany(Function(p) p.Items).Select(Function(i) CStr(i.Caption)).ToList()
         Assert.Contains("6025022True25032False23504", shown("Renderer"))
         Assert.Contains("6025084True25102False", shown("_menu"))
-        Native.Function.Call(Native.Hash.SET_PED_CONFIG_FLAG, player, 60, 0)
     End Sub
 
 End Class
