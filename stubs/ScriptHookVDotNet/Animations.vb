@@ -21,14 +21,19 @@ Namespace GTA
             Friend StartedAt As Integer
             Friend Speed As Double = 1.0
 
+            ''' <summary>The phase the clip has run to, not yet wrapped or capped at its end.</summary>
+            Private Function Progress() As Double
+                Return StartPhase + (Clock - StartedAt) * Speed / ClipMs
+            End Function
+
             Friend Function Phase() As Double
-                Dim p As Double = StartPhase + (Clock - StartedAt) * Speed / ClipMs
+                Dim p As Double = Progress()
                 If (Flag And 1) <> 0 Then Return p - System.Math.Floor(p)
                 Return System.Math.Min(p, 1.0)
             End Function
 
             Friend Function Playing() As Boolean
-                Return (Flag And 3) <> 0 OrElse StartPhase + (Clock - StartedAt) * Speed / ClipMs < 1.0
+                Return (Flag And 3) <> 0 OrElse Progress() < 1.0
             End Function
 
             ''' <summary>Starts the clip again from the given phase now, at the given speed.</summary>
@@ -41,6 +46,7 @@ Namespace GTA
 
         Friend Shared ReadOnly Clips As New Dictionary(Of Entity, List(Of Clip))()
 
+        ''' <summary>The entity a native's first argument names, as an entity or by its handle.</summary>
         Private Shared Function EntityArg(args As InputArgument()) As Entity
             Dim v As Object = Arg(args, 0)
             If TypeOf v Is Integer Then Return Entities.FirstOrDefault(Function(x) x.Handle = CInt(v))
@@ -73,12 +79,13 @@ Namespace GTA
 
         ''' <summary>What a native that starts, changes or stops a clip does.</summary>
         Friend Shared Sub ClipNative(hash As Hash, args As InputArgument())
-            Dim c As Clip = FindClip(args)
+            Dim c As Clip
             Select Case CULng(hash)
                 Case CULng(Hash.TASK_PLAY_ANIM)
                     Dim e As Entity = EntityArg(args)
                     If e Is Nothing Then Return
                     If Not Clips.ContainsKey(e) Then Clips(e) = New List(Of Clip)()
+                    c = FindClip(args)
                     If c Is Nothing Then
                         c = New Clip With {.Dict = CStr(Arg(args, 1)), .Name = CStr(Arg(args, 2))}
                         Clips(e).Add(c)
@@ -86,10 +93,13 @@ Namespace GTA
                     c.Flag = CInt(If(Arg(args, 6), 0))
                     c.Rebase(CDbl(If(Arg(args, 7), 0)), 1.0)
                 Case &H28D1A16553C51776UL ' SET_ENTITY_ANIM_SPEED
+                    c = FindClip(args)
                     If c IsNot Nothing Then c.Rebase(c.Phase(), CDbl(Arg(args, 3)))
                 Case CULng(Hash.SET_ENTITY_ANIM_CURRENT_TIME), &H4487C259F0F70977UL
+                    c = FindClip(args)
                     If c IsNot Nothing Then c.Rebase(CDbl(Arg(args, 3)), c.Speed)
                 Case CULng(Hash.STOP_ANIM_TASK)
+                    c = FindClip(args)
                     If c IsNot Nothing Then Clips(EntityArg(args)).Remove(c)
             End Select
         End Sub

@@ -30,7 +30,8 @@ Namespace GTA
                     Return TypeOf Arg(args, 0) Is Ped
                 Case Hash.GET_PED_CONFIG_FLAG, CType(&H7EE53118C892B513UL, Hash)
                     Dim ped As Ped = TryCast(Arg(args, 0), Ped)
-                    Return ped IsNot Nothing AndAlso ped.Settings.ContainsKey("config flag " & CStr(Arg(args, 1))) AndAlso CBool(ped.Settings("config flag " & CStr(Arg(args, 1))))
+                    Dim flag As Object = Nothing
+                    Return ped IsNot Nothing AndAlso ped.Settings.TryGetValue("config flag " & CStr(Arg(args, 1)), flag) AndAlso CBool(flag)
                 Case Hash.IS_THIS_MODEL_A_TRAIN
                     Return TypeOf Arg(args, 0) Is Integer AndAlso TrainModels.Contains(CInt(Arg(args, 0)))
                 Case Hash.GET_TRAIN_CARRIAGE

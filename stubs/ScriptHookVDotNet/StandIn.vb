@@ -183,8 +183,7 @@ Namespace GTA
                 Case Else : Return Nothing
             End Select
             If args Is Nothing OrElse args.Length = 0 OrElse args(0) Is Nothing Then Return False
-            Dim e As Entity = TryCast(args(0).Value, Entity)
-            If e Is Nothing AndAlso TypeOf args(0).Value Is Integer Then e = Entities.FirstOrDefault(Function(x) x.Handle = CInt(args(0).Value))
+            Dim e As Entity = EntityArg(args)
             Return e IsNot Nothing AndAlso e.Exists() AndAlso (kind = "" OrElse e.Kind = kind)
         End Function
 
