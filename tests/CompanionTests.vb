@@ -110,9 +110,8 @@ Public Class CompanionTests
         CallScript(run, "HandleTarget", Outfit())
         Dim own As Object = ModRun.Field(run.Companion, "_currentCcompanion")
         Dim before As Integer = CInt(ModRun.Field(own, "Stage2"))
-        ' A tap of the wheel's binding (its gamepad control, SelectWeapon 37, as the stand-in has no keyboard
-        ' input method) picks the next cell.
-        run.Run("frames 2", "control down 37", "frames 1", "control up 37", "frames 2")
+        ' A tap of the wheel's binding (its keyboard control, SelectNextWeapon 16) picks the next cell.
+        run.Run("frames 2", "control down 16", "frames 1", "control up 16", "frames 2")
         Dim chosen As Integer = (before + 1) Mod 5
         Assert.Equal(chosen, CInt(ModRun.Field(own, "Stage2")))
         Assert.Equal(chosen, New App.Ini.IniFile("", "").ReadInt("33734", "336983362833742", -1, False))
@@ -159,13 +158,15 @@ Public Class CompanionTests
         Dim run As ModRun = Start()
         CallScript(run, "HandleTarget", Outfit())
         Dim player As Ped = Game.Player.Character
-        ' The forward binding (Attack2's gamepad control 257) held with the build-up binding (37): the first
-        ' frames build up, then the looped clip is started, and from the frame it plays the ped is driven at 20 m/s more each frame.
-        run.Run("control down 257", "control down 37", "frames 2")
-        Assert.Equal(Vector3.Zero, player.Velocity)
-        run.Run("frames 2")
+        ' The forward binding (Attack2 257) held while the build-up binding (17) is tapped: each tap raises the
+        ' build-up; at the second the looped clip is started, and once it plays each tap drives the ped 20 m/s faster.
+        Dim tap As String() = {"control down 17", "frames 1", "control up 17", "frames 1"}
+        run.Run("control down 257")
+        run.Run(tap)
+        run.Run(tap)
         Dim speed As Single = player.Velocity.Length()
-        run.Run("frames 1", "control up 257", "control up 37")
+        run.Run(tap)
+        run.Run("control up 257")
         Assert.True(speed > 0 AndAlso System.Math.Abs(player.Velocity.Length() - speed - 20) < 1)
         CallScript(run, "HandleTarget", New Object() {Nothing})
     End Sub

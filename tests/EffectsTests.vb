@@ -541,7 +541,7 @@ Public Class EffectsTests
     <Fact>
     Public Sub TheControlOverlayListsAHeldControl()
         Dim run As ModRun = Start()
-        run.Run("control down 22")
+        run.Run("control down 22", "frames 1")
         NB.RefreshLabels()
         run.Run("control up 22")
         Assert.Contains(StandIn.Drawn, Function(d) d.Contains(CType(22, NB.ControlId).ToString() & Localization.StringTable.fym(23496)))

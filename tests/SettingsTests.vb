@@ -68,7 +68,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub KeyBindingMenuBlocksAControlInTheIniAndReadsItHeld()
         ' The binding's keys: its control's name and the code's ids for the control and the block flag.
-        Dim bound As String = "Context" & Localization.StringTable.fym(47482), blocked As String = "Context" & Localization.StringTable.fym(47580)
+        Dim bound As String = "Context", blocked As String = "Context" & Localization.StringTable.fym(47558)
         Ini.WriteValue(bound, "Context", "51")
         Ini.WriteValue(blocked, "Context", "False")
         Dim run As New ModRun()
@@ -84,7 +84,7 @@ Public Class SettingsTests
             SelectRow(run, ModRun.Field(doc, "_exportCanvas"), "Context", "press Down", "press Up")
 
             run.Run("press T")
-            Assert.True(item.Exists)
+            Assert.True(item.Changed)
             Assert.Equal("True", Ini.ReadValue(blocked, "Context", ""))
 
             ' The bound control (51) is read while held. (Rebinding waits in a message box, which

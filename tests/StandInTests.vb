@@ -28,6 +28,18 @@ Public Class StandInTests
     End Sub
 
     <Fact>
+    Public Sub AHeldControlIsJustPressedOnlyInItsFirstFrameAndReadAsTheKeyboard()
+        Dim run As New ModRun()
+        run.Run("control down 47", "frames 1")
+        Assert.True(Audio.NativeBridge.CheckOverlayState(Audio.NativeBridge.ControlId.Detonate))
+        run.Run("frames 1")
+        Assert.False(Audio.NativeBridge.CheckOverlayState(Audio.NativeBridge.ControlId.Detonate))
+        Assert.True(Audio.NativeBridge.HasOverlayOfKind(Audio.NativeBridge.ControlId.Detonate))
+        Assert.False(Audio.NativeBridge.IsInputEnabled())
+        run.Run("control up 47")
+    End Sub
+
+    <Fact>
     Public Sub AMediaFileReportsItsLengthAndAMovingPosition()
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "w8-" & Guid.NewGuid().ToString("N") & ".wav")
         Using w As New BinaryWriter(File.Create(path))

@@ -23,7 +23,7 @@ Namespace Host
         Private _keyStateMissing As Boolean
 
         Private Const HelpText As String =
-            "commands: frames N | press KEY[+KEY...] | hold KEY[+KEY...] | release KEY[+KEY...] | control down|up N | input TEXT | dump | help | quit" & vbLf &
+            "commands: frames N | wait MS | press KEY[+KEY...] | hold KEY[+KEY...] | release KEY[+KEY...] | control down|up N | input TEXT | health N | dump | help | quit" & vbLf &
             "  keys are System.Windows.Forms.Keys names (NumPad0, F5, E, ...); Ctrl, Shift and Alt are modifiers, e.g. press Ctrl+NumPad0"
 
         Public Function Main(args As String()) As Integer
@@ -135,6 +135,29 @@ Namespace Host
                         RunFrame(Nothing)
                     Next
                     Console.WriteLine(String.Format("[host] ran {0} frame(s), clock {1} ms", n, StandIn.Clock))
+                Case "wait"
+                    ' Frames at the game's pace, one each 16 ms of wall clock, so the game clock and Now move together.
+                    Dim ms As Integer
+                    If Not Integer.TryParse(arg, ms) Then
+                        Console.WriteLine("[host] wait takes a number of milliseconds")
+                        Return True
+                    End If
+                    Dim clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+                    For i As Integer = 1 To ms \ StandIn.FrameMs
+                        RunFrame(Nothing)
+                        Dim ahead As Long = i * StandIn.FrameMs - clock.ElapsedMilliseconds
+                        If ahead > 0 Then Threading.Thread.Sleep(CInt(ahead))
+                    Next
+                    Console.WriteLine(String.Format("[host] waited {0} ms, clock {1} ms", clock.ElapsedMilliseconds, StandIn.Clock))
+                Case "health"
+                    ' The player ped's health: 0 is dead; a later positive value brings the ped back, as the game's respawn does.
+                    Dim value As Integer
+                    If Not Integer.TryParse(arg, value) Then
+                        Console.WriteLine("[host] health takes a number")
+                        Return True
+                    End If
+                    Game.Player.Character.Health = value
+                    Console.WriteLine("[host] player ped " & Game.Player.Character.Describe())
                 Case "press"
                     Dim keys As List(Of Keys) = ParseKeys(arg)
                     If keys Is Nothing Then Return True
@@ -162,7 +185,7 @@ Namespace Host
                         Return True
                     End If
                     If words(0) = "down" Then
-                        StandIn.HeldControls.Add(id)
+                        If StandIn.HeldControls.Add(id) Then StandIn.PressedControls(id) = StandIn.FrameCount + 1
                     ElseIf StandIn.HeldControls.Remove(id) Then
                         StandIn.ReleasedControls(id) = StandIn.FrameCount + 1
                     End If

@@ -1,10 +1,11 @@
 ' Stand-in for the game's scripting host API: the native-call interface (GTA.Native).
 ' Function.Call records each call (hash and arguments) for the frame and answers the default of
 ' the asked type. It implements only these natives, on the stand-in world: DOES_ENTITY_EXIST,
-' IS_ENTITY_A_PED, IS_ENTITY_A_VEHICLE, IS_ENTITY_AN_OBJECT, DOES_BLIP_EXIST,
+' IS_ENTITY_A_PED, IS_ENTITY_A_VEHICLE, IS_ENTITY_AN_OBJECT, IS_PED_HUMAN, DOES_BLIP_EXIST,
 ' GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS and CREATE_PED_INSIDE_VEHICLE (StandIn.EntityQuery); IS_(DISABLED_)CONTROL_PRESSED,
 ' IS_(DISABLED_)CONTROL_JUST_PRESSED, IS_(DISABLED_)CONTROL_JUST_RELEASED and
-' GET_CONTROL_INSTRUCTIONAL_BUTTON, from the controls the host holds (StandIn.ControlQuery);
+' GET_CONTROL_INSTRUCTIONAL_BUTTON, from the controls the host holds, keyboard-and-mouse input (0xA571D46727E2B718)
+' and aiming (0x388A47C51ABDAC8E, control 25 held) (StandIn.ControlQuery);
 ' GET_HASH_KEY, IS_MODEL_IN_CDIMAGE, IS_PED_COMPONENT_VARIATION_VALID, SET_PLAYER_MODEL and
 ' SET_PED_COMPONENT_VARIATION, SET_/GET_PED_CONFIG_FLAG, IS_THIS_MODEL_A_TRAIN, GET_TRAIN_CARRIAGE and DELETE_ALL_TRAINS
 ' (StandIn.ModelQuery, ModelNative, Models.vb); TASK_PLAY_ANIM,

@@ -80,8 +80,9 @@ Namespace GTA
         ''' <summary>Answers for Game.GetUserInput, given by the host; an empty queue answers the default text.</summary>
         Friend Shared ReadOnly UserInput As New Queue(Of String)()
 
-        ''' <summary>The game controls the host holds (by number, as the control natives take them), and the frame in which each let-go one reads as just released.</summary>
+        ''' <summary>The game controls the host holds (by number, as the control natives take them), and the frame in which each reads as just pressed, and each let-go one as just released.</summary>
         Friend Shared ReadOnly HeldControls As New HashSet(Of Integer)()
+        Friend Shared ReadOnly PressedControls As New Dictionary(Of Integer, Integer)()
         Friend Shared ReadOnly ReleasedControls As New Dictionary(Of Integer, Integer)()
 
         ''' <summary>Where the lines the player would see go as they happen (the host sets it); Nothing keeps them in Pending.</summary>
@@ -156,7 +157,7 @@ Namespace GTA
 
         ''' <summary>
         ''' The answer to a native that asks whether an entity exists or is a ped, vehicle or object,
-        ''' or whether a blip exists, read from the world, a point given in an entity's own coordinates in the world's
+        ''' whether a ped is human (every ped: the stand-in holds no animals), or whether a blip exists, read from the world, a point given in an entity's own coordinates in the world's
         ''' (GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS), and the ped that CREATE_PED_INSIDE_VEHICLE puts in the world;
         ''' Nothing for every other native (it answers the type's default).
         ''' </summary>
@@ -180,6 +181,7 @@ Namespace GTA
                 Case &H524AC5ECEA15343EUL : kind = "Ped" ' IS_ENTITY_A_PED
                 Case &H6AC7003FA6E5575EUL : kind = "Vehicle" ' IS_ENTITY_A_VEHICLE
                 Case &H8D68C8FD0FACA94EUL : kind = "Prop" ' IS_ENTITY_AN_OBJECT
+                Case CULng(Hash.IS_PED_HUMAN) : kind = "Ped" ' the stand-in holds no animals
                 Case Else : Return Nothing
             End Select
             If args Is Nothing OrElse args.Length = 0 OrElse args(0) Is Nothing Then Return False
@@ -188,16 +190,25 @@ Namespace GTA
         End Function
 
         ''' <summary>
-        ''' The answer to a native that asks about a game control (its second argument): pressed, and
-        ''' just pressed, while the host holds it; just released in the frame after it is let go; its
-        ''' button text is its number. Nothing for every other native.
+        ''' The answer to a native that asks about a game control (its second argument): pressed while
+        ''' the host holds it; just pressed in the frame after it is taken; just released in the frame
+        ''' after it is let go; its button text is its number. The last input is keyboard and mouse, as
+        ''' the host is one, and the player aims while the Aim control (25) is held. Nothing for every other native.
         ''' </summary>
         Friend Shared Function ControlQuery(hash As Hash, args As InputArgument()) As Object
+            Select Case CULng(hash)
+                Case &HA571D46727E2B718UL ' the last input was keyboard and mouse
+                    Return True
+                Case &H388A47C51ABDAC8EUL ' the player is aiming
+                    Return HeldControls.Contains(25)
+            End Select
             If args Is Nothing OrElse args.Length < 2 OrElse args(1) Is Nothing OrElse Not TypeOf args(1).Value Is Integer Then Return Nothing
             Dim control As Integer = CInt(args(1).Value)
             Select Case CULng(hash)
-                Case &H545BC1EA8083799AUL, &HBD10E28F3D5D1609UL, &H5E44D250B5A54487UL, &H64919B2949DB0DEAUL ' IS_(DISABLED_)CONTROL_(JUST_)PRESSED
+                Case &H545BC1EA8083799AUL, &HBD10E28F3D5D1609UL ' IS_(DISABLED_)CONTROL_PRESSED
                     Return HeldControls.Contains(control)
+                Case &H5E44D250B5A54487UL, &H64919B2949DB0DEAUL ' IS_(DISABLED_)CONTROL_JUST_PRESSED
+                    Return PressedControls.ContainsKey(control) AndAlso PressedControls(control) = FrameCount
                 Case &H99891A260BC621C0UL, &H695E33E74EC8CA97UL ' IS_(DISABLED_)CONTROL_JUST_RELEASED
                     Return ReleasedControls.ContainsKey(control) AndAlso ReleasedControls(control) = FrameCount
                 Case &H499D7B09FC9B407UL ' GET_CONTROL_INSTRUCTIONAL_BUTTON

@@ -173,6 +173,7 @@ Namespace GTA
         End Sub
 
         Public Shared Function CreatePed(model As Model, position As Vector3) As Ped
+            If Not model.IsLoaded Then Return Nothing
             Return New Ped(model, position)
         End Function
 
