@@ -365,7 +365,7 @@ Public Class EffectsTests
         If pump.Flag Then pump.TogglePolling()
         Assert.False(pump.TryRegisterPed(victim))
         pump.TogglePolling()
-        Assert.Equal("True", New App.Ini.IniFile("", "").ReadValue(Localization.StringTable.fym(3004), Localization.StringTable.fym(1024), ""))
+        Assert.Equal(Localization.StringTable.fym(26076), New App.Ini.IniFile("", "").ReadValue(Localization.StringTable.fym(3004), Localization.StringTable.fym(1024), ""))
         Assert.True(pump.TryRegisterPed(victim))
         Dim half As Ped = DirectCast(pump.Context, Ped)
         Assert.True(half.Exists() AndAlso half IsNot victim)

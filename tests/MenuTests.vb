@@ -5,9 +5,8 @@ Imports Xunit
 Imports S = Localization.StringTable
 
 ''' <summary>
-''' The main menu and the outfits (issue 9). The code names no key that opens the main menu, so a
-''' test opens it with the code's own show-menu helper (ResumeChannel); every later step goes
-''' through the keys the host presses.
+''' The main menu and the outfits (issue 9), through the keys the host presses: the menu key (F5)
+''' shows the main menu.
 ''' </summary>
 Public Class MenuTests
     Implements IDisposable
@@ -44,8 +43,7 @@ Public Class MenuTests
     End Function
 
     Private Shared Sub OpenMainMenu(run As ModRun)
-        GetType(App.CompanionScript).GetMethod("ResumeChannel", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {Menu(run, "Context")})
-        run.Run("frames 2")
+        run.Run("press F5", "frames 2")
     End Sub
 
     ''' <summary>Moves the shown menu's selection with the arrow keys to the item with that caption.</summary>
@@ -110,16 +108,28 @@ Public Class MenuTests
     End Sub
 
     <Fact>
-    Public Sub TheModeSwitchTurnsTheModeOffAndOnAndSavesIt()
+    Public Sub TheMenuKeyShowsAndHidesTheMainMenu()
         Dim run As ModRun = Start()
-        Dim settings As New App.Ini.IniFile("", "")
+        OpenMainMenu(run)
+        Assert.True(Menu(run, "Context").IsSelectionSaved)
+        Assert.Contains("text ""Tester""", StandIn.Drawn)
+        OpenMainMenu(run)
+        Assert.False(Menu(run, "Context").IsSelectionSaved)
+    End Sub
+
+    <Fact>
+    Public Sub TheModeSwitchTurnsTheModeOffAndOnAndARestartStartsAsSaved()
+        Dim run As ModRun = Start()
         OpenMainMenu(run)
         Dim wasActive As Boolean = ModRun.Field(Nothing, "_isActive", GetType(App.CompanionScript))
-        Pick(run, Menu(run, "Context"), S.GetString(1004))
-        Assert.Equal(CStr(Not wasActive), settings.ReadValue(S.GetString(1004), S.fym(1024), ""))
-        Pick(run, Menu(run, "Context"), S.GetString(1004))
-        Assert.Equal(CStr(wasActive), settings.ReadValue(S.GetString(1004), S.fym(1024), ""))
-        Assert.Equal(wasActive, ModRun.Field(Nothing, "_isActive", GetType(App.CompanionScript)))
+        For Each saved As Boolean In {Not wasActive, wasActive}
+            Pick(run, Menu(run, "Context"), S.GetString(1004))
+            ' Started again, from the other state, the mode is as saved.
+            ModRun.SetField(Nothing, "_isActive", Not saved, GetType(App.CompanionScript))
+            run = Start()
+            Assert.Equal(saved, ModRun.Field(Nothing, "_isActive", GetType(App.CompanionScript)))
+            OpenMainMenu(run)
+        Next
     End Sub
 
     <Fact>

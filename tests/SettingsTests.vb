@@ -29,6 +29,15 @@ Public Class SettingsTests
         Assert.Equal(label, CStr(menu.GetSelectedItem().Label))
     End Sub
 
+    ''' <summary>The main menu shown with its key, and its item with this label picked: the menu that opens in its place.</summary>
+    Private Shared Sub OpenFromMainMenu(run As ModRun, label As String)
+        Dim main As Overlay.Menu = ModRun.Field(run.Companion, "Context")
+        run.Run("press F5", "frames 1")
+        SelectRow(run, main, label, "press Down", "press Up")
+        run.Run("press Return", "frames 2")
+        Assert.False(main.IsSelectionSaved)
+    End Sub
+
     <Fact>
     Public Sub SettingsMenuEditsABoolANumberAndAKeyIntoTheIni()
         Dim section As String = Localization.StringTable.fym(1024)
@@ -39,13 +48,12 @@ Public Class SettingsTests
         Dim source = Register(run)
         Assert.Equal(7, CInt(source.FindEntry("13Number")._value))
         Dim menu As Overlay.Menu = source.GetSettings()
-        ' Nothing in the code opens the settings menu: shown through the menu's own call.
-        menu.RestoreSelection()
-        run.Run("frames 2")
+        OpenFromMainMenu(run, CStr(menu.PageName))
+        Assert.True(menu.IsSelectionSaved)
 
         SelectRow(run, menu, "13Bool", "press Down", "press Up")
         run.Run("press Return")
-        Assert.Equal("True", Ini.ReadValue("13Bool", section, ""))
+        Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue("13Bool", section, ""))
 
         SelectRow(run, menu, "13Number", "press Down", "press Up")
         run.Run("input 42", "press Return")
@@ -59,10 +67,59 @@ Public Class SettingsTests
         run.Run("press K+Back+Return")
         Assert.Equal(CStr(CInt(Keys.K)), Ini.ReadValue("13Key", section, ""))
 
-        ' A restart reads them back (a Boolean written as "True" reads back False: IniFile.ReadBool).
+        ' A restart reads them back.
         source = Register(New ModRun())
+        Assert.True(CBool(source.FindEntry("13Bool")._value))
         Assert.Equal(42, CInt(source.FindEntry("13Number")._value))
         Assert.Equal(Keys.K, CType(source.FindEntry("13Key")._value, Keys))
+    End Sub
+
+    <Fact>
+    Public Sub TheDebugSwitchTurnedOnInTheSettingsMenuIsSavedAndTheCloneKeyActs()
+        Dim section As String = Localization.StringTable.fym(1024)
+        Ini.WriteBool("DebugEnabled", section, False)
+        For Each e As GTA.Entity In GTA.StandIn.Entities.ToArray()
+            If e IsNot GTA.Game.Player.Character Then e.Delete()
+        Next
+        Dim run As New ModRun()
+        run.BeginBehindLicence()
+        ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
+        Dim settings As Overlay.Menu = DirectCast(ModRun.Field(run.Companion, "_source"), Scripts2.ScriptHost.BindingController).GetSettings()
+        Dim near As GTA.Ped = GTA.World.CreatePed(New GTA.Model("w20_near"), GTA.Game.Player.Character.Position + New GTA.Math.Vector3(3, 0, 0))
+        Try
+            OpenFromMainMenu(run, CStr(settings.PageName))
+            Assert.NotNull(settings._currentPage.FindChildByName("MenuKey"))
+            SelectRow(run, settings, "DebugEnabled", "press Down", "press Up")
+            run.Run("press Return", "press Back", "frames 1", "press F5")
+            Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue("DebugEnabled", section, ""))
+            ' Ctrl+NumPad0 makes a ped of the nearby ped's model, with 1000 health.
+            run.Run("hold Ctrl+NumPad0", "frames 2", "release Ctrl+NumPad0")
+            Assert.Contains(GTA.StandIn.Entities, Function(e) e IsNot near AndAlso e.Model.Hash = near.Model.Hash AndAlso e.Health = 1000)
+        Finally
+            Ini.WriteBool("DebugEnabled", section, False)
+            Audio.NativeBridge.DebugEnabled = False
+            ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
+            For Each e As GTA.Entity In GTA.StandIn.Entities.ToArray()
+                If e IsNot GTA.Game.Player.Character Then e.Delete()
+            Next
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnAFreshGameFolderABindingHoldsItsControls()
+        ' The carrier binding's section taken out of the INI file, as a first start finds it.
+        Dim file As String = Audio.NativeBridge.BuildStatusText() & Audio.NativeBridge.GetScriptName() & Localization.StringTable.fym(25950)
+        Dim lines As List(Of String) = IO.File.ReadAllLines(file).ToList()
+        Dim first As Integer = lines.IndexOf("[Detonate]")
+        If first >= 0 Then
+            Dim after As Integer = lines.FindIndex(first + 1, Function(l) l.StartsWith("["))
+            lines.RemoveRange(first, If(after < 0, lines.Count, after) - first)
+            IO.File.WriteAllLines(file, lines)
+        End If
+        Dim item As Binding = ModRun.Field(New ModRun().Companion, "_targetData")
+        Assert.Equal(Audio.NativeBridge.ControlId.Detonate, item.Category)
+        Assert.Equal(Audio.NativeBridge.EntityKind.Context, item.Mode)
+        Assert.Equal("47", Ini.ReadValue("Detonate", "Detonate", ""))
     End Sub
 
     <Fact>
@@ -78,14 +135,13 @@ Public Class SettingsTests
             Dim doc As Audio.NativeBridge.ReportDocument = ModRun.Field(run.Companion, "_anchor")
             Dim item As Binding = ModRun.Field(run.Companion, "_conditionData")
             Assert.Equal(Audio.NativeBridge.EntityKind.Context, item.Mode)
-            ' Nothing in the code opens the binding menu (Export): opened through its entry.
-            doc.Export(DirectCast(ModRun.Field(run.Companion, "Context"), Overlay.Menu))
-            run.Run("frames 2")
-            SelectRow(run, ModRun.Field(doc, "_exportCanvas"), "Context", "press Down", "press Up")
+            OpenFromMainMenu(run, Localization.StringTable.GetString(30034))
+            Dim menu As Overlay.Menu = ModRun.Field(doc, "_exportCanvas")
+            SelectRow(run, menu, "Context", "press Down", "press Up")
 
             run.Run("press T")
             Assert.True(item.Changed)
-            Assert.Equal("True", Ini.ReadValue(blocked, "Context", ""))
+            Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue(blocked, "Context", ""))
 
             ' The bound control (51) is read while held. (Rebinding waits in a message box, which
             ' late-binds a member by a hidden name and cannot draw here.)
@@ -93,6 +149,11 @@ Public Class SettingsTests
             Assert.True(CBool(item.CheckAnyReady()) AndAlso CBool(item.CheckPrimaryReady()))
             run.Run("control up 51", "frames 1")
             Assert.False(CBool(item.CheckAnyReady()))
+
+            ' Back returns to the main menu.
+            run.Run("press Back", "frames 1")
+            Assert.False(menu.IsSelectionSaved)
+            Assert.True(DirectCast(ModRun.Field(run.Companion, "Context"), Overlay.Menu).IsSelectionSaved)
         Finally
             GTA.StandIn.HeldControls.Clear()
             Ini.WriteValue(bound, "Context", "51")
@@ -106,7 +167,8 @@ Public Class SettingsTests
         Dim minX As String = Localization.StringTable.fym(32464)
         Ini.WriteValue(minX, section, "5")
         ModRun.SetField(Nothing, "_spawnService", Nothing, GetType(App.CompanionScript))
-        Audio.NativeBridge.DebugEnabled = True
+        ' The debug switch, as the settings menu saves it on.
+        Ini.WriteBool("DebugEnabled", Localization.StringTable.fym(1024), True)
         Dim run As New ModRun()
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
@@ -141,6 +203,7 @@ Public Class SettingsTests
             Assert.Equal(42.0, DirectCast(ModRun.Field(Nothing, "_spawnService", GetType(App.CompanionScript)), Audio.NativeBridge.ScanState).MinX)
         Finally
             GTA.StandIn.HeldControls.Clear()
+            Ini.WriteBool("DebugEnabled", Localization.StringTable.fym(1024), False)
             Audio.NativeBridge.DebugEnabled = False
             ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
             ModRun.SetField(Nothing, "_spawnService", Nothing, GetType(App.CompanionScript))

@@ -14,7 +14,8 @@ Namespace App
         ''' file's suffix) from the settings folder, where the library writes its template when
         ''' none is there, and fills the main menu: the mode switch, labelled with its setting's key
         ''' and repeated on every page (the label the licence panel renames and the menu checks
-        ''' look for), then one item per outfit, named as the outfit, which opens the outfit's menu.
+        ''' look for), the settings and key-binding items, then one item per outfit, named as the
+        ''' outfit, which opens the outfit's menu.
         ''' The outfit's menu (_activityTimer) is drawn while there are outfits (_hasSettings).
         ''' </summary>
         Private Sub LoadOutfits()
@@ -22,6 +23,9 @@ Namespace App
             _outfits.LoadEntriesFromDirectory(Audio.NativeBridge.BuildStatusText(), Localization.StringTable.fym(25268) & Localization.StringTable.fym(25950), Audio.NativeBridge.GetScriptName())
 
             DirectCast(Context, OverlayMenu).AddItem(CStr(LookupHandle(1004)), CStr(LookupHandle(1004)), CStr(_isActive))
+            ' The settings menu and the key-binding menu, each labelled with its own title.
+            DirectCast(Context, OverlayMenu).AddOption(CStr(ReadHandleName(_source).PageName), CStr(ReadHandleName(_source).PageName)).Tag = ReadHandleName(_source)
+            DirectCast(Context, OverlayMenu).AddOption(CStr(LookupHandle(30034)), CStr(LookupHandle(30034)))
             For Each o As OutfitEntry In _outfits.Entries
                 DirectCast(Context, OverlayMenu).AddOption("", CStr(o.Notes)).Tag = o
             Next
@@ -32,7 +36,8 @@ Namespace App
 
         ''' <summary>
         ''' The main menu's selected item: an outfit opens its menu; the mode switch (before or after
-        ''' the licence panel renamed it) turns the mode off or on.
+        ''' the licence panel renamed it) turns the mode off or on; the settings and key-binding items
+        ''' open their menus in its place (Back returns to it).
         ''' </summary>
         Private Sub SelectMainItem()
             Dim item As OverlayMenu.MenuItem = DirectCast(Context, OverlayMenu).GetSelectedItem()
@@ -46,6 +51,12 @@ Namespace App
             ElseIf CStr(item.Label) = CStr(LookupHandle(1004)) OrElse CStr(item.Label) = CStr(LookupHandle(4202)) Then
                 ClearOverlay()
                 item.Detail = CStr(_isActive)
+            ElseIf item.Tag Is ReadHandleName(_source) Then
+                StopChannel(Context)
+                ResumeChannel(item.Tag)
+            ElseIf CStr(item.Label) = CStr(LookupHandle(30034)) Then
+                StopChannel(Context)
+                DirectCast(_anchor, Audio.NativeBridge.ReportDocument).Export(DirectCast(Context, OverlayMenu))
             End If
         End Sub
 

@@ -21,7 +21,7 @@ Namespace App
         Private _secondaryTarget As Object
         Private Shared _handles As List(Of NativeWrappers)
         Private Shared _pending As Object
-        Private _source As Object
+        Friend _source As Object
         Private _fallbackSource As Object
         Private _isSuspended As Boolean
         Private _isAiming As Boolean

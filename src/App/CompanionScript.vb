@@ -12,6 +12,8 @@ Partial Public Class CompanionScript
     Private Shared _isActive As Boolean
     Private _hudHandle As Object
     Private _keyEnabled As Boolean
+    ''' <summary>The key that shows and hides the main menu, a setting of the settings menu.</summary>
+    Private _menuKey As Object = Keys.F5
     Private _currentTarget As Object
     Private _activityTimer As Object
     Private _fallbackTarget As Object
@@ -52,6 +54,8 @@ Partial Public Class CompanionScript
         _activityTimer = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
         _secondaryTarget = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
         _source = New Scripts2.ScriptHost.BindingController(Audio.NativeBridge.GetScriptName(), DirectCast(Context, Overlay.Menu))
+        DirectCast(_source, Scripts2.ScriptHost.BindingController).SetValue("MenuKey", "MenuKey", _menuKey, Scripts2.ScriptHost.SettingKind.KeyValue)
+        Audio.NativeBridge.LoadDebugSetting()
         _hud = New Scripts2.ScriptHost.ActionSettings()
         ' The licence panel relabels and restores the menus it is given.
         DirectCast(_hud, Scripts2.ScriptHost.ActionSettings)._entries.Add(DirectCast(Context, Overlay.Menu))
@@ -540,8 +544,21 @@ Partial Public Class CompanionScript
     Private Sub lr(ByVal key As Keys)
         ' While the settings menu is shown, the key edits its selected setting first; a Back that
         ' closes it reopens the main menu, which then drops that key (OpenedAt).
+        ' An edited menu key or debug switch takes effect at once.
         If _source IsNot Nothing AndAlso DirectCast(ReadHandleName(_source), Overlay.Menu).IsSelectionSaved Then
-            DirectCast(_source, Scripts2.ScriptHost.BindingController).HandleKeyInput(key)
+            If DirectCast(_source, Scripts2.ScriptHost.BindingController).HandleKeyInput(key) Then
+                DirectCast(_source, Scripts2.ScriptHost.BindingController).FindValue(_menuKey, "MenuKey")
+                DirectCast(_source, Scripts2.ScriptHost.BindingController).FindValue(Audio.NativeBridge.DebugEnabled, "DebugEnabled")
+            End If
+        End If
+        ' The menu key shows the main menu when it is hidden and hides it when it is shown.
+        If key = CType(_menuKey, Keys) Then
+            If DirectCast(Context, Overlay.Menu).IsSelectionSaved Then
+                StopChannel(Context)
+            Else
+                ResumeChannel(Context)
+            End If
+            Return
         End If
         ' The main menu and the outfit's menu act on their selected item; a key that neither shown
         ' menu takes is an outfit's hotkey.

@@ -31,12 +31,19 @@ Partial Public Class NativeBridge
     End Function
 
     ''' <summary>
-    ''' The debug-setting load (RunBeyStep) and the debug overlay step of ReleaseAll (RunBezStep).
-    ''' Their bodies are not in the first commit and nothing in it says what they read or drew,
-    ''' so they do nothing.
+    ''' The debug-setting load (RunBeyStep), run once at the start: the debug switch is registered
+    ''' in the script's settings menu, off by default, and takes the value the INI file holds.
     ''' </summary>
     Friend Shared Sub LoadDebugSetting()
+        Dim value As Object = DebugEnabled
+        DirectCast(App.CompanionScript.GetInstance()._source, Scripts2.ScriptHost.BindingController).SetValue("DebugEnabled", "DebugEnabled", value, Scripts2.ScriptHost.SettingKind.BoolValue)
+        DebugEnabled = CBool(value)
     End Sub
+
+    ''' <summary>
+    ''' The debug overlay step of ReleaseAll (RunBezStep). Its body is not in the first commit and
+    ''' nothing in it says what it drew, so it does nothing.
+    ''' </summary>
 
     Friend Shared Sub RenderDebugOverlay()
     End Sub

@@ -50,8 +50,11 @@ Namespace App.Ini
             WriteValue(key, section, value)
         End Sub
 
+        ''' <summary>
+        ''' True is stored as the text ReadBool counts as True.
+        ''' </summary>
         Public Sub WriteBool(key As String, section As String, value As Boolean)
-            WriteValue(key, section, CStr(value))
+            WriteValue(key, section, If(value, StringTable.fym(26076), CStr(value)))
         End Sub
 
         Public Sub eas(key As String, section As String, value As Boolean)
@@ -123,7 +126,7 @@ Namespace App.Ini
             Dim result As Boolean = ext = StringTable.fym(26076) OrElse ext = StringTable.fym(998)
             If ret Then
                 If ext = StringTable.fym(26032) Then
-                    WriteValue(file, key, CStr(value))
+                    WriteBool(file, key, value)
                     Return value
                 End If
             End If
@@ -199,10 +202,10 @@ Namespace App.Ini
             Dim dob As Double
             Dim boo As Boolean
             If ret Then
-                ' Unlike the other readers, writing the default does not return early, so parsing
-                ' still runs on the text that was read.
+                ' As in the other readers, a missing key gets the default written and returned.
                 If str = StringTable.fym(26032) Then
                     WriteValue(file, key, CStr(value))
+                    Return value
                 End If
             End If
             Try
