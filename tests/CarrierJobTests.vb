@@ -4,8 +4,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The carrier job (CameraTarget): bearers and the carried prop, slow motion, the cinematic camera.
-''' It starts and ends with Ctrl and the control bound to _targetData. The names of the job's models
-''' are not in the first commit, so the test names the two that the setup waits on.
+''' It starts and ends with Ctrl and the control bound to _targetData, with the models its constructor names.
 ''' </summary>
 Public Class CarrierJobTests
 
@@ -38,16 +37,11 @@ Public Class CarrierJobTests
         run.Run("control up " & control, "release Ctrl")
     End Sub
 
-    Private Shared Function StartJob(run As ModRun, withModels As Boolean) As Object
+    Private Shared Function StartJob(run As ModRun) As Object
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
         PressBinding(run)
-        Dim job As Object = ModRun.Field(run.Companion, "_currentJob")
-        If withModels Then
-            ModRun.SetField(job, "_carModelSecondary", New Model("bearer"))
-            ModRun.SetField(job, "_carModelPrimary", New Model("carried"))
-        End If
-        Return job
+        Return ModRun.Field(run.Companion, "_currentJob")
     End Function
 
     Private Shared Function Stage(job As Object) As Integer
@@ -57,8 +51,9 @@ Public Class CarrierJobTests
     <Fact>
     Public Sub TheJobRunsThroughItsStagesAndItsEndRemovesItsEntities()
         Dim run As New ModRun()
-        Dim job As Object = StartJob(run, True)
-        Dim stages As New List(Of Integer)
+        Dim job As Object = StartJob(run)
+        ' The tick that makes the job runs its first stage.
+        Dim stages As New List(Of Integer) From {Stage(job)}
         For i As Integer = 1 To 12
             Ticks(run, 1)
             If stages.Count = 0 OrElse stages.Last() <> Stage(job) Then stages.Add(Stage(job))
@@ -88,24 +83,61 @@ Public Class CarrierJobTests
         Assert.Equal(1.0F, GTA.StandIn.TimeScale)
     End Sub
 
+    ''' <summary>The main menu's carrier item steps the mode; in the Car phase the job makes the hearse, its driver, and the coffin on it.</summary>
+    <Fact>
+    Public Sub TheMenusModeItemPicksTheVehiclePhaseOfTheNextJob()
+        Dim run As New ModRun()
+        Dim main As Overlay.Menu = ModRun.Field(run.Companion, "Context")
+        run.Run("press F5", "frames 1")
+        Dim page As Overlay.Menu.MenuPage = main._currentPage
+        Dim item As Overlay.Menu.MenuItem = page.Items.Single(Function(i) TypeOf i.Tag Is [Enum])
+        Dim steps As Integer = page.Items.IndexOf(item) - page.SelectedIndex
+        For i As Integer = 1 To System.Math.Abs(steps)
+            run.Run(If(steps > 0, "press Down", "press Up"))
+        Next
+        Dim mode As Integer = CInt(ModRun.Field(Nothing, "_overlayState", GetType(App.CompanionScript)))
+        Do Until mode = 2
+            run.Run("press Return")
+            Thread.Sleep(210)
+            Assert.Equal((mode + 1) Mod 8, CInt(ModRun.Field(Nothing, "_overlayState", GetType(App.CompanionScript))))
+            mode = (mode + 1) Mod 8
+        Loop
+        Assert.Equal(Localization.StringTable.GetString(3988), CStr(item.Caption))
+        run.Run("press F5")
+        Dim job As Object = StartJob(run)
+        TickUntil(run, Function() Stage(job) >= 101, 2)
+        Dim car As Vehicle = DirectCast(ModRun.Field(job, "Vehicle"), Vehicle)
+        Dim driver As Ped = DirectCast(ModRun.Field(job, "Pedestrian"), Ped)
+        Assert.Equal(New Model("romero"), car.Model)
+        Assert.Same(car, driver.CurrentVehicle)
+        Assert.Same(car, DirectCast(ModRun.Field(job, "Prop"), Entity).AttachedTo)
+        job.GetType().GetMethod("ReleaseEntities").Invoke(job, Nothing)
+        car.Delete()
+        driver.Delete()
+        ModRun.SetField(Nothing, "_overlayState", 0, GetType(App.CompanionScript))
+        ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
+    End Sub
+
     ''' <summary>
     ''' Setup waits tick by tick for what it needs and restarts when it takes more than 2 s: a job
-    ''' whose bearer model never loads stays at stage 0, quietly until then; a bearer gone before
+    ''' whose bearer model stops loading stays at its stage, quietly until then; a bearer gone before
     ''' the job is placed holds it at stage 8.
     ''' </summary>
     <Fact>
     Public Sub SetupWaitsForItsEntitiesAndRestartsAfterTwoSeconds()
         Dim run As New ModRun()
-        Dim first As Object = StartJob(run, False)
+        Dim first As Object = StartJob(run)
+        ModRun.SetField(first, "_carModelSecondary", New Model())
         Dim printed As String = run.Output
+        Dim at As Integer = Stage(first)
         Ticks(run, 10)
-        Assert.Equal(0, Stage(first))
+        Assert.Equal(at, Stage(first))
         Thread.Sleep(2100)
         Ticks(run, 1)
         Assert.Equal(1, Text.RegularExpressions.Regex.Matches(run.Output.Substring(printed.Length), "\[subtitle\] 28652").Count)
 
         run = New ModRun()
-        Dim job As Object = StartJob(run, True)
+        Dim job As Object = StartJob(run)
         TickUntil(run, Function() Stage(job) = 8, 2)
         DirectCast(ModRun.Field(DirectCast(ModRun.Field(job, "_anchorPoints"), IList)(3), "Ped"), Entity).Delete()
         Ticks(run, 5)

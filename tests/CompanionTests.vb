@@ -161,13 +161,37 @@ Public Class CompanionTests
         ' The forward binding (Attack2 257) held while the build-up binding (17) is tapped: each tap raises the
         ' build-up; at the second the looped clip is started, and once it plays each tap drives the ped 20 m/s faster.
         Dim tap As String() = {"control down 17", "frames 1", "control up 17", "frames 1"}
+        ' A ped's clip starts no sooner than 100 ms (wall clock) after its last one.
+        Threading.Thread.Sleep(150)
         run.Run("control down 257")
         run.Run(tap)
         run.Run(tap)
         Dim speed As Single = player.Velocity.Length()
+        ' The clip is the run clip its constructor names.
+        Dim own As Object = ModRun.Field(run.Companion, "_currentCcompanion")
+        Assert.True(Native.Function.Call(Of Boolean)(Native.Hash.IS_ENTITY_PLAYING_ANIM, player, CStr(ModRun.Field(own, "Anchor")), CStr(ModRun.Field(own, "Bone")), 3))
         run.Run(tap)
         run.Run("control up 257")
         Assert.True(speed > 0 AndAlso System.Math.Abs(player.Velocity.Length() - speed - 20) < 1)
+        CallScript(run, "HandleTarget", New Object() {Nothing})
+    End Sub
+
+    <Fact>
+    Public Sub TheWornPedsFlightBuildsUpToItsClamps()
+        Dim run As ModRun = Start()
+        CallScript(run, "HandleTarget", Outfit())
+        Dim own As Object = ModRun.Field(run.Companion, "_currentCcompanion")
+        ' A tap of Attack (24) turns flight on; then forward (257), the side step (141) and the lift (263) are held.
+        run.Run("control down 24", "frames 1", "control up 24", "frames 1")
+        Assert.True(CBool(ModRun.Field(own, "IsActive2")))
+        run.Run("control down 257", "control down 141", "control down 263", "frames 5")
+        Dim values = Function() {"Distance", "Height", "Bank"}.Select(Function(n) CDbl(ModRun.Field(own, n))).ToArray()
+        Dim early As Double() = values()
+        Assert.All(early, Sub(v) Assert.InRange(v, 0.001, 9.999))
+        run.Run("frames 150")
+        Dim clamps As Double() = {"MaxMomentum", "MaxTilt", "MaxBank"}.Select(Function(n) CDbl(ModRun.Field(own, n))).ToArray()
+        Assert.Equal(clamps, values())
+        run.Run("control up 257", "control up 141", "control up 263", "control down 24", "frames 1", "control up 24", "frames 1")
         CallScript(run, "HandleTarget", New Object() {Nothing})
     End Sub
 

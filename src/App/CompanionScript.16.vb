@@ -14,8 +14,8 @@ Namespace App
         ''' file's suffix) from the settings folder, where the library writes its template when
         ''' none is there, and fills the main menu: the mode switch, labelled with its setting's key
         ''' and repeated on every page (the label the licence panel renames and the menu checks
-        ''' look for), the settings and key-binding items, then one item per outfit, named as the
-        ''' outfit, which opens the outfit's menu.
+        ''' look for), the settings and key-binding items, the carrier's mode, then one item per
+        ''' outfit, named as the outfit, which opens the outfit's menu.
         ''' The outfit's menu (_activityTimer) is drawn while there are outfits (_hasSettings).
         ''' </summary>
         Private Sub LoadOutfits()
@@ -26,6 +26,8 @@ Namespace App
             ' The settings menu and the key-binding menu, each labelled with its own title.
             DirectCast(Context, OverlayMenu).AddOption(CStr(ReadHandleName(_source).PageName), CStr(ReadHandleName(_source).PageName)).Tag = ReadHandleName(_source)
             DirectCast(Context, OverlayMenu).AddOption(CStr(LookupHandle(30034)), CStr(LookupHandle(30034)))
+            ' The carrier job's mode, which each new job is made with.
+            DirectCast(Context, OverlayMenu).AddOption("", GetOverlayText()).Tag = _overlayState
             For Each o As OutfitEntry In _outfits.Entries
                 DirectCast(Context, OverlayMenu).AddOption("", CStr(o.Notes)).Tag = o
             Next
@@ -37,7 +39,7 @@ Namespace App
         ''' <summary>
         ''' The main menu's selected item: an outfit opens its menu; the mode switch (before or after
         ''' the licence panel renamed it) turns the mode off or on; the settings and key-binding items
-        ''' open their menus in its place (Back returns to it).
+        ''' open their menus in its place (Back returns to it); the carrier's mode steps to the next.
         ''' </summary>
         Private Sub SelectMainItem()
             Dim item As OverlayMenu.MenuItem = DirectCast(Context, OverlayMenu).GetSelectedItem()
@@ -57,6 +59,10 @@ Namespace App
             ElseIf CStr(item.Label) = CStr(LookupHandle(30034)) Then
                 StopChannel(Context)
                 DirectCast(_anchor, Audio.NativeBridge.ReportDocument).Export(DirectCast(Context, OverlayMenu))
+            ElseIf TypeOf item.Tag Is CameraTarget.CarrierMode Then
+                ' The next mode its text covers; after the last, the first.
+                _overlayState = CType((_overlayState + 1) Mod (CameraTarget.CarrierMode.Finished + 1), CameraTarget.CarrierMode)
+                item.Caption = GetOverlayText()
             End If
         End Sub
 

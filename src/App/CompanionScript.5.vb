@@ -408,13 +408,20 @@ Partial Public Class CompanionScript
         ''' <summary>
         ''' A new carrier in the given mode at position. The bearers, prop and vehicle are made
         ''' by RunSequence, which must finish setup within 2 s of this, so the two models it
-        ''' waits on are requested here. Nothing in this build names the models (no string id, no
-        ''' hash), so the model fields keep their defaults and setup waits at stage 0.
+        ''' waits on are requested here. Nothing in this build names the models, so they are the
+        ''' project's choice: the coffin, the bearers, and each phase's vehicle.
         ''' </summary>
         Public Sub New(ByVal mode As CarrierMode, ByVal position As Vector3)
             Phase = mode
             Origin = position
             _anchorPoints = New List(Of AnchorPoint)
+            _carModelPrimary = New Model("prop_coffin_01")
+            _carModelSecondary = New Model("s_m_m_highsec_01")
+            _trailerModel = New Model("romero")
+            _barrierModel = New Model("bati")
+            _coneModel = New Model("cargoplane")
+            _boatModel = New Model("tug")
+            _rampModel = New Model("flatbed")
             _carModelPrimary.Request()
             _carModelSecondary.Request()
             _pendingLevel = 0

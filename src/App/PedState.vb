@@ -53,6 +53,13 @@ Namespace App
                 Anchor2 = _hud
                 _cachedEntity = _hud
                 EntityHandle = -1
+                ' The project's choice: the clamps of the worn ped's speed, side step and lift, and its looped run clip.
+                MaxMomentum = 10.0
+                MinMomentum = -5.0
+                MaxTilt = 10.0
+                MaxBank = 10.0
+                Anchor = "move_m@jog@"
+                Bone = "run"
             End Sub
 
             ''' <summary>

@@ -304,6 +304,8 @@ Partial Public Class NativeBridge
         _checkIdShort = 1
         SideSign = 1
         ZoomDistance = 2
+        ' The carrier job's prop, made 50 m away and carried on the vehicle: a coffin (the project's choice).
+        _eventTarget = "prop_coffin_01"
     End Sub
 
     Public Shared Function ContainsEntityHandle(ByVal list As IEnumerable(Of Entity), ByVal handle As Integer) As Boolean
@@ -326,7 +328,7 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Function CreatePedModelInVehicleSeat(ByVal model As PedHash, ByVal vehicle As Object, ByVal pedType As PedAttribute, ByVal seat As VehicleSeat) As Ped
-        Return [Function].Call(Of Ped)(Hash.CREATE_PED_INSIDE_VEHICLE, New InputArgument() {ToEntityArg(vehicle), ToIntArg(CInt(pedType)), ToIntArg(CInt(model)), ToIntArg(CInt(seat)), ToBoolArg(False), ToBoolArg(True)})
+        Return [Function].Call(Of Ped)(Hash.CREATE_PED_INSIDE_VEHICLE, New InputArgument() {ToEntityArg(vehicle), ToIntArg(CInt(pedType)), ToIntArg(BitConverter.ToInt32(BitConverter.GetBytes(CUInt(model)), 0)), ToIntArg(CInt(seat)), ToBoolArg(False), ToBoolArg(True)})
     End Function
 
     Public Shared Function GetEntityBoneIndex(ByVal target As Object, ByVal boneName As Object) As Integer
