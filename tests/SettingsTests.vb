@@ -128,6 +128,8 @@ Public Class SettingsTests
         Dim bound As String = "Context", blocked As String = "Context" & Localization.StringTable.fym(47558)
         Ini.WriteValue(bound, "Context", "51")
         Ini.WriteValue(blocked, "Context", "False")
+        ' Not the first start: the one-time blocking of the attack controls is done.
+        Ini.WriteBool(Localization.StringTable.fym(47622), "Context", False)
         Dim run As New ModRun()
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
