@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports GTA
 Imports Xunit
 Imports S = Localization.StringTable

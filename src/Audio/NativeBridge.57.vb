@@ -44,7 +44,6 @@ Partial Public Class NativeBridge
     ''' The debug overlay step of ReleaseAll (RunBezStep). Its body is not in the first commit and
     ''' nothing in it says what it drew, so it does nothing.
     ''' </summary>
-
     Friend Shared Sub RenderDebugOverlay()
     End Sub
 
