@@ -205,6 +205,9 @@ Public Class CompanionTests
         ' The lock-on takes the ped the camera looks at, and its marker's pulse rises while it holds.
         Assert.Same(foe, ModRun.Field(own, "Blip"))
         Assert.True(CDbl(ModRun.Field(run.Companion, "_pulsePhase")) > 0.1)
+        ' Its marker and the target's are the shipped HUD textures.
+        Assert.Contains(StandIn.Drawn, Function(d) d.StartsWith("texture ""558App4414/4224"""))
+        Assert.Contains(StandIn.Drawn, Function(d) d.StartsWith("texture ""558App4414/4268"""))
         CallScript(run, "HandleTarget", New Object() {Nothing})
         foe.Delete()
     End Sub
