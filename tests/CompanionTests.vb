@@ -78,6 +78,18 @@ Public Class CompanionTests
     End Sub
 
     <Fact>
+    Public Sub AnOutfitWithoutAModelSpawnsTheDefaultPedModel()
+        Dim run As ModRun = Start()
+        Dim o As PedOutfits.OutfitLibrary.OutfitEntry = Outfit()
+        o.ModelName = ""
+        Dim ped As Ped = PedOf(Spawn(run, o))
+        Dim cargo As Type = Script.GetNestedType("CargoItem", BindingFlags.NonPublic)
+        Dim expected As New Model(CStr(ModRun.Field(Nothing, "DefaultPedModel", cargo)))
+        Assert.Equal(expected.Hash, ped.Model.Hash)
+        Assert.Contains(StandIn.Blips, Function(b) b.Entity Is ped)
+    End Sub
+
+    <Fact>
     Public Sub ACompanionTurnsOnAHostilePedNearby()
         Dim run As ModRun = Start()
         Dim player As Ped = Game.Player.Character

@@ -200,7 +200,7 @@ Namespace App
             Private Counter As Integer
             Private IsSpawned As Boolean
             Private Shared SharedState As Object
-            Private Shared DefaultPedModel As Object
+            Private Shared DefaultPedModel As Object = "a_m_y_business_01"
             Private NearbyEntities As New List(Of Entity)
             Private LastNearbyScan As Date
 
