@@ -185,6 +185,11 @@ Public Class CompanionTests
         run.Run(tap)
         run.Run("control up 257")
         Assert.True(speed > 0 AndAlso System.Math.Abs(player.Velocity.Length() - speed - 20) < 1)
+        ' The build-up count is a byte: past 255 taps it stays at its top, the frame goes on.
+        For i As Integer = 1 To 256
+            run.Run(tap)
+        Next
+        Assert.DoesNotContain("[exception]", run.Output)
         CallScript(run, "HandleTarget", New Object() {Nothing})
     End Sub
 

@@ -359,7 +359,9 @@ Namespace App
             ''' </summary>
             Public Sub TickFrame()
                 If Not IsActive2 AndAlso Not IsRagdoll(Target) Then
-                    FrameCounter = CByte(FrameCounter + 1)
+                    If FrameCounter < Byte.MaxValue Then
+                        FrameCounter = CByte(FrameCounter + 1)
+                    End If
                 Else
                     FrameCounter = 0
                 End If
