@@ -90,7 +90,7 @@ Namespace App
                             ClearAllTasks(GetPedTask(CType(Binding, PedState).Target))
                             streetPosition = GetNextStreetPosition(AddVectors(GetCameraPosition().Around(50), GetWorldUp() * 20))
                             If streetPosition.DistanceTo2D(GetCameraPosition()) < 200 Then
-                                AddVectors(streetPosition, ScaleVector(GetWorldUp(), 20))
+                                CType(CType(Binding, PedState).Target, GTA.Entity).Position = AddVectors(streetPosition, ScaleVector(GetWorldUp(), 20))
                             End If
                         End If
                     End If
