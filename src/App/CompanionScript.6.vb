@@ -105,7 +105,9 @@ Namespace App
                         ' When there is a vehicle, its heading replaces the coffin's and is kept
                         ' for the OnFoot placement.
                         _heading = GetHeading(Vehicle)
-                        Pedestrian = NativeBridge.CreatePedModelInVehicleSeat(CType(&H9B810FA2UI, PedHash), Vehicle, NativeBridge.PedAttribute.Mission, VehicleSeat.Driver)
+                        If Not IsNativeEntityValid(Pedestrian) Then
+                            Pedestrian = NativeBridge.CreatePedModelInVehicleSeat(CType(&H9B810FA2UI, PedHash), Vehicle, NativeBridge.PedAttribute.Mission, VehicleSeat.Driver)
+                        End If
                         NativeBridge.SetEntityFlags(Vehicle, False, False, True, False, False, False, False, False)
                         AttachProp()
                     End If
@@ -275,6 +277,12 @@ Namespace App
                 Next
                 If IsNativeEntityValid(Prop) Then
                     DeleteEntity(Prop)
+                End If
+                If IsNativeEntityValid(Pedestrian) Then
+                    DeleteEntity(Pedestrian)
+                End If
+                If IsNativeEntityValid(Vehicle) Then
+                    DeleteEntity(Vehicle)
                 End If
             End Sub
 
