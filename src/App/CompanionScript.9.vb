@@ -39,6 +39,7 @@ Partial Public Class CompanionScript
                     Dim elapsed As TimeSpan = current.Subtract(StartTime)
                     If elapsed.TotalMilliseconds > 1500.0 Then
                         StopEffect()
+                        Return
                     End If
 
                     ' Once the animation is attached, the sequence advances. Until then it is
