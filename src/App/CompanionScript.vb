@@ -157,6 +157,9 @@ Partial Public Class CompanionScript
         If Not pk(o) Then
             If oa(pb(Audio.NativeBridge.DrawLabel(nl(LookupHandle(3142), o.ModelName, LookupHandle(3196)), DirectCast(_logger, String), True, DirectCast(LookupHandle(3370), String), True, 0.3, 0, 80))) Then
                 CType(_activityTimer, Overlay.Menu).OpenedAt = Now
+                If Not needsFade Then
+                    Audio.NativeBridge.FadeOut(False, 1000)
+                End If
                 Return
             End If
 
