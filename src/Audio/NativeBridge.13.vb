@@ -114,7 +114,7 @@ Namespace Audio
                         SetPedCanRagdoll(member, True)
 
                         If weapon <> 0 Then
-                            GiveWeapon(GetPedWeapons(member), WeaponHash.AdvancedRifle, 1000, True, True)
+                            GiveWeapon(GetPedWeapons(member), weapon, 1000, True, True)
                         End If
 
                         carModel = GetEntityModel(car)
