@@ -122,7 +122,7 @@ Partial Public Class NativeBridge
             factor = 1.0
             length = GetDistance(CType(source, GTA.Entity).Position, GetEntityPosition(target))
         End If
-        Return CreateRopeBetweenPoints(GetEntityPosition(source), CType(target, GTA.Entity).Position, factor, length, True)
+        Return CreateRopeBetweenPoints(GetEntityPosition(source), CType(target, GTA.Entity).Position, factor, length, activate)
     End Function
     Public Shared Function CreateRopeBetweenPoints(ByVal startPos As GTA.Math.Vector3, ByVal endPos As GTA.Math.Vector3, Optional ByVal factor As Double = 1.0, Optional ByVal length As Double = 0.0, Optional ByVal activate As Boolean = True) As GTA.Rope
         Dim from As GTA.Math.Vector3
