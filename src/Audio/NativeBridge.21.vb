@@ -193,7 +193,7 @@ Partial Public Class NativeBridge
             EntityHandle = GTA.Native.Function.Call(Of Integer)(GTA.Native.Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
             TransitionProgress = 1
             AimVector.Z = CSng(AimVector.Z - 0.2)
-            SavedPosition = ScaleVector(ScaleVector(AimVector, -1.0F), 0.0)
+            SavedPosition = WithRotation(ScaleVector(AimVector, -1.0F), 0.0)
             LookOffset = SavedPosition
             AimVector = New GTA.Math.Vector3()
             CameraOrigin = New GTA.Math.Vector3()
@@ -334,7 +334,7 @@ Partial Public Class NativeBridge
         Dim targetRotation As GTA.Math.Vector3 = NormalizeAvn(SavedPosition)
         Dim currentRotation As GTA.Math.Vector3 = ToRotation(LookOffset)
         currentRotation = AddVectors(currentRotation, ScaleVector(SubtractVectors(targetRotation, currentRotation), 1.0F))
-        LookOffset = ScaleVector(currentRotation, 0.0)
+        LookOffset = WithRotation(currentRotation, 0.0)
 
         SetEntityRotation(PropEntity, LookOffset)
 
