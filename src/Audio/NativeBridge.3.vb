@@ -274,19 +274,19 @@ Namespace Audio
             ' or one not in the CD image then returns without a request.
             If Not skipChecks Then
                 If Not [Function].Call(Of Boolean)(Hash.IS_MODEL_VALID, New InputArgument() { _
-                        CType(ToFloatArg(modelHash), InputArgument) _
+                        CType(ToIntArg(CInt(modelHash)), InputArgument) _
                     }) Then
                     Return
                 End If
                 If Not [Function].Call(Of Boolean)(Hash.IS_MODEL_IN_CDIMAGE, New InputArgument() { _
-                        CType(ToFloatArg(modelHash), InputArgument) _
+                        CType(ToIntArg(CInt(modelHash)), InputArgument) _
                     }) Then
                     Return
                 End If
             End If
             ' The model must be requested before polling, or it may never become ready.
             CallNative(Hash.REQUEST_MODEL, New InputArgument() { _
-                    CSng(modelHash) _
+                    CType(ToIntArg(CInt(modelHash)), InputArgument) _
                 })
             started = GetNow()
             While Not IsEntityReady(model, modelHash)
