@@ -252,11 +252,13 @@ Partial Public Class NativeBridge
 
                 ElseIf CurrentState = PlaybackState.MediaPlayer Then
 
-                    ' For the MediaPlayer only the player volume is set. _gain keeps its previous
-                    ' value, and ComputeAngleFactor writes attenuation * _gain to Volume.
+                    ' For the MediaPlayer the player volume is set and stored in _gain, and
+                    ' ComputeAngleFactor writes attenuation * _gain to Volume.
                     If Player IsNot Nothing Then
 
                         SetPlayerVolume(Player, o)
+
+                        _gain = o
 
                     End If
 
