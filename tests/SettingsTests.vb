@@ -144,6 +144,9 @@ Public Class SettingsTests
             run.Run("press T")
             Assert.True(item.Changed)
             Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue(blocked, "Context", ""))
+            ' Each row shows its own binding's lines: a row left as it was reads otherwise than the one toggled.
+            Dim toggled As String = menu.GetSelectedItem().Lines(1)
+            Assert.True(DirectCast(menu._currentPage, Overlay.Menu.MenuPage).Items.Any(Function(r) r.Lines.Count > 1 AndAlso CStr(r.Lines(1)) <> toggled))
 
             ' The bound control (51) is read while held. (Rebinding waits in a message box, which
             ' late-binds a member by a hidden name and cannot draw here.)

@@ -194,8 +194,8 @@ Partial Public Class NativeBridge
         Private Sub WriteDetails()
             Dim enabled As Boolean = IsEnabled()
             For Each menuItem In DirectCast(CType(_exportCanvas, Overlay.Menu)._currentPage, Overlay.Menu.MenuPage).Items
-                Dim selected = FindItem()
-                ' Lines are cleared on every item. When no entry matches the selection, the item
+                Dim selected = FindByName(menuItem)
+                ' Lines are cleared on every item. When no entry matches the item's label, the item
                 ' is left with no lines.
                 menuItem.Lines.Clear()
                 If selected IsNot Nothing Then
