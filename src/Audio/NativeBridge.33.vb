@@ -357,8 +357,8 @@ Namespace Audio
                 Target = Nothing
                 IsFollowing = False
                 MinDistance = 1D
-                _bone = GTA.Bone.SKEL_ROOT
-                _boneName = ""
+                _bone = bone
+                _boneName = boneName
                 IsInitialized = True
                 Entity = subject
                 ' An invalid entity returns early, so the item is never added to _blipRecords and
