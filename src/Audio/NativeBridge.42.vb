@@ -48,6 +48,7 @@ Namespace Audio
                             ResetEntityFlags(Owner)
                             Depth = 1
                         End If
+                        Return
                     End If
 
                     isAttached = NativeBridge.IsPedModelAttached(Owner, DirectCast(_cachedTarget, CrowdProfile).ScriptName, Target, 1)
