@@ -195,17 +195,23 @@ Public Class SettingsTests
             Thread.Sleep(300)
             run.Run("frames 1")
             Assert.Equal("42", Ini.ReadValue(minX, section, ""))
+            ' Sprint held with the step control adds ten, saved the same way.
+            run.Run("control down 21", "control down 184", "frames 1", "control up 184", "control up 21")
+            Assert.Equal(52.0, scan.MinX)
+            Thread.Sleep(300)
+            run.Run("frames 1")
+            Assert.Equal("52", Ini.ReadValue(minX, section, ""))
 
             ' Ctrl+S: the report asks for a note, writes the INI and the log.
             run.Run("input note", "hold Ctrl", "press S", "release Ctrl")
-            Assert.Contains("Find Rotation = (X: 42", File.ReadAllText(Localization.StringTable.fym(33454)))
+            Assert.Contains("Find Rotation = (X: 52", File.ReadAllText(Localization.StringTable.fym(33454)))
 
             ModRun.SetField(Nothing, "_spawnService", Nothing, GetType(App.CompanionScript))
             Dim again As New ModRun()
             again.BeginBehindLicence()
             ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
             again.Run("frames 1")
-            Assert.Equal(42.0, DirectCast(ModRun.Field(Nothing, "_spawnService", GetType(App.CompanionScript)), Audio.NativeBridge.ScanState).MinX)
+            Assert.Equal(52.0, DirectCast(ModRun.Field(Nothing, "_spawnService", GetType(App.CompanionScript)), Audio.NativeBridge.ScanState).MinX)
         Finally
             GTA.StandIn.HeldControls.Clear()
             Ini.WriteBool("DebugEnabled", Localization.StringTable.fym(1024), False)

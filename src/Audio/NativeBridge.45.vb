@@ -93,6 +93,8 @@ Partial Public Class NativeBridge
                         Damage += 10 * Multi
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Damage)
                     End If
+
+                    Arm()
                 End If
 
             ElseIf NativeBridge.ShowOverlay(ControlId.FrontendAccept, False) Then
