@@ -81,7 +81,8 @@ Namespace Audio
                                     End If
 
                                     livery = nearby.Livery
-                                    primaryColor = GetSecondaryColor(nearby)
+                                    primaryColor = nearby.PrimaryColor
+                                    secondaryColor = GetSecondaryColor(nearby)
                                     customPrimary = GetCustomPrimaryColor(nearby)
                                     customSecondary = GetCustomSecondaryColor(nearby)
 
@@ -140,7 +141,6 @@ Namespace Audio
                                                     ' Uses the seat recorded at the same index as this
                                                     ' ped.
                                                     CallNative(CType(&HF75B0D629E1C063DUL, Hash), New InputArgument() {ToInputArgumentFromPed(passenger), replacement, ToInputArgumentFromInt(CInt(seats(peds.IndexOf(passenger))))})
-                                                    KillPed(passenger)
                                                 End If
                                             Catch ex As Exception
                                             End Try
@@ -186,7 +186,8 @@ Namespace Audio
                     livery = GetLivery(target)
                     ' This read overwrites the value from the line above.
                     livery = target.Livery
-                    primaryColor = GetSecondaryColor(target)
+                    primaryColor = target.PrimaryColor
+                    secondaryColor = GetSecondaryColor(target)
                     customPrimary = target.CustomPrimaryColor
                     customSecondary = GetCustomSecondaryColor(target)
 
@@ -233,7 +234,6 @@ Namespace Audio
                                     SetFreezePosition(passenger, False)
                                     SetVisible(passenger, True)
                                     CallNative(CType(&HF75B0D629E1C063DUL, Hash), New InputArgument() {ToInputArgumentFromPed(passenger), ToInputArgumentFromVehicle(target), ToInputArgumentFromInt(CInt(seats(peds.IndexOf(passenger))))})
-                                    KillPed(passenger)
                                 End If
                             Catch ex As Exception
                             End Try
