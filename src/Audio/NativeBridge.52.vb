@@ -38,6 +38,7 @@ Partial Public Class NativeBridge
                         End If
                         If IsActive Then
                             TrackEntity(Target, 20000, False)
+                            IsActive = False
                         End If
                     End If
 
