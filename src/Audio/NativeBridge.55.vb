@@ -74,6 +74,8 @@ Namespace Audio
                     Else
                         o = 5
                     End If
+                    Me._averageDelta = 0
+                    Me._averageRate = 0
                 End If
             End Sub
 
