@@ -195,7 +195,7 @@ Namespace Audio
 
             If first < 0 AndAlso second >= 0 Then
                 first *= -1
-                result = second - first
+                result = second + first
             ElseIf second >= 0 Then
                 result = first - second
             ElseIf first < 0 Then
@@ -205,7 +205,7 @@ Namespace Audio
                 result = first + second
             End If
 
-            Return result
+            Return System.Math.Abs(result)
         End Function
 
         Public Shared Sub EnsureNamedHandle(ByRef profile As CrowdProfile, name As Object)
