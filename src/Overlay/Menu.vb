@@ -254,6 +254,7 @@ Namespace Overlay
             Pages.Clear()
             Pages.Add(DirectCast(_currentPage, MenuPage))
             Options.Clear()
+            _sourcePages.Clear()
         End Sub
 
         Private Sub DrawHelpText()
@@ -314,7 +315,7 @@ Namespace Overlay
             _lastFilter = _currentLabel
             visiveis = New List(Of MenuItem)
 
-            ' The first filter snapshots the current pages. Later filters start from this
+            ' The first filter since AddPage snapshots the current pages. Later filters start from this
             ' snapshot, not from the filtered pages built below.
             If _sourcePages.Count = 0 Then
                 _sourcePages.AddRange(Pages)
