@@ -269,6 +269,8 @@ Partial Public Class OutfitLibrary
                         If Audio.NativeBridge.IsEntityValid(prop.PropEntity) Then
                             CType(prop.PropEntity, GTA.Entity).Detach()
 
+                            CType(prop.PropEntity, GTA.Entity).Delete()
+
                             prop.PropEntity = Nothing
                         End If
 
@@ -639,7 +641,7 @@ Partial Public Class OutfitLibrary
 
             Dim ini As New App.Ini.IniFile(CStr(FilePath), "")
 
-            ini.ear(Localization.StringTable.fym(27854), Localization.StringTable.fym(1024), CStr(ModelName))
+            ini.ear(Localization.StringTable.fym(27854), Localization.StringTable.fym(1024), If(CStr(ModelName) = "", Localization.StringTable.fym(27868), CStr(ModelName)))
 
             ini.ear(Localization.StringTable.fym(27786), Localization.StringTable.fym(1024), CStr(Notes))
 
