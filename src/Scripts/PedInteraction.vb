@@ -160,8 +160,8 @@ Namespace Scripts
             IsPlayer = NativeBridge.IsSameEntity(Ped, Game.Player.Character)
             PropModel = New Model(CStr(ModelName))
             PropModel.Request()
-            Dim vehicles As Vehicle() = World.GetNearbyVehicles(CType(Ped, Entity).Position, 10.0F)
-            For Each nearbyVehicle As Vehicle In vehicles
+            Dim vehicles As Prop() = World.GetNearbyProps(CType(Ped, Entity).Position, 10.0F, PropModel)
+            For Each nearbyVehicle As Prop In vehicles
                 Try
                     If NativeBridge.IsEntityValid(nearbyVehicle) Then
                         Dim vehicleModel As Model = CType(nearbyVehicle, Entity).Model
