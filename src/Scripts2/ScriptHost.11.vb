@@ -97,7 +97,7 @@ Namespace Scripts2
 
                         ElseIf IsValidEntity(_enemyPed) Then
 
-                            NativeBridge.TrackEntity(NativeBridge.CreateEffectWithRetry(_mainPed, ToHash(47790), ToHash(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 0.5, 1.0, False), _mainPed, 1000, -1.0, -1.0, True)
+                            NativeBridge.TrackEntity(NativeBridge.CreateEffectWithRetry(_enemyPed, ToHash(47790), ToHash(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 0.0F, 0.0F), 0.5, 1.0, False), _enemyPed, 1000, -1.0, -1.0, True)
 
                             NativeBridge.TrackEntity(_enemyPed, 10000S, True)
 
