@@ -64,6 +64,8 @@ Public Class SettingsTests
 
         ' Key capture: the last letter or digit held when Backspace is held.
         SelectRow(run, menu, "13Key", "press Down", "press Up")
+        run.Run("press Z+Back+Return")
+        Assert.Equal(CStr(CInt(Keys.Z)), Ini.ReadValue("13Key", section, ""))
         run.Run("press K+Back+Return")
         Assert.Equal(CStr(CInt(Keys.K)), Ini.ReadValue("13Key", section, ""))
 

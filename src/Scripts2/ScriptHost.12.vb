@@ -102,8 +102,8 @@ Namespace Scripts2
 
                                     Dim candidates As List(Of Keys) = New List(Of Keys)
 
-                                    ' Keys.A through Keys.W inclusive, as consecutive enum values.
-                                    For letter As Keys = Keys.A To Keys.W
+                                    ' Keys.A through Keys.Z inclusive, as consecutive enum values.
+                                    For letter As Keys = Keys.A To Keys.Z
 
                                         candidates.Add(letter)
 
