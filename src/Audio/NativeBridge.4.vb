@@ -10,14 +10,14 @@ Partial Public Class NativeBridge
         If CompareStrings(target, "", False) <> 0 Then
             handle = ToInt(target)
         End If
-        Return Native.Function.Call(Of Boolean)(CType(10999174976919095634UL, Native.Hash), ToFloatArg(handle))
+        Return Native.Function.Call(Of Boolean)(CType(10999174976919095634UL, Native.Hash), ToIntArg(CInt(handle)))
     End Function
 
     Public Shared Sub SetEntityHeading(target As Object, Optional handle As Long = -1)
         If CStr(target) <> "" Then
             handle = ToInt(target)
         End If
-        Native.Function.Call(CType(16515533089562745515UL, Native.Hash), CSng(handle))
+        Native.Function.Call(CType(16515533089562745515UL, Native.Hash), ToIntArg(CInt(handle)))
     End Sub
 
     Public Shared Function GetLastUpdateTime() As DateTime
