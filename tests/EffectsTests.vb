@@ -339,8 +339,10 @@ Public Class EffectsTests
             c.Velocity = New Vector3(0, 5, 0)
         Next
         StandIn.MakeTrain(cars)
-        ' Rebuilt as a chain: the game's train deleted, each carriage made again where it was, linked to the next.
+        Dim passenger As Ped = Native.Function.Call(Of Ped)(Native.Hash.CREATE_PED_INSIDE_VEHICLE, cars(1), 4, New Model("a_m_y_test").Hash, 0, False, True)
+        ' Rebuilt as a chain: the game's train deleted, each carriage made again where it was, linked to the next; its passenger seated again, alive.
         Dim engine As Vehicle = cache.FindVehicleForPed(cars(0), NewPed(60), False, True)
+        Assert.True(passenger.IsAlive)
         Assert.DoesNotContain(cars, Function(c) c.Exists())
         Dim made As Vehicle() = StandIn.Entities.OfType(Of Vehicle)().Where(Function(v) v.Position.X = 60).ToArray()
         Assert.Equal({"engine", "wagon", "wagon"}, made.Select(Function(v) StandIn.ModelNames(v.Model.Hash)))

@@ -113,8 +113,6 @@ Partial Public Class NativeBridge
                                                 ' first seat.
                                                 Native.Function.Call(Hash.SET_PED_INTO_VEHICLE, ToInputArgumentFromPed(passenger), ToInputArgumentFromVehicle(created), ToInputArgumentFromInt(CInt(entry.Seats(entry.Peds.IndexOf(passenger)))))
 
-                                                KillPed(passenger)
-
                                             End If
 
                                         Catch

@@ -108,10 +108,6 @@ Partial Public Class NativeBridge
             ApplyEntityForce(o, direction)
         End Sub
 
-        Friend Shared Sub KillPed(o As Object)
-            CType(o, Ped).Kill()
-        End Sub
-
         Friend Shared Function GetWorldDown() As Vector3
             Return Vector3.WorldDown
         End Function
