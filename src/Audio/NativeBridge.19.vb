@@ -142,7 +142,7 @@ Partial Public Class NativeBridge
         End If
         handleArgument = New GTA.Native.InputArgument(0)
         CallNative(CType(11209523089359657153UL, GTA.Native.Hash), New GTA.Native.InputArgument() {})
-        rotation = ScaleVector(NormalizeVector(SubtractVectors(endPos, startPos)), 0.0)
+        rotation = WithRotation(NormalizeVector(SubtractVectors(endPos, startPos)), 0.0)
         ' The computed length is passed both as the length and as the maximum, and the minimum is
         ' fixed at 1.0.
         rope = CreateRopeFromParams(from.X, from.Y, from.Z, rotation.X, rotation.Y, rotation.Z, ropeLength, 4, ropeLength, 1.0, 0.0, False, False, False, 10.0, False, handleArgument)
