@@ -29,7 +29,7 @@ Public Class CompanionTests
     ''' <summary>An outfit of the player's model whose INI holds the given tuning keys (section 29840), as the library loads it.</summary>
     Private Shared Function Outfit(ParamArray tuning As String()) As PedOutfits.OutfitLibrary.OutfitEntry
         Dim file As String = Path.Combine(Path.GetTempPath(), "w10_" & Guid.NewGuid().ToString("N") & ".ini")
-        Dim o As New PedOutfits.OutfitLibrary.OutfitEntry(Localization.StringTable.fym(27868), "Test", 1)
+        Dim o As New PedOutfits.OutfitLibrary.OutfitEntry(Localization.StringTable.GetString(27868), "Test", 1)
         o.FilePath = file
         o.IniFile = New App.Ini.IniFile(file, "")
         For i As Integer = 0 To tuning.Length - 1 Step 2

@@ -367,7 +367,7 @@ Public Class EffectsTests
         If pump.Flag Then pump.TogglePolling()
         Assert.False(pump.TryRegisterPed(victim))
         pump.TogglePolling()
-        Assert.Equal(Localization.StringTable.fym(26076), New App.Ini.IniFile("", "").ReadValue(Localization.StringTable.fym(3004), Localization.StringTable.fym(1024), ""))
+        Assert.Equal(Localization.StringTable.GetString(26076), New App.Ini.IniFile("", "").ReadValue(Localization.StringTable.GetString(3004), Localization.StringTable.GetString(1024), ""))
         Assert.True(pump.TryRegisterPed(victim))
         Dim half As Ped = DirectCast(pump.Context, Ped)
         Assert.True(half.Exists() AndAlso half IsNot victim)
@@ -464,13 +464,13 @@ Public Class EffectsTests
     <Fact>
     Public Sub TheModelLabellerSavesALabelForTheAimedModelAndDeletesTheLast()
         Dim run As ModRun = Start()
-        Dim file As String = Localization.StringTable.fym(24010)
+        Dim file As String = Localization.StringTable.GetString(24010)
         If IO.File.Exists(file) Then IO.File.Delete(file)
         Dim barrel As Prop = World.CreateProp(New Model("barrel"), GameplayCamera.Position + GameplayCamera.Direction * 6, True, False)
         run.Run("hold NumPad0", "input barrel")
         NB.RunCycle(False)
         run.Run("release NumPad0")
-        Assert.StartsWith(barrel.Model.Hash & Localization.StringTable.fym(24322) & "barrel", IO.File.ReadAllLines(file).Single())
+        Assert.StartsWith(barrel.Model.Hash & Localization.StringTable.GetString(24322) & "barrel", IO.File.ReadAllLines(file).Single())
         Assert.Equal("barrel", NB.FindEntry(barrel.Model.Hash).Tag)
         run.Run("hold Delete")
         NB.RunCycle(False)
@@ -546,7 +546,7 @@ Public Class EffectsTests
         run.Run("control down 22", "frames 1")
         NB.RefreshLabels()
         run.Run("control up 22")
-        Assert.Contains(StandIn.Drawn, Function(d) d.Contains(CType(22, NB.ControlId).ToString() & Localization.StringTable.fym(23496)))
+        Assert.Contains(StandIn.Drawn, Function(d) d.Contains(CType(22, NB.ControlId).ToString() & Localization.StringTable.GetString(23496)))
     End Sub
 
     <Fact>

@@ -24,14 +24,14 @@ Public Class MenuTests
 
     ''' <summary>The outfit folder (the settings folder), its one outfit file and the template's path.</summary>
     Private Shared ReadOnly Folder As String = Audio.NativeBridge.BuildStatusText()
-    Private Shared ReadOnly OutfitFile As String = Path.Combine(Folder, S.fym(25268) & S.fym(25950))
-    Private Shared ReadOnly TemplateFile As String = Path.Combine(Folder, S.fym(27728) & S.fym(25950))
+    Private Shared ReadOnly OutfitFile As String = Path.Combine(Folder, S.GetString(25268) & S.GetString(25950))
+    Private Shared ReadOnly TemplateFile As String = Path.Combine(Folder, S.GetString(27728) & S.GetString(25950))
 
     ''' <summary>An outfit: its model, name, hotkey F9 and one component (slot 11, drawable 5, texture 2).</summary>
     Private Shared Function Start() As ModRun
         Directory.CreateDirectory(Folder)
         File.WriteAllText(OutfitFile, String.Format("[{0}]{1}{2}={3}{1}{4}=Tester{1}{5}=F9{1}[{6}1]{1}{7}=11{1}{8}=5{1}{9}=2{1}",
-            S.fym(1024), vbLf, S.fym(27854), Model, S.fym(27786), S.fym(27884), S.fym(28434), S.fym(28412), S.fym(28454), S.fym(28476)))
+            S.GetString(1024), vbLf, S.GetString(27854), Model, S.GetString(27786), S.GetString(27884), S.GetString(28434), S.GetString(28412), S.GetString(28454), S.GetString(28476)))
         Dim run As New ModRun()
         run.BeginBehindLicence()
         Return run
@@ -138,7 +138,7 @@ Public Class MenuTests
         File.Delete(TemplateFile)
         Dim run As New ModRun()
         Assert.True(File.Exists(TemplateFile))
-        Assert.Equal(S.fym(27798), New App.Ini.IniFile(TemplateFile, "").ReadValue(S.fym(27786), S.fym(1024), ""))
+        Assert.Equal(S.GetString(27798), New App.Ini.IniFile(TemplateFile, "").ReadValue(S.GetString(27786), S.GetString(1024), ""))
     End Sub
 
     <Fact>

@@ -44,7 +44,7 @@ Public Class ModRun
     ''' </summary>
     Public Sub BeginBehindLicence()
         Dim hud As Object = Field(Nothing, "_hud", GetType(App.CompanionScript))
-        SetField(hud, "PreviousValue", Localization.StringTable.fym(43432))
+        SetField(hud, "PreviousValue", Localization.StringTable.GetString(43432))
         hud.GetType().GetMethod("LoadSettings", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(hud, New Object() {False})
         ' An accepted key renames the items labelled 1004 to 4202 (and 43918 to 43938) in the menus the panel holds.
         For Each menu As Overlay.Menu In DirectCast(Field(hud, "_entries"), IEnumerable(Of Overlay.Menu))

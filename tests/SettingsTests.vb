@@ -40,7 +40,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub SettingsMenuEditsABoolANumberAndAKeyIntoTheIni()
-        Dim section As String = Localization.StringTable.fym(1024)
+        Dim section As String = Localization.StringTable.GetString(1024)
         Ini.WriteValue("13Bool", section, "False")
         Ini.WriteValue("13Number", section, "7")
         Ini.WriteValue("13Key", section, "F5")
@@ -53,7 +53,7 @@ Public Class SettingsTests
 
         SelectRow(run, menu, "13Bool", "press Down", "press Up")
         run.Run("press Return")
-        Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue("13Bool", section, ""))
+        Assert.Equal(Localization.StringTable.GetString(26076), Ini.ReadValue("13Bool", section, ""))
 
         SelectRow(run, menu, "13Number", "press Down", "press Up")
         run.Run("input 42", "press Return")
@@ -78,7 +78,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub TheDebugSwitchTurnedOnInTheSettingsMenuIsSavedAndTheCloneKeyActs()
-        Dim section As String = Localization.StringTable.fym(1024)
+        Dim section As String = Localization.StringTable.GetString(1024)
         Ini.WriteBool("DebugEnabled", section, False)
         For Each e As GTA.Entity In GTA.StandIn.Entities.ToArray()
             If e IsNot GTA.Game.Player.Character Then e.Delete()
@@ -93,7 +93,7 @@ Public Class SettingsTests
             Assert.NotNull(settings._currentPage.FindChildByName("MenuKey"))
             SelectRow(run, settings, "DebugEnabled", "press Down", "press Up")
             run.Run("press Return", "press Back", "frames 1", "press F5")
-            Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue("DebugEnabled", section, ""))
+            Assert.Equal(Localization.StringTable.GetString(26076), Ini.ReadValue("DebugEnabled", section, ""))
             ' Ctrl+NumPad0 makes a ped of the nearby ped's model, with 1000 health.
             run.Run("hold Ctrl+NumPad0", "frames 2", "release Ctrl+NumPad0")
             Assert.Contains(GTA.StandIn.Entities, Function(e) e IsNot near AndAlso e.Model.Hash = near.Model.Hash AndAlso e.Health = 1000)
@@ -110,7 +110,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub OnAFreshGameFolderABindingHoldsItsControls()
         ' The carrier binding's section taken out of the INI file, as a first start finds it.
-        Dim file As String = Audio.NativeBridge.BuildStatusText() & Audio.NativeBridge.GetScriptName() & Localization.StringTable.fym(25950)
+        Dim file As String = Audio.NativeBridge.BuildStatusText() & Audio.NativeBridge.GetScriptName() & Localization.StringTable.GetString(25950)
         Dim lines As List(Of String) = IO.File.ReadAllLines(file).ToList()
         Dim first As Integer = lines.IndexOf("[Detonate]")
         If first >= 0 Then
@@ -127,11 +127,11 @@ Public Class SettingsTests
     <Fact>
     Public Sub KeyBindingMenuBlocksAControlInTheIniAndReadsItHeld()
         ' The binding's keys: its control's name and the code's ids for the control and the block flag.
-        Dim bound As String = "Context", blocked As String = "Context" & Localization.StringTable.fym(47558)
+        Dim bound As String = "Context", blocked As String = "Context" & Localization.StringTable.GetString(47558)
         Ini.WriteValue(bound, "Context", "51")
         Ini.WriteValue(blocked, "Context", "False")
         ' Not the first start: the one-time blocking of the attack controls is done.
-        Ini.WriteBool(Localization.StringTable.fym(47622), "Context", False)
+        Ini.WriteBool(Localization.StringTable.GetString(47622), "Context", False)
         Dim run As New ModRun()
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
@@ -145,7 +145,7 @@ Public Class SettingsTests
 
             run.Run("press T")
             Assert.True(item.Changed)
-            Assert.Equal(Localization.StringTable.fym(26076), Ini.ReadValue(blocked, "Context", ""))
+            Assert.Equal(Localization.StringTable.GetString(26076), Ini.ReadValue(blocked, "Context", ""))
             ' Each row shows its own binding's lines: a row left as it was reads otherwise than the one toggled.
             Dim toggled As String = menu.GetSelectedItem().Lines(1)
             Assert.True(DirectCast(menu._currentPage, Overlay.Menu.MenuPage).Items.Any(Function(r) r.Lines.Count > 1 AndAlso CStr(r.Lines(1)) <> toggled))
@@ -170,12 +170,12 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub OffsetEditorOpensWithXYEditsThroughThePromptAndSavesAfterTheQuietPeriod()
-        Dim section As String = Localization.StringTable.fym(32480)
-        Dim minX As String = Localization.StringTable.fym(32464)
+        Dim section As String = Localization.StringTable.GetString(32480)
+        Dim minX As String = Localization.StringTable.GetString(32464)
         Ini.WriteValue(minX, section, "5")
         ModRun.SetField(Nothing, "_spawnService", Nothing, GetType(App.CompanionScript))
         ' The debug switch, as the settings menu saves it on.
-        Ini.WriteBool("DebugEnabled", Localization.StringTable.fym(1024), True)
+        Ini.WriteBool("DebugEnabled", Localization.StringTable.GetString(1024), True)
         Dim run As New ModRun()
         run.BeginBehindLicence()
         ModRun.SetField(Nothing, "_isActive", True, GetType(App.CompanionScript))
@@ -206,7 +206,7 @@ Public Class SettingsTests
 
             ' Ctrl+S: the report asks for a note, writes the INI and the log.
             run.Run("input note", "hold Ctrl", "press S", "release Ctrl")
-            Assert.Contains("Find Rotation = (X: 52", File.ReadAllText(Localization.StringTable.fym(33454)))
+            Assert.Contains("Find Rotation = (X: 52", File.ReadAllText(Localization.StringTable.GetString(33454)))
 
             ModRun.SetField(Nothing, "_spawnService", Nothing, GetType(App.CompanionScript))
             Dim again As New ModRun()
@@ -216,7 +216,7 @@ Public Class SettingsTests
             Assert.Equal(52.0, DirectCast(ModRun.Field(Nothing, "_spawnService", GetType(App.CompanionScript)), Audio.NativeBridge.ScanState).MinX)
         Finally
             GTA.StandIn.HeldControls.Clear()
-            Ini.WriteBool("DebugEnabled", Localization.StringTable.fym(1024), False)
+            Ini.WriteBool("DebugEnabled", Localization.StringTable.GetString(1024), False)
             Audio.NativeBridge.DebugEnabled = False
             ModRun.SetField(Nothing, "_isActive", False, GetType(App.CompanionScript))
             ModRun.SetField(Nothing, "_spawnService", Nothing, GetType(App.CompanionScript))

@@ -80,10 +80,10 @@ Public Class SoundTests
     Public Sub TheSoundSettingsComeFromTheIniAndASwitchedBackEndIsSavedAndUsedForTheNextSound()
         StartMod()
         Dim ini As New App.Ini.IniFile("", NativeBridge.BuildStatusText())
-        Dim key As String = Localization.StringTable.fym(3048), section As String = Localization.StringTable.fym(23538)
+        Dim key As String = Localization.StringTable.GetString(3048), section As String = Localization.StringTable.GetString(23538)
         ' As at a start: the first sound reads the back-end and the master volume from the INI.
         ini.WriteValue(key, section, "2")
-        ini.WriteValue(Localization.StringTable.fym(23794), Localization.StringTable.fym(1024), "0.5")
+        ini.WriteValue(Localization.StringTable.GetString(23794), Localization.StringTable.GetString(1024), "0.5")
         NativeBridge.CurrentState = NativeBridge.PlaybackState.AudioClip
         ModRun.SetField(Nothing, "_actorBusy", True, GetType(NativeBridge))
         ModRun.SetField(Nothing, "IsRunning", True, GetType(NativeBridge))

@@ -196,7 +196,7 @@ Partial Public Class CompanionScript
         End Sub
 
         Friend Shared Function GetEntityByHandle(value As Integer) As Object
-            Return Localization.StringTable.fym(value)
+            Return Localization.StringTable.GetString(value)
         End Function
 
         Friend Shared Function IsContextEmpty() As Boolean

@@ -18,9 +18,9 @@ Partial Public Class CompanionScript
             Me.Label = o
             ' Each read passes the field's current value as its fallback, so the defaults above
             ' must be assigned first; a missing key leaves the default in place.
-            Me.MaxPeds = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadInt(Localization.StringTable.fym(29818), Localization.StringTable.fym(29840), Me.MaxPeds, True)
+            Me.MaxPeds = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadInt(Localization.StringTable.GetString(29818), Localization.StringTable.GetString(29840), Me.MaxPeds, True)
             Me.RetryDelayMs = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadInt(CStr(Lookup(29856)), CStr(Lookup(29840)), Me.RetryDelayMs, True)
-            Me.MinDistance = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadDouble(CStr(Lookup(29884)), Localization.StringTable.fym(29840), Me.MinDistance, True)
+            Me.MinDistance = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadDouble(CStr(Lookup(29884)), Localization.StringTable.GetString(29840), Me.MinDistance, True)
             Me.MaxDistance = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadDouble(CStr(Lookup(29908)), CStr(Lookup(29840)), Me.MaxDistance, True)
             Me.SearchRadius = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadDouble(CStr(Lookup(29938)), CStr(Lookup(29840)), Me.SearchRadius, True)
             Me.Intensity = DirectCast(DirectCast(Me.Label, PedOutfits.OutfitLibrary.OutfitEntry).IniFile, App.Ini.IniFile).ReadDouble(CStr(Lookup(29972)), CStr(Lookup(29840)), Me.Intensity, True)
@@ -34,7 +34,7 @@ Partial Public Class CompanionScript
         ''' Returns Object, so callers wrap the result in CStr where a string is needed.
         ''' </summary>
         Friend Shared Function Lookup(ByVal o As Integer) As Object
-            Return Localization.StringTable.fym(o)
+            Return Localization.StringTable.GetString(o)
         End Function
 
         Friend Shared Function HasNoInstance() As Boolean

@@ -20,7 +20,7 @@ Namespace App
         ''' </summary>
         Private Sub LoadOutfits()
             _outfits = New PedOutfits.OutfitLibrary()
-            _outfits.LoadEntriesFromDirectory(Audio.NativeBridge.BuildStatusText(), Localization.StringTable.fym(25268) & Localization.StringTable.fym(25950), Audio.NativeBridge.GetScriptName())
+            _outfits.LoadEntriesFromDirectory(Audio.NativeBridge.BuildStatusText(), Localization.StringTable.GetString(25268) & Localization.StringTable.GetString(25950), Audio.NativeBridge.GetScriptName())
 
             DirectCast(Context, OverlayMenu).AddItem(CStr(LookupHandle(1004)), CStr(LookupHandle(1004)), CStr(_isActive))
             ' The settings menu and the key-binding menu, each labelled with its own title.

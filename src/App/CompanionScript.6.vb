@@ -188,7 +188,7 @@ Namespace App
                                     guardDistance = GetGuardDistance(guard)
                                 End If
                             ElseIf Not (guardDistance < 0) Then
-                                NativeBridge.SetPedStat(guard.Ped, Localization.StringTable.fym(28716), Localization.StringTable.fym(28752), guardDistance)
+                                NativeBridge.SetPedStat(guard.Ped, Localization.StringTable.GetString(28716), Localization.StringTable.GetString(28752), guardDistance)
                             End If
                         Catch ex As Exception
                         End Try

@@ -48,7 +48,7 @@ Partial Public Class CompanionScript
         _handles = New List(Of Audio.NativeBridge.NativeWrappers)
 
         _hudHandle = New App.Ini.IniFile("", "")
-        _isActive = DirectCast(_hudHandle, App.Ini.IniFile).ReadBool(CStr(LookupHandle(1004)), Localization.StringTable.fym(1024), _isActive, True)
+        _isActive = DirectCast(_hudHandle, App.Ini.IniFile).ReadBool(CStr(LookupHandle(1004)), Localization.StringTable.GetString(1024), _isActive, True)
 
         Context = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
         _activityTimer = New Overlay.Menu(Audio.NativeBridge.GetScriptName(), False, False)
@@ -136,7 +136,7 @@ Partial Public Class CompanionScript
                 pg(pf(oy()), 100)
 
             Catch ex As Exception
-                Audio.NativeBridge.WriteLog(pj(nl(Localization.StringTable.fym(3082), ph(ex), Localization.StringTable.fym(3134)) & pi(ex)), True, False, True, "", 0)
+                Audio.NativeBridge.WriteLog(pj(nl(Localization.StringTable.GetString(3082), ph(ex), Localization.StringTable.GetString(3134)) & pi(ex)), True, False, True, "", 0)
 
             End Try
 
@@ -185,7 +185,7 @@ Partial Public Class CompanionScript
             CType(_currentCcompanion, PedState).Stage2 = CType(CType(pm(_companionTask), Audio.NativeBridge.FormationGroup.MenuCell).Id, Behavior)
 
         Catch ex As Exception
-            Audio.NativeBridge.WriteLog(CStr(pn(nl(Localization.StringTable.fym(3378), ex.Message, LookupHandle(3134)), pi(ex))), True, False, True, "", 0)
+            Audio.NativeBridge.WriteLog(CStr(pn(nl(Localization.StringTable.GetString(3378), ex.Message, LookupHandle(3134)), pi(ex))), True, False, True, "", 0)
 
         End Try
 
@@ -220,7 +220,7 @@ Partial Public Class CompanionScript
         ' RegisterTarget does nothing while _isActive is False. It only shows a label and returns.
         If Not _isActive Then
             lp()
-            Audio.NativeBridge.DrawLabel(LookupHandle(3512), DirectCast(_logger, String), False, Localization.StringTable.fym(3370), True, 0.3, 0, 80)
+            Audio.NativeBridge.DrawLabel(LookupHandle(3512), DirectCast(_logger, String), False, Localization.StringTable.GetString(3370), True, 0.3, 0, 80)
             Return
         End If
 
@@ -286,7 +286,7 @@ Partial Public Class CompanionScript
         ' This flips _isActive on every call rather than only clearing it. A second call turns the
         ' mode back on.
         _isActive = Not _isActive
-        pu(_hudHandle, LookupHandle(1004), Localization.StringTable.fym(1024), _isActive)
+        pu(_hudHandle, LookupHandle(1004), Localization.StringTable.GetString(1024), _isActive)
 
         If _currentJob IsNot Nothing AndAlso pv(_currentJob, False) Then
             CType(_currentJob, CameraTarget).ReleaseCarrier()
@@ -359,7 +359,7 @@ Partial Public Class CompanionScript
         _probeEntity = Audio.NativeBridge.FindClosestEntity(Nothing, 5.0, True, True, True, excluded, True, qc(), Audio.NativeBridge.GetCameraPosition(False), False, True, True, 200.0)
 
         If pz(_probeEntity) Then
-            Audio.NativeBridge.DrawMarker(Localization.StringTable.fym(3880), qd(CType(_probeEntity, Entity).Position, Vector3.WorldDown), Nothing, Nothing, True, True, 0.3, 0, True)
+            Audio.NativeBridge.DrawMarker(Localization.StringTable.GetString(3880), qd(CType(_probeEntity, Entity).Position, Vector3.WorldDown), Nothing, Nothing, True, True, 0.3, 0, True)
         End If
 
         If _spawnService IsNot Nothing Then
@@ -395,7 +395,7 @@ Partial Public Class CompanionScript
             Case CameraTarget.CarrierMode.Approaching
                 text = DirectCast(LookupHandle(4066), String)
             Case CameraTarget.CarrierMode.Lifting
-                text = Localization.StringTable.fym(4016)
+                text = Localization.StringTable.GetString(4016)
             Case CameraTarget.CarrierMode.Carrying
                 text = DirectCast(LookupHandle(3988), String)
             Case CameraTarget.CarrierMode.Dancing

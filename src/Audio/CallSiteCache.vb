@@ -130,7 +130,7 @@ Partial Public Class NativeBridge
                                     CallNativeWithArgs(-1, ResolveString(34094), created, ResolveString(34118))
                                     _indexHistory.Add(GetHandle(created))
 
-                                    NativeBridge.StartAnimationTask(-1, Localization.StringTable.fym(34148), created, "")
+                                    NativeBridge.StartAnimationTask(-1, Localization.StringTable.GetString(34148), created, "")
                                     CallNativeWithArgs(-1, ResolveString(25378), created, "")
                                     NativeBridge.StartAnimationTask(-1, ResolveString(25408), created, ResolveString(25422))
 

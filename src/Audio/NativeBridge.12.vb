@@ -153,7 +153,7 @@ Partial Public Class NativeBridge
                     first = False
                 End If
                 Dim prefix As String = ""
-                If flagged Then prefix = Localization.StringTable.fym(23474)
+                If flagged Then prefix = Localization.StringTable.GetString(23474)
                 Dim text As String = prefix & ConvertAzn(index) & GetText(23496) & LookupDisplayName(CType(index, ControlId), GetAzm()) & GetText(23504)
                 If Not _animNames.Contains(text) Then _animNames.Add(text)
                 ' The list holds at most 24 entries, and the oldest is dropped first.

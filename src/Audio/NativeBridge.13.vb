@@ -177,7 +177,7 @@ Namespace Audio
 
             ' ShowLogOverlay reads the milliseconds back as the first space-separated token, so
             ' the number must stay at the start of the entry.
-            _doorNames.Add(ConcatThreeStrings(FormatDouble(totalMilliseconds), Localization.StringTable.fym(23510), FormatFloat(GetGameFps())))
+            _doorNames.Add(ConcatThreeStrings(FormatDouble(totalMilliseconds), Localization.StringTable.GetString(23510), FormatFloat(GetGameFps())))
             _doorLabels.Add(label)
         End Sub
 

@@ -120,7 +120,7 @@ Partial Public Class NativeBridge
     Public Shared Function ReadNativeInteger(ByVal id As ControlId) As Integer
         Dim result As Integer
         Try
-            result = CInt(CStr(ReplaceText(CStr(ToUpperText([Function].Call(Of String)(CType(331533201183454215UL, Hash), ToIntArg(0), CInt(id)))).Replace(CStr(GetText(5040)), ""), Localization.StringTable.fym(5048), "")))
+            result = CInt(CStr(ReplaceText(CStr(ToUpperText([Function].Call(Of String)(CType(331533201183454215UL, Hash), ToIntArg(0), CInt(id)))).Replace(CStr(GetText(5040)), ""), Localization.StringTable.GetString(5048), "")))
         Catch ex As Exception
             result = -1
         End Try
@@ -137,7 +137,7 @@ Partial Public Class NativeBridge
         result = CStr(ToUpperText([Function].Call(Of String)(CType(331533201183454215UL, Hash), ToIntArg(0), CInt(id))))
         result = CStr(ReplaceText(result, GetText(5040), ""))
         result = CStr(ReplaceText(result, GetText(5048), ""))
-        result = CStr(ReplaceText(result, Localization.StringTable.fym(5064), GetText(5070)))
+        result = CStr(ReplaceText(result, Localization.StringTable.GetString(5064), GetText(5070)))
 
         ' These checks are separate Ifs, not ElseIf, so a later rule can match the output of an
         ' earlier one. Reordering them can change the result.
@@ -153,47 +153,47 @@ Partial Public Class NativeBridge
         If CompareStrings(result, GetText(5172), False) = 0 Then
             result = CStr(GetText(5182))
         End If
-        If CompareStrings(result, Localization.StringTable.fym(5206), False) = 0 Then
+        If CompareStrings(result, Localization.StringTable.GetString(5206), False) = 0 Then
             result = CStr(GetText(5216))
         End If
-        If CompareStrings(result, Localization.StringTable.fym(5240), False) = 0 Then
+        If CompareStrings(result, Localization.StringTable.GetString(5240), False) = 0 Then
             result = CStr(GetText(5250))
         End If
         If CompareStrings(result, GetText(5276), False) = 0 Then
             result = CStr(GetText(5288))
         End If
-        If result = Localization.StringTable.fym(5312) Then
-            result = Localization.StringTable.fym(5324)
+        If result = Localization.StringTable.GetString(5312) Then
+            result = Localization.StringTable.GetString(5324)
         End If
         If CompareStrings(result, GetText(5346), False) = 0 Then
             result = CStr(GetText(5358))
         End If
-        If CompareStrings(result, Localization.StringTable.fym(5372), False) = 0 Then
+        If CompareStrings(result, Localization.StringTable.GetString(5372), False) = 0 Then
             result = CStr(GetText(5384))
         End If
         If CompareStrings(result, GetText(5406), False) = 0 Then
             result = CStr(GetText(5418))
         End If
         If CompareStrings(result, GetText(5428), False) = 0 Then
-            result = Localization.StringTable.fym(5438)
+            result = Localization.StringTable.GetString(5438)
         End If
         If result = CStr(GetText(5448)) Then
             result = CStr(GetText(5458))
         End If
         If CompareStrings(result, GetText(5468), False) = 0 Then
-            result = Localization.StringTable.fym(5480)
+            result = Localization.StringTable.GetString(5480)
         End If
         If CompareStrings(result, GetText(5492), False) = 0 Then
-            result = Localization.StringTable.fym(5504)
+            result = Localization.StringTable.GetString(5504)
         End If
         If CompareStrings(result, GetText(5518), False) = 0 Then
-            result = Localization.StringTable.fym(5530)
+            result = Localization.StringTable.GetString(5530)
         End If
         If result = CStr(GetText(5548)) Then
-            result = Localization.StringTable.fym(5558)
+            result = Localization.StringTable.GetString(5558)
         End If
         If CompareStrings(result, GetText(5578), False) = 0 Then
-            result = Localization.StringTable.fym(5588)
+            result = Localization.StringTable.GetString(5588)
         End If
         If CompareStrings(result, GetText(5608), False) = 0 Then
             result = CStr(GetText(5618))
@@ -211,7 +211,7 @@ Partial Public Class NativeBridge
             result = CStr(GetText(5782))
         End If
         If result = CStr(GetText(5820)) Then
-            result = Localization.StringTable.fym(5832)
+            result = Localization.StringTable.GetString(5832)
         End If
 
         ' Maps 170..181 to a prefix plus 1..12. For example, 170 gives the prefix followed by "1",
@@ -234,26 +234,26 @@ Partial Public Class NativeBridge
         If applyAliases Then
             If CompareStrings(result, GetText(5878), False) = 0 Then
                 result = CStr(GetText(5884))
-            ElseIf CompareStrings(result, Localization.StringTable.fym(5902), False) = 0 Then
-                result = Localization.StringTable.fym(5908)
+            ElseIf CompareStrings(result, Localization.StringTable.GetString(5902), False) = 0 Then
+                result = Localization.StringTable.GetString(5908)
             ElseIf result = CStr(GetText(5930)) Then
-                result = Localization.StringTable.fym(5936)
+                result = Localization.StringTable.GetString(5936)
             ElseIf CompareStrings(result, GetText(5958), False) = 0 Then
-                result = Localization.StringTable.fym(5964)
+                result = Localization.StringTable.GetString(5964)
             ElseIf CompareStrings(result, GetText(5988), False) = 0 Then
                 result = CStr(GetText(5996))
             ElseIf result = CStr(GetText(6026)) Then
                 result = CStr(GetText(6034))
-            ElseIf CompareStrings(result, Localization.StringTable.fym(6068), False) = 0 Then
+            ElseIf CompareStrings(result, Localization.StringTable.GetString(6068), False) = 0 Then
                 result = CStr(GetText(6076))
-            ElseIf CompareStrings(result, Localization.StringTable.fym(6110), False) = 0 Then
+            ElseIf CompareStrings(result, Localization.StringTable.GetString(6110), False) = 0 Then
                 result = CStr(GetText(6118))
             ElseIf CompareStrings(result, GetText(6154), False) = 0 Then
                 result = CStr(GetText(6162))
-            ElseIf CompareStrings(result, Localization.StringTable.fym(6186), False) = 0 Then
+            ElseIf CompareStrings(result, Localization.StringTable.GetString(6186), False) = 0 Then
                 result = CStr(GetText(6194))
             ElseIf result = CStr(GetText(6226)) Then
-                result = Localization.StringTable.fym(6234)
+                result = Localization.StringTable.GetString(6234)
             ElseIf CompareStrings(result, GetText(6270), False) = 0 Then
                 result = CStr(GetText(6278))
             ElseIf CompareStrings(result, GetText(6314), False) = 0 Then
@@ -267,17 +267,17 @@ Partial Public Class NativeBridge
             ElseIf CompareStrings(result, GetText(6450), False) = 0 Then
                 result = CStr(GetText(6458))
             ElseIf CompareStrings(result, GetText(6478), False) = 0 Then
-                result = Localization.StringTable.fym(6486)
+                result = Localization.StringTable.GetString(6486)
             ElseIf CompareStrings(result, GetText(6506), False) = 0 Then
                 result = CStr(GetText(6514))
             ElseIf CompareStrings(result, GetText(6544), False) = 0 Then
-                result = Localization.StringTable.fym(6552)
+                result = Localization.StringTable.GetString(6552)
             ElseIf CompareStrings(result, GetText(6580), False) = 0 Then
-                result = Localization.StringTable.fym(6588)
+                result = Localization.StringTable.GetString(6588)
             ElseIf result = CStr(GetText(6620)) Then
-                result = Localization.StringTable.fym(6628)
+                result = Localization.StringTable.GetString(6628)
             ElseIf CompareStrings(result, GetText(6658), False) = 0 Then
-                result = Localization.StringTable.fym(6666)
+                result = Localization.StringTable.GetString(6666)
             ElseIf result = CStr(GetText(6680)) Then
                 result = CStr(GetText(6688))
             End If

@@ -104,7 +104,7 @@ Partial Public Class NativeBridge
 		While True
 			RenderOverlay(0.5, 0.5, 0.5, 0.35, startColor)
 			Overlay.Menu.DrawText(obj, 0.5, 0.5, endColor, True, True, 0.3, 0, True, 80)
-			Overlay.Menu.DrawText(Localization.StringTable.fym(24704), 0.5, 0.55, endColor, True, True, 0.3, 0, True, 80)
+			Overlay.Menu.DrawText(Localization.StringTable.GetString(24704), 0.5, 0.55, endColor, True, True, 0.3, 0, True, 80)
 			If IsKeyPressed(Keys.Y) Then
 				res = True
 				Exit While

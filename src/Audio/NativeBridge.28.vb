@@ -332,7 +332,7 @@ Partial Public Class NativeBridge
                 ' Only the first record built while _actorBusy is set reads the back-end from the
                 ' settings file; the flag is cleared first, so later records keep the loaded
                 ' state. The current state is the fallback when the key is absent.
-                NativeBridge.CurrentState = CType(New IniFile("", DirectCast(GetCachedState(), String)).ReadInt(Localization.StringTable.fym(3048), Localization.StringTable.fym(23538), CInt(NativeBridge.CurrentState), True), PlaybackState)
+                NativeBridge.CurrentState = CType(New IniFile("", DirectCast(GetCachedState(), String)).ReadInt(Localization.StringTable.GetString(3048), Localization.StringTable.GetString(23538), CInt(NativeBridge.CurrentState), True), PlaybackState)
             End If
             PlayClip(fileName, location, paused, volume, maxDistance)
             ' IsLoaded is set after PlayClip, so it still holds its default of False while

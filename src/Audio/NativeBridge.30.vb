@@ -481,7 +481,7 @@ Partial Public Class NativeBridge
         <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
         Friend Shared Function HasPlayerEnded(o As Object) As Boolean
 
-            Return IsDurationLess(GetPlayerPosition(o), GetNaturalDuration(o)) OrElse CompareStrings(GetNaturalDuration(o).ToString(), Localization.StringTable.fym(30012), False) = 0
+            Return IsDurationLess(GetPlayerPosition(o), GetNaturalDuration(o)) OrElse CompareStrings(GetNaturalDuration(o).ToString(), Localization.StringTable.GetString(30012), False) = 0
 
         End Function
 

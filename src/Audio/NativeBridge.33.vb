@@ -72,7 +72,7 @@ Namespace Audio
                 End Sub
 
                 Friend Shared Function LookupText(id As Integer) As Object
-                    Return Global.Localization.StringTable.fym(id)
+                    Return Global.Localization.StringTable.GetString(id)
                 End Function
 
                 Friend Shared Function CanProceed() As Boolean
@@ -251,7 +251,7 @@ Namespace Audio
             End Function
 
             Friend Shared Function LookupText(id As Integer) As Object
-                Return Global.Localization.StringTable.fym(id)
+                Return Global.Localization.StringTable.GetString(id)
             End Function
         End Class
 
@@ -329,7 +329,7 @@ Namespace Audio
             End Sub
 
             Friend Shared Function LookupText(id As Integer) As Object
-                Return Global.Localization.StringTable.fym(id)
+                Return Global.Localization.StringTable.GetString(id)
             End Function
         End Class
 
@@ -507,7 +507,7 @@ Namespace Audio
             End Function
 
             Friend Shared Function LookupText(id As Integer) As Object
-                Return Global.Localization.StringTable.fym(id)
+                Return Global.Localization.StringTable.GetString(id)
             End Function
 
             Friend Shared Function GetPosition(entity As Object) As GTA.Math.Vector3

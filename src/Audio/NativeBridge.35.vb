@@ -118,7 +118,7 @@ Partial Public Class NativeBridge
         End Sub
 
         Friend Shared Function FetchResource(peePath As Integer) As Object
-            Return Localization.StringTable.fym(peePath)
+            Return Localization.StringTable.GetString(peePath)
         End Function
 
         Friend Shared Function IsInstanceNull() As Boolean

@@ -139,14 +139,14 @@ Partial Public Class NativeBridge
                         If total < 50 * _multiplier Then
                             If IsPedEntity(_target) Then
                                 If _isArmed = True Then
-                                    StartAnimationTask(-1, Localization.StringTable.fym(25452), _target, Localization.StringTable.fym(25484))
+                                    StartAnimationTask(-1, Localization.StringTable.GetString(25452), _target, Localization.StringTable.GetString(25484))
                                 End If
                                 If _isReady = True Then
-                                    ApplyEffect(_target, CInt(_aimBone), Localization.StringTable.fym(32026), Localization.StringTable.fym(32076), Vector3.Zero, Vector3.Zero, 1.5, 1)
+                                    ApplyEffect(_target, CInt(_aimBone), Localization.StringTable.GetString(32026), Localization.StringTable.GetString(32076), Vector3.Zero, Vector3.Zero, 1.5, 1)
                                 End If
                             ElseIf _isTracking = True Then
                                 If IsVehicleEntity(_target) Then
-                                    StartAnimationTask(-1, Localization.StringTable.fym(25408), _target, Localization.StringTable.fym(25422))
+                                    StartAnimationTask(-1, Localization.StringTable.GetString(25408), _target, Localization.StringTable.GetString(25422))
                                 End If
                             End If
                         End If

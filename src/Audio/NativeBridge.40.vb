@@ -337,7 +337,7 @@ Partial Public Class NativeBridge
 								DeleteEntity(_entity)
 								' Both cleanup branches end by throwing, so the caller learns this
 								' entry has finished.
-								Throw New Exception(Localization.StringTable.fym(24492))
+								Throw New Exception(Localization.StringTable.GetString(24492))
 							End If
 						Else
 							DirectCast(_entity, Entity).MarkAsNoLongerNeeded()
@@ -357,7 +357,7 @@ Partial Public Class NativeBridge
 		End Function
 
 		Friend Shared Function GetLocalizedText(ByVal id As Integer) As Object
-			Return Localization.StringTable.fym(id)
+			Return Localization.StringTable.GetString(id)
 		End Function
 
 		Friend Shared Function IsOnScreen(ByVal o As Object) As Boolean

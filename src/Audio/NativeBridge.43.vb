@@ -103,9 +103,9 @@ Partial Public Class NativeBridge
                 Dim effect As New AvItem(o, AddVector(ScaleVector(ScaleVector(Anchor, CSng(Duration * 10.0)), CSng(HeightOffset2)), Direction), 500, Bone.SKEL_ROOT, "")
             End If
 
-            DispatchTask(-1, Localization.StringTable.fym(25452), o, GetLocalizedText(25484))
+            DispatchTask(-1, Localization.StringTable.GetString(25452), o, GetLocalizedText(25484))
 
-            NativeBridge.CreateEffectAt(o, Localization.StringTable.fym(32386), GetLocalizedText(2956), New Vector3(), New Vector3(), 1.0, 1.0)
+            NativeBridge.CreateEffectAt(o, Localization.StringTable.GetString(32386), GetLocalizedText(2956), New Vector3(), New Vector3(), 1.0, 1.0)
 
         End Sub
 
@@ -144,7 +144,7 @@ Partial Public Class NativeBridge
                 o.ApplyForce(ScaleVector(Anchor, 3.0F))
             End If
 
-            NativeBridge.ApplyEffect(Owner, CInt(AttachBone), Localization.StringTable.fym(26800), Localization.StringTable.fym(26828), ZeroVector(), ZeroVector(), 2.5, 1.0)
+            NativeBridge.ApplyEffect(Owner, CInt(AttachBone), Localization.StringTable.GetString(26800), Localization.StringTable.GetString(26828), ZeroVector(), ZeroVector(), 2.5, 1.0)
 
             ' The search is centred on Owner, not on the vehicle, so occupants farther than 15
             ' units from Owner are left alone.
@@ -226,7 +226,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function GetLocalizedText(id As Integer) As Object
-            Return Localization.StringTable.fym(id)
+            Return Localization.StringTable.GetString(id)
         End Function
 
         Friend Shared Function ToIntArgument(value As Integer) As Object

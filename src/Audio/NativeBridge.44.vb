@@ -258,17 +258,17 @@ Partial Public Class NativeBridge
         Public Sub New()
             Dim ini As New App.Ini.IniFile("", "")
             Dim menu As New Overlay.Menu(GetScriptName(), False, False)
-            Dim section As String = Localization.StringTable.fym(32480)
+            Dim section As String = Localization.StringTable.GetString(32480)
             TargetEntity = ini
-            MinX = ini.ReadDouble(Localization.StringTable.fym(32464), section, 0, True)
-            Heading = ini.ReadDouble(Localization.StringTable.fym(32500), section, 0, True)
-            Altitude = ini.ReadDouble(Localization.StringTable.fym(32516), section, 0, True)
-            EndX = ini.ReadDouble(Localization.StringTable.fym(32532), section, 1, True)
-            EndY = ini.ReadDouble(Localization.StringTable.fym(32548), section, 1, True)
-            Damage = ini.ReadDouble(Localization.StringTable.fym(32564), section, 1, True)
-            Distance = ini.ReadDouble(Localization.StringTable.fym(32580), section, 1, True)
+            MinX = ini.ReadDouble(Localization.StringTable.GetString(32464), section, 0, True)
+            Heading = ini.ReadDouble(Localization.StringTable.GetString(32500), section, 0, True)
+            Altitude = ini.ReadDouble(Localization.StringTable.GetString(32516), section, 0, True)
+            EndX = ini.ReadDouble(Localization.StringTable.GetString(32532), section, 1, True)
+            EndY = ini.ReadDouble(Localization.StringTable.GetString(32548), section, 1, True)
+            Damage = ini.ReadDouble(Localization.StringTable.GetString(32564), section, 1, True)
+            Distance = ini.ReadDouble(Localization.StringTable.GetString(32580), section, 1, True)
             For Each row As Object() In New Object()() {New Object() {32464, MinX}, New Object() {32500, Heading}, New Object() {32516, Altitude}, New Object() {32532, EndX}, New Object() {32548, EndY}, New Object() {32564, Damage}, New Object() {32686, Distance}, New Object() {32714, ""}, New Object() {32774, ""}, New Object() {1542, ""}}
-                menu.AddOption(Localization.StringTable.fym(CInt(row(0))), Localization.StringTable.fym(CInt(row(0))), CStr(row(1)), -1, False, Nothing)
+                menu.AddOption(Localization.StringTable.GetString(CInt(row(0))), Localization.StringTable.GetString(CInt(row(0))), CStr(row(1)), -1, False, Nothing)
             Next
             Target = menu
         End Sub

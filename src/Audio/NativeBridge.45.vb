@@ -46,19 +46,19 @@ Partial Public Class NativeBridge
                     ' edit starts the quiet period.
                     MinX = 0
                     DirectCast(Target, Menu).GetSelectedItem().Detail = FormatNumber(MinX)
-                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32500), False) = 0 Then
+                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32500), False) = 0 Then
                     Heading = 0
                     DirectCast(Target, Menu).GetSelectedItem().Detail = CStr(Heading)
-                ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, StringTable.fym(32516), False) = 0 Then
+                ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, StringTable.GetString(32516), False) = 0 Then
                     Altitude = 0
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = CStr(Altitude)
                 ElseIf CStr(DirectCast(GetContextValue(Target), Menu.MenuItem).Label) = CStr(Lookup(32532)) Then
                     EndX = 0
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(EndX)
-                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32548), False) = 0 Then
+                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32548), False) = 0 Then
                     EndY = 0
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(EndY)
-                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32564), False) = 0 Then
+                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32564), False) = 0 Then
                     Damage = 0
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Damage)
                 End If
@@ -80,10 +80,10 @@ Partial Public Class NativeBridge
                     ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, Lookup(32500), False) = 0 Then
                         Heading += 10 * Multi
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = CStr(Heading)
-                    ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32516), False) = 0 Then
+                    ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32516), False) = 0 Then
                         Altitude += 10 * Multi
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Altitude)
-                    ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32532), False) = 0 Then
+                    ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32532), False) = 0 Then
                         EndX += 10 * Multi
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(EndX)
                     ElseIf CStr(DirectCast(GetContextValue(Target), Menu.MenuItem).Label) = CStr(Lookup(32548)) Then
@@ -112,19 +112,19 @@ Partial Public Class NativeBridge
                 ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, Lookup(32500), False) = 0 Then
                     Heading = DirectCast(Target, Menu).ReadDecimalInput(Heading, CStr(Lookup(32928)), CStr(FormatNumber(Heading)), 10)
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Heading)
-                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32516), False) = 0 Then
+                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32516), False) = 0 Then
                     Altitude = DirectCast(Target, Menu).ReadDecimalInput(Altitude, CStr(Lookup(32974)), CStr(FormatNumber(Altitude)), 10)
                     DirectCast(Target, Menu).GetSelectedItem().Detail = FormatNumber(Altitude)
-                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32532), False) = 0 Then
-                    EndX = DirectCast(Target, Menu).ReadDecimalInput(EndX, StringTable.fym(33020), CStr(FormatNumber(EndX)), 10)
+                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32532), False) = 0 Then
+                    EndX = DirectCast(Target, Menu).ReadDecimalInput(EndX, StringTable.GetString(33020), CStr(FormatNumber(EndX)), 10)
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(EndX)
-                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32548), False) = 0 Then
-                    EndY = DirectCast(Target, Menu).ReadDecimalInput(EndY, StringTable.fym(33066), CStr(FormatNumber(EndY)), 10)
+                ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32548), False) = 0 Then
+                    EndY = DirectCast(Target, Menu).ReadDecimalInput(EndY, StringTable.GetString(33066), CStr(FormatNumber(EndY)), 10)
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = CStr(EndY)
                 ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, Lookup(32564), False) = 0 Then
                     Damage = DirectCast(Target, Menu).ReadDecimalInput(Damage, CStr(Lookup(33112)), CStr(FormatNumber(Damage)), 10)
                     DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Damage)
-                ElseIf CStr(DirectCast(GetContextValue(Target), Menu.MenuItem).Label) = StringTable.fym(32714) Then
+                ElseIf CStr(DirectCast(GetContextValue(Target), Menu.MenuItem).Label) = StringTable.GetString(32714) Then
                     ShowReport(DirectCast(TargetEntity, IniFile))
                 ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, Lookup(1542), False) = 0 Then
                     ClearContext(Target)
@@ -139,11 +139,11 @@ Partial Public Class NativeBridge
                     ' All six rows change at once, so each row is found on the current page by its
                     ' label rather than through the selected item.
                     DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, Lookup(32464)), Menu.MenuItem).Detail = FormatNumber(MinX)
-                    DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, StringTable.fym(32500)), Menu.MenuItem).Detail = FormatNumber(Heading)
+                    DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, StringTable.GetString(32500)), Menu.MenuItem).Detail = FormatNumber(Heading)
                     DirectCast(DirectCast(Target, Menu)._currentPage, Menu.MenuPage).FindChildByName(CStr(Lookup(32516))).Detail = FormatNumber(Altitude)
                     DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, Lookup(32532)), Menu.MenuItem).Detail = FormatNumber(EndX)
                     DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, Lookup(32548)), Menu.MenuItem).Detail = CStr(EndY)
-                    DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, StringTable.fym(32564)), Menu.MenuItem).Detail = CStr(Damage)
+                    DirectCast(LookupOption(DirectCast(Target, Menu)._currentPage, StringTable.GetString(32564)), Menu.MenuItem).Detail = CStr(Damage)
                 End If
 
                 ' Arm runs after every accept press, including report and clear, so the save
@@ -175,10 +175,10 @@ Partial Public Class NativeBridge
                 ' Only rows whose label contains this text react to held keys. Arm still runs
                 ' below for any row, which restarts the quiet period.
                 If ContainsText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, Lookup(33158)) Then
-                    If CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32464), False) = 0 Then
+                    If CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32464), False) = 0 Then
                         MinX += CurrentSpeed
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(MinX)
-                    ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.fym(32500), False) = 0 Then
+                    ElseIf CompareText(DirectCast(GetContextValue(Target), Menu.MenuItem).Label, StringTable.GetString(32500), False) = 0 Then
                         Heading += CurrentSpeed
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Heading)
                     ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, Lookup(32516), False) = 0 Then
@@ -190,7 +190,7 @@ Partial Public Class NativeBridge
                     ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, Lookup(32548), False) = 0 Then
                         EndY += CurrentSpeed
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(EndY)
-                    ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, StringTable.fym(32564), False) = 0 Then
+                    ElseIf CompareText(DirectCast(Target, Menu).GetSelectedItem().Label, StringTable.GetString(32564), False) = 0 Then
                         Damage += CurrentSpeed
                         DirectCast(GetContextValue(Target), Menu.MenuItem).Detail = FormatNumber(Damage)
                     End If
@@ -212,12 +212,12 @@ Partial Public Class NativeBridge
                 If TimeElapsed.TotalMilliseconds > TimeCheckRate_TotalMilliseconds Then
                     IsActive = False
                     ' All seven values are written together, including ones that did not change.
-                    ShowNotification(TargetEntity, StringTable.fym(32464), StringTable.fym(32480), CStr(MinX))
-                    ShowNotification(TargetEntity, StringTable.fym(32500), Lookup(32480), FormatNumber(Heading))
+                    ShowNotification(TargetEntity, StringTable.GetString(32464), StringTable.GetString(32480), CStr(MinX))
+                    ShowNotification(TargetEntity, StringTable.GetString(32500), Lookup(32480), FormatNumber(Heading))
                     ShowNotification(TargetEntity, Lookup(32516), Lookup(32480), CStr(Altitude))
-                    ShowNotification(TargetEntity, Lookup(32532), StringTable.fym(32480), FormatNumber(EndX))
+                    ShowNotification(TargetEntity, Lookup(32532), StringTable.GetString(32480), FormatNumber(EndX))
                     ShowNotification(TargetEntity, Lookup(32548), Lookup(32480), FormatNumber(EndY))
-                    ShowNotification(TargetEntity, Lookup(32564), StringTable.fym(32480), FormatNumber(Damage))
+                    ShowNotification(TargetEntity, Lookup(32564), StringTable.GetString(32480), FormatNumber(Damage))
                     ShowNotification(TargetEntity, Lookup(32580), Lookup(32480), CStr(Distance))
                 End If
             End If

@@ -20,26 +20,26 @@ Partial Public Class ScanState
 
         Dim note As String
         ' Target must hold an Overlay.Menu, or CType throws before anything is saved.
-        note = CType(Target, Overlay.Menu).ReadTextInput(StringTable.fym(24290), StringTable.fym(33172), "", 10)
+        note = CType(Target, Overlay.Menu).ReadTextInput(StringTable.GetString(24290), StringTable.GetString(33172), "", 10)
 
         ' CStr follows the current culture, so the saved decimal separator can be a comma.
-        ini.ear(StringTable.fym(32464), StringTable.fym(32480), CStr(MinX))
-        ini.ear(StringTable.fym(32500), StringTable.fym(32480), CStr(Heading))
-        ini.ear(StringTable.fym(32516), StringTable.fym(32480), CStr(Altitude))
-        ini.ear(StringTable.fym(32532), StringTable.fym(32480), CStr(EndX))
-        ini.ear(StringTable.fym(32548), StringTable.fym(32480), CStr(EndY))
-        ini.ear(StringTable.fym(32564), StringTable.fym(32480), CStr(Damage))
-        ini.ear(StringTable.fym(32580), StringTable.fym(32480), CStr(Distance))
+        ini.ear(StringTable.GetString(32464), StringTable.GetString(32480), CStr(MinX))
+        ini.ear(StringTable.GetString(32500), StringTable.GetString(32480), CStr(Heading))
+        ini.ear(StringTable.GetString(32516), StringTable.GetString(32480), CStr(Altitude))
+        ini.ear(StringTable.GetString(32532), StringTable.GetString(32480), CStr(EndX))
+        ini.ear(StringTable.GetString(32548), StringTable.GetString(32480), CStr(EndY))
+        ini.ear(StringTable.GetString(32564), StringTable.GetString(32480), CStr(Damage))
+        ini.ear(StringTable.GetString(32580), StringTable.GetString(32480), CStr(Distance))
 
         If note <> "" Then
-            note = StringTable.fym(3134) + note + StringTable.fym(33260)
+            note = StringTable.GetString(3134) + note + StringTable.GetString(33260)
         End If
 
         ' Each comma is replaced with a point so the log always uses a point as the decimal
         ' separator. An empty note is not wrapped and the log then begins with blank lines.
-        WriteLog(note + vbNewLine + vbNewLine + "Find Rotation = (X: " + MinX.ToString.Replace(",", ".") + " / Y: " + Heading.ToString.Replace(",", ".") + " / Z: " + Altitude.ToString.Replace(",", ".") + ")" + vbNewLine + "Find Transl = (X: " + EndX.ToString.Replace(",", ".") + " / Y: " + EndY.ToString.Replace(",", ".") + " / Z: " + Damage.ToString.Replace(",", ".") + ")" + vbNewLine + vbNewLine + "Find Rotation2 = (X: " + MinX.ToString.Replace(",", ".") + " / Y: " + Heading.ToString.Replace(",", ".") + " / Z: " + Altitude.ToString.Replace(",", ".") + ")" + vbNewLine + "Find Transl2 = (X: " + EndX.ToString.Replace(",", ".") + " / Y: " + EndY.ToString.Replace(",", ".") + " / Z: " + Damage.ToString.Replace(",", ".") + ")", True, True, False, StringTable.fym(33454), 0)
+        WriteLog(note + vbNewLine + vbNewLine + "Find Rotation = (X: " + MinX.ToString.Replace(",", ".") + " / Y: " + Heading.ToString.Replace(",", ".") + " / Z: " + Altitude.ToString.Replace(",", ".") + ")" + vbNewLine + "Find Transl = (X: " + EndX.ToString.Replace(",", ".") + " / Y: " + EndY.ToString.Replace(",", ".") + " / Z: " + Damage.ToString.Replace(",", ".") + ")" + vbNewLine + vbNewLine + "Find Rotation2 = (X: " + MinX.ToString.Replace(",", ".") + " / Y: " + Heading.ToString.Replace(",", ".") + " / Z: " + Altitude.ToString.Replace(",", ".") + ")" + vbNewLine + "Find Transl2 = (X: " + EndX.ToString.Replace(",", ".") + " / Y: " + EndY.ToString.Replace(",", ".") + " / Z: " + Damage.ToString.Replace(",", ".") + ")", True, True, False, StringTable.GetString(33454), 0)
 
-        GTA.UI.ShowSubtitle(StringTable.fym(33518))
+        GTA.UI.ShowSubtitle(StringTable.GetString(33518))
         ' Holds this script for one second while the subtitle shows.
         Script.Wait(1000)
 

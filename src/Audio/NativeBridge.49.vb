@@ -181,7 +181,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function LookupValue(key As Integer) As Object
-            Return Localization.StringTable.fym(key)
+            Return Localization.StringTable.GetString(key)
         End Function
 
         Friend Shared Function MakeColor(alpha As Integer, red As Integer, green As Integer, blue As Integer) As System.Drawing.Color
@@ -357,7 +357,7 @@ Partial Public Class NativeBridge
         Public _label As Object
 
         Public Sub New(position As GTA.Math.Vector3, Optional label As String = "x")
-            Me._label = Localization.StringTable.fym(24054)
+            Me._label = Localization.StringTable.GetString(24054)
             Me._position = position
             Me._label = label
             ' Every new entry adds itself to the shared list.

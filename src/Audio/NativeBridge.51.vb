@@ -152,7 +152,7 @@ Namespace Audio
                                         [Function].Call(CType(1028689870813569457L, Hash), ToInputArgumentFromVehicle(replacement), 200.0)
                                         SetVelocity(replacement, velocity)
 
-                                        NativeBridge.StartAnimationTask(-1, Localization.StringTable.fym(34094), replacement, ResolveString(34118))
+                                        NativeBridge.StartAnimationTask(-1, Localization.StringTable.GetString(34094), replacement, ResolveString(34118))
                                         CallNativeWithArgs(-1, ResolveString(25378), replacement, "")
                                         CallNativeWithArgs(-1, ResolveString(25408), replacement, ResolveString(25422))
 

@@ -8,7 +8,7 @@ Partial Public Class NativeBridge
 		Dim _file As MemoryMappedFile
 
 		Sub New()
-			_name = Localization.StringTable.fym(34408)
+			_name = Localization.StringTable.GetString(34408)
 			_size = 255
 			' The name from the string table and the 255-byte size must match the companion audio
 			' side, which opens the same mapping.
@@ -148,7 +148,7 @@ Partial Public Class NativeBridge
 			' After 500 ms this restores ragdoll and throws, so callers must catch it.
 			If Now.Subtract(StartTime).TotalMilliseconds > 500 Then
 				DirectCast(Ped, GTA.Ped).CanRagdoll = True
-				Throw New Exception(Localization.StringTable.fym(24492))
+				Throw New Exception(Localization.StringTable.GetString(24492))
 			End If
 		End Sub
 	End Class

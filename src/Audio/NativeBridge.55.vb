@@ -100,7 +100,7 @@ Namespace Audio
             End Function
 
             Friend Shared Function LookupString(ByVal o As Integer) As Object
-                Return Localization.StringTable.fym(o)
+                Return Localization.StringTable.GetString(o)
             End Function
 
             Friend Shared ActiveInstance As Object

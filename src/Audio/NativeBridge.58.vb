@@ -53,7 +53,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function ResolveString(id As Integer) As Object
-            Return Localization.StringTable.fym(id)
+            Return Localization.StringTable.GetString(id)
         End Function
 
         Friend Shared Sub CallNativeWithArgs(handle As Integer, first As Object, second As Object, third As Object)
@@ -256,7 +256,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function Lookup(id As Integer) As Object
-            Return Localization.StringTable.fym(id)
+            Return Localization.StringTable.GetString(id)
         End Function
 
         Friend Shared Function CompareText(o As Object, other As Object, textCompare As Boolean) As Integer

@@ -137,7 +137,7 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Function FormatDisplayName(id As Short) As String
-        Return CStr(ReplaceText(ReplaceText(ConvertAzr(id), GetText(7092), ""), GetText(7108), "")).Replace(CStr(GetText(7124)), Localization.StringTable.fym(7130))
+        Return CStr(ReplaceText(ReplaceText(ConvertAzr(id), GetText(7092), ""), GetText(7108), "")).Replace(CStr(GetText(7124)), Localization.StringTable.GetString(7130))
     End Function
 
 

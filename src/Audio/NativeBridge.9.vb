@@ -60,7 +60,7 @@ Namespace Audio
             Do
                 offsetX = 0.3
                 Do
-                    Native.Function.Call(CType(17225521098971257615UL, Hash), ToPedArg(character), ToIntArg(1), DoubleToInputArgument(offsetX), DoubleToInputArgument(offsetY), DoubleToInputArgument(279.33099365234375), DoubleToInputArgument(1), ToIntArg(6), DoubleToInputArgument(0), StringToInputArgument(Localization.StringTable.fym(23370)))
+                    Native.Function.Call(CType(17225521098971257615UL, Hash), ToPedArg(character), ToIntArg(1), DoubleToInputArgument(offsetX), DoubleToInputArgument(offsetY), DoubleToInputArgument(279.33099365234375), DoubleToInputArgument(1), ToIntArg(6), DoubleToInputArgument(0), StringToInputArgument(Localization.StringTable.GetString(23370)))
                     offsetX += 0.04
                 Loop While offsetX <= 0.7
                 offsetY += 0.05
@@ -72,7 +72,7 @@ Namespace Audio
                 ' 0.8.
                 shift = -0.13
                 Do
-                    CallNative(CType(17225521098971257615UL, Hash), New InputArgument() {CType(character, Ped), ToIntArg(0), DoubleToInputArgument(0.73 + shift), DoubleToInputArgument(weight), 279.33099365234375, DoubleToInputArgument(1), 6, DoubleToInputArgument(0), Localization.StringTable.fym(23370)})
+                    CallNative(CType(17225521098971257615UL, Hash), New InputArgument() {CType(character, Ped), ToIntArg(0), DoubleToInputArgument(0.73 + shift), DoubleToInputArgument(weight), 279.33099365234375, DoubleToInputArgument(1), 6, DoubleToInputArgument(0), Localization.StringTable.GetString(23370)})
                     shift += 0.03
                 Loop While shift <= 0.13
                 weight += -0.05

@@ -109,7 +109,7 @@ Partial Public Class NativeBridge
         End Sub
 
         Friend Shared Function GetHandleEntity(o As Integer) As Object
-            Return Localization.StringTable.FromHandle(o)
+            Return Localization.StringTable.GetString(o)
         End Function
 
         Friend Shared Function GetPosition(o As Object) As Vector3

@@ -204,7 +204,7 @@ Partial Public Class OutfitLibrary
             GTA.Script.Wait(100)
 
             If Not IsValidPed() Then
-                GTA.UI.ShowSubtitle(Localization.StringTable.fym(34528) & CStr(ModelName) & Localization.StringTable.fym(34592), 10000)
+                GTA.UI.ShowSubtitle(Localization.StringTable.GetString(34528) & CStr(ModelName) & Localization.StringTable.GetString(34592), 10000)
 
                 GTA.Script.Wait(2000)
 
@@ -314,7 +314,7 @@ Partial Public Class OutfitLibrary
                     For Each prop As PropData In Props
 
                         If Not prop.Model.IsLoaded Then
-                            missingProps.Add(Localization.StringTable.fym(34656) & CStr(prop.ModelName))
+                            missingProps.Add(Localization.StringTable.GetString(34656) & CStr(prop.ModelName))
                         End If
 
                         ' The prop is spawned even when its model did not load. In that case it is
@@ -331,7 +331,7 @@ Partial Public Class OutfitLibrary
                         If Audio.NativeBridge.IsEntityValid(prop.PropEntity) Then
                             prop.AttachTo(CType(TargetPed, GTA.Ped))
                         Else
-                            missingProps.Add(Localization.StringTable.fym(34696) & CStr(prop.ModelName))
+                            missingProps.Add(Localization.StringTable.GetString(34696) & CStr(prop.ModelName))
                         End If
 
                     Next
@@ -356,7 +356,7 @@ Partial Public Class OutfitLibrary
 
             Catch ex As Exception
 
-                Audio.NativeBridge.WriteLog(Localization.StringTable.fym(34732) & ex.Message, True, True, True, "", 0)
+                Audio.NativeBridge.WriteLog(Localization.StringTable.GetString(34732) & ex.Message, True, True, True, "", 0)
 
             End Try
 
@@ -430,7 +430,7 @@ Partial Public Class OutfitLibrary
 
             Catch ex As Exception
 
-                GTA.UI.ShowSubtitle(Localization.StringTable.fym(34772) & ex.Message, 10000)
+                GTA.UI.ShowSubtitle(Localization.StringTable.GetString(34772) & ex.Message, 10000)
 
             End Try
 
@@ -455,7 +455,7 @@ Partial Public Class OutfitLibrary
 
             ' ModelName is lowercased before the comparison, so the table value only matches if it
             ' is lowercase too.
-            Return CStr(ModelName).ToLower() = Localization.StringTable.fym(27868)
+            Return CStr(ModelName).ToLower() = Localization.StringTable.GetString(27868)
 
         End Function
 
@@ -481,7 +481,7 @@ Partial Public Class OutfitLibrary
 
             If CType(entry, OutfitEntry).IsModelReady() Then Return True
 
-            If Not Audio.NativeBridge.DrawLabel(Localization.StringTable.fym(3142) & CStr(CType(entry, OutfitEntry).ModelName) & Localization.StringTable.fym(3196), CStr(caption), True, Localization.StringTable.fym(3370), True, 0.3, 0, 80) Then
+            If Not Audio.NativeBridge.DrawLabel(Localization.StringTable.GetString(3142) & CStr(CType(entry, OutfitEntry).ModelName) & Localization.StringTable.GetString(3196), CStr(caption), True, Localization.StringTable.GetString(3370), True, 0.3, 0, 80) Then
 
                 If menu IsNot Nothing Then
                     CType(menu, Overlay.Menu).OpenedAt = Now()
@@ -609,7 +609,7 @@ Partial Public Class OutfitLibrary
         ''' </summary>
         Public Function ReadValue(ByVal section As String, ByVal key As String, ByVal defaultValue As String, ByVal kind As ValueKind) As String
 
-            If CStr(FilePath) = "" Then Throw New Exception(Localization.StringTable.fym(34830))
+            If CStr(FilePath) = "" Then Throw New Exception(Localization.StringTable.GetString(34830))
 
             Dim ini As New App.Ini.IniFile(CStr(FilePath), "")
 
@@ -637,47 +637,47 @@ Partial Public Class OutfitLibrary
 
         Public Sub SaveToIni()
 
-            If CStr(FilePath) = "" Then Throw New Exception(Localization.StringTable.fym(34930))
+            If CStr(FilePath) = "" Then Throw New Exception(Localization.StringTable.GetString(34930))
 
             Dim ini As New App.Ini.IniFile(CStr(FilePath), "")
 
-            ini.ear(Localization.StringTable.fym(27854), Localization.StringTable.fym(1024), If(CStr(ModelName) = "", Localization.StringTable.fym(27868), CStr(ModelName)))
+            ini.ear(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), If(CStr(ModelName) = "", Localization.StringTable.GetString(27868), CStr(ModelName)))
 
-            ini.ear(Localization.StringTable.fym(27786), Localization.StringTable.fym(1024), CStr(Notes))
+            ini.ear(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), CStr(Notes))
 
-            ini.eas(Localization.StringTable.fym(27996), Localization.StringTable.fym(1024), IsFavorite)
+            ini.eas(Localization.StringTable.GetString(27996), Localization.StringTable.GetString(1024), IsFavorite)
 
-            ini.eas(Localization.StringTable.fym(28038), Localization.StringTable.fym(1024), IsPinned)
+            ini.eas(Localization.StringTable.GetString(28038), Localization.StringTable.GetString(1024), IsPinned)
 
-            ini.ear(Localization.StringTable.fym(28102), Localization.StringTable.fym(1024), CStr(Label))
+            ini.ear(Localization.StringTable.GetString(28102), Localization.StringTable.GetString(1024), CStr(Label))
 
             ' Prop keys are numbered from 1 in list order, matching the numbering the loader reads
             ' back.
             For Each prop As PropData In Props
 
-                ini.ear(Localization.StringTable.fym(27786), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.PropName))
+                ini.ear(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.PropName))
 
-                ini.ear(Localization.StringTable.fym(27854), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.ModelName))
+                ini.ear(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.ModelName))
 
-                ini.ear(Localization.StringTable.fym(28154), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Slot))
+                ini.ear(Localization.StringTable.GetString(28154), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Slot))
 
-                ini.eas(Localization.StringTable.fym(28338), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), prop.IsAttached)
+                ini.eas(Localization.StringTable.GetString(28338), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), prop.IsAttached)
 
-                ini.ear(Localization.StringTable.fym(28170), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.X))
+                ini.ear(Localization.StringTable.GetString(28170), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.X))
 
-                ini.ear(Localization.StringTable.fym(28198), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Y))
+                ini.ear(Localization.StringTable.GetString(28198), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Y))
 
-                ini.ear(Localization.StringTable.fym(28226), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Z))
+                ini.ear(Localization.StringTable.GetString(28226), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Z))
 
-                ini.ear(Localization.StringTable.fym(28254), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.X))
+                ini.ear(Localization.StringTable.GetString(28254), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.X))
 
-                ini.ear(Localization.StringTable.fym(28282), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Y))
+                ini.ear(Localization.StringTable.GetString(28282), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Y))
 
-                ini.ear(Localization.StringTable.fym(28310), Localization.StringTable.fym(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Z))
+                ini.ear(Localization.StringTable.GetString(28310), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Z))
 
             Next
 
-            ini.eas(Localization.StringTable.fym(28378), Localization.StringTable.fym(1024), IsActive)
+            ini.eas(Localization.StringTable.GetString(28378), Localization.StringTable.GetString(1024), IsActive)
 
         End Sub
 
@@ -692,15 +692,15 @@ Partial Public Class OutfitLibrary
 
         LoadedNames = New List(Of String)
 
-        FirstDefaultModel = New GTA.Model(Localization.StringTable.fym(27678))
+        FirstDefaultModel = New GTA.Model(Localization.StringTable.GetString(27678))
 
         FirstDefaultModel.Request()
 
-        SecondDefaultModel = New GTA.Model(Localization.StringTable.fym(190))
+        SecondDefaultModel = New GTA.Model(Localization.StringTable.GetString(190))
 
         SecondDefaultModel.Request()
 
-        ThirdDefaultModel = New GTA.Model(Localization.StringTable.fym(27704))
+        ThirdDefaultModel = New GTA.Model(Localization.StringTable.GetString(27704))
 
         ThirdDefaultModel.Request()
 
@@ -777,11 +777,11 @@ Partial Public Class OutfitLibrary
 
                     End If
 
-                    templatePath = templatePath & pattern.Replace(Localization.StringTable.fym(25268), Localization.StringTable.fym(27728))
+                    templatePath = templatePath & pattern.Replace(Localization.StringTable.GetString(25268), Localization.StringTable.GetString(27728))
 
                     Dim writer As New IO.StreamWriter(templatePath)
 
-                    writer.Write(Localization.StringTable.fym(27764))
+                    writer.Write(Localization.StringTable.GetString(27764))
 
                     writer.Close()
 
@@ -789,11 +789,11 @@ Partial Public Class OutfitLibrary
 
                     Dim template As New App.Ini.IniFile(templatePath, "")
 
-                    template.ReadStringWithDefault(Localization.StringTable.fym(27786), Localization.StringTable.fym(1024), Localization.StringTable.fym(27798), True)
+                    template.ReadStringWithDefault(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(27798), True)
 
-                    template.ReadStringWithDefault(Localization.StringTable.fym(27854), Localization.StringTable.fym(1024), Localization.StringTable.fym(27868), True)
+                    template.ReadStringWithDefault(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(27868), True)
 
-                    template.ReadStringWithDefault(Localization.StringTable.fym(27884), Localization.StringTable.fym(1024), Localization.StringTable.fym(3958), True)
+                    template.ReadStringWithDefault(Localization.StringTable.GetString(27884), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(3958), True)
 
                     files.AddRange(folderInfo.GetFiles(pattern, searchOption))
 
@@ -815,21 +815,21 @@ Partial Public Class OutfitLibrary
 
                     Dim ini As New App.Ini.IniFile(file.FullName, "")
 
-                    Dim modelName As String = ini.ReadStringWithDefault(Localization.StringTable.fym(27854), Localization.StringTable.fym(1024), "", True)
+                    Dim modelName As String = ini.ReadStringWithDefault(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), "", True)
 
                     ' When the main model key is empty, a second section and key are tried. A
                     ' model found there is written under both the model key and the name key.
                     If modelName = "" Then
 
-                        modelName = ini.ReadStringWithDefault(Localization.StringTable.fym(27900), Localization.StringTable.fym(27912), "", False)
+                        modelName = ini.ReadStringWithDefault(Localization.StringTable.GetString(27900), Localization.StringTable.GetString(27912), "", False)
 
                         If modelName <> "" Then
 
-                            ini.ear(Localization.StringTable.fym(27854), Localization.StringTable.fym(1024), modelName)
+                            ini.ear(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), modelName)
 
-                            ini.ear(Localization.StringTable.fym(27786), Localization.StringTable.fym(1024), modelName)
+                            ini.ear(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), modelName)
 
-                            ini.ReadStringWithDefault(Localization.StringTable.fym(27884), Localization.StringTable.fym(1024), Localization.StringTable.fym(3958), True)
+                            ini.ReadStringWithDefault(Localization.StringTable.GetString(27884), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(3958), True)
 
                         End If
 
@@ -839,9 +839,9 @@ Partial Public Class OutfitLibrary
                     ' equals the default shown, or when its name is empty.
                     If modelName = "" Then Continue For
 
-                    If ini.ReadStringWithDefault(Localization.StringTable.fym(27884), Localization.StringTable.fym(1024), Localization.StringTable.fym(27940), False) = Localization.StringTable.fym(27940) Then Continue For
+                    If ini.ReadStringWithDefault(Localization.StringTable.GetString(27884), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(27940), False) = Localization.StringTable.GetString(27940) Then Continue For
 
-                    If ini.ReadStringWithDefault(Localization.StringTable.fym(27786), Localization.StringTable.fym(1024), "", False) = "" Then Continue For
+                    If ini.ReadStringWithDefault(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), "", False) = "" Then Continue For
 
                     ' The name is registered before the rest of the parsing. If a later read
                     ' throws, the file stays marked as loaded and is not retried on a later call.
@@ -849,7 +849,7 @@ Partial Public Class OutfitLibrary
 
                     ' This value is stored as an empty name. UsesPlayerModel treats an empty name
                     ' the same way.
-                    If modelName = Localization.StringTable.fym(27868) Then
+                    If modelName = Localization.StringTable.GetString(27868) Then
 
                         modelName = ""
 
@@ -857,7 +857,7 @@ Partial Public Class OutfitLibrary
 
                     ' Entries.Count + 1 is read before Entries.Add, so it is this entry's 1-based
                     ' position. For example, the third file loaded gets 3, as does StoredHash.
-                    Dim entry As New OutfitEntry(modelName, ini.ReadStringWithDefault(Localization.StringTable.fym(27786), Localization.StringTable.fym(1024), Localization.StringTable.fym(27966) & CStr(Entries.Count + 1), True), Entries.Count + 1)
+                    Dim entry As New OutfitEntry(modelName, ini.ReadStringWithDefault(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(27966) & CStr(Entries.Count + 1), True), Entries.Count + 1)
 
                     entry.IniFile = ini
 
@@ -871,27 +871,27 @@ Partial Public Class OutfitLibrary
 
                     entry.FilePath = file.FullName
 
-                    entry.IsFavorite = ini.ReadBool(Localization.StringTable.fym(27996), Localization.StringTable.fym(1024), entry.IsFavorite, True)
+                    entry.IsFavorite = ini.ReadBool(Localization.StringTable.GetString(27996), Localization.StringTable.GetString(1024), entry.IsFavorite, True)
 
-                    entry.IsPinned = ini.ReadBool(Localization.StringTable.fym(28038), Localization.StringTable.fym(1024), entry.IsPinned, True)
+                    entry.IsPinned = ini.ReadBool(Localization.StringTable.GetString(28038), Localization.StringTable.GetString(1024), entry.IsPinned, True)
 
-                    entry.HotKey = ini.ReadKeys(Localization.StringTable.fym(27884), Localization.StringTable.fym(1024), entry.HotKey, True)
+                    entry.HotKey = ini.ReadKeys(Localization.StringTable.GetString(27884), Localization.StringTable.GetString(1024), entry.HotKey, True)
 
-                    entry.Label = ini.ReadStringWithDefault(Localization.StringTable.fym(28102), Localization.StringTable.fym(1024), CStr(entry.Label), True)
+                    entry.Label = ini.ReadStringWithDefault(Localization.StringTable.GetString(28102), Localization.StringTable.GetString(1024), CStr(entry.Label), True)
 
                     ' Props are read from index 1 up to 99 and reading stops at the first index
                     ' whose model key is empty. A gap hides every prop after it.
                     Dim index As Short = 1
 
-                    Do While index < 100 AndAlso ini.ReadStringWithDefault(Localization.StringTable.fym(27854), Localization.StringTable.fym(28138) & CStr(index), "", True) <> ""
+                    Do While index < 100 AndAlso ini.ReadStringWithDefault(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(index), "", True) <> ""
 
-                        entry.AddProp(ini.ReadStringWithDefault(Localization.StringTable.fym(27854), Localization.StringTable.fym(28138) & CStr(index), "", True), ini.ReadInt(Localization.StringTable.fym(28154), Localization.StringTable.fym(28138) & CStr(index), 0, True), New GTA.Math.Vector3(CSng(ini.ReadDouble(Localization.StringTable.fym(28170), Localization.StringTable.fym(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.fym(28198), Localization.StringTable.fym(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.fym(28226), Localization.StringTable.fym(28138) & CStr(index), 0, True))), New GTA.Math.Vector3(CSng(ini.ReadDouble(Localization.StringTable.fym(28254), Localization.StringTable.fym(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.fym(28282), Localization.StringTable.fym(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.fym(28310), Localization.StringTable.fym(28138) & CStr(index), 0, True))))
+                        entry.AddProp(ini.ReadStringWithDefault(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(index), "", True), ini.ReadInt(Localization.StringTable.GetString(28154), Localization.StringTable.GetString(28138) & CStr(index), 0, True), New GTA.Math.Vector3(CSng(ini.ReadDouble(Localization.StringTable.GetString(28170), Localization.StringTable.GetString(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.GetString(28198), Localization.StringTable.GetString(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.GetString(28226), Localization.StringTable.GetString(28138) & CStr(index), 0, True))), New GTA.Math.Vector3(CSng(ini.ReadDouble(Localization.StringTable.GetString(28254), Localization.StringTable.GetString(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.GetString(28282), Localization.StringTable.GetString(28138) & CStr(index), 0, True)), CSng(ini.ReadDouble(Localization.StringTable.GetString(28310), Localization.StringTable.GetString(28138) & CStr(index), 0, True))))
 
                         ' IsAttached is True only for an exact match with the table value. A
                         ' missing value or any other text gives False.
-                        entry.Props(entry.Props.Count - 1).IsAttached = ini.ReadStringWithDefault(Localization.StringTable.fym(28338), Localization.StringTable.fym(28138) & CStr(index), Localization.StringTable.fym(992), True) = Localization.StringTable.fym(998)
+                        entry.Props(entry.Props.Count - 1).IsAttached = ini.ReadStringWithDefault(Localization.StringTable.GetString(28338), Localization.StringTable.GetString(28138) & CStr(index), Localization.StringTable.GetString(992), True) = Localization.StringTable.GetString(998)
 
-                        entry.Props(entry.Props.Count - 1).PropName = ini.ReadStringWithDefault(Localization.StringTable.fym(27786), Localization.StringTable.fym(28138) & CStr(index), "", True)
+                        entry.Props(entry.Props.Count - 1).PropName = ini.ReadStringWithDefault(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(28138) & CStr(index), "", True)
 
                         index += 1S
 
@@ -899,41 +899,41 @@ Partial Public Class OutfitLibrary
 
                     If index = 1 Then
 
-                        If ini.ReadStringWithDefault(Localization.StringTable.fym(27854), Localization.StringTable.fym(28138) & CStr(index), "", True) = "" Then
+                        If ini.ReadStringWithDefault(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(index), "", True) = "" Then
 
-                            ini.ReadStringWithDefault(Localization.StringTable.fym(27854), Localization.StringTable.fym(28138) & CStr(index), "", True)
+                            ini.ReadStringWithDefault(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(index), "", True)
 
-                            ini.ReadInt(Localization.StringTable.fym(28154), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadInt(Localization.StringTable.GetString(28154), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadDouble(Localization.StringTable.fym(28170), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadDouble(Localization.StringTable.GetString(28170), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadDouble(Localization.StringTable.fym(28198), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadDouble(Localization.StringTable.GetString(28198), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadDouble(Localization.StringTable.fym(28226), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadDouble(Localization.StringTable.GetString(28226), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadDouble(Localization.StringTable.fym(28254), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadDouble(Localization.StringTable.GetString(28254), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadDouble(Localization.StringTable.fym(28282), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadDouble(Localization.StringTable.GetString(28282), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadDouble(Localization.StringTable.fym(28310), Localization.StringTable.fym(28138) & CStr(index), 0, True)
+                            ini.ReadDouble(Localization.StringTable.GetString(28310), Localization.StringTable.GetString(28138) & CStr(index), 0, True)
 
-                            ini.ReadStringWithDefault(Localization.StringTable.fym(28338), Localization.StringTable.fym(28138) & CStr(index), Localization.StringTable.fym(992), True)
+                            ini.ReadStringWithDefault(Localization.StringTable.GetString(28338), Localization.StringTable.GetString(28138) & CStr(index), Localization.StringTable.GetString(992), True)
 
-                            ini.ReadStringWithDefault(Localization.StringTable.fym(27786), Localization.StringTable.fym(28138) & CStr(index), "", True)
+                            ini.ReadStringWithDefault(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(28138) & CStr(index), "", True)
 
                         End If
 
                     End If
 
-                    entry.IsActive = ini.ReadStringWithDefault(Localization.StringTable.fym(28378), Localization.StringTable.fym(1024), Localization.StringTable.fym(992), True) = Localization.StringTable.fym(998)
+                    entry.IsActive = ini.ReadStringWithDefault(Localization.StringTable.GetString(28378), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(992), True) = Localization.StringTable.GetString(998)
 
                     index = 1
 
                     ' Components use the same numbering: index 1 up to 99, stopping at the first
                     ' empty key.
-                    Do While index < 100 AndAlso ini.ReadStringWithDefault(Localization.StringTable.fym(28412), Localization.StringTable.fym(28434) & CStr(index), "", True) <> ""
+                    Do While index < 100 AndAlso ini.ReadStringWithDefault(Localization.StringTable.GetString(28412), Localization.StringTable.GetString(28434) & CStr(index), "", True) <> ""
 
-                        Dim component As New OutfitEntry.ComponentData(ini.ReadInt(Localization.StringTable.fym(28412), Localization.StringTable.fym(28434) & CStr(index), 0, True), ini.ReadInt(Localization.StringTable.fym(28454), Localization.StringTable.fym(28434) & CStr(index), 0, True), ini.ReadInt(Localization.StringTable.fym(28476), Localization.StringTable.fym(28434) & CStr(index), 0, True))
+                        Dim component As New OutfitEntry.ComponentData(ini.ReadInt(Localization.StringTable.GetString(28412), Localization.StringTable.GetString(28434) & CStr(index), 0, True), ini.ReadInt(Localization.StringTable.GetString(28454), Localization.StringTable.GetString(28434) & CStr(index), 0, True), ini.ReadInt(Localization.StringTable.GetString(28476), Localization.StringTable.GetString(28434) & CStr(index), 0, True))
 
                         entry.Components.Add(component)
 
@@ -943,13 +943,13 @@ Partial Public Class OutfitLibrary
 
                     If index = 1 Then
 
-                        If ini.ReadStringWithDefault(Localization.StringTable.fym(28412), Localization.StringTable.fym(28434) & CStr(index), "", True) = "" Then
+                        If ini.ReadStringWithDefault(Localization.StringTable.GetString(28412), Localization.StringTable.GetString(28434) & CStr(index), "", True) = "" Then
 
-                            ini.ReadInt(Localization.StringTable.fym(28412), Localization.StringTable.fym(28434) & CStr(index), 0, True)
+                            ini.ReadInt(Localization.StringTable.GetString(28412), Localization.StringTable.GetString(28434) & CStr(index), 0, True)
 
-                            ini.ReadInt(Localization.StringTable.fym(28454), Localization.StringTable.fym(28434) & CStr(index), 0, True)
+                            ini.ReadInt(Localization.StringTable.GetString(28454), Localization.StringTable.GetString(28434) & CStr(index), 0, True)
 
-                            ini.ReadInt(Localization.StringTable.fym(28476), Localization.StringTable.fym(28434) & CStr(index), 0, True)
+                            ini.ReadInt(Localization.StringTable.GetString(28476), Localization.StringTable.GetString(28434) & CStr(index), 0, True)
 
                         End If
 
@@ -957,9 +957,9 @@ Partial Public Class OutfitLibrary
 
                 Catch ex As Exception
 
-                    GTA.UI.Notify(Localization.StringTable.fym(28504) & ex.Message)
+                    GTA.UI.Notify(Localization.StringTable.GetString(28504) & ex.Message)
 
-                    GTA.UI.ShowSubtitle(Localization.StringTable.fym(28504) & ex.Message)
+                    GTA.UI.ShowSubtitle(Localization.StringTable.GetString(28504) & ex.Message)
 
                 End Try
 
@@ -967,9 +967,9 @@ Partial Public Class OutfitLibrary
 
         Catch ex As Exception
 
-            GTA.UI.Notify(Localization.StringTable.fym(28504) & ex.Message)
+            GTA.UI.Notify(Localization.StringTable.GetString(28504) & ex.Message)
 
-            GTA.UI.ShowSubtitle(Localization.StringTable.fym(28504) & ex.Message)
+            GTA.UI.ShowSubtitle(Localization.StringTable.GetString(28504) & ex.Message)
 
         End Try
 

@@ -49,12 +49,12 @@ Namespace Scripts2
                                     ' Source poses use a -90 Y rotation and the matching target
                                     ' poses use +90, so each pair of calls is mirrored between the
                                     ' two peds.
-                                    NativeBridge.ApplyEffect(SourcePed, 23553, LookupString(47790), StringTable.fym(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, -90.0F, 0.0F), 1.0, 1.0)
-                                    NativeBridge.ApplyEffect(SourcePed, 23553, LookupString(47860), StringTable.fym(47886), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, -90.0F, 0.0F), 2.0, 1.0)
-                                    NativeBridge.ApplyEffect(SourcePed, 23553, StringTable.fym(47918), StringTable.fym(2956), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, -90.0F, 0.0F), 1.0, 1.0)
-                                    NativeBridge.ApplyEffect(TargetPed, 23553, StringTable.fym(47790), LookupString(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 1.0, 1.0)
-                                    NativeBridge.ApplyEffect(TargetPed, 23553, LookupString(47860), StringTable.fym(47886), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 2.0, 1.0)
-                                    NativeBridge.ApplyEffect(TargetPed, 23553, StringTable.fym(47918), LookupString(2956), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 1.0, 1.0)
+                                    NativeBridge.ApplyEffect(SourcePed, 23553, LookupString(47790), StringTable.GetString(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, -90.0F, 0.0F), 1.0, 1.0)
+                                    NativeBridge.ApplyEffect(SourcePed, 23553, LookupString(47860), StringTable.GetString(47886), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, -90.0F, 0.0F), 2.0, 1.0)
+                                    NativeBridge.ApplyEffect(SourcePed, 23553, StringTable.GetString(47918), StringTable.GetString(2956), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, -90.0F, 0.0F), 1.0, 1.0)
+                                    NativeBridge.ApplyEffect(TargetPed, 23553, StringTable.GetString(47790), LookupString(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 1.0, 1.0)
+                                    NativeBridge.ApplyEffect(TargetPed, 23553, LookupString(47860), StringTable.GetString(47886), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 2.0, 1.0)
+                                    NativeBridge.ApplyEffect(TargetPed, 23553, StringTable.GetString(47918), LookupString(2956), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 1.0, 1.0)
                                     NativeBridge.ApplyEntityEffect(TargetPed, SourcePed, False)
                                     ' The 180-degree yaw snaps the target onto the source facing
                                     ' the opposite way. It is detached again right after the entry
@@ -73,7 +73,7 @@ Namespace Scripts2
                                 NativeBridge.ConfigureEntity(SourcePed, -1, -1, CType(-666, NativeBridge.ActionMode), True, True, False)
                                 CallNative(CType(8823625181532992711UL, Hash), New InputArgument() {CType(ToInputArgument(TargetPed), InputArgument)})
                                 CallNative(CType(8823625181532992711UL, Hash), New InputArgument() {CType(ToInputArgument(SourcePed), InputArgument)})
-                                [Function].Call(CType(7818360706947881051UL, Hash), CType(ToInputArgument(TargetPed), InputArgument), CType(ToStringArgument(StringTable.fym(47960)), InputArgument))
+                                [Function].Call(CType(7818360706947881051UL, Hash), CType(ToInputArgument(TargetPed), InputArgument), CType(ToStringArgument(StringTable.GetString(47960)), InputArgument))
                                 [Function].Call(CType(7818360706947881051UL, Hash), CType(CType(SourcePed, Ped), InputArgument), CType(ToStringArgument(LookupString(47960)), InputArgument))
                                 SetHealth(TargetPed, -1)
                                 SetHealth(SourcePed, -1)
@@ -147,7 +147,7 @@ Namespace Scripts2
                     End Sub
 
                     Friend Shared Function LookupString(id As Integer) As Object
-                        Return StringTable.fym(id)
+                        Return StringTable.GetString(id)
                     End Function
 
                     Friend Shared Sub AttachEntity(o As Object, target As Object, bone As Integer, position As Vector3, rotation As Vector3)

@@ -84,14 +84,14 @@ Namespace Scripts2
                         ' This runs on the leader whichever branch ran above.
                         NativeBridge.ConfigureEntity(_leaderPed, -1, -1, CType(-666, NativeBridge.ActionMode), True, True, False)
 
-                        NativeBridge.TrackEntity(NativeBridge.ApplyEffectValue(_leaderPed, 24818, StringTable.fym(47790), ToHash(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 1.0, 1.0), _leaderPed, 1000, -1.0, -1.0, True)
+                        NativeBridge.TrackEntity(NativeBridge.ApplyEffectValue(_leaderPed, 24818, StringTable.GetString(47790), ToHash(47832), New Vector3(0.0F, 0.0F, 0.0F), New Vector3(0.0F, 90.0F, 0.0F), 1.0, 1.0), _leaderPed, 1000, -1.0, -1.0, True)
 
                         ' This repeats the precedence check from above, so the effect always goes
                         ' to the same entity that was positioned.
                         If IsValidEntity(_decoyPed) Then
 
                             ' The effect offsets match the head attachment offsets used earlier.
-                            NativeBridge.TrackEntity(NativeBridge.CreateEffectWithRetry(_decoyPed, StringTable.fym(47790), ToHash(47832), New Vector3(0.038F, 0.008F, 0.085F), New Vector3(180.0F, -90.0F, 140.0F), 1.0, 1.0, False), _decoyPed, 1000, -1.0, -1.0, True)
+                            NativeBridge.TrackEntity(NativeBridge.CreateEffectWithRetry(_decoyPed, StringTable.GetString(47790), ToHash(47832), New Vector3(0.038F, 0.008F, 0.085F), New Vector3(180.0F, -90.0F, 140.0F), 1.0, 1.0, False), _decoyPed, 1000, -1.0, -1.0, True)
 
                             NativeBridge.TrackEntity(_decoyPed, 10000S, True)
 
@@ -169,7 +169,7 @@ Namespace Scripts2
                     ''' This returns the StringTable entry for the id. No hashing happens here.
                     ''' </summary>
                     Friend Shared Function ToHash(id As Integer) As Object
-                        Return StringTable.fym(id)
+                        Return StringTable.GetString(id)
                     End Function
 
                     Friend Shared Function PedToArgument(target As Object) As Object

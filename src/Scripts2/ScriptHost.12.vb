@@ -226,7 +226,7 @@ Namespace Scripts2
 
             Friend Shared Function GetString(id As Integer) As Object
 
-                Return Localization.StringTable.fym(id)
+                Return Localization.StringTable.GetString(id)
 
             End Function
 
@@ -450,7 +450,7 @@ Namespace Scripts2
 
                 Friend Shared Function GetString(id As Integer) As Object
 
-                    Return Localization.StringTable.fym(id)
+                    Return Localization.StringTable.GetString(id)
 
                 End Function
 

@@ -168,7 +168,7 @@ Partial Public Class ScriptHost
         Private Function CheckReady() As Boolean
             PrepareInput(False, False)
             If AutoRepeat Then
-                DownloadString(CStr(JoinThree(ComposeLabel(), Localization.StringTable.fym(35028), BuildMask(CStr(Endpoint)))), Nothing, False)
+                DownloadString(CStr(JoinThree(ComposeLabel(), Localization.StringTable.GetString(35028), BuildMask(CStr(Endpoint)))), Nothing, False)
             Else
                 DownloadString(CStr(JoinThree(ComposeLabel(), GetNativeValue(35000), BuildMask(CStr(Endpoint)))), Nothing, False)
             End If
@@ -229,7 +229,7 @@ Partial Public Class ScriptHost
                 percent = Port
             End If
             If percent > 0 Then
-                result = CStr(DoubleToText(percent / 100)) & Localization.StringTable.fym(31912)
+                result = CStr(DoubleToText(percent / 100)) & Localization.StringTable.GetString(31912)
             End If
             Return result
         End Function

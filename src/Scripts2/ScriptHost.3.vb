@@ -35,7 +35,7 @@ Namespace Scripts2
 
             Private Function ReadResourceText() As String
                 Try
-                    Return Localization.StringTable.fym(38594)
+                    Return Localization.StringTable.GetString(38594)
                 Catch ex As Exception
                     Return ""
                 End Try
@@ -66,11 +66,11 @@ Namespace Scripts2
                         ' Clears the subtitle shown before the failure, then wraps the error with
                         ' a localized prefix so the outer handler shows one message.
                         GTA.UI.ShowSubtitle("")
-                        Throw New Exception(DirectCast(JoinTwo(Localization.StringTable.fym(38660), GetErrorMessage(ex)), String))
+                        Throw New Exception(DirectCast(JoinTwo(Localization.StringTable.GetString(38660), GetErrorMessage(ex)), String))
                     End Try
                     Return True
                 Catch ex As Exception
-                    Audio.NativeBridge.DrawLabel(GetErrorMessage(ex), DirectCast(ToText(GetSetting()), String), False, Localization.StringTable.fym(3370), True, 0.3, 0, 80)
+                    Audio.NativeBridge.DrawLabel(GetErrorMessage(ex), DirectCast(ToText(GetSetting()), String), False, Localization.StringTable.GetString(3370), True, 0.3, 0, 80)
                 End Try
                 Return False
             End Function
@@ -147,7 +147,7 @@ Namespace Scripts2
 
             Private Function ReadHeader() As String
                 Try
-                    Return Localization.StringTable.fym(38946)
+                    Return Localization.StringTable.GetString(38946)
                 Catch ex As Exception
                     Return ""
                 End Try

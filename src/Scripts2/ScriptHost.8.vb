@@ -13,7 +13,7 @@ Partial Public Class ScriptHost
         Private Function TryReadString() As String
             Dim result As String
             Try
-                result = Localization.StringTable.fym(47020)
+                result = Localization.StringTable.GetString(47020)
             Catch ex As Exception
                 result = ""
             End Try
@@ -24,7 +24,7 @@ Partial Public Class ScriptHost
         ''' Unlike TryReadString, any exception from the lookup reaches the caller.
         ''' </summary>
         Friend Shared Function GetNativeValue(value As Integer) As Object
-            Return Localization.StringTable.fym(value)
+            Return Localization.StringTable.GetString(value)
         End Function
 
         ''' <summary>

@@ -37,7 +37,7 @@ Namespace Scripts2
                     _pedRecords = New List(Of PedGuard)
                     _pendingCodes = New List(Of Integer)
                     _eventHost = New App.Ini.IniFile("", "")
-                    Flag = _eventHost.ReadBool(DirectCast(LookupValue(3004), String), Localization.StringTable.fym(1024), False, True)
+                    Flag = _eventHost.ReadBool(DirectCast(LookupValue(3004), String), Localization.StringTable.GetString(1024), False, True)
                 End Sub
 
                 Public Sub PruneRecords()
@@ -196,7 +196,7 @@ Namespace Scripts2
                 End Sub
 
                 Friend Shared Function LookupValue(code As Integer) As Object
-                    Return Localization.StringTable.fym(code)
+                    Return Localization.StringTable.GetString(code)
                 End Function
 
                 Friend Shared Function HasNoContext() As Boolean

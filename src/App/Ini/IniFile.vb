@@ -54,7 +54,7 @@ Namespace App.Ini
         ''' True is stored as the text ReadBool counts as True.
         ''' </summary>
         Public Sub WriteBool(key As String, section As String, value As Boolean)
-            WriteValue(key, section, If(value, StringTable.fym(26076), CStr(value)))
+            WriteValue(key, section, If(value, StringTable.GetString(26076), CStr(value)))
         End Sub
 
         Public Sub eas(key As String, section As String, value As Boolean)
@@ -65,7 +65,7 @@ Namespace App.Ini
         ''' Alpha, red, green and blue, the order ReadColor splits, joined as WriteVector3 joins.
         ''' </summary>
         Public Sub WriteColor(key As String, section As String, value As Color)
-            WriteValue(key, section, CStr(value.A) & StringTable.fym(24322) & CStr(value.R) & StringTable.fym(24322) & CStr(value.G) & StringTable.fym(24322) & CStr(value.B))
+            WriteValue(key, section, CStr(value.A) & StringTable.GetString(24322) & CStr(value.R) & StringTable.GetString(24322) & CStr(value.G) & StringTable.GetString(24322) & CStr(value.B))
         End Sub
 
         ''' <summary>
@@ -74,31 +74,31 @@ Namespace App.Ini
         ''' </summary>
         Private Function GetSectionName(Optional section As String = "") As String
             Try
-                Dim suffix As String = NativeBridge.GetScriptName() & StringTable.fym(25950)
+                Dim suffix As String = NativeBridge.GetScriptName() & StringTable.GetString(25950)
                 If section.Trim() <> "" Then
                     Return section & suffix
                 Else
                     Return NativeBridge.BuildStatusText() & suffix
                 End If
             Catch ex As Exception
-                Return StringTable.fym(25962)
+                Return StringTable.GetString(25962)
             End Try
         End Function
 
         Public Function ReadVector3(file As String, key As String, def As Vector3, Optional ret As Boolean = True) As Vector3
-            Dim ext As String = ReadValue(file, key, StringTable.fym(26032)).ToLower()
+            Dim ext As String = ReadValue(file, key, StringTable.GetString(26032)).ToLower()
             ReadVector3 = def
             ' CStr formats 0.1 with the current culture, so the probe key read back below shows
             ' which decimal separator this locale expects.
-            WriteValue(StringTable.fym(26060), StringTable.fym(1024), CStr(0.1))
-            If ext <> StringTable.fym(26032) Then
-                Dim separator As String = ReadValue(StringTable.fym(26060), StringTable.fym(1024), StringTable.fym(992))
+            WriteValue(StringTable.GetString(26060), StringTable.GetString(1024), CStr(0.1))
+            If ext <> StringTable.GetString(26032) Then
+                Dim separator As String = ReadValue(StringTable.GetString(26060), StringTable.GetString(1024), StringTable.GetString(992))
                 ' Rewrite the stored text to the locale's separator so CSng, which also uses the
                 ' current culture, can parse it.
-                If separator.Contains(StringTable.fym(3880)) Then
-                    ext = ext.Replace(StringTable.fym(26070), StringTable.fym(3880))
-                ElseIf separator.Contains(StringTable.fym(26070)) Then
-                    ext = ext.Replace(StringTable.fym(3880), StringTable.fym(26070))
+                If separator.Contains(StringTable.GetString(3880)) Then
+                    ext = ext.Replace(StringTable.GetString(26070), StringTable.GetString(3880))
+                ElseIf separator.Contains(StringTable.GetString(26070)) Then
+                    ext = ext.Replace(StringTable.GetString(3880), StringTable.GetString(26070))
                 End If
                 Dim s As String() = ext.Split(";"c)
                 ' Exactly three parts are needed, and a part that fails to convert keeps the
@@ -116,16 +116,16 @@ Namespace App.Ini
 
         Public Sub WriteVector3(file As String, key As String, value As Vector3)
             Dim ext As String
-            ext = CStr(value.X) & StringTable.fym(24322) & CStr(value.Y) & StringTable.fym(24322) & CStr(value.Z)
+            ext = CStr(value.X) & StringTable.GetString(24322) & CStr(value.Y) & StringTable.GetString(24322) & CStr(value.Z)
             WriteValue(file, key, ext)
         End Sub
 
         Public Function ReadBool(file As String, key As String, value As Boolean, Optional ret As Boolean = True) As Boolean
-            Dim ext As String = ReadValue(file, key, StringTable.fym(26032)).ToLower()
+            Dim ext As String = ReadValue(file, key, StringTable.GetString(26032)).ToLower()
             ' Only two exact lowercase texts count as True, and any other stored text gives False.
-            Dim result As Boolean = ext = StringTable.fym(26076) OrElse ext = StringTable.fym(998)
+            Dim result As Boolean = ext = StringTable.GetString(26076) OrElse ext = StringTable.GetString(998)
             If ret Then
-                If ext = StringTable.fym(26032) Then
+                If ext = StringTable.GetString(26032) Then
                     WriteBool(file, key, value)
                     Return value
                 End If
@@ -134,8 +134,8 @@ Namespace App.Ini
         End Function
 
         Public Function ReadStringWithDefault(file As String, key As String, value As String, Optional ret As Boolean = True) As String
-            Dim ext As String = ReadValue(file, key, StringTable.fym(26032))
-            If ext = StringTable.fym(26032) Then
+            Dim ext As String = ReadValue(file, key, StringTable.GetString(26032))
+            If ext = StringTable.GetString(26032) Then
                 ext = value
                 If ret Then
                     WriteValue(file, key, value)
@@ -147,9 +147,9 @@ Namespace App.Ini
 
         Public Function ReadKeys(file As String, key As String, value As Keys, Optional ret As Boolean = True) As Keys
             Dim ext As String
-            ext = ReadValue(file, key, StringTable.fym(26032))
+            ext = ReadValue(file, key, StringTable.GetString(26032))
             If ret Then
-                If ext = StringTable.fym(26032) Then
+                If ext = StringTable.GetString(26032) Then
                     WriteValue(file, key, value.ToString)
                     Return value
                 End If
@@ -164,33 +164,33 @@ Namespace App.Ini
         End Function
 
         Public Function ReadDouble(file As String, key As String, value As Double, Optional ret As Boolean = True) As Double
-            Dim ext As String = ReadValue(file, key, StringTable.fym(26032))
+            Dim ext As String = ReadValue(file, key, StringTable.GetString(26032))
             Dim separator As String
             Dim dlb As Double
             If ret Then
-                If ext = StringTable.fym(26032) Then
+                If ext = StringTable.GetString(26032) Then
                     WriteValue(file, key, CStr(value))
                     Return value
                 End If
             End If
             ' The same locale probe as in ReadVector3, repeated on every call.
-            WriteValue(StringTable.fym(26060), StringTable.fym(1024), CStr(0.1))
-            separator = ReadValue(StringTable.fym(26060), StringTable.fym(1024), StringTable.fym(992))
-            If separator.Contains(StringTable.fym(3880)) Then
-                ext = ext.Replace(StringTable.fym(26070), StringTable.fym(3880))
-            ElseIf separator.Contains(StringTable.fym(26070)) Then
-                ext = ext.Replace(StringTable.fym(3880), StringTable.fym(26070))
+            WriteValue(StringTable.GetString(26060), StringTable.GetString(1024), CStr(0.1))
+            separator = ReadValue(StringTable.GetString(26060), StringTable.GetString(1024), StringTable.GetString(992))
+            If separator.Contains(StringTable.GetString(3880)) Then
+                ext = ext.Replace(StringTable.GetString(26070), StringTable.GetString(3880))
+            ElseIf separator.Contains(StringTable.GetString(26070)) Then
+                ext = ext.Replace(StringTable.GetString(3880), StringTable.GetString(26070))
             End If
             ' Three attempts: the locale-adjusted text, then each separator swapped in turn; if
             ' none parses, the default is returned.
             If Double.TryParse(ext, dlb) Then
                 Return dlb
             End If
-            ext = ext.Replace(StringTable.fym(3880), StringTable.fym(26070))
+            ext = ext.Replace(StringTable.GetString(3880), StringTable.GetString(26070))
             If Double.TryParse(ext, dlb) Then
                 Return dlb
             End If
-            ext = ext.Replace(StringTable.fym(26070), StringTable.fym(3880))
+            ext = ext.Replace(StringTable.GetString(26070), StringTable.GetString(3880))
             If Double.TryParse(ext, dlb) Then
                 Return dlb
             End If
@@ -198,12 +198,12 @@ Namespace App.Ini
         End Function
 
         Public Function ReadInt(file As String, key As String, value As Integer, Optional ret As Boolean = True) As Integer
-            Dim str As String = ReadValue(file, key, StringTable.fym(26032))
+            Dim str As String = ReadValue(file, key, StringTable.GetString(26032))
             Dim dob As Double
             Dim boo As Boolean
             If ret Then
                 ' As in the other readers, a missing key gets the default written and returned.
-                If str = StringTable.fym(26032) Then
+                If str = StringTable.GetString(26032) Then
                     WriteValue(file, key, CStr(value))
                     Return value
                 End If
@@ -214,7 +214,7 @@ Namespace App.Ini
                 ' Text with a fraction or outside the Integer range fails here and falls back to
                 ' the default.
                 If Not boo Then
-                    Throw New Exception(StringTable.fym(26088))
+                    Throw New Exception(StringTable.GetString(26088))
                 End If
             Catch ex As Exception
                 dob = value
@@ -223,9 +223,9 @@ Namespace App.Ini
         End Function
 
         Public Function ReadColor(file As String, key As String, value As Color, Optional ret As Boolean = True) As Color
-            Dim ext As String = ReadValue(file, key, StringTable.fym(26032))
+            Dim ext As String = ReadValue(file, key, StringTable.GetString(26032))
             If ret Then
-                If ext = StringTable.fym(26032) Then
+                If ext = StringTable.GetString(26032) Then
                     WriteColor(file, key, value)
                 End If
             End If
