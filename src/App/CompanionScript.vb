@@ -530,7 +530,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Sub pu(ByVal writer As Object, ByVal key As Object, ByVal section As Object, ByVal value As Boolean)
-        DirectCast(writer, App.Ini.IniFile).eas(CStr(key), CStr(section), value)
+        DirectCast(writer, App.Ini.IniFile).WriteBool(CStr(key), CStr(section), value)
     End Sub
 
     Friend Shared Function pv(ByVal job As Object, ByVal strict As Boolean) As Boolean

@@ -120,7 +120,7 @@ Namespace Audio
                 End Function
 
                 Friend Shared Sub ApplyStringOption(target As Object, first As Object, second As Object, flag As Boolean)
-                    DirectCast(target, Global.App.Ini.IniFile).eas(DirectCast(first, String), DirectCast(second, String), flag)
+                    DirectCast(target, Global.App.Ini.IniFile).WriteBool(DirectCast(first, String), DirectCast(second, String), flag)
                 End Sub
 
                 Friend Shared Function IntToString(value As Integer) As Object
@@ -128,7 +128,7 @@ Namespace Audio
                 End Function
 
                 Friend Shared Sub ApplyStringPair(target As Object, first As Object, second As Object, third As Object)
-                    DirectCast(target, Global.App.Ini.IniFile).ear(DirectCast(first, String), DirectCast(second, String), DirectCast(third, String))
+                    DirectCast(target, Global.App.Ini.IniFile).WriteString(DirectCast(first, String), DirectCast(second, String), DirectCast(third, String))
                 End Sub
 
                 Friend Shared Function GetTypeHandle(token As Integer) As RuntimeTypeHandle

@@ -23,13 +23,13 @@ Partial Public Class ScanState
         note = CType(Target, Overlay.Menu).ReadTextInput(StringTable.GetString(24290), StringTable.GetString(33172), "", 10)
 
         ' CStr follows the current culture, so the saved decimal separator can be a comma.
-        ini.ear(StringTable.GetString(32464), StringTable.GetString(32480), CStr(MinX))
-        ini.ear(StringTable.GetString(32500), StringTable.GetString(32480), CStr(Heading))
-        ini.ear(StringTable.GetString(32516), StringTable.GetString(32480), CStr(Altitude))
-        ini.ear(StringTable.GetString(32532), StringTable.GetString(32480), CStr(EndX))
-        ini.ear(StringTable.GetString(32548), StringTable.GetString(32480), CStr(EndY))
-        ini.ear(StringTable.GetString(32564), StringTable.GetString(32480), CStr(Damage))
-        ini.ear(StringTable.GetString(32580), StringTable.GetString(32480), CStr(Distance))
+        ini.WriteString(StringTable.GetString(32464), StringTable.GetString(32480), CStr(MinX))
+        ini.WriteString(StringTable.GetString(32500), StringTable.GetString(32480), CStr(Heading))
+        ini.WriteString(StringTable.GetString(32516), StringTable.GetString(32480), CStr(Altitude))
+        ini.WriteString(StringTable.GetString(32532), StringTable.GetString(32480), CStr(EndX))
+        ini.WriteString(StringTable.GetString(32548), StringTable.GetString(32480), CStr(EndY))
+        ini.WriteString(StringTable.GetString(32564), StringTable.GetString(32480), CStr(Damage))
+        ini.WriteString(StringTable.GetString(32580), StringTable.GetString(32480), CStr(Distance))
 
         If note <> "" Then
             note = StringTable.GetString(3134) + note + StringTable.GetString(33260)

@@ -217,7 +217,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Sub SendMessage(target As Object, section As Object, key As Object, value As Object)
-            DirectCast(target, App.Ini.IniFile).ear(DirectCast(section, String), DirectCast(key, String), DirectCast(value, String))
+            DirectCast(target, App.Ini.IniFile).WriteString(DirectCast(section, String), DirectCast(key, String), DirectCast(value, String))
         End Sub
 
         Friend Shared Function CountNodes(list As Object) As Integer

@@ -276,7 +276,7 @@ Partial Public Class NativeBridge
         ''' ShowReport passes them.
         ''' </summary>
         Friend Shared Sub ShowNotification(ini As Object, first As Object, second As Object, value As Object)
-            DirectCast(ini, App.Ini.IniFile).ear(first, second, value)
+            DirectCast(ini, App.Ini.IniFile).WriteString(first, second, value)
         End Sub
 
         Friend Shared Function CurrentTime() As DateTime

@@ -641,43 +641,43 @@ Partial Public Class OutfitLibrary
 
             Dim ini As New App.Ini.IniFile(CStr(FilePath), "")
 
-            ini.ear(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), If(CStr(ModelName) = "", Localization.StringTable.GetString(27868), CStr(ModelName)))
+            ini.WriteString(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), If(CStr(ModelName) = "", Localization.StringTable.GetString(27868), CStr(ModelName)))
 
-            ini.ear(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), CStr(Notes))
+            ini.WriteString(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), CStr(Notes))
 
-            ini.eas(Localization.StringTable.GetString(27996), Localization.StringTable.GetString(1024), IsFavorite)
+            ini.WriteBool(Localization.StringTable.GetString(27996), Localization.StringTable.GetString(1024), IsFavorite)
 
-            ini.eas(Localization.StringTable.GetString(28038), Localization.StringTable.GetString(1024), IsPinned)
+            ini.WriteBool(Localization.StringTable.GetString(28038), Localization.StringTable.GetString(1024), IsPinned)
 
-            ini.ear(Localization.StringTable.GetString(28102), Localization.StringTable.GetString(1024), CStr(Label))
+            ini.WriteString(Localization.StringTable.GetString(28102), Localization.StringTable.GetString(1024), CStr(Label))
 
             ' Prop keys are numbered from 1 in list order, matching the numbering the loader reads
             ' back.
             For Each prop As PropData In Props
 
-                ini.ear(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.PropName))
+                ini.WriteString(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.PropName))
 
-                ini.ear(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.ModelName))
+                ini.WriteString(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.ModelName))
 
-                ini.ear(Localization.StringTable.GetString(28154), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Slot))
+                ini.WriteString(Localization.StringTable.GetString(28154), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Slot))
 
-                ini.eas(Localization.StringTable.GetString(28338), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), prop.IsAttached)
+                ini.WriteBool(Localization.StringTable.GetString(28338), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), prop.IsAttached)
 
-                ini.ear(Localization.StringTable.GetString(28170), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.X))
+                ini.WriteString(Localization.StringTable.GetString(28170), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.X))
 
-                ini.ear(Localization.StringTable.GetString(28198), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Y))
+                ini.WriteString(Localization.StringTable.GetString(28198), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Y))
 
-                ini.ear(Localization.StringTable.GetString(28226), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Z))
+                ini.WriteString(Localization.StringTable.GetString(28226), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Position.Z))
 
-                ini.ear(Localization.StringTable.GetString(28254), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.X))
+                ini.WriteString(Localization.StringTable.GetString(28254), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.X))
 
-                ini.ear(Localization.StringTable.GetString(28282), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Y))
+                ini.WriteString(Localization.StringTable.GetString(28282), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Y))
 
-                ini.ear(Localization.StringTable.GetString(28310), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Z))
+                ini.WriteString(Localization.StringTable.GetString(28310), Localization.StringTable.GetString(28138) & CStr(Props.IndexOf(prop) + 1), CStr(prop.Rotation.Z))
 
             Next
 
-            ini.eas(Localization.StringTable.GetString(28378), Localization.StringTable.GetString(1024), IsActive)
+            ini.WriteBool(Localization.StringTable.GetString(28378), Localization.StringTable.GetString(1024), IsActive)
 
         End Sub
 
@@ -825,9 +825,9 @@ Partial Public Class OutfitLibrary
 
                         If modelName <> "" Then
 
-                            ini.ear(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), modelName)
+                            ini.WriteString(Localization.StringTable.GetString(27854), Localization.StringTable.GetString(1024), modelName)
 
-                            ini.ear(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), modelName)
+                            ini.WriteString(Localization.StringTable.GetString(27786), Localization.StringTable.GetString(1024), modelName)
 
                             ini.ReadStringWithDefault(Localization.StringTable.GetString(27884), Localization.StringTable.GetString(1024), Localization.StringTable.GetString(3958), True)
 

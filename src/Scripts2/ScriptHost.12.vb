@@ -409,10 +409,10 @@ Namespace Scripts2
                     Select Case _kind
 
                         Case SettingKind.TextValue
-                            CType(CType(_owner, BindingController)._writer, IniFile).ear(CStr(_key), CStr(_section), CStr(ToText(_value)))
+                            CType(CType(_owner, BindingController)._writer, IniFile).WriteString(CStr(_key), CStr(_section), CStr(ToText(_value)))
 
                         Case SettingKind.DecimalValue
-                            CType(CType(_owner, BindingController)._writer, IniFile).ear(CStr(_key), CStr(_section), CStr(ToText(_value)))
+                            CType(CType(_owner, BindingController)._writer, IniFile).WriteString(CStr(_key), CStr(_section), CStr(ToText(_value)))
 
                         Case SettingKind.Vector2Value
                             ' The full Vector3 is written for a 2D setting too, Z included.
@@ -422,7 +422,7 @@ Namespace Scripts2
                             WriteVector3(CType(_owner, BindingController)._writer, _key, _section, _position)
 
                         Case SettingKind.IntValue
-                            CType(CType(_owner, BindingController)._writer, IniFile).ear(CStr(_key), CStr(_section), CStr(ToText(_value)))
+                            CType(CType(_owner, BindingController)._writer, IniFile).WriteString(CStr(_key), CStr(_section), CStr(ToText(_value)))
 
                         Case SettingKind.KeyValue
                             ' DirectCast needs _value boxed as Keys exactly; a boxed Integer
@@ -432,7 +432,7 @@ Namespace Scripts2
                                 ' as Keys.None.
                                 WriteString(CType(_owner, BindingController)._writer, _key, _section, GetString(3958))
                             Else
-                                CType(CType(_owner, BindingController)._writer, IniFile).ear(CStr(_key), CStr(_section), CStr(ToText(_value)))
+                                CType(CType(_owner, BindingController)._writer, IniFile).WriteString(CStr(_key), CStr(_section), CStr(ToText(_value)))
                             End If
 
                         Case SettingKind.BoolValue
@@ -468,7 +468,7 @@ Namespace Scripts2
 
                 Friend Shared Sub WriteString(writer As Object, key As Object, section As Object, value As Object)
 
-                    CType(writer, IniFile).ear(CStr(key), CStr(section), CStr(value))
+                    CType(writer, IniFile).WriteString(CStr(key), CStr(section), CStr(value))
 
                 End Sub
 
@@ -486,7 +486,7 @@ Namespace Scripts2
 
                 Friend Shared Sub WriteBool(writer As Object, key As Object, section As Object, value As Boolean)
 
-                    CType(writer, IniFile).eas(CStr(key), CStr(section), value)
+                    CType(writer, IniFile).WriteBool(CStr(key), CStr(section), value)
 
                 End Sub
 

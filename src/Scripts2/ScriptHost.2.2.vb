@@ -11,7 +11,7 @@ Partial Public Class ScriptHost
             ''' </summary>
             Public Sub TogglePolling()
                 Me.Flag = Not Me.Flag
-                Me._eventHost.eas(DirectCast(LookupValue(3004), String), Localization.StringTable.GetString(1024), Me.Flag)
+                Me._eventHost.WriteBool(DirectCast(LookupValue(3004), String), Localization.StringTable.GetString(1024), Me.Flag)
             End Sub
 
         End Class
