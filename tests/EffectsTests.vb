@@ -214,7 +214,7 @@ Public Class EffectsTests
     Public Sub AChargeHitsThePedItRunsAtInItsImpactPhaseAndStopsWhenItsOwnerFalls()
         Dim run As ModRun = Start()
         Dim owner As Ped = NewPed(20), victim As Ped = NewPed(22)
-        Dim charge As New NB.CkItem(owner)
+        Dim charge As New NB.ChargeAttack(owner)
         charge.SetLabel("dict")
         charge.Target = "anim"
         charge.Update(victim, New Vector3(3, 0, 0), owner)
@@ -248,7 +248,7 @@ Public Class EffectsTests
     Public Sub APushStartsWithItsEffectAndEndsAfterItsTime()
         Dim run As ModRun = Start()
         Dim target As Ped = NewPed(5)
-        Dim push As New NB.BrItem(target) With {._velocity = New Vector3(0, 1, 0)}
+        Dim push As New NB.ImpactPush(target) With {._velocity = New Vector3(0, 1, 0)}
         Frames(run, 1)
         Assert.Equal(70.0F, target.Velocity.Y)
         Frames(run, 1, 350)
@@ -435,7 +435,7 @@ Public Class EffectsTests
         Dim crate As Prop = World.CreateProp(New Model("crate"), New Vector3(3, 3, 0), True, False)
         NB.ExplodeEntity(crate, New Vector3(0, 0, 4), 2)
         Assert.Equal(New Vector3(0, 0, 8), crate.Velocity)
-        NB.SpawnProjectile(New Vector3(1, 2, 3), CType(5000, NB.BqListItem))
+        NB.SpawnProjectile(New Vector3(1, 2, 3), CType(5000, NB.DecalType))
         Assert.True(Called(&HB302244A1839BDADUL, 5000, 1.0F, 2.0F, 3.0F))
     End Sub
 

@@ -49,7 +49,7 @@ Namespace App
                 ' heading by 180 degrees.
                 If Not HasPrevious AndAlso Braking Then
                     offsetDirection = GTA.Math.Vector3.RelativeBack
-                    direction = GetDirectionFromHeading(GetMagnitude(SavedDirection) + 180.0)
+                    direction = GetDirectionFromHeading(GetVectorHeading(SavedDirection) + 180.0)
                 End If
 
                 ' Casts against the map only, from the ped to a point 2 units along
@@ -99,7 +99,7 @@ Namespace App
                 ' Value rises with FrameCounter. For example, FrameCounter 3 gives 1.1 + 2 × 0.2 =
                 ' 1.5.
                 InvokeTimedAction(Target, Anchor, Bone, 1.1 + (FrameCounter - 1) * 0.2)
-                SetHeading(Target, CSng(GetMagnitude(direction) + HeightOffset))
+                SetHeading(Target, CSng(GetVectorHeading(direction) + HeightOffset))
                 ' Adds a unit vector at the turned heading, so a nonzero HeightOffset bends the
                 ' path sideways before normalizing.
                 direction = NormalizeVector(AddVector(direction, sideDirection))
@@ -333,7 +333,7 @@ Namespace App
             ''' <summary>
             ''' Returns a heading, not a length. Callers add 180 to it and pass it to SetHeading.
             ''' </summary>
-            Friend Shared Function GetMagnitude(vector As GTA.Math.Vector3) As Double
+            Friend Shared Function GetVectorHeading(vector As GTA.Math.Vector3) As Double
                 Return Audio.NativeBridge.GetHeading(vector)
             End Function
 

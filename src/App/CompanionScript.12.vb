@@ -43,10 +43,10 @@ Namespace App
             End Sub
 
             ''' <summary>
-            ''' Throws InvalidCastException unless items is exactly a List of BqListItem.
+            ''' Throws InvalidCastException unless items is exactly a List of DecalType.
             ''' </summary>
             Friend Shared Function GetTrackedCount(ByVal items As Object) As Integer
-                Return CType(items, List(Of Global.Audio.NativeBridge.BqListItem)).Count
+                Return CType(items, List(Of Global.Audio.NativeBridge.DecalType)).Count
             End Function
 
             Friend Shared Function GetBonePosition(ByVal ped As Object, ByVal bone As Bone) As Vector3
@@ -66,7 +66,7 @@ Namespace App
             End Function
 
             Friend Shared Function NormalizeOffset(ByVal vector As Vector3) As Vector3
-                Return Global.Audio.NativeBridge.ToRotation(vector)
+                Return Global.Audio.NativeBridge.RotationToDirection(vector)
             End Function
 
             Friend Shared Function GetLeftVector() As Vector3

@@ -250,7 +250,7 @@ Namespace App
                 direction = NormalizeVector(SubtractVectors(goalPosition, GetPosition(CType(Binding, PedState).Target)))
                 flatDirection = GTA.Math.Vector3.Normalize(SubtractVectors(goalPosition, CType(CType(Binding, PedState).Target, GTA.Entity).Position))
                 flatDirection.Z = 0
-                sideDirection = CreateVectorFromDouble(GetVectorLength(flatDirection) + 90)
+                sideDirection = CreateVectorFromDouble(GetVectorHeading(flatDirection) + 90)
                 targetSpeed = 0
                 ' movePoint is the goal raised by Priority and pulled back toward the companion by
                 ' sideOffset, then shifted sideways by 2 × Priority. Within 20 units horizontally,

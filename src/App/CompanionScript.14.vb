@@ -316,7 +316,7 @@ Partial Public Class CompanionScript
         End Function
 
         Friend Shared Function ProjectToGround(position As Vector3) As Vector3
-            Return NativeBridge.awp(position)
+            Return NativeBridge.SnapPointToGround(position)
         End Function
 
         Friend Shared Function IsPedRagdoll(value As Object) As Boolean
@@ -336,7 +336,7 @@ Partial Public Class CompanionScript
         End Sub
 
         Friend Shared Function GetGroundPosition(vector As Vector3) As Vector3
-            Return NativeBridge.ToRotation(vector)
+            Return NativeBridge.RotationToDirection(vector)
         End Function
 
         Friend Shared Function AreVectorsDifferent(first As Vector3, second As Vector3) As Boolean
@@ -374,7 +374,7 @@ Partial Public Class CompanionScript
             Return Vector3.Normalize(vector)
         End Function
 
-        Friend Shared Function GetVectorLength(vector As Vector3) As Double
+        Friend Shared Function GetVectorHeading(vector As Vector3) As Double
             Return NativeBridge.GetHeading(vector)
         End Function
 

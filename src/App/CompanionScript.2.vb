@@ -172,7 +172,7 @@ Partial Public Class CompanionScript
     End Function
 
     Friend Shared Function qx(ByVal rotation As Vector3) As Vector3
-        Return Audio.NativeBridge.ToRotation(rotation)
+        Return Audio.NativeBridge.RotationToDirection(rotation)
     End Function
 
     Friend Shared Function qy(ByVal job As Object) As Vector3

@@ -196,7 +196,7 @@ Partial Public Class CompanionScript
     ''' Rotation in degrees to the unit direction it faces.
     ''' </summary>
     Friend Shared Function ConvertVector(ByVal rotation As Vector3) As Vector3
-        Return Audio.NativeBridge.ToRotation(rotation)
+        Return Audio.NativeBridge.RotationToDirection(rotation)
     End Function
 
     Friend Shared Function VectorEquals(ByVal first As Vector3, ByVal second As Vector3) As Boolean

@@ -58,7 +58,7 @@ Namespace App
                     ' validity checks keep existing entities from being spawned again.
                     _stage = 8
                     If Not IsNativeEntityValid(PrimaryEntity) Then
-                        PrimaryEntity = CreateProp(_carModelPrimary, NativeBridge.awp(AddVector(Origin, GetWorldUp())), False, False)
+                        PrimaryEntity = CreateProp(_carModelPrimary, NativeBridge.SnapPointToGround(AddVector(Origin, GetWorldUp())), False, False)
                     End If
                     If Not IsNativeEntityValid(Prop) Then
                         Prop = World.CreateProp(CType(DirectCast(NativeBridge._eventTarget, String), Model), NativeBridge.GetRandomSpawnPoint(50, 15, True), False, False)

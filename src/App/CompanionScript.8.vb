@@ -278,7 +278,7 @@ Partial Public Class CompanionScript
                     End If
                     ' The launch velocity is the stored heading scaled by 80.
                     SetVelocity(GetPlayerPed(GetPlayer()), ScaleVector(_heading, 80.0F))
-                    SetHeading(CType(GetPlayer(), Player).Character, CSng(GetMagnitude(_heading)))
+                    SetHeading(CType(GetPlayer(), Player).Character, CSng(GetVectorHeading(_heading)))
 
                     ' Throttled to ticks that are multiples of 200.
                     If CompanionScript._tickCount Mod 200 = 0 Then

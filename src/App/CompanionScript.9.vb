@@ -92,9 +92,9 @@ Partial Public Class CompanionScript
                     ' With a Radius of 1, size is 3 plus three times the random draw.
                     Dim size As Double = Radius * 3.0 + NextDouble2(CompanionScript._random) * 3.0
                     Dim effectScale As Double = Radius + NextDouble2(CompanionScript._random)
-                    Dim items As New List(Of NativeBridge.BqListItem)()
-                    items.Add(CType(5000, NativeBridge.BqListItem))
-                    items.Add(CType(5001, NativeBridge.BqListItem))
+                    Dim items As New List(Of NativeBridge.DecalType)()
+                    items.Add(CType(5000, NativeBridge.DecalType))
+                    items.Add(CType(5001, NativeBridge.DecalType))
                     NativeBridge.SpawnProjectile(spawnPoint, items(RandomNext(CompanionScript._random, 0, GetTrackedCount(items))), size, size, 20.0, 1.0, 0.1, 0.1, 0.1)
                     NativeBridge.CreateEffectAt(Target, GetString(29280), GetString(2956), CType(Target, Entity).GetOffsetFromWorldCoords(GetBonePosition(Target, CType(65245, Bone))), ZeroVector(), effectScale, 1.0)
                     NativeBridge.CreateEffectAt(Target, StringTable.GetString(29280), GetString(2956), GetLocalOffset(Target, GetBonePosition(Target, CType(35502, Bone))), ZeroVector(), effectScale, 1.0)
@@ -299,7 +299,7 @@ Partial Public Class CompanionScript
             End If
 
             If VectorsDiffer(Offset, ZeroVector()) Then
-                GroundVelocity = NativeBridge.ToRotation(Offset)
+                GroundVelocity = NativeBridge.RotationToDirection(Offset)
                 Dim current As DateTime = Now
                 Dim elapsed As TimeSpan = current.Subtract(LastSeen)
                 ' Offset keeps steering GroundVelocity until 100 ms after LastSeen.
@@ -313,7 +313,7 @@ Partial Public Class CompanionScript
             Anchor3 = ZeroVector()
 
             Dim rotation As Vector3 = ScaleVector(GroundVelocity, 0.0)
-            Dim yaw As Double = GetMagnitude(GroundVelocity)
+            Dim yaw As Double = GetVectorHeading(GroundVelocity)
             ' Lean scales with speed and reaches full strength at 50, so a speed of 25 gives 0.5.
             ' A negative speed gives a negative factor.
             Dim factor As Double = System.Math.Min(1.0, Speed / 50.0)

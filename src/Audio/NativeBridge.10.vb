@@ -14,7 +14,7 @@ Namespace Audio
                 Dim nearestProp As Prop = [Function].Call(Of Prop)(Hash.GET_CLOSEST_OBJECT_OF_TYPE, ToFloatArg(position.X), ToFloatArg(position.Y), ToFloatArg(position.Z), radius, ToIntArg(model), ToIntArg(0))
                 Dim seen As New List(Of Prop)
                 Do
-                    If Not CheckAwb(nearestProp) Then Exit Do
+                    If Not DoesEntityExist(nearestProp) Then Exit Do
 
                     Dim propPosition As Vector3 = GetEntityPosition(nearestProp)
                     ' Props at exactly the radius or farther end the loop, even when the native
@@ -24,7 +24,7 @@ Namespace Audio
                     Try
                         ' When a valid target is given, the first nearby prop not attached to it
                         ' ends the whole sweep. It is not skipped.
-                        If CheckAwb(target) AndAlso Not IsEntityAttachedTo(target, nearestProp) Then Exit Do
+                        If DoesEntityExist(target) AndAlso Not IsEntityAttachedTo(target, nearestProp) Then Exit Do
 
                         Try
                             DetachEntity(nearestProp)
@@ -126,7 +126,7 @@ Namespace Audio
         Shared Function GetRandomSpawnPoint(Optional ByVal distance As Double = 15.0, Optional ByVal drop As Double = 15.0, Optional ByVal snapToGround As Boolean = True) As Vector3
             ' Example: with distance 15 and drop 15, the point is the camera position minus 15
             ' times the normalized vector, then 15 units lower.
-            Dim point As Vector3 = SubtractVectors(GetCameraRotation(), ScaleVector(NormalizeAvn(GetCameraRotation2()), CSng(distance))) + ScaleVector(Vector3.WorldDown, CSng(drop))
+            Dim point As Vector3 = SubtractVectors(GetCameraRotation(), ScaleVector(DirectionFromRotation(GetCameraRotation2()), CSng(distance))) + ScaleVector(Vector3.WorldDown, CSng(drop))
             If snapToGround Then
                 ' The ground probe starts 500 units above the point, and the result is raised 2
                 ' units. For a point at z 85, the probe is at z 585.
@@ -199,11 +199,11 @@ Namespace Audio
 
             ' The history is rebuilt from scratch on every call, so weapons the owner no longer
             ' has are dropped.
-            ClearBoList(record._history)
+            ClearSavedWeapons(record._history)
 
             For Each hashValue As WeaponHash In GetWeaponHashes()
                 If CType(GetPedWeapons(owner), WeaponCollection)(hashValue) IsNot Nothing Then
-                    Dim item As New BoListItem()
+                    Dim item As New SavedWeapon()
                     item.Weapon = hashValue
                     ' Slot receives the total ammo and Tint receives the ammo in the clip.
                     item.Slot = GetWeaponAmmo(GetWeaponByHash(GetPedWeapons(owner), hashValue))

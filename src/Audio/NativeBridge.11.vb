@@ -31,7 +31,7 @@ Partial Public Class NativeBridge
 
         ' Each saved entry is given first, then its ammo is set from Slot and its clip from Tint,
         ' so the ammo calls target a weapon the ped already holds.
-        For Each entry As BoListItem In found._history
+        For Each entry As SavedWeapon In found._history
             GiveWeapon(GetPedWeapons(owner), entry.Weapon, entry.Slot, False, False)
             SetWeaponAmmo(DirectCast(owner, Ped).Weapons(entry.Weapon), entry.Slot)
             SetWeaponAmmoInClip(GetWeaponByHash(DirectCast(owner, Ped).Weapons, entry.Weapon), entry.Tint)
@@ -112,22 +112,22 @@ Partial Public Class NativeBridge
         End If
     End Sub
 
-    Public Shared Function SpawnProjectile(position As Vector3, kind As BqListItem, Optional width As Double = 1.0, Optional height As Double = 1.0, Optional timeout As Double = 20.0, Optional opacity As Double = 1.0, Optional red As Double = 0.1, Optional green As Double = 0.1, Optional blue As Double = 0.1) As Integer
+    Public Shared Function SpawnProjectile(position As Vector3, kind As DecalType, Optional width As Double = 1.0, Optional height As Double = 1.0, Optional timeout As Double = 20.0, Optional opacity As Double = 1.0, Optional red As Double = 0.1, Optional green As Double = 0.1, Optional blue As Double = 0.1) As Integer
         Return [Function].Call(Of Integer)(CType(&HB302244A1839BDADUL, Hash), ToIntArg(CInt(kind)), ToFloatArg(position.X), ToFloatArg(position.Y), ToFloatArg(position.Z), ToIntArg(0), ToIntArg(0), DoubleToInputArgument(-1.0), ToIntArg(0), DoubleToInputArgument(1.0), ToIntArg(0), width, DoubleToInputArgument(height), red, DoubleToInputArgument(green), DoubleToInputArgument(blue), DoubleToInputArgument(opacity), DoubleToInputArgument(timeout), ToIntArg(0), ToIntArg(0), 0)
     End Function
 
-    Public Shared Sub AddProjectileKind(kind As BqListItem)
+    Public Shared Sub AddProjectileKind(kind As DecalType)
         _projectileKinds.Add(kind)
     End Sub
 
-    Public Shared Sub SpawnRadialProjectiles(position As Vector3, kind As BqListItem, Optional width As Double = 1.0, Optional height As Double = 1.0, Optional timeout As Double = 20.0, Optional opacity As Double = 1.0, Optional red As Double = 0.1, Optional green As Double = 0.1, Optional blue As Double = 0.1)
+    Public Shared Sub SpawnRadialProjectiles(position As Vector3, kind As DecalType, Optional width As Double = 1.0, Optional height As Double = 1.0, Optional timeout As Double = 20.0, Optional opacity As Double = 1.0, Optional red As Double = 0.1, Optional green As Double = 0.1, Optional blue As Double = 0.1)
         ' The average size chooses between one spawn and rings. For example, width 4 and height 2
         ' give 3, which takes the ring path.
         Dim average As Double = (width + height) / 2.0
 
         ' If nothing was queued through AddProjectileKind, the given kind is used alone. The queue
         ' is cleared at the end, so each call uses up what was queued before it.
-        If BqListCount(_projectileKinds) = 0 Then
+        If CountDecalTypes(_projectileKinds) = 0 Then
             _projectileKinds.Add(kind)
         End If
 
@@ -135,7 +135,7 @@ Partial Public Class NativeBridge
             Dim halfSize As Double = average / 2.0
             ' The centre spawn uses half the requested size, while ring spawns use 1.2 times the
             ' size plus up to 0.3 at random.
-            SpawnProjectile(awp(AddVectors(position, ScaleVector(Vector3.WorldUp, 0.5F))), _projectileKinds(NextRandomInt(GetBco(), 0, BqListCount(_projectileKinds))), width / 2.0, height / 2.0, timeout, opacity, red, green, blue)
+            SpawnProjectile(SnapPointToGround(AddVectors(position, ScaleVector(Vector3.WorldUp, 0.5F))), _projectileKinds(NextRandomInt(GetSharedRandom(), 0, CountDecalTypes(_projectileKinds))), width / 2.0, height / 2.0, timeout, opacity, red, green, blue)
 
             Dim maxRadius As Double = average
             ' Rings are placed at radius 1, 3, 5 and so on up to the average. An average of 5
@@ -148,37 +148,37 @@ Partial Public Class NativeBridge
                     ' This jitter is added to the loop variable itself, so the offsets carry into
                     ' every later angle on the ring.
                     angle += GetRandom().Next(0, 3)
-                    SpawnProjectile(TransformAwp(AddVectors(AddVectors(position, ConvertAvp(angle) * CSng(radius)), GetWorldUp() * 0.5F)), _projectileKinds(CType(GetBco(), Random).Next(0, BqListCount(_projectileKinds))), width * 1.2 + NextRandomDouble(GetBco()) * 0.3, height * 1.2 + CType(GetBco(), Random).NextDouble() * 0.3, timeout, opacity, red, green, blue)
+                    SpawnProjectile(DropToGround(AddVectors(AddVectors(position, DirectionFromHeading(angle) * CSng(radius)), GetWorldUp() * 0.5F)), _projectileKinds(CType(GetSharedRandom(), Random).Next(0, CountDecalTypes(_projectileKinds))), width * 1.2 + NextRandomDouble(GetSharedRandom()) * 0.3, height * 1.2 + CType(GetSharedRandom(), Random).NextDouble() * 0.3, timeout, opacity, red, green, blue)
                 Next
             Next
         Else
-            SpawnProjectile(awp(AddVectors(position, ScaleVector(GetWorldUp(), 0.5F))), _projectileKinds(NextRandomInt(GetBco(), 0, BqListCount(_projectileKinds))), width, height, timeout, opacity, red, green, blue)
+            SpawnProjectile(SnapPointToGround(AddVectors(position, ScaleVector(GetWorldUp(), 0.5F))), _projectileKinds(NextRandomInt(GetSharedRandom(), 0, CountDecalTypes(_projectileKinds))), width, height, timeout, opacity, red, green, blue)
         End If
 
-        ClearBqList(_projectileKinds)
+        ClearDecalTypes(_projectileKinds)
     End Sub
 
     Private Sub SpawnRingBurst(position As Vector3, size As Double)
-        Dim kinds As List(Of BqListItem) = New List(Of BqListItem)
-        kinds.Add(CType(5000, BqListItem))
-        kinds.Add(CType(5001, BqListItem))
-        kinds.Add(CType(4310, BqListItem))
+        Dim kinds As List(Of DecalType) = New List(Of DecalType)
+        kinds.Add(CType(5000, DecalType))
+        kinds.Add(CType(5001, DecalType))
+        kinds.Add(CType(4310, DecalType))
 
         ' Each ring point calls SpawnRadialProjectiles with halfSize * 1.5. Once size reaches 4,
         ' that value is 3 or more, so every point opens its own set of rings.
         If size >= 3.0 Then
             Dim halfSize As Double = size / 2.0
-            SpawnRadialProjectiles(TransformAwp(AddVectors(position, ScaleVector(GetWorldUp(), 0.5F))), kinds(NextRandomInt(GetBco(), 0, BqListCount(kinds))), halfSize, halfSize, 20.0, 1.0, 0.1, 0.1, 0.1)
+            SpawnRadialProjectiles(DropToGround(AddVectors(position, ScaleVector(GetWorldUp(), 0.5F))), kinds(NextRandomInt(GetSharedRandom(), 0, CountDecalTypes(kinds))), halfSize, halfSize, 20.0, 1.0, 0.1, 0.1, 0.1)
 
             Dim maxRadius As Double = size
             For radius As Double = 1.0 To maxRadius Step 2.0
                 Dim stepSize As Integer = CInt(RoundValue(halfSize * 8.0))
                 For angle As Integer = 0 To 360 Step stepSize
-                    SpawnRadialProjectiles(awp(AddVectors(AddVectors(position, ScaleVector(ConvertAvp(angle), CSng(radius))), ScaleVector(GetWorldUp(), 0.5F))), kinds(NextRandomInt(GetBco(), 0, kinds.Count)), halfSize * 1.5, halfSize * 1.5, 20.0, 1.0, 0.1, 0.1, 0.1)
+                    SpawnRadialProjectiles(SnapPointToGround(AddVectors(AddVectors(position, ScaleVector(DirectionFromHeading(angle), CSng(radius))), ScaleVector(GetWorldUp(), 0.5F))), kinds(NextRandomInt(GetSharedRandom(), 0, kinds.Count)), halfSize * 1.5, halfSize * 1.5, 20.0, 1.0, 0.1, 0.1, 0.1)
                 Next
             Next
         Else
-            SpawnRadialProjectiles(TransformAwp(AddVectors(position, ScaleVector(GetWorldUp(), 0.5F))), kinds(NextRandomInt(GetBco(), 0, BqListCount(kinds))), size, size, 20.0, 1.0, 0.1, 0.1, 0.1)
+            SpawnRadialProjectiles(DropToGround(AddVectors(position, ScaleVector(GetWorldUp(), 0.5F))), kinds(NextRandomInt(GetSharedRandom(), 0, CountDecalTypes(kinds))), size, size, 20.0, 1.0, 0.1, 0.1, 0.1)
         End If
     End Sub
 
@@ -259,9 +259,9 @@ Partial Public Class NativeBridge
         Dim sizeScale As Vector2
         Dim positionScale As Vector2
 
-        ' The result is false only when CheckBbr rejects the path. Otherwise it is true, even if
+        ' The result is false only when CachedFileExists rejects the path. Otherwise it is true, even if
         ' nothing is drawn because _isAltScale is off.
-        If Not CheckBbr(path) Then
+        If Not CachedFileExists(path) Then
             result = False
             Return result
         End If

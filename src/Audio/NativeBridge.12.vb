@@ -28,7 +28,7 @@ Partial Public Class NativeBridge
         DrawTextureAt(texture, index, level, 50, New Point(CInt(RoundValue(_baseResolution.X * position.X)), CInt(_baseResolution.Y * position.Y)), New PointF(0.5F, 0.5F), New Size(CInt(RoundValue(_baseResolution.X * dimensions.X)), CInt(RoundValue(_baseResolution.Y * dimensions.Y))), CSng(rotation * 0.0174532925), tint, CSng([Function].Call(Of Double)(CType(&HF1307EF624A80D87UL, Hash))))
     End Sub
     Shared Function TryDrawHudElement(ByVal texture As Object, ByVal position As Vector2, ByVal dimensions As Vector2, ByVal rotation As Double, ByVal tint As Color, Optional ByVal alpha As Short = 100, Optional ByVal index As Short = 0, Optional ByVal level As Short = 0, Optional ByVal aspectRatio As Double = 1.0, Optional ByVal offset As Vector2 = Nothing) As Object
-        If Not CheckBbr(texture) Then Return False
+        If Not CachedFileExists(texture) Then Return False
         If _isCursorVisible Then
             _isCursorVisible = False
             _baseResolution = New Vector2(1920, 1080)
@@ -74,8 +74,8 @@ Partial Public Class NativeBridge
     Shared Function IsEnabled2() As Boolean
         Return _enabled
     End Function
-    Shared Function ContainsEntity(ByVal items As List(Of BrItem), ByVal target As Object) As Boolean
-        For Each item As BrItem In items
+    Shared Function ContainsEntity(ByVal items As List(Of ImpactPush), ByVal target As Object) As Boolean
+        For Each item As ImpactPush In items
             ' An item whose target fails the cast or handle read is treated as no match and does
             ' not stop the search.
             Try
@@ -100,7 +100,7 @@ Partial Public Class NativeBridge
         Dim radius As Double = bounds.Length() * 0.5
         Return System.Math.Min(1, 3 / radius)
     End Function
-    Shared Sub RemoveInvalid(ByVal items As List(Of BrItem))
+    Shared Sub RemoveInvalid(ByVal items As List(Of ImpactPush))
         ' The loop walks backwards so RemoveAt does not shift items still to be checked. The Short
         ' index limits the list to 32767 items.
         For i As Short = CShort(items.Count - 1) To 0 Step -1
@@ -123,7 +123,7 @@ Partial Public Class NativeBridge
     Shared Sub ApplyPending()
         If _flushPending Then
             _flushPending = False
-            RunBch(1)
+            ApplyTimeScale(1)
         End If
     End Sub
     Shared Sub SetPedPropertyInt(ByVal ped As Object, ByVal id As Integer, Optional ByVal value As Integer = 1)
@@ -131,7 +131,7 @@ Partial Public Class NativeBridge
     End Sub
     Shared Sub PulsePed(ByVal ped As Object, Optional ByVal amount As Double = 1.0)
         CallNative(CType(3211975551654944577UL, Hash), New InputArgument() {StringToInputArgument(ped)})
-        RunBcl(amount)
+        SetTimecycleStrength(amount)
     End Sub
     Shared Sub ApplyMultiplier(ByVal value As Double)
         [Function].Call(CType(9432789202013202099UL, Hash), New InputArgument() {DoubleToInputArgument(value)})
@@ -154,7 +154,7 @@ Partial Public Class NativeBridge
                 End If
                 Dim prefix As String = ""
                 If flagged Then prefix = Localization.StringTable.GetString(23474)
-                Dim text As String = prefix & ConvertAzn(index) & GetText(23496) & LookupDisplayName(CType(index, ControlId), GetAzm()) & GetText(23504)
+                Dim text As String = prefix & GetControlIdName(index) & GetText(23496) & LookupDisplayName(CType(index, ControlId), IsUsingGamepad()) & GetText(23504)
                 If Not _animNames.Contains(text) Then _animNames.Add(text)
                 ' The list holds at most 24 entries, and the oldest is dropped first.
                 If StringListCount(_animNames) > 24 Then _animNames.RemoveAt(0)
@@ -186,8 +186,8 @@ Partial Public Class NativeBridge
                     If PedListCount(_crowdPeds) < maxPeds Then
                         For Each ped As Ped In CType(GetNearbyPedsOfPed(CType(GetPlayer(), Player).Character, 35.0F), Ped())
                             Try
-                                If CheckAwb(ped) Then
-                                    If ResolveBaj(ped) = PedAttribute.Cop OrElse ResolveBaj(ped) = PedAttribute.Swat Then
+                                If DoesEntityExist(ped) Then
+                                    If GetPedType(ped) = PedAttribute.Cop OrElse GetPedType(ped) = PedAttribute.Swat Then
                                         ' Each qualifying cop or SWAT ped has an even chance of a
                                         ' homing launcher or an RPG, with 100 rounds.
                                         If NextRandomDouble(GetRandom()) >= 0.5 Then

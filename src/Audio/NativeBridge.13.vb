@@ -30,7 +30,7 @@ Namespace Audio
             ' visited. Errors are swallowed per entry so one bad entry does not stop the rest.
             For index As Integer = CountCueItems(_pickupRecords) - 1 To 0 Step -1
                 Try
-                    If CheckAwb(target) Then
+                    If DoesEntityExist(target) Then
                         If GetEntityHandle(target) = GetEntityHandle(_pickupRecords(index).Gunner) Then
                             _pickupRecords(index).Run(CStr(3))
                         End If
@@ -100,9 +100,9 @@ Namespace Audio
             Dim carModel As Model
             Dim aimPoint As Vector3
 
-            If CheckAwb(car) Then
+            If DoesEntityExist(car) Then
                 For Each member In GetPedsInVehicle(car)
-                    If CheckAwb(member) AndAlso IsEntityAlive2(member) Then
+                    If DoesEntityExist(member) AndAlso IsEntityAlive2(member) Then
                         member.Task.ClearAll()
                         outArg = New OutputArgument()
                         ClearAllTasks(member.Task)
@@ -121,7 +121,7 @@ Namespace Audio
                         If carModel.IsHelicopter Then
                             ' The aim point lies 50 units along the direction taken from the
                             ' member's rotation, then 2 units up. It is only set for helicopters.
-                            aimPoint = AddVectors(TransformAwp(GetEntityPosition(member) + ScaleVector(NormalizeAvn(member.Rotation), 50.0F)), ScaleVector(Vector3.WorldUp, 2.0F))
+                            aimPoint = AddVectors(DropToGround(GetEntityPosition(member) + ScaleVector(DirectionFromRotation(member.Rotation), 50.0F)), ScaleVector(Vector3.WorldUp, 2.0F))
                             Dim watcher As New PedWatcher(member, aimPoint)
                         End If
 

@@ -66,7 +66,7 @@ Namespace Audio
         Public Shared Function GetStateLabel() As String
             Dim label As String
             ' The stored back-end is read with the current state as the default value.
-            CurrentState = CType(New App.Ini.IniFile("", DirectCast(GetAugState(), String)).ReadInt(DirectCast(GetText(3048), String), DirectCast(GetText(23538), String), CInt(CurrentState), True), PlaybackState)
+            CurrentState = CType(New App.Ini.IniFile("", DirectCast(GetSettingsFolder(), String)).ReadInt(DirectCast(GetText(3048), String), DirectCast(GetText(23538), String), CInt(CurrentState), True), PlaybackState)
             If CurrentState = PlaybackState.None Then
                 label = DirectCast(GetText(23568), String)
             ElseIf CurrentState = PlaybackState.MediaPlayer Then
@@ -84,17 +84,17 @@ Namespace Audio
         Public Shared Sub SetState(state As PlaybackState)
             CurrentState = state
             ' The state is saved to the settings file as text.
-            ApplyDhSettings(New App.Ini.IniFile("", DirectCast(GetAugState(), String)), GetText(3048), GetText(23538), IntToText(CInt(CurrentState)))
+            WriteIniValue(New App.Ini.IniFile("", DirectCast(GetSettingsFolder(), String)), GetText(3048), GetText(23538), IntToText(CInt(CurrentState)))
         End Sub
 
         Public Shared Sub CycleState()
-            Dim ini As New App.Ini.IniFile("", DirectCast(GetAugState(), String))
+            Dim ini As New App.Ini.IniFile("", DirectCast(GetSettingsFolder(), String))
             CurrentState = CType(CurrentState + 1, PlaybackState)
             ' Values past DirectShow wrap back to MediaPlayer.
             If CurrentState > PlaybackState.DirectShow Then
                 CurrentState = PlaybackState.MediaPlayer
             End If
-            ApplyDhSettings(ini, GetText(3048), Localization.StringTable.GetString(23538), IntToText(CInt(CurrentState)))
+            WriteIniValue(ini, GetText(3048), Localization.StringTable.GetString(23538), IntToText(CInt(CurrentState)))
         End Sub
 
         Public Shared Sub UpdateVolume()
@@ -102,7 +102,7 @@ Namespace Audio
             ' later calls keep the loaded value. The current scale is the default.
             If IsRunning Then
                 IsRunning = False
-                VolumeScale = New App.Ini.IniFile("", DirectCast(GetAugState(), String)).ReadDouble(DirectCast(GetText(23794), String), DirectCast(GetText(1024), String), VolumeScale, True)
+                VolumeScale = New App.Ini.IniFile("", DirectCast(GetSettingsFolder(), String)).ReadDouble(DirectCast(GetText(23794), String), DirectCast(GetText(1024), String), VolumeScale, True)
             End If
         End Sub
 
@@ -146,7 +146,7 @@ Namespace Audio
         End Function
 
         Public Shared Function AddSound(fileName As Object, position As Vector3, positional As Boolean, Optional volume As Double = 1.0, Optional range As Double = 150.0, Optional createNew As Boolean = False, Optional enabled As Boolean = False, Optional playDuration As Double = 0.0) As ActorRecord
-            RunDkUpdate()
+            LoadVolumeScale()
             ' Volume is scaled before lookup, so a volume of 1.0 with a VolumeScale of 0.5 reaches
             ' PlayClip or the constructor as 0.5.
             volume *= VolumeScale
@@ -200,7 +200,7 @@ Namespace Audio
         End Sub
 
         Public Shared Sub PlayEntityAnimation(target As Object)
-            If CheckAwb(target) Then
+            If DoesEntityExist(target) Then
                 If IsEntityAlive2(target) Then
                     ' The result of this native chooses between two clip arguments for the same
                     ' animation call.
@@ -216,7 +216,7 @@ Namespace Audio
         Public Shared Sub PlayParticleEffect(position As Vector3, kind As EffectKind, damageScale As Double, cameraShake As Double, Optional visible As Boolean = True, Optional audible As Boolean = True, Optional owner As Entity = Nothing)
             ' Without a valid owner, the ownerless explosion call is used. Visibility is passed
             ' negated in both branches.
-            If Not CheckAwb(owner) Then
+            If Not DoesEntityExist(owner) Then
                 CallNative(CType(16405817240112490924UL, Hash), New InputArgument() {ToFloatArg(position.X), position.Y, position.Z, ToIntArg(CInt(kind)), damageScale, ToBoolArg(audible), ToBoolArg(Not visible), DoubleToInputArgument(cameraShake)})
             Else
                 CallNative(CType(1669324415570677779UL, Hash), New InputArgument() {owner, ToFloatArg(position.X), position.Y, ToFloatArg(position.Z), ToIntArg(CInt(kind)), DoubleToInputArgument(damageScale), ToBoolArg(audible), Not visible, DoubleToInputArgument(cameraShake)})

@@ -49,7 +49,7 @@ Partial Public Class NativeBridge
             End If
         End If
         If Not blocked Then
-            Dim ground As Vector3 = TransformAwp(CType(o, Entity).Position + ScaleVector(GetWorldUp(), 0.5F))
+            Dim ground As Vector3 = DropToGround(CType(o, Entity).Position + ScaleVector(GetWorldUp(), 0.5F))
             ' Blocks when the height above ground lies strictly between -distance and distance.
             ' With distance 0.5, a height of 0.3 blocks, while 0.6 or -0.7 does not.
             If Not (GetEntityPosition(o).Z - ground.Z >= distance) Then
@@ -64,19 +64,19 @@ Partial Public Class NativeBridge
     Public Shared Sub ReleaseTrackedPeds()
         ' Walks from last to first, so removing entry i leaves the indices still to visit
         ' unchanged.
-        For i As Integer = CountCbItems(_cameraRecords) - 1 To 0 Step -1
-            RunCbItem(_cameraRecords(i))
+        For i As Integer = CountRagdollHolds(_cameraRecords) - 1 To 0 Step -1
+            MonitorRagdollHold(_cameraRecords(i))
         Next
     End Sub
     <MethodImpl(MethodImplOptions.NoInlining)>
     Public Shared Sub TrackPed(ByVal o As Object, Optional ByVal timeoutMs As Integer = 5000, Optional ByVal flag As Boolean = False, Optional ByVal completed As Boolean = True)
         ' A ped that is already tracked is left as it is, so duplicates are ignored.
-        For Each item As CbItem In _cameraRecords
+        For Each item As RagdollHold In _cameraRecords
             If IsSameEntity(item.Ped, o) Then
                 Return
             End If
         Next
-        Dim record As CbItem = New CbItem(CType(o, Ped), flag)
+        Dim record As RagdollHold = New RagdollHold(CType(o, Ped), flag)
         record.TimeoutMs = timeoutMs
         record.Completed = completed
     End Sub
@@ -84,11 +84,11 @@ Partial Public Class NativeBridge
     Public Shared Sub UntrackPed(ByVal o As Object)
         ' Ragdoll is re-enabled even when the ped has no record.
         SetPedCanRagdoll(o, True)
-        For i As Integer = CountCbItems(_cameraRecords) - 1 To 0 Step -1
-            If CheckAwb(_cameraRecords(i).Ped) Then
+        For i As Integer = CountRagdollHolds(_cameraRecords) - 1 To 0 Step -1
+            If DoesEntityExist(_cameraRecords(i).Ped) Then
                 If GetEntityHandle(_cameraRecords(i).Ped) = GetEntityHandle(o) Then
                     ' Only the first matching record is removed.
-                    RemoveCbItemAt(_cameraRecords, i)
+                    RemoveRagdollHoldAt(_cameraRecords, i)
                     Return
                 End If
             End If
@@ -99,7 +99,7 @@ Partial Public Class NativeBridge
         ' With a valid owner, the owner is passed as the shooter. Otherwise 0 goes in its place.
         ' Argument order must follow the native: start XYZ, end XYZ, damage, accuracy, weapon,
         ' owner, audible, invisible, speed.
-        If owner IsNot Nothing AndAlso CheckAwb(owner) Then
+        If owner IsNot Nothing AndAlso DoesEntityExist(owner) Then
             CallNative(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New InputArgument() {ToFloatArg(startPoint.X), startPoint.Y, ToFloatArg(startPoint.Z), endPoint.X, endPoint.Y, ToFloatArg(endPoint.Z), ToIntArg(damage), ToBoolArg(perfectAccuracy), weaponHash, ToEntityArg(owner), ToBoolArg(audible), ToBoolArg(invisible), DoubleToInputArgument(speed)})
         Else
             CallNative(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, New InputArgument() {ToFloatArg(startPoint.X), startPoint.Y, ToFloatArg(startPoint.Z), ToFloatArg(endPoint.X), ToFloatArg(endPoint.Y), ToFloatArg(endPoint.Z), ToIntArg(damage), perfectAccuracy, ToIntArg(weaponHash), ToIntArg(0), ToBoolArg(audible), ToBoolArg(invisible), DoubleToInputArgument(speed)})
@@ -107,10 +107,10 @@ Partial Public Class NativeBridge
     End Sub
     <MethodImpl(MethodImplOptions.NoInlining)>
     Public Shared Function FindEntityRecord(ByVal o As Object) As AnimRecord
-        ' Records whose owner fails CheckAwb are skipped. Returns the first handle match, or
+        ' Records whose owner fails DoesEntityExist are skipped. Returns the first handle match, or
         ' Nothing.
         For Each record As AnimRecord In _blockRecords
-            If CheckAwb(record.Owner) Then
+            If DoesEntityExist(record.Owner) Then
                 If CType(record.Owner, Entity).Handle = GetEntityHandle(o) Then
                     Return record
                 End If
@@ -120,28 +120,28 @@ Partial Public Class NativeBridge
     End Function
     <MethodImpl(MethodImplOptions.NoInlining)>
     Public Shared Function TryRegisterEntity(ByVal o As Object, ByVal flag As Boolean) As Boolean
-        Dim record As AnimRecord = CType(ResolveBebValue(o), AnimRecord)
+        Dim record As AnimRecord = CType(FindAnimRecord(o), AnimRecord)
         ' A ped with no record gets a fresh one, so the checks below always receive a record.
         If record Is Nothing Then
             record = New AnimRecord(CType(o, Ped))
         End If
         ' The flag selects which readiness check runs.
         If flag Then
-            Return IsCcYeReady(record)
+            Return HasLeftFootLanded(record)
         End If
-        Return IsCcYfReady(record)
+        Return HasRightFootLanded(record)
     End Function
     <MethodImpl(MethodImplOptions.NoInlining)>
     Public Shared Function IsFacingTarget(ByVal o As Object, ByVal target As Object) As Object
-        Dim facing As Vector3 = NormalizeAvn(GetEntityRotation(o))
+        Dim facing As Vector3 = DirectionFromRotation(GetEntityRotation(o))
         Dim toTarget As Vector3 = NormalizeVector(SubtractVectors(CType(target, Entity).Position, GetEntityPosition(o)))
         ' Both directions are flattened to the horizontal plane before their angles are compared.
         facing.Z = 0F
         toTarget.Z = 0F
         ProjectToVector2(AddVectors(CType(o, Entity).Position, ScaleVector(Vector3.WorldUp, 1.5F)))
-        Dim targetAngle As Double = RoundDouble(MeasureVector(toTarget), 0)
-        Dim facingAngle As Double = RoundDouble(MeasureVector(facing), 0)
-        Dim difference As Double = AbsoluteValue(ComputeBaeValue(targetAngle, facingAngle))
+        Dim targetAngle As Double = RoundDouble(GetDirectionHeading(toTarget), 0)
+        Dim facingAngle As Double = RoundDouble(GetDirectionHeading(facing), 0)
+        Dim difference As Double = AbsoluteValue(GetSignedAngleDifference(targetAngle, facingAngle))
         ' Differences above 165 are folded as 180 minus the difference. So 170 becomes 10 and
         ' counts as facing, just like a difference of 10.
         If Not (difference <= 165.0) Then
@@ -185,7 +185,7 @@ Partial Public Class NativeBridge
         Dim peds As Ped() = World.GetNearbyPeds(CType(o, Ped), CSng(radius))
         For Each candidate As Ped In peds
             Try
-                If CheckAwb(candidate) Then
+                If DoesEntityExist(candidate) Then
                     If GetEntityHandle(candidate) <> GetEntityHandle(o) Then
                         Dim candidatePosition As Vector3 = GetEntityPosition(candidate)
                         Dim distance As Double = candidatePosition.DistanceTo(CType(o, Entity).Position)
@@ -205,7 +205,7 @@ Partial Public Class NativeBridge
     <MethodImpl(MethodImplOptions.NoInlining)>
     Public Shared Function GetNearestProp(ByVal model As Integer, ByVal position As Vector3, ByVal radius As Double, Optional ByVal isMission As Boolean = False) As Prop
         Dim found As Prop = [Function].Call(Of Prop)(Hash.GET_CLOSEST_OBJECT_OF_TYPE, position.X, ToFloatArg(position.Y), ToFloatArg(position.Z), radius, model, ToBoolArg(isMission))
-        If CheckAwb(found) Then
+        If DoesEntityExist(found) Then
             Dim propPosition As Vector3 = found.Position
             ' The native result is re-checked against the radius. A missing or out-of-range prop
             ' gives Nothing.

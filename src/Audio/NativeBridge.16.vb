@@ -5,21 +5,21 @@ Namespace Audio
 Partial Public Class NativeBridge
 
     Public Shared Function TrackEntity(item As Object) As Integer
-        If CheckAwb(item) Then
-            If CheckAwd(item) Then
+        If DoesEntityExist(item) Then
+            If IsEntityAPed(item) Then
                 If IsEntityDead3(item) Then
                     Return 1
                 End If
 
-                ' A stored record matched by entity handle is preferred; otherwise a fresh CeItem
+                ' A stored record matched by entity handle is preferred; otherwise a fresh DamageTier
                 ' is built each call and never added to the list.
-                For Each c As CeItem In _groupRecords
+                For Each c As DamageTier In _groupRecords
                     If c.EntityHandle = GetEntityHandle(item) Then
-                        Return GetCeValue(c)
+                        Return GetDamageTier(c)
                     End If
                 Next
 
-                Return GetCeValue(New CeItem(CType(item, Entity)))
+                Return GetDamageTier(New DamageTier(CType(item, Entity)))
             Else
                 Return 1
             End If
@@ -54,7 +54,7 @@ Partial Public Class NativeBridge
                 ray = RaycastEntity(dir, h, 2, CType(viewer, Entity), 0)
 
                 ' The first ray that hits the target ends the scan.
-                If CheckAwb(ray) AndAlso GetEntityHandle(ray) = GetEntityHandle(target) Then
+                If DoesEntityExist(ray) AndAlso GetEntityHandle(ray) = GetEntityHandle(target) Then
                     Return True
                 End If
 
@@ -71,7 +71,7 @@ Partial Public Class NativeBridge
         Dim vs As VehicleSeat
         Dim s As Short
 
-        If CheckAwb(occupant) AndAlso CheckAwb(CType(occupant, Ped).CurrentVehicle) Then
+        If DoesEntityExist(occupant) AndAlso DoesEntityExist(CType(occupant, Ped).CurrentVehicle) Then
             s = -1
             ' Seats -1 through 20 are probed; exceptions on seats a vehicle lacks are swallowed so
             ' scanning continues, and VehicleSeat.Any means no match.

@@ -52,7 +52,7 @@ Partial Public Class NativeBridge
 						ResetEntityAlpha(nearby)
 						screenPoint = ProjectToVector2(AddVectors(nearby.Position, ScaleVector(Vector3.WorldUp, 0.53F)))
 						entityModel = nearby.Model
-						Dim entry As CacheEntry = CType(GetBeoResult(entityModel.Hash), CacheEntry)
+						Dim entry As CacheEntry = CType(FindCacheEntry(entityModel.Hash), CacheEntry)
 						If entry IsNot Nothing Then
 							Overlay.Menu.DrawText(ConcatThreeStrings(entry.Tag, GetText(1658), IntToText(entry.Slot)), screenPoint.X, screenPoint.Y, Color.FromArgb(200, 0, 255, 255), True, True, 0.3 * scale, 0, True, 80)
 						Else
@@ -68,11 +68,11 @@ Partial Public Class NativeBridge
 			Dim target As Entity = Nothing
 			If hit.DitHitEntity Then
 				target = hit.HitEntity
-			ElseIf IsBgAllowed(ControlId.Aim) Then
+			ElseIf IsControlHeld(ControlId.Aim) Then
 				Dim closeEntities As Entity() = World.GetNearbyEntities(GetCameraRotation(), 10.0F)
 				For Each candidate As Entity In closeEntities
 					Try
-						If CheckAwb(candidate) AndAlso Not ObjectsEqual(candidate, GetPlayerCharacter(GetPlayer())) Then
+						If DoesEntityExist(candidate) AndAlso Not ObjectsEqual(candidate, GetPlayerCharacter(GetPlayer())) Then
 							' The probe is the point on the camera ray at the same distance as the
 							' candidate. The first candidate within 0.25 of it wins.
 							Dim probe As Vector3 = AddVectors(GetCameraRotation(), GetCameraDirection() * GetCameraRotation().DistanceTo(GetEntityPosition(candidate)))
@@ -101,7 +101,7 @@ Partial Public Class NativeBridge
 				' The effect is recreated at most once every 250 ms.
 				If GetNow().Subtract(_lastEffectTime).TotalMilliseconds > 250.0 Then
 					_lastEffectTime = Now
-					If Not CheckAym(GetText(24090)) Then
+					If Not IsEffectAssetLoaded(GetText(24090)) Then
 						ReleaseResource(GetText(24090))
 					End If
 					' The size is 0.2 times the model's dimension length, at least 0.1. A length
@@ -111,9 +111,9 @@ Partial Public Class NativeBridge
 				target.Alpha = 200
 				ShowSubtitleText(GetText(24158))
 				If IsKeyPressed(Keys.NumPad0) Then
-					' With onlyNew set, a model is saved only when GetBeoResult returns Nothing
+					' With onlyNew set, a model is saved only when FindCacheEntry returns Nothing
 					' for its hash.
-					If Not onlyNew OrElse GetBeoResult(GetEntityModel(target).Hash) Is Nothing Then
+					If Not onlyNew OrElse FindCacheEntry(GetEntityModel(target).Hash) Is Nothing Then
 						ShowSubtitle(Localization.StringTable.GetString(24238), 15000)
 						WaitFrames(200)
 						Dim label As String = CStr(GetUserInput(32))
@@ -141,12 +141,12 @@ Partial Public Class NativeBridge
 			Next
 			recordMenu.IsSelectionSaved = True
 			recordMenu.IsMuted = False
-			RunDjItem(recordMenu)
+			DrawOverlayMenu(recordMenu)
 
-			If CountCgItems(_checkRecords) > 0 AndAlso IsKeyPressed(Keys.Delete) Then
+			If CountCacheEntries(_checkRecords) > 0 AndAlso IsKeyPressed(Keys.Delete) Then
 				' The last list record and the last file line are removed together, and the whole
 				' file is rewritten.
-				RemoveCgItemAt(_checkRecords, CountCgItems(_checkRecords) - 1)
+				RemoveCacheEntryAt(_checkRecords, CountCacheEntries(_checkRecords) - 1)
 				Dim reader As New IO.StreamReader(CStr(GetText(24010)))
 				Dim lines As New List(Of String)()
 				While Not IsEndOfStream(reader)
@@ -199,9 +199,9 @@ Partial Public Class NativeBridge
 		Dim result As Prop = GTA.Native.Function.Call(Of Prop)(Hash.CREATE_OBJECT, New InputArgument() {ToIntArg(modelHash), position.X, position.Y, ToFloatArg(position.Z), isNetwork, missionEntity, ToBoolArg(isDynamic)})
 		If timeoutMs > 0 Then
 			Dim started As DateTime = GetNow()
-			' Polls every 5 frames until CheckAwb succeeds or timeoutMs passes. The prop is
+			' Polls every 5 frames until DoesEntityExist succeeds or timeoutMs passes. The prop is
 			' returned either way.
-			While Not CheckAwb(result)
+			While Not DoesEntityExist(result)
 				Dim elapsed As TimeSpan = GetNow().Subtract(started)
 				If elapsed.TotalMilliseconds >= timeoutMs Then
 					Exit While

@@ -4,7 +4,7 @@ Partial Public Class NativeBridge
 
 #Region "vars"
 
-    Public Shared _brItems As List(Of BrItem)
+    Public Shared _brItems As List(Of ImpactPush)
 
 #End Region
 
@@ -30,7 +30,7 @@ Partial Public Class NativeBridge
         Try
             ' A non-entity argument makes CType throw, and the catch then leaves _taskRecords
             ' unchanged.
-            Dim record As New CjItem(CType(entity, GTA.Entity), interval, persistent)
+            Dim record As New EntityCleanup(CType(entity, GTA.Entity), interval, persistent)
             _taskRecords.Add(record)
 
         Catch ex As Exception
@@ -42,19 +42,19 @@ Partial Public Class NativeBridge
     ''' shifts an entry that has not been visited yet.
     ''' </summary>
     Public Shared Sub ReleaseAll()
-        GetBkqLevel()
-        RunBbqStep()
+        SampleFrameDelta()
+        AdvanceThrottleTime()
         PruneSettings()
-        RunBklStep()
-        RunBezStep()
-        RunBdxStep()
+        UpdatePedEntries()
+        DrawDebugOverlay()
+        MonitorRagdollPeds()
 
-        Dim itemIndex As Integer = CountDeItems(_itemRecords) - 1
+        Dim itemIndex As Integer = CountRagdollBlocks(_itemRecords) - 1
         While itemIndex >= 0
             Try
                 _itemRecords(itemIndex).MonitorRagdoll()
             Catch ex As Exception
-                RemoveDeItemAt(_itemRecords, itemIndex)
+                RemoveRagdollBlockAt(_itemRecords, itemIndex)
             End Try
             itemIndex -= 1
         End While
@@ -67,19 +67,19 @@ Partial Public Class NativeBridge
                 ' whose update failed.
                 If _damageRecords(damageIndex).IsPaused Then Throw New Exception(CStr(GetText(24492)))
             Catch ex As Exception
-                RemoveDdItemAt(_damageRecords, damageIndex)
+                RemoveDamageRecordAt(_damageRecords, damageIndex)
             End Try
             damageIndex -= 1
         End While
 
-        Dim checkIndex As Integer = CountCwItems(_checkRecordList) - 1
+        Dim checkIndex As Integer = CountCheckRecords(_checkRecordList) - 1
         While checkIndex >= 0
             Try
-                ExecuteCwDot(_checkRecordList(checkIndex))
+                ApplyCheckRecordForces(_checkRecordList(checkIndex))
                 ' A bound record is dropped the same way, after it has run once this tick.
                 If _checkRecordList(checkIndex)._isBound Then Throw New Exception(CStr(GetText(24492)))
             Catch ex As Exception
-                RemoveCwItemAt(_checkRecordList, checkIndex)
+                RemoveCheckRecordAt(_checkRecordList, checkIndex)
             End Try
 
             checkIndex -= 1
@@ -90,7 +90,7 @@ Partial Public Class NativeBridge
             Try
                 _taskRecords(taskIndex).Sweep()
             Catch ex As Exception
-                RemoveCjItemAt(_taskRecords, taskIndex)
+                RemoveEntityCleanupAt(_taskRecords, taskIndex)
             End Try
             taskIndex -= 1
         End While
@@ -98,7 +98,7 @@ Partial Public Class NativeBridge
         Dim blipIndex As Integer = _blipRecords.Count - 1
         While blipIndex >= 0
             Try
-                RunAvChs(_blipRecords(blipIndex))
+                UpdateTimedPush(_blipRecords(blipIndex))
             Catch ex As Exception
                 _blipRecords.RemoveAt(blipIndex)
             End Try
@@ -117,10 +117,10 @@ Partial Public Class NativeBridge
             stepIndex -= 1
         End While
 
-        Dim cueIndex As Integer = AuListCount(_audioCues) - 1
+        Dim cueIndex As Integer = CountVisibilityHolds(_audioCues) - 1
         While cueIndex >= 0
             Try
-                RunAuCgw(_audioCues(cueIndex))
+                MonitorVisibilityHold(_audioCues(cueIndex))
             Catch ex As Exception
                 _audioCues.RemoveAt(cueIndex)
             End Try
@@ -128,31 +128,31 @@ Partial Public Class NativeBridge
             cueIndex -= 1
         End While
 
-        If CountDjItems(_activeMaterials) > 0 Then
-            ' RunDjItem must not add to or remove from _activeMaterials, or the For Each throws
+        If CountMenus(_activeMaterials) > 0 Then
+            ' DrawOverlayMenu must not add to or remove from _activeMaterials, or the For Each throws
             ' InvalidOperationException.
             For Each entry As Overlay.Menu In _activeMaterials
                 entry.IsSelectionSaved = True
 
-                RunDjItem(entry)
+                DrawOverlayMenu(entry)
             Next
         End If
 
         RemoveAllEntries()
         FadeEmitters(1)
-        RunBjhStep()
+        DrawDebugEntries()
 
         If _isMenuOpen Then
-            ' The flag is cleared before RunAypStep runs, so that step runs once each time the
+            ' The flag is cleared before StartSpawnSequence runs, so that step runs once each time the
             ' flag is set.
             _isMenuOpen = False
-            RunAypStep()
+            StartSpawnSequence()
         End If
 
-        InvokeBct(10)
+        UpdatePedGroups(10)
 
         If _checkEnabled Then
-            RunBjsStep()
+            LoadStoredPositions()
         End If
     End Sub
 
@@ -161,7 +161,7 @@ Partial Public Class NativeBridge
         ' four scales are already loaded.
         If Not LookSensitivityX = -1 Then Return
 
-        Dim ini As New App.Ini.IniFile("", CStr(GetAugState()))
+        Dim ini As New App.Ini.IniFile("", CStr(GetSettingsFolder()))
 
         LookSensitivityX = ini.ReadDouble(CStr(GetText(24504)), CStr(GetText(1024)), 1, True)
 
@@ -178,7 +178,7 @@ Partial Public Class NativeBridge
     ''' An omitted flag is False, which selects the two-reading path.
     ''' </summary>
     Public Shared Function CalculateBrightness(Optional alternate As Boolean = Nothing) As Integer
-        RunBgbStep()
+        EnsureScaleSettingsLoaded()
 
         If alternate Then
             ' Subtracting 127 centres the raw reading before scaling. For example, a raw 200 with
@@ -197,7 +197,7 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Function CalculateContrast(Optional alternate As Boolean = Nothing) As Integer
-        RunBgbStep()
+        EnsureScaleSettingsLoaded()
 
         If Not alternate Then
             Dim result As Integer = CInt(RoundValue((GTA.Native.Function.Call(Of Integer)(CType(15663090593132522535UL, GTA.Native.Hash), ToIntArg(0), ToIntArg(4)) - 127 + (GTA.Native.Function.Call(Of Integer)(CType(15663090593132522535UL, GTA.Native.Hash), ToIntArg(0), ToIntArg(3)) - 127)) * _alphaScale))
@@ -229,7 +229,7 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Sub SetLightIntensity(value As Double)
-        Dim index As Integer = CountCkItems(_lights) - 1
+        Dim index As Integer = CountChargeAttacks(_lights) - 1
         While index >= 0
             Try
                 ' A failing light is skipped but stays in the list, unlike the records pruned in
@@ -245,7 +245,7 @@ Partial Public Class NativeBridge
         Dim index As Integer = _lights.Count - 1
         While index >= 0
             Try
-                SetCkValue(_lights(index), value)
+                SetChargeAttackTurnLimit(_lights(index), value)
             Catch ex As Exception
             End Try
             index -= 1
@@ -266,17 +266,17 @@ Partial Public Class NativeBridge
             lightIndex -= 1
         End While
 
-        Dim itemIndex As Integer = CountBrItems(_brItems) - 1
+        Dim itemIndex As Integer = CountImpactPushes(_brItems) - 1
         While itemIndex >= 0
             Try
-                RunBrCsp(_brItems(itemIndex))
+                UpdateImpactPush(_brItems(itemIndex))
             Catch ex As Exception
             End Try
 
             itemIndex -= 1
         End While
 
-        ' Invalid items are removed only after the loop, so every item gets RunBrCsp this pass.
+        ' Invalid items are removed only after the loop, so every item gets UpdateImpactPush this pass.
         RemoveInvalid(_brItems)
     End Sub
 

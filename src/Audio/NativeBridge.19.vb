@@ -8,11 +8,11 @@ Partial Public Class NativeBridge
     Public Shared Sub SendNearbyEntitiesAway(ByVal position As GTA.Math.Vector3, ByVal radius As Double, Optional ByVal includePeds As Boolean = True, Optional ByVal includeVehicles As Boolean = True, Optional ByVal includeProps As Boolean = True)
         For Each entity As GTA.Entity In CType(GetNearbyEntities(position, CSng(radius)), GTA.Entity())
             Try
-                If CheckAwb(entity) Then
+                If DoesEntityExist(entity) Then
                     If AreEntitiesDifferent(entity, GetPlayerCharacter(GTA.Game.Player)) AndAlso AreEntitiesDifferent(entity, GetPedCurrentVehicle(CType(GetPlayer(), GTA.Player).Character)) Then
                         ' Each flag only filters by kind. An entity that matches no enabled kind
                         ' is left in place.
-                        If (CheckAwd(entity) AndAlso includePeds) OrElse (CheckAwe(entity) AndAlso includeVehicles) OrElse (CheckAwf(entity) AndAlso includeProps) Then
+                        If (IsEntityAPed(entity) AndAlso includePeds) OrElse (IsEntityAVehicle(entity) AndAlso includeVehicles) OrElse (CheckAwf(entity) AndAlso includeProps) Then
                             ' The entity is relocated before DeleteEntity runs, so it has left the
                             ' radius whatever the deletion call does.
                             entity.Position = ScaleVector(GTA.Math.Vector3.WorldDown.Around(100.0F), 100.0F)
@@ -71,7 +71,7 @@ Partial Public Class NativeBridge
         If IsEntityAttached(entity) Then
             For Each candidate As GTA.Entity In CType(GetNearbyEntities(GetEntityPosition(entity), CSng(radius)), GTA.Entity())
                 Try
-                    If CheckAwb(candidate) Then
+                    If DoesEntityExist(candidate) Then
                         If IsEntityAttachedTo(entity, candidate) Then Return candidate
                     End If
                 Catch ex As Exception
@@ -116,9 +116,9 @@ Partial Public Class NativeBridge
         Return CType(AddRope(CType(ropeType, GTA.RopeType), New GTA.Math.Vector3(CSng(x), CSng(y), CSng(z)), New GTA.Math.Vector3(CSng(rotX), CSng(rotY), CSng(rotZ)), CSng(length), CSng(minLength), breakable), GTA.Rope)
     End Function
     Public Shared Function CreateRopeBetweenEntities(ByVal source As Object, ByVal target As Object, Optional ByVal factor As Double = 1.0, Optional ByVal length As Double = 0.0, Optional ByVal activate As Boolean = True) As GTA.Rope
-        ' When the source is a ped and the target fails CheckAwb, the caller's factor and length
+        ' When the source is a ped and the target fails DoesEntityExist, the caller's factor and length
         ' are replaced, so the rope spans exactly the current distance.
-        If IsPedEntity(source) AndAlso Not CheckAwb(target) Then
+        If IsPedEntity(source) AndAlso Not DoesEntityExist(target) Then
             factor = 1.0
             length = GetDistance(CType(source, GTA.Entity).Position, GetEntityPosition(target))
         End If

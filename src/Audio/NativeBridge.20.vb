@@ -19,10 +19,10 @@ Partial Public Class NativeBridge
 		Dim argB As InputArgument
 		posA = GetEntityPosition(targetEntity)
 		posB = GetEntityPosition(otherEntity)
-		' Before attaching, targetEntity gets this preparation only when CheckAwd is true.
+		' Before attaching, targetEntity gets this preparation only when IsEntityAPed is true.
 		' otherEntity gets it only when it is a ped. Its anchor point is also replaced by the
 		' native position.
-		If CheckAwd(targetEntity) Then
+		If IsEntityAPed(targetEntity) Then
 			posA = [Function].Call(Of Vector3)(CType(1711508347870014286UL, Hash), New InputArgument() {ToEntityArg(targetEntity), 0, ToIntArg(0), ToIntArg(0), ToIntArg(0)})
 			CallNative(CType(12581363652839441482UL, Hash), New InputArgument() {ToEntityArg(targetEntity), ToIntArg(-1), -1, 0, ToIntArg(0), 0})
 			CallNative(CType(6604407477447426083UL, Hash), New InputArgument() {DirectCast(targetEntity, Entity), ToBoolArg(False)})
@@ -68,8 +68,8 @@ Partial Public Class NativeBridge
 		If VectorsNotEqual(localB, New Vector3()) Then
 			posB = [Function].Call(Of Vector3)(CType(1772715284438788168UL, Hash), New InputArgument() {DirectCast(otherEntity, Entity), ToFloatArg(localB.X), ToFloatArg(localB.Y), ToFloatArg(localB.Z)})
 		End If
-		CheckAwd(targetEntity)
-		CheckAwd(otherEntity)
+		IsEntityAPed(targetEntity)
+		IsEntityAPed(otherEntity)
 		CallNative(CType(4437713091426519747UL, Hash), New InputArgument() {ToIntArg(GetRopeHandle(ropeObject)), DirectCast(targetEntity, Entity), ToEntityArg(otherEntity), ToFloatArg(posA.X), ToFloatArg(posA.Y), ToFloatArg(posA.Z), posB.X, posB.Y, ToFloatArg(posB.Z), DoubleToInputArgument(ropeLength), ToBoolArg(False), ToBoolArg(False), argA, argB})
 		ApplyBarSetting(targetEntity, True, True)
 		SetEntityFlags(otherEntity, True, True)
@@ -183,12 +183,12 @@ Partial Public Class NativeBridge
 		Dim entityModel As Model = DirectCast(target, Entity).Model
 		Dim dimensions As Vector3 = entityModel.GetDimensions()
 		Dim dimensionBase As Vector3 = GetEntityPosition(target)
-		' Height above the base is 0.5 for peds (measured from a bone position), 1.5 when CheckAwe
+		' Height above the base is 0.5 for peds (measured from a bone position), 1.5 when IsEntityAVehicle
 		' is false, and otherwise the model's own Z dimension.
 		If IsPedEntity(target) Then
 			dimensions.Z = 0.5F
 			dimensionBase = [Function].Call(Of Vector3)(CType(1711508347870014286UL, Hash), New InputArgument() {ToEntityArg(target), ToIntArg(31086), ToIntArg(0), ToIntArg(0), ToIntArg(0)})
-		ElseIf Not CheckAwe(target) Then
+		ElseIf Not IsEntityAVehicle(target) Then
 			dimensions.Z = 1.5F
 		End If
 		dimensionBase = SubtractVectors(dimensionBase, GetCameraDirection())

@@ -18,7 +18,7 @@ Partial Public Class NativeBridge
             ActiveCamera = CreateCamera(CameraOrigin, GTA.GameplayCamera.Rotation, GetGameplayFieldOfView())
             CameraPosition = GetEntityOffsetFromWorld(target, CameraOrigin)
             CameraPitch = BasePitch
-            CameraHeading = MeasureVector(AimVector * -1.0F)
+            CameraHeading = GetDirectionHeading(AimVector * -1.0F)
             EntityHandle = GTA.Native.Function.Call(Of Integer)(GTA.Native.Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
             ' At 1 the first orbit step snaps fully to the target offset; later frames ease as the
             ' factor drops.
@@ -52,7 +52,7 @@ Partial Public Class NativeBridge
         Dim verticalInput As Double = CalculateContrast(IsInputEnabled()) * SideSign * Multiplier
         Multiplier = 1
 
-        If GetAzm() Then
+        If IsUsingGamepad() Then
             If IsAiming AndAlso verticalInput = 0 Then
                 verticalInput = (GTA.Native.Function.Call(Of Integer)(GTA.Native.Hash.GET_CONTROL_VALUE, 0, 219) - 127) * LookSensitivityY * 0.5
             End If
@@ -97,7 +97,7 @@ Partial Public Class NativeBridge
             CameraPitch = BasePitch * -1
         ElseIf ShowOverlay(ControlId.LookBehind, True) Then
             SideSign = 1
-            CameraHeading = MeasureVector(ScaleVector(SavedCameraPosition, -1.0F))
+            CameraHeading = GetDirectionHeading(ScaleVector(SavedCameraPosition, -1.0F))
             TargetLift = SavedDistance
             CameraPitch = DefaultPitch
         End If
@@ -122,7 +122,7 @@ Partial Public Class NativeBridge
         ' pitchScale runs from 1.75 at level pitch down to 0.75 at the limit. For example, pitch
         ' 150 gives 1.75 - 0.5 = 1.25, so the orbit distance shrinks at steep angles.
         Dim pitchScale As Double = 1.75 - AbsoluteValue(CameraPitch) / pitchLimit
-        Dim orbitOffset As GTA.Math.Vector3 = ScaleVector(ScaleVector(AddVectors(ConvertAvp(CameraHeading), New GTA.Math.Vector3(0, 0, CSng(CameraPitch * 2 / pitchLimit))), CSng(zoom)) * CSng(pitchScale), SideSign)
+        Dim orbitOffset As GTA.Math.Vector3 = ScaleVector(ScaleVector(AddVectors(DirectionFromHeading(CameraHeading), New GTA.Math.Vector3(0, 0, CSng(CameraPitch * 2 / pitchLimit))), CSng(zoom)) * CSng(pitchScale), SideSign)
 
         ' The camera moves the fraction TransitionProgress of the way toward the orbit offset each
         ' frame.
@@ -143,13 +143,13 @@ Partial Public Class NativeBridge
         If AreVectorsEqual(AimDirection, GetZeroVector()) Then
             If IsSwitching Then
                 Dim sideDirection As GTA.Math.Vector3 = GTA.Math.Vector3.Normalize(SubtractVectors(GetEntityPosition(target), GetCameraPosition(ActiveCamera)))
-                sideDirection = ConvertAvp(MeasureVector(sideDirection) - 90)
+                sideDirection = DirectionFromHeading(GetDirectionHeading(sideDirection) - 90)
 
                 Dim pointTarget As GTA.Math.Vector3 = GetEntityOffsetFromWorld(target, AddVectors(AddVectors(CType(target, GTA.Entity).Position, ScaleVector(GTA.Math.Vector3.WorldUp, CSng(heightOffset))), ScaleVector(sideDirection, CSng(sideOffset))))
                 PointCameraAt(ActiveCamera, target, pointTarget)
             Else
                 Dim toTarget As GTA.Math.Vector3 = NormalizeVector(GetEntityPosition(target) - CType(ActiveCamera, GTA.Camera).Position)
-                Dim rightVector As GTA.Math.Vector3 = ScaleVector(FromHeading(MeasureVector(toTarget) + 90), -1.0F)
+                Dim rightVector As GTA.Math.Vector3 = ScaleVector(FromHeading(GetDirectionHeading(toTarget) + 90), -1.0F)
                 Dim desiredDirection As GTA.Math.Vector3 = GTA.Math.Vector3.Normalize(AddVectors(AddVectors(AddVectors(GetCameraPosition(ActiveCamera), ScaleVector(toTarget, CSng(ZoomDistance))), ScaleVector(rightVector, CSng(sideOffset)) * 0.65F), ScaleVector(ScaleVector(GTA.Math.Vector3.WorldUp, CSng(heightOffset)), 0.65F)) - GetCameraPosition(ActiveCamera))
 
                 Dim scratch As GTA.Math.Vector3 = desiredDirection - GetCameraDirection(ActiveCamera)
@@ -170,7 +170,7 @@ Partial Public Class NativeBridge
             CType(ActiveCamera, GTA.Camera).Direction = AimDirection
         End If
 
-        SetRelativeHeading(CSng(GetEntityHeading(GetPlayerCharacter(GetPlayer())) - MeasureVector(GetCameraDirection(ActiveCamera))))
+        SetRelativeHeading(CSng(GetEntityHeading(GetPlayerCharacter(GetPlayer())) - GetDirectionHeading(GetCameraDirection(ActiveCamera))))
 
         GTA.World.RenderingCamera = CType(ActiveCamera, GTA.Camera)
     End Sub
@@ -189,7 +189,7 @@ Partial Public Class NativeBridge
             ActiveCamera = GTA.World.CreateCamera(CameraOrigin, GetCameraRotation2(), GetGameplayFieldOfView())
             CameraPosition = GetEntityOffsetFromWorld(target, CameraOrigin)
             CameraPitch = BasePitch
-            CameraHeading = MeasureVector(ScaleVector(AimVector, -1.0F))
+            CameraHeading = GetDirectionHeading(ScaleVector(AimVector, -1.0F))
             EntityHandle = GTA.Native.Function.Call(Of Integer)(GTA.Native.Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
             TransitionProgress = 1
             AimVector.Z = CSng(AimVector.Z - 0.2)
@@ -225,10 +225,10 @@ Partial Public Class NativeBridge
             CType(PropEntity, GTA.Entity).IsVisible = False
         End If
 
-        Dim lookX As Double = CalculateBrightness(GetAzm()) * Smoothing
+        Dim lookX As Double = CalculateBrightness(IsUsingGamepad()) * Smoothing
         Smoothing = 1
 
-        If GetAzm() Then
+        If IsUsingGamepad() Then
             lookX *= 0.75
         End If
 
@@ -238,10 +238,10 @@ Partial Public Class NativeBridge
             CameraHeading = CameraHeading Mod 360
         End If
 
-        Dim lookY As Double = CalculateContrast(GetAzm()) * SideSign * Multiplier
+        Dim lookY As Double = CalculateContrast(IsUsingGamepad()) * SideSign * Multiplier
         Multiplier = 1
 
-        If GetAzm() Then
+        If IsUsingGamepad() Then
             lookY *= 0.95 * sensitivity
         End If
 
@@ -272,7 +272,7 @@ Partial Public Class NativeBridge
             CameraPitch = BasePitch * -1
         ElseIf ShowOverlay(ControlId.LookBehind, True) Then
             SideSign = 1
-            CameraHeading = MeasureVector(ScaleVector(SavedCameraPosition, -1.0F))
+            CameraHeading = GetDirectionHeading(ScaleVector(SavedCameraPosition, -1.0F))
             TargetLift = SavedDistance
             CameraPitch = DefaultPitch
         End If
@@ -331,8 +331,8 @@ Partial Public Class NativeBridge
 
         SavedPosition = rotation
 
-        Dim targetRotation As GTA.Math.Vector3 = NormalizeAvn(SavedPosition)
-        Dim currentRotation As GTA.Math.Vector3 = ToRotation(LookOffset)
+        Dim targetRotation As GTA.Math.Vector3 = DirectionFromRotation(SavedPosition)
+        Dim currentRotation As GTA.Math.Vector3 = RotationToDirection(LookOffset)
         currentRotation = AddVectors(currentRotation, ScaleVector(SubtractVectors(targetRotation, currentRotation), 1.0F))
         LookOffset = WithRotation(currentRotation, 0.0)
 

@@ -65,7 +65,7 @@ Partial Public Class NativeBridge
 
         Dim offset As New Vector3(CSng(OffsetX), CSng(OffsetY), CSng(OffsetZ))
         Dim position As Vector3 = GetEntityOffsetInWorld(o, offset)
-        Dim direction As Vector3 = NormalizeAvn(GetEntityRotation(o))
+        Dim direction As Vector3 = DirectionFromRotation(GetEntityRotation(o))
 
         DrawLightWithRange(position, GetAquaColor(), 1.0F, 10.0F)
 
@@ -113,7 +113,7 @@ Partial Public Class NativeBridge
 
         Dim found As Prop
 
-        If CheckAwb(o) Then
+        If DoesEntityExist(o) Then
 
             ' The cast requires o to be a Ped. Only props within 1.5 units that use the model of
             ' the current weapon are searched.
@@ -123,7 +123,7 @@ Partial Public Class NativeBridge
 
                 Try
 
-                    If CheckAwb(candidate) Then
+                    If DoesEntityExist(candidate) Then
                         ' A candidate matches if it is attached to the ped, or if the current
                         ' weapon's group equals this constant.
                         If IsEntityAttachedTo(candidate, o) OrElse CInt(GetWeaponGroup(CType(GetPedWeapons(o), WeaponCollection).Current)) = 1548507267 Then
@@ -184,7 +184,7 @@ Partial Public Class NativeBridge
         Dim result As Boolean
         ' The native is queried only when both entities pass the check; otherwise the result is
         ' False.
-        If CheckAwb(o) AndAlso CheckAwb(p) Then
+        If DoesEntityExist(o) AndAlso DoesEntityExist(p) Then
             result = GTA.Native.Function.Call(Of Boolean)(CType(14442313745284758776UL, Hash), ToEntityArg(o), ToEntityArg(p), ToIntArg(q))
         Else
             result = False
@@ -195,13 +195,13 @@ Partial Public Class NativeBridge
 
     Public Shared Function IsHostileTo(o As Object, p As Object) As Boolean
         If Not ObjectsEqual(o, p) Then
-            If CheckAwd(p) AndAlso CheckAwd(o) AndAlso CType(p, Ped).IsInCombatAgainst(CType(o, Ped)) Then Return True
+            If IsEntityAPed(p) AndAlso IsEntityAPed(o) AndAlso CType(p, Ped).IsInCombatAgainst(CType(o, Ped)) Then Return True
             If CheckEntityPair(o, p, 1) Then Return True
         End If
         ' For the player's character, any wanted level above zero counts p as hostile, whatever
         ' its combat state.
         If ObjectsEqual(o, GetPlayerCharacter(Game.Player)) Then
-            If GetWantedLevel(GetPlayer()) > 0 AndAlso CheckAwd(p) AndAlso IsActiveHandle(p) Then Return True
+            If GetWantedLevel(GetPlayer()) > 0 AndAlso IsEntityAPed(p) AndAlso IsActiveHandle(p) Then Return True
         End If
         Return False
     End Function

@@ -120,7 +120,7 @@ Partial Public Class NativeBridge
 
     Public Shared Function IsSameEntity(ByVal first As Object, ByVal second As Object) As Boolean
 
-        If Not CheckAwb(first) Then
+        If Not DoesEntityExist(first) Then
             Return False
         End If
         If Not IsEntityValid(second) Then
@@ -185,8 +185,8 @@ Partial Public Class NativeBridge
 
     Private Shared Sub RemoveAllEntries()
         ' Backward iteration keeps unvisited indices stable if the list shrinks during the loop.
-        For index As Integer = GetCrListCount(TrackedEntries) - 1 To 0 Step -1
-            ProcessCr(TrackedEntries(index))
+        For index As Integer = CountFadeControllers(TrackedEntries) - 1 To 0 Step -1
+            UpdateFadeController(TrackedEntries(index))
         Next
     End Sub
 
@@ -198,10 +198,10 @@ Partial Public Class NativeBridge
 
     Public Shared Function GetLastSlot() As Integer
         ' An empty list gives -1.
-        If GetCrListCount(TrackedEntries) <= 0 Then
+        If CountFadeControllers(TrackedEntries) <= 0 Then
             Return -1
         End If
-        Return TrackedEntries(GetCrListCount(TrackedEntries) - 1).EntityId
+        Return TrackedEntries(CountFadeControllers(TrackedEntries) - 1).EntityId
     End Function
 
     Public Shared Sub DrawRotatedText(ByVal text As Object, ByVal x As Double, ByVal y As Double, ByVal angle As Double, Optional ByVal textColor As Color = Nothing, Optional ByVal centered As Boolean = False, Optional ByVal shadow As Boolean = True, Optional ByVal scale As Double = 0.3, Optional ByVal font As Short = 4, Optional ByVal alpha As Short = 255)
@@ -214,7 +214,7 @@ Partial Public Class NativeBridge
         ' The angle is turned by 90 and mirrored, so 0 becomes -90 before conversion.
         angle += 90
         angle *= -1
-        direction = ConvertAvp(angle)
+        direction = DirectionFromHeading(angle)
         ' Characters are spaced 0.0125 times scale along the direction. At the default 0.3 that is
         ' 0.00375 per character.
         stepX = direction.X * 0.0125 * scale
@@ -311,9 +311,9 @@ Partial Public Class NativeBridge
             Next
         End If
         If Not CType(Renderer, Overlay.Menu).IsSelectionSaved Then
-            ExecuteDj(Renderer)
+            RestoreMenuSelection(Renderer)
         End If
-        RunDjItem(Renderer)
+        DrawOverlayMenu(Renderer)
     End Sub
 
 #End Region

@@ -17,7 +17,7 @@ Namespace Audio
             ' Holding either look-behind control refreshes the stamp. The result stays True until
             ' timeoutMs passes after the last refresh; with the default 200, a check 150 ms later
             ' is True and one 250 ms later is False.
-            If IsBgAllowed(ControlId.LookBehind) OrElse IsBgAllowed(ControlId.VehicleLookBehind) Then
+            If IsControlHeld(ControlId.LookBehind) OrElse IsControlHeld(ControlId.VehicleLookBehind) Then
                 _eventStamp = Now
             End If
             Dim current As DateTime = GetNow()
@@ -107,11 +107,11 @@ Namespace Audio
                     propModel.Request()
                     ' Places the helper 50 to under 100 units along the vector from
                     ' GetWorldDownVector, since NextDouble is in [0, 1).
-                    _eventData = World.CreateProp(propModel, ScaleVector(GetWorldDownVector(), CSng(50 + 50 * CType(GetBco(), Random).NextDouble())), False, False)
+                    _eventData = World.CreateProp(propModel, ScaleVector(GetWorldDownVector(), CSng(50 + 50 * CType(GetSharedRandom(), Random).NextDouble())), False, False)
                     WaitFrames(0)
                 End If
             End If
-            Dim valid As Boolean = CheckAwb(_eventData)
+            Dim valid As Boolean = DoesEntityExist(_eventData)
             If valid Then
                 ' Reapplied on every call: frozen, zero rotation, visible but with alpha 0, so it
                 ' exists for the game yet is never seen.
@@ -174,7 +174,7 @@ Namespace Audio
                 DirectCast(_menu, Overlay.Menu).AddOption(CStr(index), entries(index), "", -1, False, Nothing)
             Next
             DirectCast(_menu, Overlay.Menu).RestoreSelection()
-            RunDjItem(_menu)
+            DrawOverlayMenu(_menu)
         End Sub
 
         Private Shared Sub ProcessEntries()
@@ -189,13 +189,13 @@ Namespace Audio
                 ' Keeps the list bounded by dropping the oldest entry, at index 0, once the count
                 ' exceeds _blockIdShort.
                 If _blockRecordList.Count > _blockIdShort Then
-                    RemoveCvAt(_blockRecordList, 0)
+                    RemoveActiveEntryAt(_blockRecordList, 0)
                 End If
             End If
         End Sub
 
         Public Shared Sub ClearEntries()
-            ClearCvList(_blockRecordList)
+            ClearActiveEntryList(_blockRecordList)
         End Sub
 
         Public Shared Sub ExplodeEntity(ByVal target As Object, Optional ByVal force As Vector3 = Nothing, Optional ByVal scale As Double = 1, Optional ByVal explosion As ExplosionType = CType(36, ExplosionType))
@@ -232,8 +232,8 @@ Namespace Audio
                     rotation = CType(target, Entity).Rotation
                 End If
                 Dim ahead As Vector3 = GetEntityPosition(target) + NormalizeVector(CType(target, Entity).Velocity)
-                Dim front As Vector3 = AddVectors(CType(target, Entity).Position, ToRotation(rotation))
-                Dim back As Vector3 = CType(target, Entity).Position - NormalizeAvn(rotation)
+                Dim front As Vector3 = AddVectors(CType(target, Entity).Position, RotationToDirection(rotation))
+                Dim back As Vector3 = CType(target, Entity).Position - DirectionFromRotation(rotation)
                 ' True when the point one unit ahead along the velocity is nearer the front point
                 ' than the back one. Any exception gives False.
                 If ahead.DistanceTo(front) < ahead.DistanceTo(back) Then
@@ -248,8 +248,8 @@ Namespace Audio
             Dim registered As Boolean
             Try
                 Dim host As New Scripts2.ScriptHost()
-                SetDtValue(host, value)
-                ' The host is kept only when SetDtValue succeeded; any exception gives False.
+                OpenMediaFile(host, value)
+                ' The host is kept only when OpenMediaFile succeeded; any exception gives False.
                 _entities.Add(host)
                 registered = True
             Catch ex As Exception

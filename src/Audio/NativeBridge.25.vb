@@ -12,7 +12,7 @@ Partial Public Class NativeBridge
     ''' </summary>
     Public Shared Function AddEntity(source As Object) As ScriptHost
         Dim r As ScriptHost = New ScriptHost
-        Call SetDtValue(r, source)
+        Call OpenMediaFile(r, source)
         _entities.Add(r)
         Return r
     End Function
@@ -28,9 +28,9 @@ Partial Public Class NativeBridge
                 End If
             End If
         Next
-        ' No live match falls back to GetBjnValue.
+        ' No live match falls back to AddMediaHost.
         If found Is Nothing Then
-            found = CType(GetBjnValue(source), ScriptHost)
+            found = CType(AddMediaHost(source), ScriptHost)
         End If
         Return found
     End Function
@@ -78,7 +78,7 @@ Partial Public Class NativeBridge
                     ' skipped by the inner Catch.
                     If parts.Count = 3 Then
                         Dim position As New Vector3(ParseSingle(parts(0)), CSng(parts(1)), ParseSingle(parts(2)))
-                        ForwardAyq(position, 0.25)
+                        ClearAroundPosition(position, 0.25)
                     End If
                 Catch
                 End Try
@@ -101,7 +101,7 @@ Partial Public Class NativeBridge
                     Dim p As String = parts(i)
                     SetGameTimeScale(0)
                     Call WriteLog(ConcatStrings(GetText(23530), p), True, False, False, "", 0)
-                    GetBjnValue(p)
+                    AddMediaHost(p)
                     i += 1
                 End While
             Catch e As Exception
@@ -114,7 +114,7 @@ Partial Public Class NativeBridge
         Call WriteLog(CStr(GetText(25274)) & CStr(name), False, True, False, "", 0)
         Try
             Call WriteLog(CStr(GetText(23530)) & CStr(name), True, False, False, "", 0)
-            GetBjnValue(name)
+            AddMediaHost(name)
             Call WaitFrames(0)
         Catch
         End Try

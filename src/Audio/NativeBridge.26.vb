@@ -21,14 +21,14 @@ Partial Public Class NativeBridge
             record.TimeoutMs = timeoutMs
             record.Amount = amount
             record.TargetPed = targetPed
-            ' ExecuteDd runs on the filled record before the record is added to the list.
-            ExecuteDd(record)
+            ' StartDamageRecord runs on the filled record before the record is added to the list.
+            StartDamageRecord(record)
             _damageRecords.Add(record)
         End If
     End Sub
 
     ''' <summary>
-    ''' Does nothing unless the object passes CheckAwb and is a vehicle entity. Damage amounts of
+    ''' Does nothing unless the object passes DoesEntityExist and is a vehicle entity. Damage amounts of
     ''' zero or less skip that kind of damage.
     ''' </summary>
     Public Shared Sub ApplyVehicleDamage(ByVal vehicleObject As Object, Optional ByVal engineDamage As Integer = 0, Optional ByVal tankDamage As Short = 0, Optional ByVal bodyDamage As Short = 0)
@@ -37,7 +37,7 @@ Partial Public Class NativeBridge
         Dim vehicle As GTA.Vehicle
         Dim matched As Boolean
 
-        If Not CheckAwb(vehicleObject) Then
+        If Not DoesEntityExist(vehicleObject) Then
             Exit Sub
         End If
 
@@ -59,13 +59,13 @@ Partial Public Class NativeBridge
         End If
 
         If matched Then
-            ForwardAyi(-1, Localization.StringTable.GetString(25378), vehicleObject, "")
+            PlayEntitySound(-1, Localization.StringTable.GetString(25378), vehicleObject, "")
         Else
-            ForwardAyi(-1, Localization.StringTable.GetString(25332), vehicleObject, "")
+            PlayEntitySound(-1, Localization.StringTable.GetString(25332), vehicleObject, "")
         End If
 
         ' This second notification is sent after either of the two above.
-        ForwardAyi(-1, Localization.StringTable.GetString(25408), vehicleObject, GetText(25422))
+        PlayEntitySound(-1, Localization.StringTable.GetString(25408), vehicleObject, GetText(25422))
 
         If engineDamage > 0 Then
             vehicle = CType(vehicleObject, GTA.Vehicle)
@@ -83,15 +83,15 @@ Partial Public Class NativeBridge
         End If
 
         ' The check runs even when no damage was given, so a vehicle already at zero health goes
-        ' to ForwardBjx again.
+        ' to SetVehicleFlag again.
         If GetEntityHealth(vehicleObject) <= 0 Then
-            ForwardBjx(CType(vehicleObject, GTA.Vehicle), False, True)
+            SetVehicleFlag(CType(vehicleObject, GTA.Vehicle), False, True)
         End If
 
     End Sub
 
     Public Shared Sub ReportVehicleEvent(ByVal vehicleObject As Object)
-        ForwardAyi(-1, GetText(25452), vehicleObject, GetText(25484))
+        PlayEntitySound(-1, GetText(25452), vehicleObject, GetText(25484))
     End Sub
 
     ''' <summary>
@@ -130,7 +130,7 @@ Partial Public Class NativeBridge
             names.Add(CStr(GetText(25900)))
 
             For Each name As String In names
-                candidate = GetVectorBft(entityObject, name)
+                candidate = GetNamedBonePosition(entityObject, name)
                 If candidate <> GetZeroVector() AndAlso VectorsNotEqual(candidate, position) Then
                     position = candidate
                     Exit For
@@ -149,7 +149,7 @@ Partial Public Class NativeBridge
     ''' </summary>
     Public Shared Sub TrackRagdoll(ByVal pedObject As Object)
 
-        Dim entry As DeItem
+        Dim entry As RagdollBlock
 
         Try
 
@@ -163,7 +163,7 @@ Partial Public Class NativeBridge
 
             entry = Nothing
 
-            For Each candidate As DeItem In _itemRecords
+            For Each candidate As RagdollBlock In _itemRecords
                 If ObjectsEqual(candidate.Ped, pedObject) Then
                     entry = candidate
                     Exit For
@@ -174,7 +174,7 @@ Partial Public Class NativeBridge
             If entry IsNot Nothing Then
                 entry.BlockRagdoll()
             Else
-                entry = New DeItem(CType(pedObject, GTA.Ped))
+                entry = New RagdollBlock(CType(pedObject, GTA.Ped))
                 _itemRecords.Add(entry)
             End If
 
@@ -187,7 +187,7 @@ Partial Public Class NativeBridge
     End Sub
 
     ''' <summary>
-    ''' Returns False when the ped has no current vehicle passing CheckAwb. For the six models
+    ''' Returns False when the ped has no current vehicle passing DoesEntityExist. For the six models
     ''' below, the first hash that matches decides, and the result is whether the ped is not in that
     ''' model's excluded seat. Any other model returns True.
     ''' </summary>
@@ -195,7 +195,7 @@ Partial Public Class NativeBridge
 
         Dim firstModel As GTA.Model, secondModel As GTA.Model, vehicleModel As GTA.Model
 
-        If Not CheckAwb(GetPedCurrentVehicle(pedObject)) Then
+        If Not DoesEntityExist(GetPedCurrentVehicle(pedObject)) Then
             Return False
         End If
 
@@ -241,15 +241,15 @@ Partial Public Class NativeBridge
         Dim index As Short
 
         ' Walks backwards so that RemoveAt does not shift entries not yet visited.
-        For index = CShort(GetDfListCount(_pedEntries) - 1) To 0 Step -1
+        For index = CShort(CountPedEntries(_pedEntries) - 1) To 0 Step -1
 
             Try
 
-                ProcessDfZh(_pedEntries(index))
+                MonitorPedEntry(_pedEntries(index))
 
             Catch ex As Exception
 
-                ProcessDfZi(_pedEntries(index))
+                RestorePedEntryEvents(_pedEntries(index))
                 _pedEntries.RemoveAt(index)
 
             End Try
@@ -274,22 +274,22 @@ Partial Public Class NativeBridge
     End Function
 
     ''' <summary>
-    ''' A ped that fails CheckAwb or CheckAwd is ignored. A known ped only has its start time
+    ''' A ped that fails DoesEntityExist or IsEntityAPed is ignored. A known ped only has its start time
     ''' refreshed; otherwise a new entry is appended.
     ''' </summary>
     Public Shared Sub RegisterPed(ByVal pedObject As Object)
 
         Dim entry As PedEntry
 
-        If Not CheckAwb(pedObject) Then
+        If Not DoesEntityExist(pedObject) Then
             Exit Sub
         End If
 
-        If Not CheckAwd(pedObject) Then
+        If Not IsEntityAPed(pedObject) Then
             Exit Sub
         End If
 
-        entry = CType(GetBkm(CType(pedObject, GTA.Ped)), PedEntry)
+        entry = CType(LookupPedEntry(CType(pedObject, GTA.Ped)), PedEntry)
 
         If entry IsNot Nothing Then
             entry.StartTime = GetNow()

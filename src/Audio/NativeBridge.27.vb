@@ -223,13 +223,13 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function GetAugState() As Object
+    Friend Shared Function GetSettingsFolder() As Object
         Return BuildStatusText()
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub ApplyDhSettings(ByVal iniFile As Object, ByVal section As Object, ByVal key As Object, ByVal value As Object)
+    Friend Shared Sub WriteIniValue(ByVal iniFile As Object, ByVal section As Object, ByVal key As Object, ByVal value As Object)
         CType(iniFile, Global.App.Ini.IniFile).WriteValue(DirectCast(section, String), DirectCast(key, String), DirectCast(value, String))
     End Sub
 
@@ -245,7 +245,7 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunDkUpdate()
+    Friend Shared Sub LoadVolumeScale()
         UpdateVolume()
     End Sub
 
@@ -287,37 +287,37 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountCbItems(ByVal list As Object) As Integer
-        Return CType(list, List(Of CbItem)).Count
+    Friend Shared Function CountRagdollHolds(ByVal list As Object) As Integer
+        Return CType(list, List(Of RagdollHold)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunCbItem(ByVal item As Object)
-        CType(item, CbItem).Monitor()
+    Friend Shared Sub MonitorRagdollHold(ByVal item As Object)
+        CType(item, RagdollHold).Monitor()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RemoveCbItemAt(ByVal list As Object, ByVal index As Integer)
-        CType(list, List(Of CbItem)).RemoveAt(index)
+    Friend Shared Sub RemoveRagdollHoldAt(ByVal list As Object, ByVal index As Integer)
+        CType(list, List(Of RagdollHold)).RemoveAt(index)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function ResolveBebValue(ByVal target As Object) As Object
+    Friend Shared Function FindAnimRecord(ByVal target As Object) As Object
         Return FindEntityRecord(target)
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function IsCcYeReady(ByVal record As Object) As Boolean
+    Friend Shared Function HasLeftFootLanded(ByVal record As Object) As Boolean
         Return CType(record, AnimRecord).CheckGround()
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function IsCcYfReady(ByVal record As Object) As Boolean
+    Friend Shared Function HasRightFootLanded(ByVal record As Object) As Boolean
         Return CType(record, AnimRecord).CheckSettled()
     End Function
 
@@ -335,7 +335,7 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function MeasureVector(ByVal direction As GTA.Math.Vector3) As Double
+    Friend Shared Function GetDirectionHeading(ByVal direction As GTA.Math.Vector3) As Double
         Return GetHeading(direction)
     End Function
 
@@ -349,7 +349,7 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function ComputeBaeValue(ByVal first As Double, ByVal second As Double) As Double
+    Friend Shared Function GetSignedAngleDifference(ByVal first As Double, ByVal second As Double) As Double
         Return GetAngleDifference(first, second)
     End Function
 
@@ -362,8 +362,8 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function GetCeValue(ByVal item As Object) As Integer
-        Return CType(item, CeItem).ComputePriority()
+    Friend Shared Function GetDamageTier(ByVal item As Object) As Integer
+        Return CType(item, DamageTier).ComputePriority()
     End Function
 
 
@@ -436,13 +436,13 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function GetBeoResult(ByVal index As Integer) As Object
+    Friend Shared Function FindCacheEntry(ByVal index As Integer) As Object
         Return FindEntry(index)
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function IsBgAllowed(ByVal control As ControlId) As Boolean
+    Friend Shared Function IsControlHeld(ByVal control As ControlId) As Boolean
         Return IsOverlayVisible(control)
     End Function
 
@@ -507,19 +507,19 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunDjItem(ByVal menu As Object)
+    Friend Shared Sub DrawOverlayMenu(ByVal menu As Object)
         CType(menu, Global.Overlay.Menu).DrawMenu()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountCgItems(ByVal list As Object) As Integer
+    Friend Shared Function CountCacheEntries(ByVal list As Object) As Integer
         Return CType(list, List(Of CacheEntry)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RemoveCgItemAt(ByVal list As Object, ByVal index As Integer)
+    Friend Shared Sub RemoveCacheEntryAt(ByVal list As Object, ByVal index As Integer)
         CType(list, List(Of CacheEntry)).RemoveAt(index)
     End Sub
 
@@ -553,7 +553,7 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBeyStep()
+    Friend Shared Sub LoadDebugFlag()
         LoadDebugSetting()
     End Sub
 
@@ -591,86 +591,86 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountDjSubItems(ByVal list As Object) As Integer
+    Friend Shared Function CountMenuItems(ByVal list As Object) As Integer
         Return CType(list, List(Of Global.Overlay.Menu.MenuItem)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function GetBkqLevel() As Double
+    Friend Shared Function SampleFrameDelta() As Double
         Return MeasureFrameDelta()
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBbqStep()
+    Friend Shared Sub AdvanceThrottleTime()
         UpdateThrottle()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBklStep()
+    Friend Shared Sub UpdatePedEntries()
         PruneEntries()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBezStep()
+    Friend Shared Sub DrawDebugOverlay()
         RenderDebugOverlay()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBdxStep()
+    Friend Shared Sub MonitorRagdollPeds()
         ReleaseTrackedPeds()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountDeItems(ByVal list As Object) As Integer
-        Return CType(list, List(Of DeItem)).Count
+    Friend Shared Function CountRagdollBlocks(ByVal list As Object) As Integer
+        Return CType(list, List(Of RagdollBlock)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RemoveDeItemAt(ByVal list As Object, ByVal index As Integer)
-        CType(list, List(Of DeItem)).RemoveAt(index)
+    Friend Shared Sub RemoveRagdollBlockAt(ByVal list As Object, ByVal index As Integer)
+        CType(list, List(Of RagdollBlock)).RemoveAt(index)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RemoveDdItemAt(ByVal list As Object, ByVal index As Integer)
+    Friend Shared Sub RemoveDamageRecordAt(ByVal list As Object, ByVal index As Integer)
         CType(list, List(Of DamageRecord)).RemoveAt(index)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountCwItems(ByVal list As Object) As Integer
+    Friend Shared Function CountCheckRecords(ByVal list As Object) As Integer
         Return CType(list, List(Of CheckRecord)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub ExecuteCwDot(ByVal record As Object)
+    Friend Shared Sub ApplyCheckRecordForces(ByVal record As Object)
         CType(record, CheckRecord).ApplyForces()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RemoveCwItemAt(ByVal list As Object, ByVal index As Integer)
+    Friend Shared Sub RemoveCheckRecordAt(ByVal list As Object, ByVal index As Integer)
         CType(list, List(Of CheckRecord)).RemoveAt(index)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RemoveCjItemAt(ByVal list As Object, ByVal index As Integer)
-        CType(list, List(Of CjItem)).RemoveAt(index)
+    Friend Shared Sub RemoveEntityCleanupAt(ByVal list As Object, ByVal index As Integer)
+        CType(list, List(Of EntityCleanup)).RemoveAt(index)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunAvChs(ByVal item As Object)
-        CType(item, AvItem).UpdateMovement()
+    Friend Shared Sub UpdateTimedPush(ByVal item As Object)
+        CType(item, TimedPush).UpdateMovement()
     End Sub
 
 
@@ -681,68 +681,68 @@ Partial Public Class NativeBridge
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunAuCgw(ByVal item As Object)
-        CType(item, AuItem).MonitorVisibility()
+    Friend Shared Sub MonitorVisibilityHold(ByVal item As Object)
+        CType(item, VisibilityHold).MonitorVisibility()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountDjItems(ByVal list As Object) As Integer
+    Friend Shared Function CountMenus(ByVal list As Object) As Integer
         Return CType(list, List(Of Global.Overlay.Menu)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBjhStep()
+    Friend Shared Sub DrawDebugEntries()
         ProcessEntries()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunAypStep()
+    Friend Shared Sub StartSpawnSequence()
         PlaySpawnSequence()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub InvokeBct(ByVal target As Object)
+    Friend Shared Sub UpdatePedGroups(ByVal target As Object)
         RefreshTrackedPeds(target)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBjsStep()
+    Friend Shared Sub LoadStoredPositions()
         LoadVectors()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBgbStep()
+    Friend Shared Sub EnsureScaleSettingsLoaded()
         LoadScaleSettings()
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountCkItems(ByVal list As Object) As Integer
-        Return CType(list, List(Of CkItem)).Count
+    Friend Shared Function CountChargeAttacks(ByVal list As Object) As Integer
+        Return CType(list, List(Of ChargeAttack)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub SetCkValue(ByVal item As Object, ByVal limit As Double)
-        CType(item, CkItem).SetTurnLimit(limit)
+    Friend Shared Sub SetChargeAttackTurnLimit(ByVal item As Object, ByVal limit As Double)
+        CType(item, ChargeAttack).SetTurnLimit(limit)
     End Sub
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Function CountBrItems(ByVal list As Object) As Integer
-        Return CType(list, List(Of BrItem)).Count
+    Friend Shared Function CountImpactPushes(ByVal list As Object) As Integer
+        Return CType(list, List(Of ImpactPush)).Count
     End Function
 
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Friend Shared Sub RunBrCsp(ByVal item As Object)
-        CType(item, BrItem).Update()
+    Friend Shared Sub UpdateImpactPush(ByVal item As Object)
+        CType(item, ImpactPush).Update()
     End Sub
 
 

@@ -103,10 +103,10 @@ Partial Public Class NativeBridge
     Friend Shared Function IsHandleValid3(handle As Integer) As Boolean
         Return IsHandleValid2(handle)
     End Function
-    Friend Shared Function GetCrListCount(list As Object) As Integer
+    Friend Shared Function CountFadeControllers(list As Object) As Integer
         Return DirectCast(list, List(Of FadeController)).Count
     End Function
-    Friend Shared Sub ProcessCr(controller As Object)
+    Friend Shared Sub UpdateFadeController(controller As Object)
         DirectCast(controller, FadeController).Update()
     End Sub
     Friend Shared Function CharToString(value As Char) As Object
@@ -121,7 +121,7 @@ Partial Public Class NativeBridge
     Friend Shared Function BoolToString(value As Boolean) As Object
         Return CStr(value)
     End Function
-    Friend Shared Sub ExecuteDj(menu As Object)
+    Friend Shared Sub RestoreMenuSelection(menu As Object)
         DirectCast(menu, Overlay.Menu).RestoreSelection()
     End Sub
     Friend Shared Function GetNearbyVehicles(position As Vector3, radius As Single) As Object
@@ -142,19 +142,19 @@ Partial Public Class NativeBridge
     ''' <summary>
     ''' Throws ArgumentOutOfRangeException when index is negative or not below Count.
     ''' </summary>
-    Friend Shared Sub RemoveCvAt(list As Object, index As Integer)
+    Friend Shared Sub RemoveActiveEntryAt(list As Object, index As Integer)
         DirectCast(list, List(Of ActiveEntry)).RemoveAt(index)
     End Sub
-    Friend Shared Sub ClearCvList(list As Object)
+    Friend Shared Sub ClearActiveEntryList(list As Object)
         DirectCast(list, List(Of ActiveEntry)).Clear()
     End Sub
     Friend Shared Sub ApplyEntityForce(entity As Object, force As Vector3)
         DirectCast(entity, Entity).ApplyForce(force)
     End Sub
-    Friend Shared Sub SetDtValue(host As Object, value As Object)
+    Friend Shared Sub OpenMediaFile(host As Object, value As Object)
         DirectCast(host, ScriptHost).exw(DirectCast(value, String))
     End Sub
-    Friend Shared Function GetBjnValue(entity As Object) As Object
+    Friend Shared Function AddMediaHost(entity As Object) As Object
         Return AddEntity(entity)
     End Function
     Friend Shared Function ParseSingle(value As Object) As Single
@@ -162,7 +162,7 @@ Partial Public Class NativeBridge
         ' settings. Nothing gives 0, and non-numeric text throws InvalidCastException.
         Return CSng(DirectCast(value, String))
     End Function
-    Friend Shared Sub ForwardAyq(position As Vector3, delay As Double)
+    Friend Shared Sub ClearAroundPosition(position As Vector3, delay As Double)
         SetPositionDelayed(position, delay)
     End Sub
     Friend Shared Function GetStackFrames(trace As Object) As Object
@@ -171,31 +171,31 @@ Partial Public Class NativeBridge
     Friend Shared Function StackFrameToString(frame As Object) As Object
         Return DirectCast(frame, StackFrame).ToString()
     End Function
-    Friend Shared Sub ExecuteDd(record As Object)
+    Friend Shared Sub StartDamageRecord(record As Object)
         DirectCast(record, DamageRecord).ResetTimer()
     End Sub
-    Friend Shared Sub ForwardAyi(kind As Integer, first As Object, second As Object, third As Object)
+    Friend Shared Sub PlayEntitySound(kind As Integer, first As Object, second As Object, third As Object)
         StartAnimationTask(kind, first, second, third)
     End Sub
-    Friend Shared Sub ForwardBjx(entity As Object, first As Boolean, second As Boolean)
+    Friend Shared Sub SetVehicleFlag(entity As Object, first As Boolean, second As Boolean)
         SetFlag(entity, first, second)
     End Sub
-    Friend Shared Function GetVectorBft(entity As Object, target As Object) As Vector3
+    Friend Shared Function GetNamedBonePosition(entity As Object, target As Object) As Vector3
         Return GetEntityOffsetFromObject(entity, target)
     End Function
     Friend Shared Function GetSeatIndex(ped As Object) As VehicleSeat
         Return DirectCast(ped, Ped).SeatIndex
     End Function
-    Friend Shared Function GetDfListCount(list As Object) As Integer
+    Friend Shared Function CountPedEntries(list As Object) As Integer
         Return DirectCast(list, List(Of PedEntry)).Count
     End Function
-    Friend Shared Sub ProcessDfZh(entry As Object)
+    Friend Shared Sub MonitorPedEntry(entry As Object)
         DirectCast(entry, PedEntry).MonitorEvents()
     End Sub
-    Friend Shared Sub ProcessDfZi(entry As Object)
+    Friend Shared Sub RestorePedEntryEvents(entry As Object)
         DirectCast(entry, PedEntry).RestorePermanentEvents()
     End Sub
-    Friend Shared Function GetBkm(ped As Object) As Object
+    Friend Shared Function LookupPedEntry(ped As Object) As Object
         Return FindPedEntry(ped)
     End Function
 

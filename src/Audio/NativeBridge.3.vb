@@ -114,14 +114,14 @@ Namespace Audio
         End Function
 
         Public Shared Function TryRemoveRecord(target As Object) As Boolean
-            Dim i As Short = CShort(AuListCount(_audioCues) - 1)
+            Dim i As Short = CShort(CountVisibilityHolds(_audioCues) - 1)
             While i >= 0
                 If ObjectsEqual(_audioCues(i).Entity, target) Then
                     Try
                         _audioCues(i).ShowEntity()
                     Catch ex As Exception
                     End Try
-                    RemoveAuAt(_audioCues, i)
+                    RemoveVisibilityHoldAt(_audioCues, i)
                     Return True
                 End If
                 i -= CShort(1)
@@ -130,9 +130,9 @@ Namespace Audio
         End Function
 
         Public Shared Sub TrackRecord(target As Object, timeoutMs As Integer)
-            Dim record As AuItem = CType(WrapAviResult(target), AuItem)
+            Dim record As VisibilityHold = CType(FindVisibilityHold(target), VisibilityHold)
             If record Is Nothing Then
-                record = New AuItem(CType(target, Entity), timeoutMs)
+                record = New VisibilityHold(CType(target, Entity), timeoutMs)
             Else
                 ' Tracking an existing record again restarts its timer with the new timeout.
                 record.TimeoutMs = timeoutMs
@@ -140,9 +140,9 @@ Namespace Audio
             End If
         End Sub
 
-        Private Shared Function FindRecord(target As Object) As AuItem
-            Dim result As AuItem
-            For Each record As AuItem In _audioCues
+        Private Shared Function FindRecord(target As Object) As VisibilityHold
+            Dim result As VisibilityHold
+            For Each record As VisibilityHold In _audioCues
                 If ObjectsEqual(record.Entity, target) Then
                     result = record
                     Return result
@@ -155,10 +155,10 @@ Namespace Audio
         Public Shared Function TryRemoveItem(target As Object) As Boolean
             ' Runs backwards like the other removers, but calls nothing on the item before
             ' removing it.
-            Dim i As Short = CShort(AvListCount(_blipRecords) - 1)
+            Dim i As Short = CShort(CountTimedPushes(_blipRecords) - 1)
             While i >= 0
                 If ObjectsEqual(_blipRecords(i).Entity, target) Then
-                    RemoveAvAt(_blipRecords, i)
+                    RemoveTimedPushAt(_blipRecords, i)
                     Return True
                 End If
                 i -= CShort(1)
@@ -166,17 +166,17 @@ Namespace Audio
             Return False
         End Function
 
-        Public Shared Function CreatePlacedEntity(owner As Object, offset As Vector3, duration As Integer, Optional attachBone As Bone = Bone.SKEL_ROOT, Optional label As String = "") As AvItem
-            Return New AvItem(CType(owner, Entity), offset, duration, attachBone, label)
+        Public Shared Function CreatePlacedEntity(owner As Object, offset As Vector3, duration As Integer, Optional attachBone As Bone = Bone.SKEL_ROOT, Optional label As String = "") As TimedPush
+            Return New TimedPush(CType(owner, Entity), offset, duration, attachBone, label)
         End Function
 
         Public Shared Function TakeLastQueued() As FollowerGroup
             Dim result As FollowerGroup
             ' Leaves the entry in the list. Returns Nothing when the list is empty.
-            If AzListCount(PendingEntries) <= 0 Then
+            If CountFollowerGroups(PendingEntries) <= 0 Then
                 result = Nothing
             Else
-                result = PendingEntries(AzListCount(PendingEntries) - 1)
+                result = PendingEntries(CountFollowerGroups(PendingEntries) - 1)
             End If
             Return result
         End Function
@@ -197,10 +197,10 @@ Namespace Audio
             End While
         End Sub
 
-        Public Shared Function ToRotation(rotation As Vector3) As Vector3
+        Public Shared Function RotationToDirection(rotation As Vector3) As Vector3
             ' Yaw comes from Z and pitch from X; Y (roll) does not affect the direction.
-            Dim yaw As Double = ApplyAuuMath(rotation.Z)
-            Dim pitch As Double = ApplyAuuMath(rotation.X)
+            Dim yaw As Double = ToRadians(rotation.Z)
+            Dim pitch As Double = ToRadians(rotation.X)
             Dim scale As Double = AbsoluteValue(Cosine(pitch))
             Dim result As Vector3
             ' The result has length 1, since sin²(yaw)·cos²(pitch) + cos²(yaw)·cos²(pitch) +
@@ -216,7 +216,7 @@ Namespace Audio
             ' unchanged. Height is dropped so only the horizontal direction sets the heading.
             direction.Z = 0.0F
             direction.Normalize()
-            Return ApplyAuvMath(-Atan2Angle(direction.X, direction.Y))
+            Return ToDegrees(-Atan2Angle(direction.X, direction.Y))
         End Function
 
         Public Shared Function FromHeading(heading As Double) As Vector3
@@ -234,11 +234,11 @@ Namespace Audio
             Dim result As Vector3
             direction = NormalizeVector(direction)
             ' Z gets the horizontal angle, with the same sign convention as GetHeading.
-            result.Z = CSng(-ApplyAuvMath(Atan2Angle(direction.X, direction.Y)))
+            result.Z = CSng(-ToDegrees(Atan2Angle(direction.X, direction.Y)))
             ' Builds a 2D vector from the vertical part and the horizontal length, so X gets the
             ' climb angle. Roll cannot be recovered from a direction, so it is taken as given.
             Dim flat As Vector3 = NormalizeVector(New Vector3(direction.Z, New Vector3(direction.X, direction.Y, 0.0F).Length(), 0.0F))
-            result.X = CSng(ApplyAuvMath(Atan2Angle(flat.X, flat.Y)))
+            result.X = CSng(ToDegrees(Atan2Angle(flat.X, flat.Y)))
             result.Y = CSng(roll)
             Return result
         End Function

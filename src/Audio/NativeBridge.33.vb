@@ -255,7 +255,7 @@ Namespace Audio
             End Function
         End Class
 
-        Public Class AuItem
+        Public Class VisibilityHold
             ''' <summary>
             ''' Keeps a hidden entity visible until TimeoutMs passes. StartTime and TimeoutMs must
             ''' be set by the creator, because left at their defaults the first check already times
@@ -316,8 +316,8 @@ Namespace Audio
                 Return ActiveVisibility Is Nothing
             End Function
 
-            Friend Shared Function GetActiveVisibility() As AuItem
-                Return DirectCast(ActiveVisibility, AuItem)
+            Friend Shared Function GetActiveVisibility() As VisibilityHold
+                Return DirectCast(ActiveVisibility, VisibilityHold)
             End Function
 
             Friend Shared Function IsEntityVisible(entity As Object) As Boolean
@@ -333,7 +333,7 @@ Namespace Audio
             End Function
         End Class
 
-        Partial Public Class AvItem
+        Partial Public Class TimedPush
             ''' <summary>
             ''' A timed push on an entity. It either decays over DurationMs or steers toward Target
             ''' until the two are close or touching.
@@ -478,8 +478,8 @@ Namespace Audio
                 Return ActiveFollower Is Nothing
             End Function
 
-            Friend Shared Function GetActiveFollower() As AvItem
-                Return DirectCast(ActiveFollower, AvItem)
+            Friend Shared Function GetActiveFollower() As TimedPush
+                Return DirectCast(ActiveFollower, TimedPush)
             End Function
 
             Friend Shared Function CompareText(left As Object, right As Object, ignoreCase As Boolean) As Integer

@@ -5,7 +5,7 @@ Imports NAudio.Wave
 Namespace Audio
 Partial Public Class NativeBridge
 
-    Partial Public Class AvItem
+    Partial Public Class TimedPush
         Friend Shared Function CheckObject(ByVal entity As Object) As Boolean
             Return NativeBridge.IsPedEntity(entity)
         End Function

@@ -202,7 +202,7 @@ Partial Public Class NativeBridge
             Return RequestAnimationDict(Me.ScriptName, True, False)
         End Function
     End Class
-    Public Class BoListItem
+    Public Class SavedWeapon
         Public Weapon As GTA.Native.WeaponHash
         Public Slot As Integer
         Public Tint As Integer

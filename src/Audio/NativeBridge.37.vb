@@ -10,17 +10,17 @@ Partial Public Class NativeBridge
         Public _owner As Object
         Public _retryCount As Integer
         Public _isPaused As Boolean
-        Public _history As List(Of BoListItem)
+        Public _history As List(Of SavedWeapon)
 
         Public Sub New()
             _retryCount = 0
             _isPaused = False
-            _history = New List(Of BoListItem)()
+            _history = New List(Of SavedWeapon)()
         End Sub
 
     End Class
 
-    Public Class BrItem
+    Public Class ImpactPush
         Public _target As Object
         Public _lastUpdate As Date
         Public _velocity As Vector3

@@ -85,7 +85,7 @@ Namespace Audio
                     ' Helicopters get a separate escort call, using the height chosen from the 30
                     ' threshold below.
                     If entityModel.IsHelicopter Then
-                        height = GetPosition(Gunner).Z - TransformAwp(GetPosition(Gunner) + GetWorldUp()).Z
+                        height = GetPosition(Gunner).Z - DropToGround(GetPosition(Gunner) + GetWorldUp()).Z
                         If height < 30 Then
                             height = NativeBridge._fadeRatio
                         Else

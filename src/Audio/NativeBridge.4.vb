@@ -103,7 +103,7 @@ Partial Public Class NativeBridge
             For Each foundPed As Ped In peds
                 ' Each ped's exception is swallowed, so one bad entity does not abort the scan.
                 Try
-                    If CheckAwb(foundPed) Then
+                    If DoesEntityExist(foundPed) Then
                         If Not aliveOnly OrElse GetEntityHealth(foundPed) > 0 Then
                             _nearbyPeds.Add(foundPed)
                             ' A ped with more than 300 max health gets these flags changed as a
@@ -151,7 +151,7 @@ Partial Public Class NativeBridge
             Dim peds() As Ped = CType(GetNearbyPedsOfPed(CType(target, Ped), CSng(pedRadius)), Ped())
             For Each foundPed As Ped In peds
                 Try
-                    If CheckAwb(foundPed) Then
+                    If DoesEntityExist(foundPed) Then
                         If includeDead OrElse GetEntityHealth(foundPed) > 0 Then
                             _nearbyEntities.Add(foundPed)
                             If GetPedMaxHealth(foundPed) > 300 Then
@@ -169,7 +169,7 @@ Partial Public Class NativeBridge
                 End Try
             Next
 
-            Dim isPed As Boolean = CheckAwd(target)
+            Dim isPed As Boolean = IsEntityAPed(target)
             Dim ownVehicle As Vehicle = Nothing
             If isPed Then
                 ownVehicle = CType(GetPedCurrentVehicle(CType(target, Ped)), Vehicle)
@@ -178,7 +178,7 @@ Partial Public Class NativeBridge
             Dim vehicles() As Vehicle = CType(GetNearbyVehiclesOfPed(CType(target, Ped), CSng(radius)), Vehicle())
             For Each foundVehicle As Vehicle In vehicles
                 Try
-                    If CheckAwb(foundVehicle) Then
+                    If DoesEntityExist(foundVehicle) Then
                         ' The own vehicle is excluded only when the target is a ped and
                         ' excludeOwnVehicle is set.
                         If Not (excludeOwnVehicle AndAlso isPed AndAlso ObjectsEqual(foundVehicle, ownVehicle)) Then

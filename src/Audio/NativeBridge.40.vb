@@ -4,7 +4,7 @@ Imports GTA.Native
 
 Namespace Audio
 Partial Public Class NativeBridge
-	Partial Public Class CbItem
+	Partial Public Class RagdollHold
 		Public Ped As Object
 		Public StartTime As DateTime
 
@@ -223,7 +223,7 @@ Partial Public Class NativeBridge
 		End Function
 	End Class
 
-	Public Class CeItem
+	Public Class DamageTier
 		Public EntityHandle As Integer
 		Private _trackedEntity As Object
 		Public Rank As Integer
@@ -297,7 +297,7 @@ Partial Public Class NativeBridge
 		End Sub
 	End Class
 
-	Public Class CjItem
+	Public Class EntityCleanup
 		Private _entity As Object
 		Private _timeoutMs As Integer
 		Private _lastSeen As DateTime
@@ -369,7 +369,7 @@ Partial Public Class NativeBridge
 		End Sub
 	End Class
 
-	Partial Public Class CkItem
+	Partial Public Class ChargeAttack
 		Public Enabled As Boolean
 		Public Owner As Object
 		Public Target As Object

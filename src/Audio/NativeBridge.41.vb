@@ -4,7 +4,7 @@ Imports GTA.Native
 
 Namespace Audio
 Partial Public Class NativeBridge
-    Partial Public Class CkItem
+    Partial Public Class ChargeAttack
         Public Forward As Vector3
 
         Sub New(ByVal ped As Ped)

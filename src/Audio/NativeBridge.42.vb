@@ -4,7 +4,7 @@ Imports GTA.Native
 
 Namespace Audio
     Partial Public Class NativeBridge
-        Partial Public Class CkItem
+        Partial Public Class ChargeAttack
             ''' <summary>
             ''' Per-frame update for one effect. It returns early while disabled, during the first
             ''' 100 ms and while the model is not attached. Each stop path freezes the effect,
@@ -169,7 +169,7 @@ Namespace Audio
                         targetDirection = NormalizeVector(SubtractVector(_lastPosition, GetEntityPosition(Owner)))
                         heading = ComputeDirection(GetEntityRotation(Owner))
                         heading = AddVector(heading, (targetDirection - heading) * 0.25F)
-                        SetEntityHeading(Owner, CSng(GetVectorLength(heading)))
+                        SetEntityHeading(Owner, CSng(GetVectorHeading(heading)))
                     End If
 
                     ' Arming happens once. A gap of at least AngleStep from HeightOffset raises
@@ -240,7 +240,7 @@ Namespace Audio
                                 desiredDirection = Vector3.Normalize(SubtractVector(_lastPosition, GetEntityPosition(Owner)))
                                 currentDirection = ComputeDirection(GetEntityRotation(Owner))
                                 currentDirection = AddVector(currentDirection, ScaleVector(desiredDirection - currentDirection, 0.25F))
-                                SetEntityHeading(Owner, CSng(GetVectorLength(currentDirection)))
+                                SetEntityHeading(Owner, CSng(GetVectorHeading(currentDirection)))
                             End If
                         End If
                     End If

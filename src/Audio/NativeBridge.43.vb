@@ -5,7 +5,7 @@ Imports GTA.Native
 Namespace Audio
 Partial Public Class NativeBridge
 
-    Partial Public Class CkItem
+    Partial Public Class ChargeAttack
 
         Public LocalOffset As Vector3
 
@@ -100,7 +100,7 @@ Partial Public Class NativeBridge
                 ' The vector is Anchor scaled by Duration * 10 and by HeightOffset2, plus
                 ' Direction. For example, Duration 0.5 and HeightOffset2 2 give Anchor * 10 +
                 ' Direction.
-                Dim effect As New AvItem(o, AddVector(ScaleVector(ScaleVector(Anchor, CSng(Duration * 10.0)), CSng(HeightOffset2)), Direction), 500, Bone.SKEL_ROOT, "")
+                Dim effect As New TimedPush(o, AddVector(ScaleVector(ScaleVector(Anchor, CSng(Duration * 10.0)), CSng(HeightOffset2)), Direction), 500, Bone.SKEL_ROOT, "")
             End If
 
             DispatchTask(-1, Localization.StringTable.GetString(25452), o, GetLocalizedText(25484))
@@ -139,7 +139,7 @@ Partial Public Class NativeBridge
             ' An empty Label takes the scaled Anchor vector. Otherwise the vehicle gets a plain
             ' push of Anchor * 3.
             If CompareStrings(Label, "", False) = 0 Then
-                Dim effect As New AvItem(o, ScaleVector(ScaleVector(Anchor, CSng(Duration * 10.0)), CSng(HeightOffset2)) + Direction, 500, Bone.SKEL_ROOT, "")
+                Dim effect As New TimedPush(o, ScaleVector(ScaleVector(Anchor, CSng(Duration * 10.0)), CSng(HeightOffset2)) + Direction, 500, Bone.SKEL_ROOT, "")
             Else
                 o.ApplyForce(ScaleVector(Anchor, 3.0F))
             End If
@@ -248,8 +248,8 @@ Partial Public Class NativeBridge
         ''' <summary>
         ''' This returns Nothing when no context is set, so callers check IsContextEmpty first.
         ''' </summary>
-        Friend Shared Function GetContext() As CkItem
-            Return CType(CurrentContext, CkItem)
+        Friend Shared Function GetContext() As ChargeAttack
+            Return CType(CurrentContext, ChargeAttack)
         End Function
 
         Friend Shared Function CheckRequirement(profile As Object) As Boolean
@@ -345,14 +345,14 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function ComputeDirection(vector As Vector3) As Vector3
-            Return NativeBridge.ToRotation(vector)
+            Return NativeBridge.RotationToDirection(vector)
         End Function
 
         Friend Shared Function AddVector(left As Vector3, right As Vector3) As Vector3
             Return left + right
         End Function
 
-        Friend Shared Function GetVectorLength(vector As Vector3) As Double
+        Friend Shared Function GetVectorHeading(vector As Vector3) As Double
             Return NativeBridge.GetHeading(vector)
         End Function
 

@@ -1,6 +1,6 @@
 Namespace Audio
 Partial Public Class NativeBridge
-    Partial Public Class CkItem
+    Partial Public Class ChargeAttack
         ''' <summary>
         ''' Math.Round with no mode rounds halves to even, so 2.5 becomes 2 and 3.5 becomes 4.
         ''' </summary>

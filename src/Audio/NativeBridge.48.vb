@@ -143,7 +143,7 @@ Namespace Audio
 
                 Dim pivot As New Vector3(0.5F, 0.5F, 0.0F)
                 Dim direction As Vector3 = NormalizeVector3(SubtractVector3(New Vector3(Origin.X, Origin.Y, 0.0F), pivot))
-                Weight = GetVectorLength(direction)
+                Weight = GetVectorHeading(direction)
 
                 Dim textScale As Double = 0.68
                 Dim labelSize As Vector2 = ScaleVector2(New Vector2(0.0449F, 0.0789F), CSng(Scale2))

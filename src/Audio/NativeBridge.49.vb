@@ -284,7 +284,7 @@ Partial Public Class NativeBridge
             Return GTA.Math.Vector3.Normalize(vector)
         End Function
 
-        Friend Shared Function GetVectorLength(vector As GTA.Math.Vector3) As Double
+        Friend Shared Function GetVectorHeading(vector As GTA.Math.Vector3) As Double
             Return NativeBridge.GetHeading(vector)
         End Function
 

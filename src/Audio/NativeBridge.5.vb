@@ -24,20 +24,20 @@ Partial Public Class NativeBridge
 		If VectorsNotEqual(position, Nothing) Then
 			center = position
 			width = 2.0
-		ElseIf CheckAwb(target) Then
-			If CheckAwd(target) Then
+		ElseIf DoesEntityExist(target) Then
+			If IsEntityAPed(target) Then
 				center = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, CType(target, Entity), ToIntArg(0))
 			Else
 				center = GetEntityPosition(target)
 				width = 2.0
 			End If
 		Else
-			' Nothing is drawn when there is no position and the target fails CheckAwb.
+			' Nothing is drawn when there is no position and the target fails DoesEntityExist.
 			Return
 		End If
-		If CheckAwb(target) Then
+		If DoesEntityExist(target) Then
 			If useModelSize Then
-				If CheckAwe(target) Then
+				If IsEntityAVehicle(target) Then
 					targetModel = CType(target, Entity).Model
 					Dim dimensions As Vector3 = targetModel.GetDimensions()
 					' The model size is enlarged by 20 percent. For example, a height of 1.8 gives
@@ -156,7 +156,7 @@ Partial Public Class NativeBridge
 	Public Shared Function RequestAnimationDict(ByVal dictionary As Object, Optional ByVal requestDictionary As Boolean = True, Optional ByVal requestClipSet As Boolean = False) As Boolean
 		Dim loaded As Boolean
 		If requestDictionary Then
-			If Not CheckAwv(dictionary) Then
+			If Not IsAnimDictLoaded(dictionary) Then
 				CallNative(Hash.REQUEST_ANIM_DICT, New InputArgument() {StringToInputArgument(dictionary)})
 			End If
 		End If
@@ -166,7 +166,7 @@ Partial Public Class NativeBridge
 			End If
 		End If
 		If requestDictionary Then
-			loaded = CheckAwv(dictionary)
+			loaded = IsAnimDictLoaded(dictionary)
 		Else
 			loaded = IsEntityAlive(dictionary)
 		End If

@@ -131,7 +131,7 @@ Partial Public Class NativeBridge
 		End Sub
 	End Class
 
-	Private Class DeItem
+	Private Class RagdollBlock
 		Public Ped As Object
 		Public StartTime As DateTime
 

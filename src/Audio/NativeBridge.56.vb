@@ -214,7 +214,7 @@ Partial Public Class NativeBridge
     ''' <summary>
     ''' A decal type for SpawnProjectile; the callers cast the numbers (5000, 5001, 4310).
     ''' </summary>
-    Public Enum BqListItem
+    Public Enum DecalType
         None = 0
     End Enum
 
@@ -233,8 +233,8 @@ Partial Public Class NativeBridge
     Shared Sub New()
         _entryList = New List(Of PedRecord)()
         _particleEffects = New List(Of ActionStep)()
-        _audioCues = New List(Of AuItem)()
-        _blipRecords = New List(Of AvItem)()
+        _audioCues = New List(Of VisibilityHold)()
+        _blipRecords = New List(Of TimedPush)()
         PendingEntries = New List(Of FollowerGroup)()
         _nearbyPeds = New List(Of Ped)()
         _nearbyEntities = New List(Of Entity)()
@@ -246,7 +246,7 @@ Partial Public Class NativeBridge
         _menuItems = New List(Of MenuItem)()
         _propRegistry = New List(Of PropRecord)()
         _weaponHashes = New List(Of WeaponHash)()
-        _projectileKinds = New List(Of BqListItem)()
+        _projectileKinds = New List(Of DecalType)()
         _scenarioNames = New List(Of String)()
         _handleList = New List(Of Integer)()
         _routeNames = New List(Of String)()
@@ -259,13 +259,13 @@ Partial Public Class NativeBridge
         _doorLabels = New List(Of String)()
         ActiveSounds = New List(Of ActorRecord)()
         PendingSounds = New List(Of ActorRecord)()
-        _cameraRecords = New List(Of CbItem)()
+        _cameraRecords = New List(Of RagdollHold)()
         _blockRecords = New List(Of AnimRecord)()
-        _groupRecords = New List(Of CeItem)()
+        _groupRecords = New List(Of DamageTier)()
         _checkRecords = New List(Of CacheEntry)()
         _activeMaterials = New List(Of Overlay.Menu)()
-        _taskRecords = New List(Of CjItem)()
-        _lights = New List(Of CkItem)()
+        _taskRecords = New List(Of EntityCleanup)()
+        _lights = New List(Of ChargeAttack)()
         EventQueue = New List(Of EffectDescriptor)()
         TrackedEntries = New List(Of FadeController)()
         ToggleStates = New List(Of Boolean)()
@@ -273,10 +273,10 @@ Partial Public Class NativeBridge
         _blockRecordList = New List(Of ActiveEntry)()
         _entities = New List(Of Scripts2.ScriptHost)()
         _checkRecordList = New List(Of CheckRecord)()
-        _itemRecords = New List(Of DeItem)()
+        _itemRecords = New List(Of RagdollBlock)()
         _pedEntries = New List(Of PedEntry)()
         _pooledHandles = New List(Of Integer)()
-        _brItems = New List(Of BrItem)()
+        _brItems = New List(Of ImpactPush)()
         api = New List(Of MenuItem)()
         _damageRecords = New List(Of DamageRecord)()
         BrItems = _brItems
@@ -364,11 +364,11 @@ Partial Public Class NativeBridge
         Return New Vector3(position.X, position.Y, CSng(height))
     End Function
 
-    Public Shared Function awp(ByVal position As Vector3) As Vector3
+    Public Shared Function SnapPointToGround(ByVal position As Vector3) As Vector3
         Return SnapToGround(position)
     End Function
 
-    Friend Shared Function TransformAwp(ByVal position As Vector3) As Vector3
+    Friend Shared Function DropToGround(ByVal position As Vector3) As Vector3
         Return SnapToGround(position)
     End Function
 
@@ -397,15 +397,15 @@ Partial Public Class NativeBridge
         Return CType(value, InputArgument)
     End Function
 
-    Friend Shared Function CheckAwb(ByVal target As Object) As Boolean
+    Friend Shared Function DoesEntityExist(ByVal target As Object) As Boolean
         Return IsEntityValid(target)
     End Function
 
-    Friend Shared Function CheckAwd(ByVal target As Object) As Boolean
+    Friend Shared Function IsEntityAPed(ByVal target As Object) As Boolean
         Return IsPedEntity(target)
     End Function
 
-    Friend Shared Function CheckAwe(ByVal target As Object) As Boolean
+    Friend Shared Function IsEntityAVehicle(ByVal target As Object) As Boolean
         Return IsVehicleEntity(target)
     End Function
 
@@ -413,43 +413,43 @@ Partial Public Class NativeBridge
         Return AreSameEntity(first, second)
     End Function
 
-    Friend Shared Function CheckAwv(ByVal dictionary As Object) As Boolean
+    Friend Shared Function IsAnimDictLoaded(ByVal dictionary As Object) As Boolean
         Return IsEntityDead(dictionary)
     End Function
 
-    Friend Shared Function CheckAww(ByVal clipSet As Object) As Boolean
+    Friend Shared Function IsClipSetLoaded(ByVal clipSet As Object) As Boolean
         Return IsEntityAlive(clipSet)
     End Function
 
-    Friend Shared Function CheckAym(ByVal name As Object) As Boolean
+    Friend Shared Function IsEffectAssetLoaded(ByVal name As Object) As Boolean
         Return HasLoadedName(name)
     End Function
 
-    Friend Shared Sub RunAyk(ByVal name As Object)
+    Friend Shared Sub RequestEffectAsset(ByVal name As Object)
         TrackName(name)
     End Sub
 
-    Friend Shared Sub RunAyz(ByVal handle As Integer, ByVal value As Double)
+    Friend Shared Sub SetEffectAlpha(ByVal handle As Integer, ByVal value As Double)
         FadeHandleValue(handle, value)
     End Sub
 
-    Friend Shared Sub RunAycEffect(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object, ByVal value As Double)
+    Friend Shared Sub SetEntityAnimSpeed(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object, ByVal value As Double)
         SetEntityValue(target, dictionary, name, value)
     End Sub
 
-    Friend Shared Sub RunAya(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object, ByVal value As Double)
+    Friend Shared Sub SetEntityAnimTime(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object, ByVal value As Double)
         SetEntityText(target, dictionary, name, value)
     End Sub
 
-    Friend Shared Function ComputeAxy(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object) As Double
+    Friend Shared Function GetEntityAnimTime(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object) As Double
         Return GetEntityFloat(target, dictionary, name)
     End Function
 
-    Friend Shared Function ComputeAxs(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object) As PedRecoveryTask
+    Friend Shared Function FindRecoveryTask(ByVal target As Object, ByVal dictionary As Object, ByVal name As Object) As PedRecoveryTask
         Return FindSetting(target, dictionary, name)
     End Function
 
-    Friend Shared Sub InvokeBfStep(ByVal task As Object)
+    Friend Shared Sub ApplyRecoveryTask(ByVal task As Object)
         CType(task, PedRecoveryTask).Apply()
     End Sub
 
@@ -457,43 +457,43 @@ Partial Public Class NativeBridge
         CType([step], ActionStep).Detach2()
     End Sub
 
-    Friend Shared Function WrapAviResult(ByVal target As Object) As Object
+    Friend Shared Function FindVisibilityHold(ByVal target As Object) As Object
         Return FindRecord(target)
     End Function
 
-    Friend Shared Function CompareBfu(ByVal target As Object, ByVal boneName As Object) As Integer
+    Friend Shared Function GetBoneIndexByName(ByVal target As Object, ByVal boneName As Object) As Integer
         Return GetEntityBoneIndex(target, boneName)
     End Function
 
-    Friend Shared Function CheckAzg(ByVal control As ControlId) As Boolean
+    Friend Shared Function IsControlPressed(ByVal control As ControlId) As Boolean
         Return HasOverlayOfKind(control)
     End Function
 
-    Friend Shared Function CheckAzh(ByVal control As ControlId) As Boolean
+    Friend Shared Function IsDisabledControlPressed(ByVal control As ControlId) As Boolean
         Return IsOverlayLoaded(control)
     End Function
 
-    Friend Shared Sub RunAzq(ByVal control As ControlId, ByVal flag As Boolean)
+    Friend Shared Sub SetControlEnabled(ByVal control As ControlId, ByVal flag As Boolean)
         SetOverlayKind(control, flag)
     End Sub
 
-    Friend Shared Function GetAzm() As Boolean
+    Friend Shared Function IsUsingGamepad() As Boolean
         Return IsInputEnabled()
     End Function
 
-    Friend Shared Function ConvertAzr(ByVal id As Integer) As String
+    Friend Shared Function GetControlName(ByVal id As Integer) As String
         Return CType(id, ControlId).ToString()
     End Function
 
-    Friend Shared Function ConvertAzn(ByVal id As Integer) As String
-        Return ConvertAzr(id)
+    Friend Shared Function GetControlIdName(ByVal id As Integer) As String
+        Return GetControlName(id)
     End Function
 
-    Friend Shared Function GetAxmValue() As Double
+    Friend Shared Function GetElapsedSinceLastAnim() As Double
         Return GetElapsedMilliseconds()
     End Function
 
-    Friend Shared Function GetAxnValue(ByVal handle As Integer) As Double
+    Friend Shared Function GetElapsedSinceEntityAnim(ByVal handle As Integer) As Double
         Return GetTimerElapsed(handle)
     End Function
 
@@ -501,7 +501,7 @@ Partial Public Class NativeBridge
         Return Game.FPS
     End Function
 
-    Friend Shared Function GetBco() As Random
+    Friend Shared Function GetSharedRandom() As Random
         Return GetRandom()
     End Function
 
@@ -513,15 +513,15 @@ Partial Public Class NativeBridge
         Return CType(random, Random).NextDouble()
     End Function
 
-    Friend Shared Function ResolveBaj(ByVal ped As Object) As PedAttribute
+    Friend Shared Function GetPedType(ByVal ped As Object) As PedAttribute
         Return GetPedStatus(ped)
     End Function
 
-    Friend Shared Function ApplyAuuMath(ByVal degrees As Double) As Double
+    Friend Shared Function ToRadians(ByVal degrees As Double) As Double
         Return DegreesToRadians(degrees)
     End Function
 
-    Friend Shared Function ApplyAuvMath(ByVal radians As Double) As Double
+    Friend Shared Function ToDegrees(ByVal radians As Double) As Double
         Return RadiansToDegrees(radians)
     End Function
 
@@ -545,12 +545,12 @@ Partial Public Class NativeBridge
         Return System.Math.Round(value)
     End Function
 
-    Friend Shared Function ConvertAvp(ByVal heading As Double) As Vector3
+    Friend Shared Function DirectionFromHeading(ByVal heading As Double) As Vector3
         Return FromHeading(heading)
     End Function
 
-    Friend Shared Function NormalizeAvn(ByVal rotation As Vector3) As Vector3
-        Return ToRotation(rotation)
+    Friend Shared Function DirectionFromRotation(ByVal rotation As Vector3) As Vector3
+        Return RotationToDirection(rotation)
     End Function
 
     Friend Shared Function GetCameraRotation2() As Vector3
@@ -742,11 +742,11 @@ Partial Public Class NativeBridge
     ''' <summary>
     ''' Applies the time scale given (ApplyPending passes 1).
     ''' </summary>
-    Friend Shared Sub RunBch(ByVal scale As Double)
+    Friend Shared Sub ApplyTimeScale(ByVal scale As Double)
         SetGameTimeScale(CSng(scale))
     End Sub
 
-    Friend Shared Sub RunBcl(ByVal amount As Double)
+    Friend Shared Sub SetTimecycleStrength(ByVal amount As Double)
         ApplyMultiplier(amount)
     End Sub
 
@@ -758,7 +758,7 @@ Partial Public Class NativeBridge
         UI.DrawTexture(CStr(texture), index, level, time, position, center, size, rotation, color, aspectRatio)
     End Sub
 
-    Friend Shared Function CheckBbr(ByVal path As Object) As Boolean
+    Friend Shared Function CachedFileExists(ByVal path As Object) As Boolean
         Return CheckModelAllowed(path)
     End Function
 
@@ -782,20 +782,20 @@ Partial Public Class NativeBridge
         Script.Wait(milliseconds)
     End Sub
 
-    Friend Shared Function AuListCount(ByVal list As Object) As Integer
-        Return CType(list, List(Of AuItem)).Count
+    Friend Shared Function CountVisibilityHolds(ByVal list As Object) As Integer
+        Return CType(list, List(Of VisibilityHold)).Count
     End Function
 
-    Friend Shared Function AvListCount(ByVal list As Object) As Integer
-        Return CType(list, List(Of AvItem)).Count
+    Friend Shared Function CountTimedPushes(ByVal list As Object) As Integer
+        Return CType(list, List(Of TimedPush)).Count
     End Function
 
-    Friend Shared Function AzListCount(ByVal list As Object) As Integer
+    Friend Shared Function CountFollowerGroups(ByVal list As Object) As Integer
         Return CType(list, List(Of FollowerGroup)).Count
     End Function
 
-    Friend Shared Function BqListCount(ByVal list As Object) As Integer
-        Return CType(list, List(Of BqListItem)).Count
+    Friend Shared Function CountDecalTypes(ByVal list As Object) As Integer
+        Return CType(list, List(Of DecalType)).Count
     End Function
 
     Friend Shared Function EntityListCount(ByVal list As Object) As Integer
@@ -818,12 +818,12 @@ Partial Public Class NativeBridge
         CType(list, List(Of Entity)).Clear()
     End Sub
 
-    Friend Shared Sub ClearBoList(ByVal list As Object)
-        CType(list, List(Of BoListItem)).Clear()
+    Friend Shared Sub ClearSavedWeapons(ByVal list As Object)
+        CType(list, List(Of SavedWeapon)).Clear()
     End Sub
 
-    Friend Shared Sub ClearBqList(ByVal list As Object)
-        CType(list, List(Of BqListItem)).Clear()
+    Friend Shared Sub ClearDecalTypes(ByVal list As Object)
+        CType(list, List(Of DecalType)).Clear()
     End Sub
 
     Friend Shared Sub ClearStringList(ByVal list As Object)
@@ -834,12 +834,12 @@ Partial Public Class NativeBridge
         CType(list, List(Of ActionStep)).RemoveAt(index)
     End Sub
 
-    Friend Shared Sub RemoveAuAt(ByVal list As Object, ByVal index As Integer)
-        CType(list, List(Of AuItem)).RemoveAt(index)
+    Friend Shared Sub RemoveVisibilityHoldAt(ByVal list As Object, ByVal index As Integer)
+        CType(list, List(Of VisibilityHold)).RemoveAt(index)
     End Sub
 
-    Friend Shared Sub RemoveAvAt(ByVal list As Object, ByVal index As Integer)
-        CType(list, List(Of AvItem)).RemoveAt(index)
+    Friend Shared Sub RemoveTimedPushAt(ByVal list As Object, ByVal index As Integer)
+        CType(list, List(Of TimedPush)).RemoveAt(index)
     End Sub
 
     Friend Shared Function GetStringLength(ByVal text As Object) As Integer

@@ -31,7 +31,7 @@ Partial Public Class NativeBridge
     End Function
 
     ''' <summary>
-    ''' The debug-setting load (RunBeyStep), run once at the start: the debug switch is registered
+    ''' The debug-setting load (LoadDebugFlag), run once at the start: the debug switch is registered
     ''' in the script's settings menu, off by default, and takes the value the INI file holds.
     ''' </summary>
     Friend Shared Sub LoadDebugSetting()
@@ -41,7 +41,7 @@ Partial Public Class NativeBridge
     End Sub
 
     ''' <summary>
-    ''' The debug overlay step of ReleaseAll (RunBezStep). Its body is not in the first commit and
+    ''' The debug overlay step of ReleaseAll (DrawDebugOverlay). Its body is not in the first commit and
     ''' nothing in it says what it drew, so it does nothing.
     ''' </summary>
     Friend Shared Sub RenderDebugOverlay()

@@ -232,11 +232,11 @@ Partial Public Class NativeBridge
     Partial Public Class ScanState
 
         Friend Shared Sub EndContext(menu As Object)
-            RunDjItem(menu)
+            DrawOverlayMenu(menu)
         End Sub
 
         Friend Shared Sub ResetContext(menu As Object)
-            ExecuteDj(menu)
+            RestoreMenuSelection(menu)
         End Sub
 
         Friend Shared Sub ClearContext(menu As Object)

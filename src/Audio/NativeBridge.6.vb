@@ -71,7 +71,7 @@ Partial Public Class NativeBridge
         If EffectScale = 1 Then
             Return
         End If
-        RunAycEffect(o, dict, anim, 1)
+        SetEntityAnimSpeed(o, dict, anim, 1)
     End Sub
     Public Shared Sub ApplyEffectToPed(o As Object, dict As Object, anim As Object, Optional speed As Double = 8, Optional flag As CollisionMode = CollisionMode.AudioIdName, Optional lockY As Boolean = False)
         SetNameBlocked(dict, False)
@@ -109,9 +109,9 @@ Partial Public Class NativeBridge
     ''' </summary>
     Public Shared Function IsFrameTimeHigh() As Boolean
         If GetGameFps() >= 30 Then
-            Return GetAxmValue() > 100
+            Return GetElapsedSinceLastAnim() > 100
         End If
-        Return GetAxmValue() > 200
+        Return GetElapsedSinceLastAnim() > 200
     End Function
     ''' <summary>
     ''' Scale affects only the 30 FPS and above branch. For example, scale 1.5 gives a threshold of
@@ -121,18 +121,18 @@ Partial Public Class NativeBridge
         Dim loadValue As Double = 0
         If GTA.Game.FPS >= 30 Then
             ' The negated If gives -1 or 0, so any nonzero value means true.
-            loadValue = -If(GetAxnValue(CType(o, GTA.Entity).Handle) > 100 * scale, 1, 0)
+            loadValue = -If(GetElapsedSinceEntityAnim(CType(o, GTA.Entity).Handle) > 100 * scale, 1, 0)
         Else
-            loadValue = -If(GetAxnValue(GetEntityHandle(o)) > 200, 1, 0)
+            loadValue = -If(GetElapsedSinceEntityAnim(GetEntityHandle(o)) > 200, 1, 0)
         End If
         Return loadValue <> 0
     End Function
     Public Shared Function IsHandleLoadHigh(o As Integer, Optional scale As Double = 1) As Boolean
         Dim loadValue As Double = 0
         If GTA.Game.FPS < 30 Then
-            loadValue = -If(GetAxnValue(o) > 200, 1, 0)
+            loadValue = -If(GetElapsedSinceEntityAnim(o) > 200, 1, 0)
         Else
-            loadValue = -If(GetAxnValue(o) > 100 * scale, 1, 0)
+            loadValue = -If(GetElapsedSinceEntityAnim(o) > 100 * scale, 1, 0)
         End If
         Return loadValue <> 0
     End Function
@@ -144,7 +144,7 @@ Partial Public Class NativeBridge
         Dim blocked As Boolean = _blockedNames.Contains(CStr(o))
         If blocked Then
             If release Then
-                If CheckAww(o) Then Return
+                If IsClipSetLoaded(o) Then Return
             ElseIf IsEntityDead(o) Then
                 Return
             End If
@@ -172,15 +172,15 @@ Partial Public Class NativeBridge
         ' from a step drops that task.
         For index As Integer = _settings.Count - 1 To 0 Step -1
             Try
-                InvokeBfStep(_settings(index))
+                ApplyRecoveryTask(_settings(index))
             Catch ex As Exception
                 _settings.RemoveAt(index)
             End Try
         Next
     End Sub
     Public Shared Sub AddSetting(o As Object, dict As Object, anim As Object, Optional speed As Double = 1, Optional startTime As Double = 0, Optional flag As Boolean = False)
-        ' No task is made when ComputeAxs already returns a value or the ped is ragdolling.
-        If ComputeAxs(o, dict, anim) IsNot Nothing Then Return
+        ' No task is made when FindRecoveryTask already returns a value or the ped is ragdolling.
+        If FindRecoveryTask(o, dict, anim) IsNot Nothing Then Return
         If IsPedRagdoll(o) Then Return
         Dim task As New PedRecoveryTask(CType(o, GTA.Ped), CStr(dict), CStr(anim), speed, startTime, flag)
     End Sub
@@ -193,7 +193,7 @@ Partial Public Class NativeBridge
         If Not GTA.Native.[Function].Call(Of Boolean)(GTA.Native.Hash.IS_ENTITY_PLAYING_ANIM, ToEntityArg(o), StringToInputArgument(dict), StringToInputArgument(anim), ToIntArg(3)) Then
             Return False
         End If
-        animTime = ComputeAxy(o, dict, anim)
+        animTime = GetEntityAnimTime(o, dict, anim)
         ' True only while the time is at least 0 and below limit, which is exclusive. With limit
         ' 1, a time of 0.4 passes and 1.0 does not.
         Return Not (animTime >= limit) AndAlso animTime > -1
@@ -207,7 +207,7 @@ Partial Public Class NativeBridge
         If Not GTA.Native.[Function].Call(Of Boolean)(GTA.Native.Hash.IS_ENTITY_PLAYING_ANIM, CType(o, GTA.Entity), StringToInputArgument(dict), StringToInputArgument(anim), ToIntArg(3)) Then
             Return False
         End If
-        animTime = ComputeAxy(o, dict, anim)
+        animTime = GetEntityAnimTime(o, dict, anim)
         ' With the default limit of 0, any progress past the start counts.
         Return animTime > limit AndAlso animTime > -1
     End Function
@@ -219,13 +219,13 @@ Partial Public Class NativeBridge
         Return GTA.Native.[Function].Call(Of Double)(GTA.Native.Hash.GET_ENTITY_ANIM_CURRENT_TIME, ToEntityArg(o), CStr(dict), StringToInputArgument(anim))
     End Function
     Public Shared Function GetPlayerStatValue(dict As Object, anim As Object) As Double
-        Return ComputeAxy(CType(GetPlayer(), GTA.Player).Character, dict, anim)
+        Return GetEntityAnimTime(CType(GetPlayer(), GTA.Player).Character, dict, anim)
     End Function
     Public Shared Sub SetPedStat(o As Object, dict As Object, anim As Object, time As Double)
         CallNative(GTA.Native.Hash.SET_ENTITY_ANIM_CURRENT_TIME, New GTA.Native.InputArgument() {ToEntityArg(o), StringToInputArgument(dict), StringToInputArgument(anim), DoubleToInputArgument(time)})
     End Sub
     Public Shared Sub SetPlayerStat(dict As Object, anim As Object, time As Double)
-        RunAya(GetPlayerCharacter(GetPlayer()), dict, anim, time)
+        SetEntityAnimTime(GetPlayerCharacter(GetPlayer()), dict, anim, time)
     End Sub
 End Class
 End Namespace

@@ -20,20 +20,20 @@ Namespace Audio
         End Sub
 
         ''' <summary>
-        ''' The 0.0 call through RunAycEffect comes before RunAya, so the requested value is applied
+        ''' The 0.0 call through SetEntityAnimSpeed comes before SetEntityAnimTime, so the requested value is applied
         ''' after it.
         ''' </summary>
         Public Shared Sub ResetAndSetValue(target As Object, dictionary As Object, name As Object, value As Double)
 
-            RunAycEffect(target, dictionary, name, 0.0)
+            SetEntityAnimSpeed(target, dictionary, name, 0.0)
 
-            RunAya(target, dictionary, name, value)
+            SetEntityAnimTime(target, dictionary, name, value)
 
         End Sub
 
         Public Shared Sub SetPlayerValue(dictionary As Object, name As Object, value As Double)
 
-            RunAycEffect(GetPlayerCharacter(GetPlayer()), dictionary, name, value)
+            SetEntityAnimSpeed(GetPlayerCharacter(GetPlayer()), dictionary, name, value)
 
         End Sub
 
@@ -76,14 +76,14 @@ Namespace Audio
         End Sub
 
         ''' <summary>
-        ''' A name is added at most once, and only when CheckAym is false. Because ReleaseName also
-        ''' checks CheckAym, its native runs once per new name.
+        ''' A name is added at most once, and only when IsEffectAssetLoaded is false. Because ReleaseName also
+        ''' checks IsEffectAssetLoaded, its native runs once per new name.
         ''' </summary>
         Public Shared Sub TrackName(name As Object)
 
             If Not _textNames.Contains(CStr(name)) Then
 
-                If Not CheckAym(name) Then
+                If Not IsEffectAssetLoaded(name) Then
 
                     ReleaseName(name)
 
@@ -97,7 +97,7 @@ Namespace Audio
 
         Public Shared Sub ReleaseName(name As Object)
 
-            If Not CheckAym(name) Then
+            If Not IsEffectAssetLoaded(name) Then
                 Native.Function.Call(CType(&HB80D8756B4668AB6UL, Hash), CStr(name))
             End If
 
@@ -122,7 +122,7 @@ Namespace Audio
         ''' </summary>
         Public Shared Sub CreateEffectAt(target As Object, effectName As Object, assetName As Object, Optional offset As Vector3 = Nothing, Optional rotation As Vector3 = Nothing, Optional scale As Double = 1, Optional fade As Double = 1)
 
-            RunAyk(assetName)
+            RequestEffectAsset(assetName)
 
             ' An empty asset name skips this native, and the effect call still runs.
             If CompareStrings(assetName, "", False) <> 0 Then
@@ -133,11 +133,11 @@ Namespace Audio
 
             CallNative(CType(&HD53A3B8DA0809D2UL, Hash), New InputArgument() {StringToInputArgument(effectName), ToEntityArg(target), ToFloatArg(offset.X), offset.Y, offset.Z, ToFloatArg(rotation.X), ToFloatArg(rotation.Y), ToFloatArg(rotation.Z), scale, 0, 0, ToIntArg(0)})
 
-            ' A fade of 1 leaves the effect as created. Other values go to RunAyz with -1 as the
+            ' A fade of 1 leaves the effect as created. Other values go to SetEffectAlpha with -1 as the
             ' handle, since this call keeps no handle.
             If fade <> 1 Then
 
-                RunAyz(-1, fade)
+                SetEffectAlpha(-1, fade)
 
             End If
 
@@ -188,7 +188,7 @@ Namespace Audio
 
         Public Shared Sub PlaySpawnSequence()
 
-            RunAyk(GetText(7028))
+            RequestEffectAsset(GetText(7028))
 
             CallNative(CType(&H6C38AF3693A69A91UL, Hash), New InputArgument() {StringToInputArgument(GetText(7028))})
 
@@ -214,7 +214,7 @@ Namespace Audio
         ''' </summary>
         Public Shared Function LoadAndCreate(target As Object, effectName As Object, assetName As Object, boneIndex As Integer, Optional offset As Vector3 = Nothing, Optional rotation As Vector3 = Nothing, Optional scale As Double = 1) As Integer
 
-            RunAyk(assetName)
+            RequestEffectAsset(assetName)
 
             If CStr(assetName) <> "" Then
 
@@ -232,7 +232,7 @@ Namespace Audio
 
             Dim boneIndex, result As Integer
 
-            RunAyk(assetName)
+            RequestEffectAsset(assetName)
 
             If CompareStrings(assetName, "", False) <> 0 Then
 
@@ -242,7 +242,7 @@ Namespace Audio
 
             ' Any index of -1 or below returns -1 without creating an effect and without touching
             ' _currentHandle.
-            boneIndex = CompareBfu(target, boneName)
+            boneIndex = GetBoneIndexByName(target, boneName)
 
             If boneIndex <= -1 Then
 
@@ -274,7 +274,7 @@ Namespace Audio
             CallNative(CType(&HE7E72961BA18619UL, Hash), New InputArgument() {StringToInputArgument(effectName), ToEntityArg(target), ToFloatArg(offset.X), ToFloatArg(offset.Y), ToFloatArg(offset.Z), ToFloatArg(rotation.X), ToFloatArg(rotation.Y), ToFloatArg(rotation.Z), boneIndex, DoubleToInputArgument(scale), ToIntArg(0), ToIntArg(0), 0})
 
             If fade <> 1 Then
-                RunAyz(-1, fade)
+                SetEffectAlpha(-1, fade)
             End If
 
         End Sub
@@ -283,7 +283,7 @@ Namespace Audio
 
             Dim handle As Integer
 
-            RunAyk(assetName)
+            RequestEffectAsset(assetName)
 
             If CompareStrings(assetName, "", False) <> 0 Then
 
@@ -294,7 +294,7 @@ Namespace Audio
             handle = Native.Function.Call(Of Integer)(CType(&HF28DA9F38CD1787CUL, Hash), CStr(effectName), ToEntityArg(target), ToFloatArg(offset.X), ToFloatArg(offset.Y), ToFloatArg(offset.Z), rotation.X, ToFloatArg(rotation.Y), ToFloatArg(rotation.Z), ToIntArg(boneIndex), DoubleToInputArgument(scale), ToIntArg(0), ToIntArg(0), ToIntArg(0))
 
             If fade <> 1 Then
-                RunAyz(handle, fade)
+                SetEffectAlpha(handle, fade)
             End If
 
             _currentHandle = handle
@@ -305,7 +305,7 @@ Namespace Audio
 
         Public Shared Sub SetEntityVector(position As Vector3, effectName As Object, assetName As Object, Optional rotation As Vector3 = Nothing, Optional axis As Vector3 = Nothing, Optional scale As Double = 1)
 
-            RunAyk(assetName)
+            RequestEffectAsset(assetName)
 
             If CStr(assetName) <> "" Then
                 CallNative(CType(&H6C38AF3693A69A91UL, Hash), New InputArgument() {StringToInputArgument(assetName)})
@@ -317,7 +317,7 @@ Namespace Audio
 
         Public Shared Function GetEntityVectorResult(position As Vector3, effectName As Object, assetName As Object, Optional rotation As Vector3 = Nothing, Optional axis As Vector3 = Nothing, Optional scale As Double = 1) As Integer
 
-            RunAyk(assetName)
+            RequestEffectAsset(assetName)
 
             If CompareStrings(assetName, "", False) <> 0 Then
                 CallNative(CType(&H6C38AF3693A69A91UL, Hash), New InputArgument() {StringToInputArgument(assetName)})

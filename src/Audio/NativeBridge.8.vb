@@ -64,13 +64,13 @@ Partial Public Class NativeBridge
 
 
     ''' <summary>
-    ''' CheckAzh runs only when CheckAzg returns False.
+    ''' IsDisabledControlPressed runs only when IsControlPressed returns False.
     ''' </summary>
     Public Shared Function IsOverlayVisible(control As ControlId) As Boolean
-        If CheckAzg(control) Then
+        If IsControlPressed(control) Then
             Return True
         Else
-            Return CheckAzh(control)
+            Return IsDisabledControlPressed(control)
         End If
     End Function
 
@@ -124,10 +124,10 @@ Partial Public Class NativeBridge
     Public Shared Sub ShowOverlaySequence()
         SetOverlayKind(ControlId.MeleeAttack1, False)
         SetOverlayKind(ControlId.MeleeAttack2, False)
-        RunAzq(ControlId.MeleeAttackAlternate, False)
-        RunAzq(ControlId.MeleeAttackHeavy, False)
-        RunAzq(ControlId.MeleeAttackLight, False)
-        RunAzq(ControlId.Attack, False)
+        SetControlEnabled(ControlId.MeleeAttackAlternate, False)
+        SetControlEnabled(ControlId.MeleeAttackHeavy, False)
+        SetControlEnabled(ControlId.MeleeAttackLight, False)
+        SetControlEnabled(ControlId.Attack, False)
         SetOverlayKind(ControlId.Attack2, False)
     End Sub
 
@@ -137,7 +137,7 @@ Partial Public Class NativeBridge
     End Function
 
     Public Shared Function FormatDisplayName(id As Short) As String
-        Return CStr(ReplaceText(ReplaceText(ConvertAzr(id), GetText(7092), ""), GetText(7108), "")).Replace(CStr(GetText(7124)), Localization.StringTable.GetString(7130))
+        Return CStr(ReplaceText(ReplaceText(GetControlName(id), GetText(7092), ""), GetText(7108), "")).Replace(CStr(GetText(7124)), Localization.StringTable.GetString(7130))
     End Function
 
 
@@ -160,9 +160,9 @@ Partial Public Class NativeBridge
     Public Shared Sub ToggleOverlayMode(enabled As Boolean)
         If enabled Then
             SetOverlayKind(ControlId.LookLeftRight, True)
-            RunAzq(ControlId.LookUpDown, True)
+            SetControlEnabled(ControlId.LookUpDown, True)
         Else
-            RunAzq(ControlId.LookLeftRight, False)
+            SetControlEnabled(ControlId.LookLeftRight, False)
             SetOverlayKind(ControlId.LookUpDown, False)
         End If
     End Sub

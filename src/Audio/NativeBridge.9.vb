@@ -39,7 +39,7 @@ Namespace Audio
             Do
                 progressX = 0.65
                 Do
-                    If CType(GetBco(), Random).NextDouble() < 0.7 Then
+                    If CType(GetSharedRandom(), Random).NextDouble() < 0.7 Then
                         Native.Function.Call(CType(17225521098971257615UL, Hash), ToPedArg(character), 0, DoubleToInputArgument(progressX), DoubleToInputArgument(progressY), DoubleToInputArgument(279.33099365234375), DoubleToInputArgument(1), 6, DoubleToInputArgument(0), StringToInputArgument(GetText(23370)))
                     End If
                     progressX += 0.03
@@ -134,8 +134,8 @@ Namespace Audio
         End Function
 
         Public Shared Sub AttachEntityToEntity(entity As Object, target As Object, boneIndex As Integer, targetBone As Integer, offset As Vector3, rotation As Vector3, Optional softPinning As Boolean = False, Optional useCollision As Boolean = False, Optional isPed As Boolean = False, Optional keepRotation As Boolean = False, Optional fixedRotation As Boolean = True)
-            If CheckAwd(entity) Then
-                ' When CheckAwd holds for the entity, a ragdolling ped is never attached here.
+            If IsEntityAPed(entity) Then
+                ' When IsEntityAPed holds for the entity, a ragdolling ped is never attached here.
                 If IsPedRagdoll(CType(entity, Ped)) Then
                     Exit Sub
                 End If
@@ -147,8 +147,8 @@ Namespace Audio
         End Sub
 
         Public Shared Sub AttachEntityAtOffset(entity As Object, target As Object, boneIndex As Integer, targetBone As Integer, offset As Vector3, rotation As Vector3, direction As Vector3, Optional fixedRotation As Boolean = False, Optional strength As Double = 0.0, Optional useCollision As Boolean = False, Optional flag1 As Boolean = False, Optional flag2 As Boolean = False, Optional mode As Integer = 0)
-            If CheckAwd(entity) Then
-                ' This is the reverse of AttachEntityToEntity: when CheckAwd holds, the attach
+            If IsEntityAPed(entity) Then
+                ' This is the reverse of AttachEntityToEntity: when IsEntityAPed holds, the attach
                 ' runs only while the ped is ragdolling.
                 If Not IsPedRagdoll(CType(entity, Ped)) Then
                     Exit Sub
@@ -215,7 +215,7 @@ Namespace Audio
                 profile = New CrowdProfile(CStr(name), True)
             End If
 
-            If Not CheckAwv(name) Then
+            If Not IsAnimDictLoaded(name) Then
                 Call RequestAnimationDict(name, True, False)
             End If
         End Sub
@@ -232,13 +232,13 @@ Namespace Audio
                     ' The per-prop Try lets one failing prop leave the rest still processed. The
                     ' outer Try covers failure to fetch the list.
                     Try
-                        If CheckAwb(item) Then
+                        If DoesEntityExist(item) Then
                             itemPosition = GetEntityPosition(item)
                             ' The distance must be strictly below radius.
                             If itemPosition.DistanceTo(center) < radius Then
                                 ' With no usable attachedTo, every prop in range is cleared.
                                 ' Otherwise only props that attachedTo is attached to are cleared.
-                                If Not CheckAwb(attachedTo) OrElse attachedTo.IsAttachedTo(item) Then
+                                If Not DoesEntityExist(attachedTo) OrElse attachedTo.IsAttachedTo(item) Then
                                     ' The prop is detached before it is moved and released.
                                     Call DetachEntity(item)
                                     item.Position = Vector3.Zero

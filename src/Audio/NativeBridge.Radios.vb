@@ -249,7 +249,7 @@ Partial Public Class NativeBridge
         End Function
 
         Friend Shared Function GetForwardVector(o As Vector3) As Vector3
-            Return NativeBridge.ToRotation(o)
+            Return NativeBridge.RotationToDirection(o)
         End Function
 
         Friend Shared Sub RemoveBlip(o As Object)
@@ -392,7 +392,7 @@ Partial Public Class NativeBridge
         End Function
     End Class
 
-    Partial Public Class CbItem
+    Partial Public Class RagdollHold
         Public LastSeen As DateTime
         Public Expired As Boolean
         Public TimeoutMs As Integer = 5000

@@ -6,7 +6,7 @@ Imports GTA.Native
 Namespace Audio
 Partial Public Class NativeBridge
     Public Shared _lastResult, _pendingText As Object
-    Private Shared _entryList As List(Of PedRecord), _lastTickTime As Date, _particleEffects As List(Of ActionStep), _audioCues As List(Of AuItem), _blipRecords As List(Of AvItem)
+    Private Shared _entryList As List(Of PedRecord), _lastTickTime As Date, _particleEffects As List(Of ActionStep), _audioCues As List(Of VisibilityHold), _blipRecords As List(Of TimedPush)
     Public Shared PendingEntries As List(Of FollowerGroup)
     Private Shared _lastUpdateTime As Date
     Public Shared CurrentMode As ActionMode
@@ -18,17 +18,17 @@ Partial Public Class NativeBridge
     Public Shared _lastPosition As Vector3
     Private Shared _assemblyFileName As Object, _assemblyTitle As Object, _isPaused As Boolean
     Public Shared LogPath As Object, EffectScale As Double, SpeedScale As Double
-    Private Shared _pedRecords As List(Of PedCommand), _lastTick As Date, _soundRecords As List(Of SoundRecord), _blockedNames As List(Of String), _settings As List(Of PedRecoveryTask), _textNames As List(Of String), _currentHandle As Integer, _pageSize As Integer, _isMenuOpen As Boolean, _menuItems As List(Of MenuItem), _outputX As Object, _hoverItem As Object, _propRegistry As List(Of PropRecord), _weaponHashes As List(Of WeaponHash), _projectileKinds As List(Of BqListItem), _scenarioNames As List(Of String), _handleList As List(Of Integer), _lastUpdateTime2 As Date, _baseResolution As Vector2, _isCursorVisible As Boolean, _routeNames As List(Of String), _allowedModels As List(Of String), _isAltScale As Boolean, _baseWidthScale As Double, _baseHeightScale As Double, _enabled As Boolean, _multiplier As Double, _flushPending As Boolean, _animNames As List(Of String), _crowdPeds As List(Of Ped), _crowdLeader As Object, _pickupRecords As List(Of PedGroup), _primaryModel As Model, _secondaryModel As Model, _vehicleModel As Model, _modelIndex As Integer
+    Private Shared _pedRecords As List(Of PedCommand), _lastTick As Date, _soundRecords As List(Of SoundRecord), _blockedNames As List(Of String), _settings As List(Of PedRecoveryTask), _textNames As List(Of String), _currentHandle As Integer, _pageSize As Integer, _isMenuOpen As Boolean, _menuItems As List(Of MenuItem), _outputX As Object, _hoverItem As Object, _propRegistry As List(Of PropRecord), _weaponHashes As List(Of WeaponHash), _projectileKinds As List(Of DecalType), _scenarioNames As List(Of String), _handleList As List(Of Integer), _lastUpdateTime2 As Date, _baseResolution As Vector2, _isCursorVisible As Boolean, _routeNames As List(Of String), _allowedModels As List(Of String), _isAltScale As Boolean, _baseWidthScale As Double, _baseHeightScale As Double, _enabled As Boolean, _multiplier As Double, _flushPending As Boolean, _animNames As List(Of String), _crowdPeds As List(Of Ped), _crowdLeader As Object, _pickupRecords As List(Of PedGroup), _primaryModel As Model, _secondaryModel As Model, _vehicleModel As Model, _modelIndex As Integer
     Public Shared _fadeRatio As Double
     Private Shared _doorRecords As List(Of PedWatcher), _doorIdShort As Short, _doorTimer As Double, _doorNames As List(Of String), _doorLabels As List(Of String), _doorStamp As Date, _doorCount As Integer, _doorOpen As Boolean, _doorLocked As Boolean
     Public Shared ActiveSounds As List(Of ActorRecord)
     Private Shared _actorTarget As Object, PendingSounds As List(Of ActorRecord), _actorBusy As Boolean
     Public Shared CurrentState As PlaybackState
-    Private Shared IsRunning As Boolean, VolumeScale As Double, IsScanning As Boolean, _cameraRecords As List(Of CbItem), _blockRecords As List(Of AnimRecord)
-    Private Shared _groupRecords As List(Of CeItem), _checkRecords As List(Of CacheEntry), _checkPassed As Boolean, _checkStamp As Date
+    Private Shared IsRunning As Boolean, VolumeScale As Double, IsScanning As Boolean, _cameraRecords As List(Of RagdollHold), _blockRecords As List(Of AnimRecord)
+    Private Shared _groupRecords As List(Of DamageTier), _checkRecords As List(Of CacheEntry), _checkPassed As Boolean, _checkStamp As Date
     Public Shared DebugEnabled As Boolean
-    Private Shared _debugDrawn As Boolean, _debugLogger As Object, _activeMaterials As List(Of Overlay.Menu), _taskRecords As List(Of CjItem), LookSensitivityX As Double, LookSensitivityY As Double, _blueScale As Double, _alphaScale As Double
-    Public Shared _lights As List(Of CkItem), BrItems As List(Of BrItem), PrimaryCameraKind As ControlId, SecondaryCameraKind As ControlId
+    Private Shared _debugDrawn As Boolean, _debugLogger As Object, _activeMaterials As List(Of Overlay.Menu), _taskRecords As List(Of EntityCleanup), LookSensitivityX As Double, LookSensitivityY As Double, _blueScale As Double, _alphaScale As Double
+    Public Shared _lights As List(Of ChargeAttack), BrItems As List(Of ImpactPush), PrimaryCameraKind As ControlId, SecondaryCameraKind As ControlId
     Public Shared ActiveCamera As Object, CameraPosition As Vector3, PreviousCameraPosition As Vector3, CameraHeading As Double
     Private Shared CameraPitch As Double
     Public Shared BasePitch As Double
@@ -52,7 +52,7 @@ Partial Public Class NativeBridge
     Public Shared _checkIdShort As Short, _checkRecordList As List(Of CheckRecord)
     Private Shared _checkSource As Object
     Private Shared _checkEnabled As Boolean
-    Private Shared _itemRecords As List(Of DeItem)
+    Private Shared _itemRecords As List(Of RagdollBlock)
     Private Shared _pedEntries As List(Of PedEntry)
     Private Shared _lastSampleTime As Date
     Private Shared _lastFrameValue As Double

@@ -839,7 +839,7 @@ Namespace Scripts
                     ElseIf Stage = 3 Then
                         If Not IsCancelled AndAlso NativeBridge.IsPedModelAttached(Ped, CarryDict, CarryAnim, CarryPhaseEnd) Then
                             If NativeBridge.IsEntityValid(Target) Then
-                                rotation = NativeBridge.ToRotation(CType(Ped, Entity).Rotation)
+                                rotation = NativeBridge.RotationToDirection(CType(Ped, Entity).Rotation)
                                 ' The velocity is set to the full gap to a point 1.9 m along the
                                 ' owner's rotation and 2.2 m above the bone, so the target closes
                                 ' that gap in about a second of travel each tick.
@@ -1065,7 +1065,7 @@ Namespace Scripts
                                     [Function].Call(CType(1028689870813569457UL, Hash), CType(Target, Entity), System.Math.Max(200.0, power))
                                     LaunchVelocity = ThrowDirection * CSng(power)
                                     If NativeBridge.IsPedEntity(Target) OrElse NativeBridge.IsEntityValid(PendingObject) Then
-                                        With New NativeBridge.AvItem(CType(Target, Entity), LaunchVelocity, 500, GTA.Bone.SKEL_ROOT, "")
+                                        With New NativeBridge.TimedPush(CType(Target, Entity), LaunchVelocity, 500, GTA.Bone.SKEL_ROOT, "")
                                             .IsFollowing = True
                                         End With
                                     Else
