@@ -5,7 +5,7 @@ Namespace App
     Partial Public Class CompanionScript
 
         ''' <summary>
-        ''' The outfits, loaded once at the start; FindEntryByKey serves their hotkeys (lr).
+        ''' The outfits, loaded once at the start; FindEntryByKey serves their hotkeys (HandleScriptKey).
         ''' </summary>
         Private Shared _outfits As PedOutfits.OutfitLibrary
 
@@ -76,9 +76,9 @@ Namespace App
             menu.PageName = o.Notes
             menu.AddPage()
             menu.AddOption("", CStr(o.Notes)).Tag = o
-            menu.AddOption(CStr(LookupHandle(3428)), ne(LookupHandle(3428), o.Notes)).Tag = o
-            menu.AddOption(CStr(LookupHandle(3454)), ne(LookupHandle(3454), o.Notes)).Tag = o
-            menu.AddOption(CStr(LookupHandle(3482)), ne(LookupHandle(3482), o.Notes)).Tag = o
+            menu.AddOption(CStr(LookupHandle(3428)), ConcatNoteText(LookupHandle(3428), o.Notes)).Tag = o
+            menu.AddOption(CStr(LookupHandle(3454)), ConcatNoteText(LookupHandle(3454), o.Notes)).Tag = o
+            menu.AddOption(CStr(LookupHandle(3482)), ConcatNoteText(LookupHandle(3482), o.Notes)).Tag = o
 
             StopChannel(Context)
             ResumeChannel(menu)

@@ -26,7 +26,7 @@ Partial Public Class CompanionScript
         Dim current As DateTime
 
         ' Clearing the field lets the next valid job create a fresh camera on the idle check.
-        If _currentJob Is Nothing OrElse Not pv(_currentJob, True) Then
+        If _currentJob Is Nothing OrElse Not IsJobReady(_currentJob, True) Then
             If _camera IsNot Nothing Then
                 rd(Nothing)
                 re(_camera)
@@ -43,7 +43,7 @@ Partial Public Class CompanionScript
 
         If _camera Is Nothing Then
             _smoothedDistance = Audio.NativeBridge.GetHeading(qx(qh(DirectCast(_currentJob, CameraTarget).PrimaryEntity)))
-            _cameraPosition = qd(qy(_currentJob) + qi(qt(_smoothedDistance + 20 * DirectCast(_random, Random).NextDouble()), CSng(3 + qg(_random))), qi(ql(), CSng(qg(_random))))
+            _cameraPosition = SumVectors(qy(_currentJob) + qi(qt(_smoothedDistance + 20 * DirectCast(_random, Random).NextDouble()), CSng(3 + qg(_random))), qi(ql(), CSng(qg(_random))))
             _cameraPosition = CType(md(_cameraPosition, qy(_currentJob)), Vector3)
             _camera = World.CreateCamera(_cameraPosition, qz(), 50)
             _mode = 0
@@ -96,7 +96,7 @@ Partial Public Class CompanionScript
             End If
         ElseIf _state = 1 Then
             rd(Nothing)
-            rb(_camera, DirectCast(oy(), Player).Character)
+            rb(_camera, DirectCast(GetGamePlayer(), Player).Character)
             If Not (phaseTime <= 778) Then
                 _phaseStart = GetCurrentTime()
                 _stateStart = GetCurrentTime()
@@ -148,7 +148,7 @@ Partial Public Class CompanionScript
                     distance = 15
             End Select
 
-            _cameraPosition = qd(qd(qf(DirectCast(_currentJob, CameraTarget).PrimaryEntity), qi(qt(_smoothedDistance), CSng(distance + qg(_random)))), qi(qi(qi(ql(), qv(_random, -1, 2)), CSng(qg(_random))), 0.5F))
+            _cameraPosition = SumVectors(SumVectors(qf(DirectCast(_currentJob, CameraTarget).PrimaryEntity), qi(qt(_smoothedDistance), CSng(distance + qg(_random)))), qi(qi(qi(ql(), qv(_random, -1, 2)), CSng(qg(_random))), 0.5F))
             _cameraPosition = CType(md(_cameraPosition, qy(_currentJob)), Vector3)
         End If
 

@@ -104,12 +104,12 @@ Partial Public Class CompanionScript
 
         ox()
         CType(_hud, Scripts2.ScriptHost.ActionSettings).ShowOverlay = True
-        If oa(CType(_hud, Scripts2.ScriptHost.ActionSettings).RunTutorial(False, False, False)) Then
+        If ToBoolean(CType(_hud, Scripts2.ScriptHost.ActionSettings).RunTutorial(False, False, False)) Then
             Return
         End If
 
-        oz(CType(oy(), Player).Character, False)
-        If CBool(pb(pa(o, _logger, _activityTimer))) Then
+        SetEntityFrozen(CType(GetGamePlayer(), Player).Character, False)
+        If CBool(NegateBoolean(ValidateOutfit(o, _logger, _activityTimer))) Then
             Return
         End If
 
@@ -125,18 +125,18 @@ Partial Public Class CompanionScript
             ' screen. needsFade was cleared above, so the later fade-out is skipped; the screen is
             ' already dark.
             Audio.NativeBridge.FadeOut(True, 1000)
-            pc(1000)
+            PauseScript(1000)
             Try
-                pd(_currentCcompanion)
+                ConfigureCompanion(_currentCcompanion)
                 CType(_currentTarget, PedOutfits.OutfitLibrary.OutfitEntry).RefreshPed(False, False)
                 _currentTarget = Nothing
                 _spawnedCompanions.Remove(CType(_currentCcompanion, PedState))
                 _currentCcompanion = Nothing
-                pe(CType(oy(), Player).Character, 200)
-                pg(pf(oy()), 100)
+                SetPedMaxHealth(CType(GetGamePlayer(), Player).Character, 200)
+                SetHealthValue(GetCharacterOf(GetGamePlayer()), 100)
 
             Catch ex As Exception
-                Audio.NativeBridge.WriteLog(pj(nl(Localization.StringTable.GetString(3082), ph(ex), Localization.StringTable.GetString(3134)) & pi(ex)), True, False, True, "", 0)
+                Audio.NativeBridge.WriteLog(ToLogString(ConcatTriple(Localization.StringTable.GetString(3082), GetExceptionText(ex), Localization.StringTable.GetString(3134)) & GetErrorStackTrace(ex)), True, False, True, "", 0)
 
             End Try
 
@@ -154,8 +154,8 @@ Partial Public Class CompanionScript
         model = o.ResolveModel(0)
         model.Request()
 
-        If Not pk(o) Then
-            If oa(pb(Audio.NativeBridge.DrawLabel(nl(LookupHandle(3142), o.ModelName, LookupHandle(3196)), DirectCast(_logger, String), True, DirectCast(LookupHandle(3370), String), True, 0.3, 0, 80))) Then
+        If Not IsOutfitModelReady(o) Then
+            If ToBoolean(NegateBoolean(Audio.NativeBridge.DrawLabel(ConcatTriple(LookupHandle(3142), o.ModelName, LookupHandle(3196)), DirectCast(_logger, String), True, DirectCast(LookupHandle(3370), String), True, 0.3, 0, 80))) Then
                 CType(_activityTimer, Overlay.Menu).OpenedAt = Now
                 If Not needsFade Then
                     Audio.NativeBridge.FadeOut(False, 1000)
@@ -173,19 +173,19 @@ Partial Public Class CompanionScript
 
         If needsFade Then
             Audio.NativeBridge.FadeOut(True, 500)
-            pc(1000)
+            PauseScript(1000)
         End If
 
         Try
-            Audio.NativeBridge.SetEntityVisibility(CType(oy(), Player).Character, True, True)
-            pl(CType(pf(oy()), Entity).Position)
-            o.ApplyOutfit(CType(pf(oy()), Ped), False, False, False)
-            _currentCcompanion = New PedState(CType(pf(oy()), Ped), o)
+            Audio.NativeBridge.SetEntityVisibility(CType(GetGamePlayer(), Player).Character, True, True)
+            RecordPropPosition(CType(GetCharacterOf(GetGamePlayer()), Entity).Position)
+            o.ApplyOutfit(CType(GetCharacterOf(GetGamePlayer()), Ped), False, False, False)
+            _currentCcompanion = New PedState(CType(GetCharacterOf(GetGamePlayer()), Ped), o)
             _spawnedCompanions.Add(CType(_currentCcompanion, PedState))
-            CType(_currentCcompanion, PedState).Stage2 = CType(CType(pm(_companionTask), Audio.NativeBridge.FormationGroup.MenuCell).Id, Behavior)
+            CType(_currentCcompanion, PedState).Stage2 = CType(CType(GetWheelCell(_companionTask), Audio.NativeBridge.FormationGroup.MenuCell).Id, Behavior)
 
         Catch ex As Exception
-            Audio.NativeBridge.WriteLog(CStr(pn(nl(Localization.StringTable.GetString(3378), ex.Message, LookupHandle(3134)), pi(ex))), True, False, True, "", 0)
+            Audio.NativeBridge.WriteLog(CStr(ConcatLogText(ConcatTriple(Localization.StringTable.GetString(3378), ex.Message, LookupHandle(3134)), GetErrorStackTrace(ex))), True, False, True, "", 0)
 
         End Try
 
@@ -197,19 +197,19 @@ Partial Public Class CompanionScript
     End Sub
 
     Private Sub AnnounceTarget(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry)
-        pp(ne(LookupHandle(3428), o.Notes))
+        ShowHint(ConcatNoteText(LookupHandle(3428), o.Notes))
         RegisterTarget(o, False, False)
 
     End Sub
 
     Private Sub AnnounceRelease(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry)
-        pp(ne(LookupHandle(3454), o.Notes))
+        ShowHint(ConcatNoteText(LookupHandle(3454), o.Notes))
         RegisterTarget(o, True, False)
 
     End Sub
 
     Private Sub AnnounceRecall(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry)
-        pp(ne(LookupHandle(3482), o.Notes))
+        ShowHint(ConcatNoteText(LookupHandle(3482), o.Notes))
         RegisterTarget(o, False, True)
 
     End Sub
@@ -225,17 +225,17 @@ Partial Public Class CompanionScript
         End If
 
         CType(_hud, Scripts2.ScriptHost.ActionSettings).ShowOverlay = True
-        If oa(CType(_hud, Scripts2.ScriptHost.ActionSettings).RunTutorial(False, False, False)) Then
+        If ToBoolean(CType(_hud, Scripts2.ScriptHost.ActionSettings).RunTutorial(False, False, False)) Then
             Return
         End If
 
-        If oa(pb(pa(o, _logger, _activityTimer))) Then
+        If ToBoolean(NegateBoolean(ValidateOutfit(o, _logger, _activityTimer))) Then
             Return
         End If
 
         item = New CargoItem(o)
         If Not item.IsActive Then
-            pp(String.Concat(DirectCast(LookupHandle(3780), String), DirectCast(_blipLabel, String), DirectCast(LookupHandle(3814), String)))
+            ShowHint(String.Concat(DirectCast(LookupHandle(3780), String), DirectCast(_blipLabel, String), DirectCast(LookupHandle(3814), String)))
             Return
         End If
 
@@ -243,36 +243,36 @@ Partial Public Class CompanionScript
         ' for a follower. Only the follower branch sets Leader to the player's ped and tracks the
         ' player.
         If isLeader Then
-            item.CachedEntity = pf(oy())
-            pq(item.ActiveVehicle, nl(LookupHandle(3612), _blipLabel, LookupHandle(3630)))
-            pr(item.ActiveVehicle, BlipColor.Red)
+            item.CachedEntity = GetCharacterOf(GetGamePlayer())
+            SetBlipName(item.ActiveVehicle, ConcatTriple(LookupHandle(3612), _blipLabel, LookupHandle(3630)))
+            ColorBlip(item.ActiveVehicle, BlipColor.Red)
             CType(item.Binding, PedState).IsRagdolled = True
             _activeCompanions.Add(CType(item.Binding, PedState))
-            pp(LookupHandle(3636))
+            ShowHint(LookupHandle(3636))
             ' Priority is the list count taken after the Add, so it is the companion's 1-based
             ' position. For example, the third companion added gets 3. Leaders and backups share
             ' _activeCompanions, so they share one numbering.
-            item.Priority = CShort(ps(_activeCompanions))
+            item.Priority = CShort(CountCompanions(_activeCompanions))
             item.Target = CType(_fallbackTarget, Scripts2.ScriptHost.PedSession).TrackNewPed(CType(CType(item.Binding, PedState).Target, Ped))
 
         ElseIf isBackup Then
-            pq(item.ActiveVehicle, nl(LookupHandle(3672), _blipLabel, LookupHandle(3630)))
-            pr(item.ActiveVehicle, BlipColor.Yellow)
+            SetBlipName(item.ActiveVehicle, ConcatTriple(LookupHandle(3672), _blipLabel, LookupHandle(3630)))
+            ColorBlip(item.ActiveVehicle, BlipColor.Yellow)
             CType(item.Binding, PedState).IsDead2 = True
             item.ThreatLevel = 30.0
             _activeCompanions.Add(CType(item.Binding, PedState))
-            pp(LookupHandle(3692))
-            item.Priority = CShort(ps(_activeCompanions))
-            item.Target = pt(_fallbackTarget, CType(item.Binding, PedState).Target)
+            ShowHint(LookupHandle(3692))
+            item.Priority = CShort(CountCompanions(_activeCompanions))
+            item.Target = TrackBackupPed(_fallbackTarget, CType(item.Binding, PedState).Target)
 
         Else
-            item.Leader = pf(oy())
-            pq(item.ActiveVehicle, String.Concat(DirectCast(LookupHandle(3730), String), DirectCast(_blipLabel, String), DirectCast(LookupHandle(3630), String)))
+            item.Leader = GetCharacterOf(GetGamePlayer())
+            SetBlipName(item.ActiveVehicle, String.Concat(DirectCast(LookupHandle(3730), String), DirectCast(_blipLabel, String), DirectCast(LookupHandle(3630), String)))
             CType(item.ActiveVehicle, Blip).Color = BlipColor.Blue
-            CType(item.Binding, PedState).TrackEntity(CType(pf(oy()), Entity))
+            CType(item.Binding, PedState).TrackEntity(CType(GetCharacterOf(GetGamePlayer()), Entity))
             CType(item.Binding, PedState).IsPaused2 = True
             _allCompanions.Add(CType(item.Binding, PedState))
-            pp(LookupHandle(3746))
+            ShowHint(LookupHandle(3746))
             ' Followers are numbered on their own through _allCompanions, separately from leaders
             ' and backups.
             item.Priority = CShort(_allCompanions.Count)
@@ -286,18 +286,18 @@ Partial Public Class CompanionScript
         ' This flips _isActive on every call rather than only clearing it. A second call turns the
         ' mode back on.
         _isActive = Not _isActive
-        pu(_hudHandle, LookupHandle(1004), Localization.StringTable.GetString(1024), _isActive)
+        SaveIniBool(_hudHandle, LookupHandle(1004), Localization.StringTable.GetString(1024), _isActive)
 
-        If _currentJob IsNot Nothing AndAlso pv(_currentJob, False) Then
+        If _currentJob IsNot Nothing AndAlso IsJobReady(_currentJob, False) Then
             CType(_currentJob, CameraTarget).ReleaseCarrier()
-            pw(_currentJob)
+            ReleaseJobEntities(_currentJob)
             _currentJob = Nothing
         End If
 
     End Sub
 
     Private Sub OnKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
-        ' If either flag is set, the key is dropped completely. Neither _anchor nor lr sees it.
+        ' If either flag is set, the key is dropped completely. Neither _anchor nor HandleScriptKey sees it.
         If _keyEnabled Then
             Return
         End If
@@ -307,33 +307,33 @@ Partial Public Class CompanionScript
         End If
 
         If _anchor IsNot Nothing Then
-            px(_anchor, e.KeyCode)
+            SendKeyToBindings(_anchor, e.KeyCode)
         End If
 
-        lr(e.KeyCode)
+        HandleScriptKey(e.KeyCode)
 
     End Sub
 
     Private Sub SpawnGuards()
         Dim excluded As List(Of Integer)
 
-        If Not oc() Then
+        If Not IsDebugEnabled() Then
             Return
         End If
 
-        If oi(Keys.ControlKey) AndAlso oi(Keys.NumPad0) Then
+        If IsKeyHeld(Keys.ControlKey) AndAlso IsKeyHeld(Keys.NumPad0) Then
             Dim model As Model = Nothing
-            Dim peds As Ped() = World.GetNearbyPeds(py(), 500.0F)
+            Dim peds As Ped() = World.GetNearbyPeds(GetPlayerLocation(), 500.0F)
 
             For Each ped As Ped In peds
                 ' Errors from a single ped are swallowed, so one bad ped does not stop the scan of
                 ' the rest.
                 Try
-                    If pz(ped) Then
+                    If IsGameEntityValid(ped) Then
                         ' Only a human ped whose model differs from the player's is copied. The
                         ' first match within 500 units wins.
-                        If qa(ped).Hash <> qa(pf(oy())).Hash AndAlso qb(ped) AndAlso [Function].Call(Of Boolean)(Hash.IS_PED_HUMAN, ped) Then
-                            model = qa(ped)
+                        If GetModelOf(ped).Hash <> GetModelOf(GetCharacterOf(GetGamePlayer())).Hash AndAlso IsLivingEntity(ped) AndAlso [Function].Call(Of Boolean)(Hash.IS_PED_HUMAN, ped) Then
+                            model = GetModelOf(ped)
                             Exit For
                         End If
                     End If
@@ -343,12 +343,12 @@ Partial Public Class CompanionScript
                 End Try
             Next
 
-            Dim guard As Ped = World.CreatePed(model, py())
+            Dim guard As Ped = World.CreatePed(model, GetPlayerLocation())
             ' Give the new ped a moment to exist before checking it and setting its health.
             Script.Wait(100)
 
-            If pz(guard) Then
-                pe(guard, 1000)
+            If IsGameEntityValid(guard) Then
+                SetPedMaxHealth(guard, 1000)
                 guard.Health = 1000
                 Audio.NativeBridge.ShowDebugText(LookupHandle(3844), 1000)
             End If
@@ -356,10 +356,10 @@ Partial Public Class CompanionScript
 
         ' The list is empty, so no entity is excluded from the probe.
         excluded = New List(Of Integer)()
-        _probeEntity = Audio.NativeBridge.FindClosestEntity(Nothing, 5.0, True, True, True, excluded, True, qc(), Audio.NativeBridge.GetCameraPosition(False), False, True, True, 200.0)
+        _probeEntity = Audio.NativeBridge.FindClosestEntity(Nothing, 5.0, True, True, True, excluded, True, GetCameraOrigin(), Audio.NativeBridge.GetCameraPosition(False), False, True, True, 200.0)
 
-        If pz(_probeEntity) Then
-            Audio.NativeBridge.DrawMarker(Localization.StringTable.GetString(3880), qd(CType(_probeEntity, Entity).Position, Vector3.WorldDown), Nothing, Nothing, True, True, 0.3, 0, True)
+        If IsGameEntityValid(_probeEntity) Then
+            Audio.NativeBridge.DrawMarker(Localization.StringTable.GetString(3880), SumVectors(CType(_probeEntity, Entity).Position, Vector3.WorldDown), Nothing, Nothing, True, True, 0.3, 0, True)
         End If
 
         If _spawnService IsNot Nothing Then
@@ -369,7 +369,7 @@ Partial Public Class CompanionScript
     End Sub
 
     Private Sub UpdateSpawner()
-        If Not oc() Then
+        If Not IsDebugEnabled() Then
             Return
         End If
 
@@ -424,127 +424,127 @@ Partial Public Class CompanionScript
         k.Bootstrap.gbi()
     End Sub
 
-    Friend Shared Function oa(ByVal value As Object) As Boolean
+    Friend Shared Function ToBoolean(ByVal value As Object) As Boolean
         Return CBool(value)
     End Function
 
-    Friend Shared Function oy() As Object
+    Friend Shared Function GetGamePlayer() As Object
         Return GetPlayer()
     End Function
 
-    Friend Shared Sub oz(ByVal entity As Object, ByVal value As Boolean)
+    Friend Shared Sub SetEntityFrozen(ByVal entity As Object, ByVal value As Boolean)
         SetFreezePosition(entity, value)
     End Sub
 
     ''' <summary>
     ''' True when the entry may be used: no entry, a ready model, or a confirmed prompt.
     ''' </summary>
-    Friend Shared Function pa(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry, ByVal caption As Object, ByVal menu As Object) As Object
+    Friend Shared Function ValidateOutfit(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry, ByVal caption As Object, ByVal menu As Object) As Object
         Return PedOutfits.OutfitLibrary.OutfitEntry.ValidateEntry(o, caption, menu)
     End Function
 
-    Friend Shared Function pb(ByVal value As Object) As Object
+    Friend Shared Function NegateBoolean(ByVal value As Object) As Object
         Return Not CBool(value)
     End Function
 
-    Friend Shared Sub pc(ByVal milliseconds As Integer)
+    Friend Shared Sub PauseScript(ByVal milliseconds As Integer)
         Script.Wait(milliseconds)
     End Sub
 
-    Friend Shared Sub pd(ByVal companion As Object)
+    Friend Shared Sub ConfigureCompanion(ByVal companion As Object)
         DirectCast(companion, PedState).ConfigurePed()
     End Sub
 
-    Friend Shared Sub pe(ByVal ped As Object, ByVal value As Integer)
+    Friend Shared Sub SetPedMaxHealth(ByVal ped As Object, ByVal value As Integer)
         DirectCast(ped, Ped).MaxHealth = value
     End Sub
 
-    Friend Shared Function pf(ByVal player As Object) As Object
+    Friend Shared Function GetCharacterOf(ByVal player As Object) As Object
         Return GetPlayerCharacter(player)
     End Function
 
-    Friend Shared Sub pg(ByVal entity As Object, ByVal value As Integer)
+    Friend Shared Sub SetHealthValue(ByVal entity As Object, ByVal value As Integer)
         DirectCast(entity, Entity).Health = value
     End Sub
 
-    Friend Shared Function ph(ByVal ex As Object) As Object
+    Friend Shared Function GetExceptionText(ByVal ex As Object) As Object
         Return GetErrorText(ex)
     End Function
 
-    Friend Shared Function pi(ByVal ex As Object) As Object
+    Friend Shared Function GetErrorStackTrace(ByVal ex As Object) As Object
         Return Audio.NativeBridge.GetStackTrace(ex)
     End Function
 
-    Friend Shared Function pj(ByVal value As Object) As String
+    Friend Shared Function ToLogString(ByVal value As Object) As String
         Return CStr(value)
     End Function
 
-    Friend Shared Function pk(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry) As Boolean
+    Friend Shared Function IsOutfitModelReady(ByVal o As PedOutfits.OutfitLibrary.OutfitEntry) As Boolean
         Return o.IsModelReady()
     End Function
 
     ''' <summary>
     ''' Records the spot where the outfit's props are created, so a later start can clear them.
     ''' </summary>
-    Friend Shared Sub pl(ByVal position As Vector3)
+    Friend Shared Sub RecordPropPosition(ByVal position As Vector3)
         Audio.NativeBridge.WriteVector(position)
     End Sub
 
     ''' <summary>
     ''' The wheel's current cell; its CurrentCell field stays Nothing until the first pick.
     ''' </summary>
-    Friend Shared Function pm(ByVal task As Object) As Object
+    Friend Shared Function GetWheelCell(ByVal task As Object) As Object
         Return DirectCast(task, Audio.NativeBridge.FormationGroup).GetCurrentCell()
     End Function
 
-    Friend Shared Function nl(ByVal first As Object, ByVal second As Object, ByVal third As Object) As String
+    Friend Shared Function ConcatTriple(ByVal first As Object, ByVal second As Object, ByVal third As Object) As String
         Return String.Concat(CStr(first), CStr(second), CStr(third))
     End Function
 
-    Friend Shared Function ne(ByVal first As Object, ByVal second As Object) As String
+    Friend Shared Function ConcatNoteText(ByVal first As Object, ByVal second As Object) As String
         Return ConcatStrings(first, second)
     End Function
 
-    Friend Shared Function pn(ByVal first As Object, ByVal second As Object) As String
+    Friend Shared Function ConcatLogText(ByVal first As Object, ByVal second As Object) As String
         Return ConcatStrings(first, second)
     End Function
 
-    Friend Shared Sub pp(ByVal message As Object)
+    Friend Shared Sub ShowHint(ByVal message As Object)
         ShowSubtitle(message)
     End Sub
 
-    Friend Shared Sub pq(ByVal blip As Object, ByVal name As Object)
+    Friend Shared Sub SetBlipName(ByVal blip As Object, ByVal name As Object)
         DirectCast(blip, Blip).Name = CStr(name)
     End Sub
 
-    Friend Shared Sub pr(ByVal blip As Object, ByVal color As BlipColor)
+    Friend Shared Sub ColorBlip(ByVal blip As Object, ByVal color As BlipColor)
         DirectCast(blip, Blip).Color = color
     End Sub
 
-    Private Shared Function ps(ByVal list As List(Of PedState)) As Integer
+    Private Shared Function CountCompanions(ByVal list As List(Of PedState)) As Integer
         Return list.Count
     End Function
 
-    Friend Shared Function pt(ByVal session As Object, ByVal ped As Object) As Object
+    Friend Shared Function TrackBackupPed(ByVal session As Object, ByVal ped As Object) As Object
         Return DirectCast(session, Scripts2.ScriptHost.PedSession).TrackHandle(DirectCast(ped, Ped))
     End Function
 
-    Friend Shared Sub pu(ByVal writer As Object, ByVal key As Object, ByVal section As Object, ByVal value As Boolean)
+    Friend Shared Sub SaveIniBool(ByVal writer As Object, ByVal key As Object, ByVal section As Object, ByVal value As Boolean)
         DirectCast(writer, App.Ini.IniFile).WriteBool(CStr(key), CStr(section), value)
     End Sub
 
-    Friend Shared Function pv(ByVal job As Object, ByVal strict As Boolean) As Boolean
+    Friend Shared Function IsJobReady(ByVal job As Object, ByVal strict As Boolean) As Boolean
         Return IsJobActive(job, strict)
     End Function
 
-    Friend Shared Sub pw(ByVal job As Object)
+    Friend Shared Sub ReleaseJobEntities(ByVal job As Object)
         DisposeJob(job)
     End Sub
 
     ''' <summary>
     ''' The script's own key handling: the key goes to the main menu, which acts on it.
     ''' </summary>
-    Private Sub lr(ByVal key As Keys)
+    Private Sub HandleScriptKey(ByVal key As Keys)
         ' While the settings menu is shown, the key edits its selected setting first; a Back that
         ' closes it reopens the main menu, which then drops that key (OpenedAt).
         ' An edited menu key or debug switch takes effect at once.
@@ -586,7 +586,7 @@ Partial Public Class CompanionScript
         End If
     End Sub
 
-    Friend Shared Sub px(ByVal anchor As Object, ByVal key As Keys)
+    Friend Shared Sub SendKeyToBindings(ByVal anchor As Object, ByVal key As Keys)
         DirectCast(anchor, Audio.NativeBridge.ReportDocument).HandleKey(key)
     End Sub
 
@@ -594,35 +594,35 @@ Partial Public Class CompanionScript
     ''' Gates the debug tools (the ped clone and the scan editor): NativeBridge's debug switch, the
     ''' one the debug points (AddEntry) check too.
     ''' </summary>
-    Friend Shared Function oc() As Boolean
+    Friend Shared Function IsDebugEnabled() As Boolean
         Return Audio.NativeBridge.DebugEnabled
     End Function
 
-    Friend Shared Function oi(ByVal key As Keys) As Boolean
+    Friend Shared Function IsKeyHeld(ByVal key As Keys) As Boolean
         Return Audio.NativeBridge.IsKeyDown(key)
     End Function
 
-    Friend Shared Function py() As Vector3
+    Friend Shared Function GetPlayerLocation() As Vector3
         Return GetSearchOrigin()
     End Function
 
-    Friend Shared Function pz(ByVal entity As Object) As Boolean
+    Friend Shared Function IsGameEntityValid(ByVal entity As Object) As Boolean
         Return Audio.NativeBridge.IsEntityValid(entity)
     End Function
 
-    Friend Shared Function qa(ByVal entity As Object) As Model
+    Friend Shared Function GetModelOf(ByVal entity As Object) As Model
         Return GetEntityModel(entity)
     End Function
 
-    Friend Shared Function qb(ByVal entity As Object) As Boolean
+    Friend Shared Function IsLivingEntity(ByVal entity As Object) As Boolean
         Return DirectCast(entity, Entity).IsAlive
     End Function
 
-    Friend Shared Function qc() As Vector3
+    Friend Shared Function GetCameraOrigin() As Vector3
         Return Audio.NativeBridge.GetCameraRotation()
     End Function
 
-    Friend Shared Function qd(ByVal first As Vector3, ByVal second As Vector3) As Vector3
+    Friend Shared Function SumVectors(ByVal first As Vector3, ByVal second As Vector3) As Vector3
         Return AddVector(first, second)
     End Function
 
