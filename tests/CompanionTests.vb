@@ -5,7 +5,7 @@ Imports GTA.Math
 Imports Xunit
 
 ''' <summary>
-''' The companions' per-frame life (issue 10): spawned as the main menu's items spawn them
+''' The companions' per-frame life: spawned as the main menu's items spawn them
 ''' (RegisterTarget), worn as its outfit items wear them (HandleTarget), then driven by frames.
 ''' </summary>
 Public Class CompanionTests
@@ -28,7 +28,7 @@ Public Class CompanionTests
 
     ''' <summary>An outfit of the player's model whose INI holds the given tuning keys (section 29840), as the library loads it.</summary>
     Private Shared Function Outfit(ParamArray tuning As String()) As PedOutfits.OutfitLibrary.OutfitEntry
-        Dim file As String = Path.Combine(Path.GetTempPath(), "w10_" & Guid.NewGuid().ToString("N") & ".ini")
+        Dim file As String = Path.Combine(Path.GetTempPath(), "outfit_" & Guid.NewGuid().ToString("N") & ".ini")
         Dim o As New PedOutfits.OutfitLibrary.OutfitEntry(Localization.StringTable.GetString(27868), "Test", 1)
         o.FilePath = file
         o.IniFile = New App.Ini.IniFile(file, "")

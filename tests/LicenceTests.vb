@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports Xunit
 
-''' <summary>The lock panel and its activation (issue 15), and the Yes/No prompt (issue 14).</summary>
+''' <summary>The lock panel and its activation, and the Yes/No prompt.</summary>
 Public Class LicenceTests
 
     ''' <summary>

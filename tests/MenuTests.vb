@@ -4,7 +4,7 @@ Imports Xunit
 Imports S = Localization.StringTable
 
 ''' <summary>
-''' The main menu and the outfits (issue 9), through the keys the host presses: the menu key (F5)
+''' The main menu and the outfits, through the keys the host presses: the menu key (F5)
 ''' shows the main menu.
 ''' </summary>
 Public Class MenuTests
