@@ -9,7 +9,7 @@ Partial Public Class NativeBridge
 
     ''' <summary>
     ''' The game's control ids, as the control natives take them. The numbers are the ones
-    ''' GetNameForKind (NativeBridge.3.vb) labels and the raw ids the code passes (21, 22, 0..338).
+    ''' GetNameForKind (NativeBridge.EntityTracking.vb) labels and the raw ids the code passes (21, 22, 0..338).
     ''' </summary>
     Public Enum ControlId
         NextCamera = 0

@@ -123,7 +123,7 @@ Namespace Overlay
             ' for it on a named page.
             IsLocked = True
             ' The phone control stays off while the menu is shown, so Up does not open the phone;
-            ' callers that want it turn IsMuted off (Audio/NativeBridge.17.vb).
+            ' callers that want it turn IsMuted off (Audio/NativeBridge.ModelInspector.vb).
             IsMuted = True
             AddPage()
             IsSelectionSaved = visivel
