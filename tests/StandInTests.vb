@@ -49,7 +49,7 @@ Public Class StandInTests
             w.Write("data".ToCharArray()) : w.Write(16000) : w.Write(Enumerable.Repeat(CByte(128), 16000).ToArray())
         End Using
         Dim player As New Scripts2.ScriptHost()
-        player.exw(path)
+        player.LoadMediaFile(path)
         Assert.Equal(2.0, player.GetDuration(), 3)
         player.Play(True)
         Threading.Thread.Sleep(100)

@@ -28,8 +28,8 @@ Partial Public Class CompanionScript
         ' Clearing the field lets the next valid job create a fresh camera on the idle check.
         If _currentJob Is Nothing OrElse Not IsJobReady(_currentJob, True) Then
             If _camera IsNot Nothing Then
-                rd(Nothing)
-                re(_camera)
+                RenderJobCamera(Nothing)
+                DestroyJobCamera(_camera)
                 _camera = Nothing
             End If
             Return
@@ -42,10 +42,10 @@ Partial Public Class CompanionScript
         If elapsed.TotalMilliseconds <= 3938 Then Return
 
         If _camera Is Nothing Then
-            _smoothedDistance = Audio.NativeBridge.GetHeading(qx(qh(DirectCast(_currentJob, CameraTarget).PrimaryEntity)))
-            _cameraPosition = SumVectors(qy(_currentJob) + qi(qt(_smoothedDistance + 20 * DirectCast(_random, Random).NextDouble()), CSng(3 + qg(_random))), qi(ql(), CSng(qg(_random))))
-            _cameraPosition = CType(md(_cameraPosition, qy(_currentJob)), Vector3)
-            _camera = World.CreateCamera(_cameraPosition, qz(), 50)
+            _smoothedDistance = Audio.NativeBridge.GetHeading(DirectionOfRotation(GetEntityRotationOf(DirectCast(_currentJob, CameraTarget).PrimaryEntity)))
+            _cameraPosition = SumVectors(GetJobAnchorPosition(_currentJob) + ScaleBy(DirectionOfHeading(_smoothedDistance + 20 * DirectCast(_random, Random).NextDouble()), CSng(3 + NextRandomFraction(_random))), ScaleBy(GetUpDirection(), CSng(NextRandomFraction(_random))))
+            _cameraPosition = CType(PullInFromMap(_cameraPosition, GetJobAnchorPosition(_currentJob)), Vector3)
+            _camera = World.CreateCamera(_cameraPosition, GetGameplayCameraRotation(), 50)
             _mode = 0
             _state = 0
             _retryCount = 0
@@ -55,7 +55,7 @@ Partial Public Class CompanionScript
             Return
         End If
 
-        ra(_camera, _cameraPosition)
+        SetCameraPosition(_camera, _cameraPosition)
 
         current = GetCurrentTime()
         elapsed = current.Subtract(DirectCast(_currentJob, CameraTarget)._lastUpdate)
@@ -82,9 +82,9 @@ Partial Public Class CompanionScript
         ' stays in state 1 for good.
         If _retryCount > 3 Then
             _state = 1
-            rb(_camera, DirectCast(_currentJob, CameraTarget).PrimaryEntity)
+            PointJobCameraAt(_camera, DirectCast(_currentJob, CameraTarget).PrimaryEntity)
         ElseIf _state = 0 Then
-            rb(_camera, DirectCast(_currentJob, CameraTarget).PrimaryEntity)
+            PointJobCameraAt(_camera, DirectCast(_currentJob, CameraTarget).PrimaryEntity)
             ' State 0 runs once for 1556 ms. After that, states 1 (778 ms) and 2 (1089.2 ms)
             ' alternate.
             If Not (phaseTime <= 1556) Then
@@ -92,28 +92,28 @@ Partial Public Class CompanionScript
                 _stateStart = GetCurrentTime()
                 _state = 1
                 _retryCount += CByte(1)
-                rc(_camera)
+                StopJobCameraPointing(_camera)
             End If
         ElseIf _state = 1 Then
-            rd(Nothing)
-            rb(_camera, DirectCast(GetGamePlayer(), Player).Character)
+            RenderJobCamera(Nothing)
+            PointJobCameraAt(_camera, DirectCast(GetGamePlayer(), Player).Character)
             If Not (phaseTime <= 778) Then
                 _phaseStart = GetCurrentTime()
                 _stateStart = GetCurrentTime()
                 switched = True
                 _state = 2
                 _retryCount += CByte(1)
-                rc(_camera)
+                StopJobCameraPointing(_camera)
             End If
         Else
-            rb(_camera, DirectCast(_currentJob, CameraTarget).PrimaryEntity)
+            PointJobCameraAt(_camera, DirectCast(_currentJob, CameraTarget).PrimaryEntity)
             If Not (phaseTime <= 1089.2) Then
                 _phaseStart = Now
                 _stateStart = GetCurrentTime()
                 switched = True
                 _state = 1
                 _retryCount += CByte(1)
-                rc(_camera)
+                StopJobCameraPointing(_camera)
             End If
         End If
 
@@ -136,7 +136,7 @@ Partial Public Class CompanionScript
                 turn = 135
             End If
 
-            _smoothedDistance -= turn + DirectCast(_random, Random).Next(-10, 11) * qg(_random) * 0.2
+            _smoothedDistance -= turn + DirectCast(_random, Random).Next(-10, 11) * NextRandomFraction(_random) * 0.2
 
             ' The distance is 4 unless the group is walking or running (10) or driving or flying
             ' (15).
@@ -148,54 +148,54 @@ Partial Public Class CompanionScript
                     distance = 15
             End Select
 
-            _cameraPosition = SumVectors(SumVectors(qf(DirectCast(_currentJob, CameraTarget).PrimaryEntity), qi(qt(_smoothedDistance), CSng(distance + qg(_random)))), qi(qi(qi(ql(), qv(_random, -1, 2)), CSng(qg(_random))), 0.5F))
-            _cameraPosition = CType(md(_cameraPosition, qy(_currentJob)), Vector3)
+            _cameraPosition = SumVectors(SumVectors(GetEntityPositionOf(DirectCast(_currentJob, CameraTarget).PrimaryEntity), ScaleBy(DirectionOfHeading(_smoothedDistance), CSng(distance + NextRandomFraction(_random)))), ScaleBy(ScaleBy(ScaleBy(GetUpDirection(), RandomBetween(_random, -1, 2)), CSng(NextRandomFraction(_random))), 0.5F))
+            _cameraPosition = CType(PullInFromMap(_cameraPosition, GetJobAnchorPosition(_currentJob)), Vector3)
         End If
 
         ' State 1 returns before the final call, so that call runs only in states 0 and 2.
         If _state = 1 Then Return
-        rd(_camera)
+        RenderJobCamera(_camera)
     End Sub
 
 #End Region
 
-    Friend Shared Sub rd(ByVal camera As Object)
+    Friend Shared Sub RenderJobCamera(ByVal camera As Object)
         World.RenderingCamera = DirectCast(camera, Camera)
     End Sub
 
-    Friend Shared Sub re(ByVal camera As Object)
+    Friend Shared Sub DestroyJobCamera(ByVal camera As Object)
         DirectCast(camera, Camera).Destroy()
     End Sub
 
-    Friend Shared Function qh(ByVal entity As Object) As Vector3
+    Friend Shared Function GetEntityRotationOf(ByVal entity As Object) As Vector3
         Return GetEntityRotation(entity)
     End Function
 
-    Friend Shared Function qx(ByVal rotation As Vector3) As Vector3
+    Friend Shared Function DirectionOfRotation(ByVal rotation As Vector3) As Vector3
         Return Audio.NativeBridge.RotationToDirection(rotation)
     End Function
 
-    Friend Shared Function qy(ByVal job As Object) As Vector3
+    Friend Shared Function GetJobAnchorPosition(ByVal job As Object) As Vector3
         Return DirectCast(job, CameraTarget).GetFirstAnchorPosition()
     End Function
 
-    Friend Shared Function qi(ByVal vector As Vector3, ByVal factor As Single) As Vector3
+    Friend Shared Function ScaleBy(ByVal vector As Vector3, ByVal factor As Single) As Vector3
         Return ScaleVector(vector, factor)
     End Function
 
-    Friend Shared Function qt(ByVal heading As Double) As Vector3
+    Friend Shared Function DirectionOfHeading(ByVal heading As Double) As Vector3
         Return Audio.NativeBridge.FromHeading(heading)
     End Function
 
-    Friend Shared Function qg(ByVal generator As Object) As Double
+    Friend Shared Function NextRandomFraction(ByVal generator As Object) As Double
         Return DirectCast(generator, Random).NextDouble()
     End Function
 
-    Friend Shared Function ql() As Vector3
+    Friend Shared Function GetUpDirection() As Vector3
         Return GetWorldUp()
     End Function
 
-    Friend Shared Function qv(ByVal generator As Object, ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
+    Friend Shared Function RandomBetween(ByVal generator As Object, ByVal minValue As Integer, ByVal maxValue As Integer) As Integer
         Return RandomNext(generator, minValue, maxValue)
     End Function
 
@@ -203,7 +203,7 @@ Partial Public Class CompanionScript
     ''' Pulls the camera point in to the first map hit between the target and the camera, so the
     ''' view is not blocked.
     ''' </summary>
-    Friend Shared Function md(ByVal position As Vector3, ByVal target As Vector3) As Object
+    Friend Shared Function PullInFromMap(ByVal position As Vector3, ByVal target As Vector3) As Object
         Dim hit As RaycastResult = World.Raycast(target, position, IntersectOptions.Map)
         If hit.DitHitAnything Then
             Return hit.HitCoords
@@ -211,26 +211,26 @@ Partial Public Class CompanionScript
         Return position
     End Function
 
-    Friend Shared Function qz() As Vector3
+    Friend Shared Function GetGameplayCameraRotation() As Vector3
         Return GameplayCamera.Rotation
     End Function
 
-    Friend Shared Sub ra(ByVal camera As Object, ByVal position As Vector3)
+    Friend Shared Sub SetCameraPosition(ByVal camera As Object, ByVal position As Vector3)
         DirectCast(camera, Camera).Position = position
     End Sub
 
-    Friend Shared Sub rb(ByVal camera As Object, ByVal entity As Object)
+    Friend Shared Sub PointJobCameraAt(ByVal camera As Object, ByVal entity As Object)
         DirectCast(camera, Camera).PointAt(DirectCast(entity, Entity), New Vector3())
     End Sub
 
     ''' <summary>
     ''' Each shot change drops the old aim before the next PointAt.
     ''' </summary>
-    Friend Shared Sub rc(ByVal camera As Object)
+    Friend Shared Sub StopJobCameraPointing(ByVal camera As Object)
         DirectCast(camera, Camera).StopPointing()
     End Sub
 
-    Friend Shared Function qf(ByVal entity As Object) As Vector3
+    Friend Shared Function GetEntityPositionOf(ByVal entity As Object) As Vector3
         Return GetPosition(entity)
     End Function
 

@@ -46,7 +46,7 @@ Partial Public Class CompanionScript
         Return DirectCast(instance, PedState).HasFailed()
     End Function
 
-    Friend Shared Function GetCfcResult(ByVal instance As Object) As Object
+    Friend Shared Function IsSecondaryBindingReady(ByVal instance As Object) As Object
         Return DirectCast(instance, Audio.NativeBridge.ReportDocument.ReportItem).CheckSecondaryReady()
     End Function
 
@@ -74,11 +74,11 @@ Partial Public Class CompanionScript
         Return DirectCast(instance, PedState).EndWait()
     End Function
 
-    Friend Shared Sub ActivateDlq(ByVal instance As Object)
+    Friend Shared Sub RunFormationWheel(ByVal instance As Object)
         DirectCast(instance, Audio.NativeBridge.FormationGroup).RunFrame()
     End Sub
 
-    Friend Shared Function IsDlqReady(ByVal instance As Object) As Boolean
+    Friend Shared Function TakeWheelRefresh(ByVal instance As Object) As Boolean
         Return DirectCast(instance, Audio.NativeBridge.FormationGroup).TakeRefreshFlag()
     End Function
 
@@ -128,7 +128,7 @@ Partial Public Class CompanionScript
         Return first <> second
     End Function
 
-    Friend Shared Function IsEgtReady(ByVal instance As Object) As Boolean
+    Friend Shared Function CanPedInteract(ByVal instance As Object) As Boolean
         Return DirectCast(instance, Scripts.PedInteraction).CanInteract()
     End Function
 
@@ -140,7 +140,7 @@ Partial Public Class CompanionScript
         Return Audio.NativeBridge.IsPedEntity(instance)
     End Function
 
-    Friend Shared Function HasAweTag(ByVal instance As Object) As Boolean
+    Friend Shared Function IsVehicleTarget(ByVal instance As Object) As Boolean
         Return Audio.NativeBridge.IsVehicleEntity(instance)
     End Function
 

@@ -138,7 +138,7 @@ Namespace App
             If DirectCast(_playerRef, NativeBridge.ReportDocument.ReportItem).CheckSecondaryReady() Then
             End If
 
-            If GetCfcResult(_stateFlagA) Then
+            If IsSecondaryBindingReady(_stateFlagA) Then
                 ResetRigState(_currentCcompanion)
             End If
 
@@ -151,7 +151,7 @@ Namespace App
                 ClearRigSlot(_currentCcompanion)
             End If
 
-            If GetCfcResult(_condition) Then
+            If IsSecondaryBindingReady(_condition) Then
                 IsSlotFree(_currentCcompanion)
             End If
 
@@ -159,7 +159,7 @@ Namespace App
                 ClearRigLinks(_currentCcompanion)
             End If
 
-            If GetCfcResult(_conditionData) Then
+            If IsSecondaryBindingReady(_conditionData) Then
                 IsRigInvalid(_currentCcompanion)
             End If
         End Sub
@@ -171,8 +171,8 @@ Namespace App
         End Sub
 
         Private Sub BindTargetLink()
-            ActivateDlq(_companionTask)
-            If IsDlqReady(_companionTask) Then
+            RunFormationWheel(_companionTask)
+            If TakeWheelRefresh(_companionTask) Then
                 DirectCast(_currentCcompanion, PedState).Stage2 = CType(DirectCast(DirectCast(_companionTask, NativeBridge.FormationGroup).CurrentCell, NativeBridge.FormationGroup.MenuCell).Id, Behavior)
             End If
         End Sub
@@ -295,14 +295,14 @@ Namespace App
                 ' The current Target2 is left out of the search, together with the vehicle taken
                 ' in the first branch or the occupants listed in the second.
                 Dim ignored As New List(Of Integer)
-                If Not IsEgtReady(DirectCast(_currentCcompanion, PedState).Target2) Then
+                If Not CanPedInteract(DirectCast(_currentCcompanion, PedState).Target2) Then
                     ignored.Add(GetEntityHandle(DirectCast(DirectCast(_currentCcompanion, PedState).Target2, PedInteraction).Target))
                     If IsInvalidTarget(DirectCast(DirectCast(_currentCcompanion, PedState).Target2, PedInteraction).Target) Then
                         Dim vehicle As Vehicle = DirectCast(GetCurrentVehicle(DirectCast(DirectCast(DirectCast(_currentCcompanion, PedState).Target2, PedInteraction).Target, Ped)), Vehicle)
                         If EntityExists(vehicle) Then
                             ignored.Add(GetEntityHandle(vehicle))
                         End If
-                    ElseIf HasAweTag(DirectCast(DirectCast(_currentCcompanion, PedState).Target2, PedInteraction).Target) Then
+                    ElseIf IsVehicleTarget(DirectCast(DirectCast(_currentCcompanion, PedState).Target2, PedInteraction).Target) Then
                         For Each occupant As Ped In NativeBridge.GetPedsInVehicle(DirectCast(DirectCast(DirectCast(_currentCcompanion, PedState).Target2, PedInteraction).Target, Vehicle))
                             ignored.Add(GetEntityHandle(occupant))
                         Next

@@ -152,7 +152,7 @@ Partial Public Class NativeBridge
         DirectCast(entity, Entity).ApplyForce(force)
     End Sub
     Friend Shared Sub OpenMediaFile(host As Object, value As Object)
-        DirectCast(host, ScriptHost).exw(DirectCast(value, String))
+        DirectCast(host, ScriptHost).LoadMediaFile(DirectCast(value, String))
     End Sub
     Friend Shared Function AddMediaHost(entity As Object) As Object
         Return AddEntity(entity)

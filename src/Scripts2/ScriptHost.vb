@@ -21,7 +21,7 @@ Namespace Scripts2
         ''' Opens a media file: builds the DirectShow graph for it and keeps the graph's control,
         ''' audio, seeking and position interfaces. A file the graph cannot render throws.
         ''' </summary>
-        Public Sub exw(ByVal file As String)
+        Public Sub LoadMediaFile(ByVal file As String)
             Me.SourceFile = file
             Me._graphBuilder = New FilterGraph()
             DsError.ThrowExceptionForHR(CType(Me._graphBuilder, IGraphBuilder).RenderFile(file, Nothing))
