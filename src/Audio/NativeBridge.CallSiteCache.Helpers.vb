@@ -272,7 +272,7 @@ Partial Public Class NativeBridge
         End Function
 
         ''' <summary>
-        ''' Writes one value to the settings file; the arguments go to IniFile.ear in the order
+        ''' Writes one value to the settings file; the arguments go to IniFile.WriteString in the order
         ''' ShowReport passes them.
         ''' </summary>
         Friend Shared Sub ShowNotification(ini As Object, first As Object, second As Object, value As Object)

@@ -96,7 +96,7 @@ Partial Public Class NativeBridge
 
     ''' <summary>
     ''' Returns the first named position that is non-zero and differs from the entity's own
-    ''' position. If IsAProp fails or no name qualifies, the entity position is returned.
+    ''' position. If IsEntityAProp fails or no name qualifies, the entity position is returned.
     ''' </summary>
     Public Shared Function BuildStatusLines(ByVal entityObject As Object) As Object
 
@@ -106,7 +106,7 @@ Partial Public Class NativeBridge
 
         position = GetEntityPosition(entityObject)
 
-        If IsAProp(entityObject) Then
+        If IsEntityAProp(entityObject) Then
 
             names = New List(Of String)
             names.Add(Localization.StringTable.GetString(25524))

@@ -15,7 +15,7 @@ Partial Public Class NativeBridge
         [Function].Call(CType(7742345298724472448UL, Hash), start.X, start.Y, start.Z, [end].X, [end].Y, [end].Z, CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
     End Sub
 
-    Friend Shared Function IsAProp(ByVal entity As Object) As Boolean
+    Friend Shared Function IsEntityAProp(ByVal entity As Object) As Boolean
         Return IsPropEntity(entity)
     End Function
 

@@ -12,7 +12,7 @@ Partial Public Class NativeBridge
                     If AreEntitiesDifferent(entity, GetPlayerCharacter(GTA.Game.Player)) AndAlso AreEntitiesDifferent(entity, GetPedCurrentVehicle(CType(GetPlayer(), GTA.Player).Character)) Then
                         ' Each flag only filters by kind. An entity that matches no enabled kind
                         ' is left in place.
-                        If (IsEntityAPed(entity) AndAlso includePeds) OrElse (IsEntityAVehicle(entity) AndAlso includeVehicles) OrElse (IsAProp(entity) AndAlso includeProps) Then
+                        If (IsEntityAPed(entity) AndAlso includePeds) OrElse (IsEntityAVehicle(entity) AndAlso includeVehicles) OrElse (IsEntityAProp(entity) AndAlso includeProps) Then
                             ' The entity is relocated before DeleteEntity runs, so it has left the
                             ' radius whatever the deletion call does.
                             entity.Position = ScaleVector(GTA.Math.Vector3.WorldDown.Around(100.0F), 100.0F)
