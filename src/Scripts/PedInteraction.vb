@@ -160,13 +160,13 @@ Namespace Scripts
             IsPlayer = NativeBridge.IsSameEntity(Ped, Game.Player.Character)
             PropModel = New Model(CStr(ModelName))
             PropModel.Request()
-            Dim vehicles As Prop() = World.GetNearbyProps(CType(Ped, Entity).Position, 10.0F, PropModel)
-            For Each nearbyVehicle As Prop In vehicles
+            Dim nearbyProps As Prop() = World.GetNearbyProps(CType(Ped, Entity).Position, 10.0F, PropModel)
+            For Each nearbyProp As Prop In nearbyProps
                 Try
-                    If NativeBridge.IsEntityValid(nearbyVehicle) Then
-                        Dim vehicleModel As Model = CType(nearbyVehicle, Entity).Model
-                        If vehicleModel.Hash = PropModel.Hash AndAlso CType(nearbyVehicle, Entity).IsAttachedTo(CType(Ped, Entity)) Then
-                            CType(nearbyVehicle, Entity).Delete()
+                    If NativeBridge.IsEntityValid(nearbyProp) Then
+                        Dim foundModel As Model = CType(nearbyProp, Entity).Model
+                        If foundModel.Hash = PropModel.Hash AndAlso CType(nearbyProp, Entity).IsAttachedTo(CType(Ped, Entity)) Then
+                            CType(nearbyProp, Entity).Delete()
                         End If
                     End If
                 Catch ex As Exception
