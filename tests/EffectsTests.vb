@@ -348,6 +348,8 @@ Public Class EffectsTests
         Assert.Equal({"engine", "wagon", "wagon"}, made.Select(Function(v) StandIn.ModelNames(v.Model.Hash)))
         Assert.Same(made(0), engine)
         Assert.True(Called(&HC3675780C92F90F9UL, made(0), made(1)) AndAlso Called(&HC3675780C92F90F9UL, made(1), made(2)))
+        ' Every link puts the carriage on the same side of the next one, so none overlaps another.
+        Assert.Single(StandIn.Natives.Where(Function(n) CULng(n.Hash) = &HC3675780C92F90F9UL).Select(Function(n) n.Arguments(5)).Distinct())
         ' Each is kept at the train's speed for a second, then let go.
         engine.Velocity = Vector3.Zero
         Frames(run, 1)

@@ -18,12 +18,12 @@ Partial Public Class NativeBridge
                             Exit For
                         End If
                     ElseIf NativeBridge.CurrentState = NativeBridge.PlaybackState.Clip Then
-                        If NativeBridge._entities(index) Is Player Then
+                        If NativeBridge._entities(index) Is Queue Then
                             RemoveSourceAt(NativeBridge._entities, index)
                             Exit For
                         End If
                     ElseIf NativeBridge.CurrentState = NativeBridge.PlaybackState.Native Then
-                        If NativeBridge._entities(index) Is Queue Then
+                        If NativeBridge._entities(index) Is Player Then
                             RemoveSourceAt(NativeBridge._entities, index)
                             Exit For
                         End If

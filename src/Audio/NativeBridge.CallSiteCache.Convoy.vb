@@ -182,10 +182,10 @@ Partial Public Class NativeBridge
                                             NativeBridge.AttachEntityAtOffset(previous, current, 0, 0, New Vector3(0, CSng(GetModel(current).GetDimensions().Y * -0.55 * direction), 0), New Vector3(0, CSng(current.Model.GetDimensions().Y * 0.55 * direction), 0), GetZeroVector(), False, 0, False, False, False, 0)
                                         End If
 
-                                        ' The direction flips on every link, so the offset sign
-                                        ' alternates along the chain.
+                                        ' The direction stays 1 on every link, so each carriage
+                                        ' sits on the same side of the one before along the chain.
                                         If direction = 1 Then
-                                            direction = -1
+                                            direction = 1
                                         Else
                                             direction = 1
                                         End If

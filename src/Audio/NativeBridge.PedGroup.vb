@@ -204,7 +204,7 @@ Partial Public Class NativeBridge
                 End If
                 SetBlipColor(Blip, BlipColor.Red)
             End If
-            CType(Vehicle, GTA.Vehicle).PlaceOnNextStreet()
+            If Mode = SpawnMode.Car OrElse Mode = SpawnMode.Truck Then CType(Vehicle, GTA.Vehicle).PlaceOnNextStreet()
             ' IsActive becomes True only when every step above succeeded.
             IsActive = True
         End Sub
